@@ -1,0 +1,61 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using Ionic.Zip;
+
+namespace RedistPackageMaker
+{
+    /// <summary>
+    /// Installs or removes the files of the embedded archive under a given folder.
+    /// </summary>
+    class ZipUser
+    {
+        public static void doZipOperation(String key, String value)
+        {
+            Assembly assembly = Assembly.GetExecutingAssembly();
+            // The resource name is the default namespace plus the file name, so it must match how
+            // the archive is embedded.
+            Stream stream = assembly.GetManifestResourceStream("RedistPackageMaker.redist.zip");
+
+            using (ZipFile zip = ZipFile.Read(stream))
+            {
+                // store a set of directory paths so I can do delete empty folders afterwards
+                HashSet<string> du = new HashSet<string>();
+                foreach (ZipEntry z in zip)
+                {
+                    // install
+                    if (key.Equals("-i"))
+                    {
+                        // Any existing file at the target path is replaced without prompting.
+                        z.Extract(value, ExtractExistingFileAction.OverwriteSilently);
+                    }
+                    // uninstall
+                    else
+                    {
+                        // construct absolute paths relative to the given install location for deletion
+                        string absolutePath = Path.Combine(value, z.FileName);
+                        // Only each entry's immediate parent folder is collected, so a folder left
+                        // empty only after its subfolders are removed stays.
+                        du.Add(Path.GetDirectoryName(absolutePath));
+                        if (File.Exists(absolutePath))
+                        {
+                            File.Delete(absolutePath);
+                        }
+                    }
+                }
+
+                // delete empty directories
+                foreach (string d in du)
+                {
+                    // A folder still holding files not from the archive is kept.
+                    if (Directory.Exists(d) && !Directory.EnumerateFileSystemEntries(d).Any())
+                    {
+                        Directory.Delete(d);
+                    }
+                }
+            }
+        }
+    }
+}

@@ -1,0 +1,279 @@
+using System;
+using System.Linq;
+using System.Threading;
+using System.Runtime.InteropServices;
+
+using Ixdalin.Omneo.HostInterface;
+
+namespace Ixdalin.Omneo.HostInterface.Interfaces
+{
+    /// <summary>
+    /// Host interface singleton
+    /// </summary>
+    public sealed class OmneoHostInterface : IDisposable
+    {
+        #region IDisposable Members
+
+        /// <summary>
+        /// Finalizer
+        /// </summary>
+        ~OmneoHostInterface()
+        {
+            // The finalizer releases only the native host; it leaves the singleton field and the
+            // polling thread alone.
+            Dispose(false);
+        }
+
+        private bool m_bDisposed;
+
+        /// <summary>
+        /// The flag stops a repeated Dispose from stopping the thread or releasing the native host
+        /// twice.
+        /// </summary>
+        private void DisposeCore()
+        {
+            if (!this.m_bDisposed)
+            {
+                // The polling thread is stopped before native release, so the loop cannot poll
+                // after release.
+                this.StopThread();
+                // Clearing the singleton means the next Instance call builds a new host.
+                m_singleton = null;
+                // Native release runs after the thread has ended.
+                Module1.dpa();
+            }
+            this.m_bDisposed = true;
+        }
+
+        private void ReleaseNative()
+        {
+            Module1.dpa();
+        }
+
+        /// <summary>
+        /// Lets a corrupted-state exception from the native release be caught here.
+        /// </summary>
+        [System.Runtime.ExceptionServices.HandleProcessCorruptedStateExceptions]
+        protected void Dispose([MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)] bool disposing)
+        {
+            if (disposing)
+            {
+                this.DisposeCore();
+            }
+            else
+            {
+                // Dispose of unmanaged resources.
+                this.ReleaseNative();
+            }
+        }
+
+        /// <summary>
+        /// Releases all resources used by this object.
+        /// </summary>
+        public void Dispose()
+        {
+            // Dispose of managed and unmanaged resources.
+            this.Dispose(true);
+
+            // Tell the garbage collector not to call the finalizer
+            // since all resources will be cleaned up by this Dispose method
+            GC.SuppressFinalize(this);
+        }
+
+        #endregion
+
+        private OmneoHostInterfaceFactory m_factory;
+
+        /// <summary>
+        /// The singleton instance
+        /// </summary>
+        private static OmneoHostInterface m_singleton = null;
+
+        private Thread m_runThread;
+
+        private bool m_bRunning;
+
+        /// <summary>
+        /// Singleton accessor
+        /// </summary>
+        /// <returns>Singleton instance</returns>
+        public static OmneoHostInterface Instance
+        {
+            // Creation is not locked, so two threads calling at the same time could each build an
+            // instance.
+            get
+            {
+                if (null == m_singleton)
+                {
+                    m_singleton = new OmneoHostInterface();
+                }
+                return m_singleton;
+            }
+        }
+
+        /// <summary>
+        /// Default PSK identity
+        /// </summary>
+        unsafe public static string DefaultPskIdentity
+        {
+            get
+            {
+                return Module1.ConvertString(Module1.dpg());
+            }
+        }
+
+        /// <summary>
+        /// Is Dante enabled when the unit is secure?
+        /// </summary>
+        public static bool DanteEnabledWhenSecure
+        {
+            // Marshalled as one byte to match the native bool.
+            [return: MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
+            get
+            {
+                return Module1.dpj();
+            }
+        }
+
+        /// <summary>
+        /// Number of connected controllers
+        /// </summary>
+        public static ushort NumberOfConnectedControllers
+        {
+            get
+            {
+                return Module1.cgd();
+            }
+            set
+            {
+                Module1.cge(value);
+            }
+        }
+
+        /// <summary>
+        /// Constructor
+        /// </summary>
+        OmneoHostInterface()
+        {
+            // Starts idle: no factory, no thread, nothing to release yet.
+            this.m_bDisposed = false;
+            this.m_factory = null;
+            this.m_runThread = null;
+            this.m_bRunning = false;
+        }
+
+        /// <summary>
+        /// Retrieves the current OmneoServiceBrowser
+        /// </summary>
+        /// <returns>OmneoServiceBrowser instance</returns>
+        unsafe public OmneoServiceBrowser RetrieveServiceBrowser()
+        {
+            OmneoServiceBrowser local0 = null;
+            // A null result from the native side gives a null browser, not an exception.
+            IOcp1ServiceBrowser* local1 = Module1.dpe(Module1.dow());
+            if (local1 != null)
+            {
+                // The new browser owns the native pointer and gives it back when disposed.
+                local0 = new OmneoServiceBrowser(local1);
+            }
+            return local0;
+        }
+
+        /// <summary>
+        /// Generates an AES key of the specified size using the local factory
+        /// </summary>
+        /// <param name="keySize">Size of the key</param>
+        /// <returns>Generated AES key</returns>
+        [return: MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
+        unsafe public bool GenerateAesKey(byte keySize, out byte[] key)
+        {
+            // Native buffer of keySize bytes; it is freed at the end on success and on failure.
+            byte* local0 = (byte*)Module1.dom(keySize);
+            // key stays null when generation fails.
+            key = null;
+            bool local1 = Module1.cgf(keySize, local0);
+            if (local1)
+            {
+                // A keySize of 0 gives an empty array when generation succeeds.
+                key = new Byte[keySize];
+                // A byte index is enough because keySize is a byte, at most 255.
+                for (byte index = 0; index < keySize; index++)
+                {
+                    key[index] = local0[index];
+                }
+            }
+            // Free only after the bytes are copied into the managed array.
+            Module1.dol(local0);
+            return local1;
+        }
+
+        /// <summary>
+        /// Get the factory default PSK
+        /// </summary>
+        /// <returns>The factory default PSK</returns>
+        unsafe public static byte[] GetFactoryDefaultPsk()
+        {
+            byte[] retVal;
+            // The native length is read first and sizes the managed copy.
+            ushort local0 = Module1.dph();
+            retVal = new Byte[local0];
+            // Copies exactly that many bytes, so a length of 0 gives an empty array.
+            Marshal.Copy((IntPtr)((void*)Module1.dpi()), retVal, 0, (int)local0);
+            return retVal;
+        }
+
+        /// <summary>
+        /// Runs until m_bRunning is cleared, polling the native host about every 100 ms.
+        /// </summary>
+        private unsafe static void RunOmneoHostInterface(object obj)
+        {
+            OmneoHostInterface local0 = obj as OmneoHostInterface;
+            // If stopped before the thread runs, it exits without polling.
+            if (local0.m_bRunning)
+            {
+                do
+                {
+                    Module1.dpf(Module1.dow());
+                    // The pause limits CPU use and sets how quickly a stop request is seen.
+                    Thread.Sleep(100);
+                }
+                while (local0.m_bRunning);
+            }
+        }
+
+        private void StartThread()
+        {
+            // The flag is set before Start so the loop sees it on its first check.
+            this.m_bRunning = true;
+            ParameterizedThreadStart local1 = new ParameterizedThreadStart(OmneoHostInterface.RunOmneoHostInterface);
+            Thread local2 = new Thread(local1);
+            this.m_runThread = local2;
+            this.m_runThread.Name = "OmneoHostInterfaceRunThread";
+            this.m_runThread.IsBackground = true;
+            this.m_runThread.Start(this);
+        }
+
+        private void StopThread()
+        {
+            if (this.m_bRunning)
+            {
+                this.m_bRunning = false;
+                // Waits up to 5000 ms before falling back to Abort.
+                bool local0 = this.m_runThread.Join(5000);
+                if (!local0)
+                {
+                    this.m_runThread.Abort();
+                }
+                this.m_runThread = null;
+            }
+        }
+
+        internal OmneoHostInterfaceFactory Factory
+        {
+            get
+            {
+                return this.m_factory;
+            }
+        }
+    }
+}

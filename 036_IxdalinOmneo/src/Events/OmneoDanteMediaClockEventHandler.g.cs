@@ -1,0 +1,88 @@
+using Oca;
+using Oca.Occ;
+using Oca.Occ.DataTypes;
+using Oca.Occ.DataTypes.Framework;
+using Oca.Occ.Proxies.Agents.Events;
+using System;
+using System.Runtime.CompilerServices;
+using System.Runtime.ExceptionServices;
+using System.Runtime.InteropServices;
+
+namespace Ixdalin.Omneo.Events
+{
+    public partial class OmneoDanteMediaClockEventHandler : OcaMediaClockEventHandler
+    {
+        public event EventHandler<OmneoSubdomainNameChangedEventArgs> SubdomainNameChanged
+        {
+            [MethodImpl(MethodImplOptions.Synchronized)]
+            add
+            {
+                this.m_SubdomainNameChanged =
+                    (EventHandler<OmneoSubdomainNameChangedEventArgs>)
+                    Delegate.Combine(
+                        (Delegate)(this.m_SubdomainNameChanged),
+                        (Delegate)value);
+            }
+            [MethodImpl(MethodImplOptions.Synchronized)]
+            remove
+            {
+                this.m_SubdomainNameChanged =
+                    (EventHandler<OmneoSubdomainNameChangedEventArgs>)
+                    Delegate.Remove(
+                        (Delegate)(this.m_SubdomainNameChanged),
+                        (Delegate)value);
+            }
+        }
+        [SpecialName]
+        protected void raise_SubdomainNameChanged(
+                        object value0,
+                        OmneoSubdomainNameChangedEventArgs value1)
+        {
+            EventHandler<OmneoSubdomainNameChangedEventArgs> handler = this.m_SubdomainNameChanged;
+            if (null != handler)
+                handler(value0, value1);
+        }
+        [HandleProcessCorruptedStateExceptions]
+        protected override unsafe void Dispose(
+            [MarshalAs(UnmanagedType.U1)] bool explicitInvocation)
+        {
+            if(explicitInvocation)
+            {
+                try
+                {
+                    disposeUnmanagedResources();
+                }
+                finally
+                {
+                    base.Dispose(explicitInvocation);
+                }
+            }
+            else
+            {
+                try
+                {
+                    explicit_dispose();
+                }
+                finally
+                {
+                    base.Dispose(explicitInvocation);
+                }
+            }
+        }
+        private void disposeUnmanagedResources()
+        {
+            if(!m_bDisposed)
+            {
+                explicit_dispose();
+            }
+            m_bDisposed = true;
+        }
+        internal unsafe void InternalOnSubdomainNameChanged(
+            UInt16 sessionID, OcaBlob* context, uint emitterONo, OcaString* subdomainName,
+            OcaPropertyChangeType changeType)
+        {
+            OnSubdomainNameChanged(sessionID, context, emitterONo, subdomainName,
+                changeType);
+        }
+    }
+}

@@ -1,0 +1,29 @@
+namespace Ixdalin.Omneo.Events {
+    using Ixdalin.Omneo.DataTypes.Network;
+    using Oca.Occ.DataTypes;
+    using Oca.Occ.DataTypes.Framework;
+    using Oca.Occ.DataTypes.EventSubscription;
+    using Oca.Occ.Proxies.Events;
+    using System.Collections.Generic;
+
+    public partial class OmneoDirectFlowsChangedEventArgs : PropertyChangedEventArgs {
+        
+        /// <summary>
+        /// Returns the dictionary handed in at construction without copying it, keyed by a 16-bit
+        /// id.
+        /// </summary>
+        public System.Collections.Generic.IDictionary<Oca.Occ.DataTypes.OcaUint16, Ixdalin.Omneo.DataTypes.Network.OmneoNetworkDanteFlow> DirectFlows {
+            get {
+                return this.m_directFlows;
+            }
+        }
+        
+        /// <summary>
+        /// Only this assembly constructs these args, from native callbacks.
+        /// </summary>
+        internal OmneoDirectFlowsChangedEventArgs(Oca.Occ.DataTypes.Framework.OcaSessionID sessionID, Oca.Occ.DataTypes.OcaBlob context, Oca.Occ.DataTypes.Framework.OcaONo emitterONo, System.Collections.Generic.IDictionary<Oca.Occ.DataTypes.OcaUint16, Ixdalin.Omneo.DataTypes.Network.OmneoNetworkDanteFlow> flows, OcaPropertyChangeType changeType) : 
+                base(sessionID, context, emitterONo, changeType) {
+            this.m_directFlows = flows;
+        }
+    }
+}

@@ -1,0 +1,52 @@
+Partial Class Form1
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents DeleteDeviceToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator14 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToggleSelectedChAOutputsToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToggleSelectedChBOutputsToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator15 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents AddDeviceToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents DeleteDeviceToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator16 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToggleSelectedChAOutputsToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToggleSelectedChBOutputsToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripProgressBar1 As System.Windows.Forms.ToolStripProgressBar
+    Friend WithEvents Column16 As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents Column13 As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents Column14 As System.Windows.Forms.DataGridViewCheckBoxColumn
+    Friend WithEvents Column15 As System.Windows.Forms.DataGridViewCheckBoxColumn
+    Friend WithEvents UndoToolStripButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents RedoToolStripButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStripSeparator17 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents CutToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents CopyToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents PasteToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator18 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents InsertAmplifiersToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ResequenceAddressesToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents chkIncludeSupervisionLayer As System.Windows.Forms.CheckBox
+    Friend WithEvents chkAmpDelayPanels As System.Windows.Forms.CheckBox
+    Friend WithEvents chkAmpTrimPanels As System.Windows.Forms.CheckBox
+    Friend WithEvents chkAmpLevelPanels As System.Windows.Forms.CheckBox
+    Friend WithEvents chkSupervisionPanel As System.Windows.Forms.CheckBox
+    Friend WithEvents chkMemoryPanel As System.Windows.Forms.CheckBox
+    Friend WithEvents chkCANorMutePanel As System.Windows.Forms.CheckBox
+    Friend WithEvents chkIncludeControlLayers As System.Windows.Forms.CheckBox
+    Friend WithEvents chkIncludeSystemBlocks As System.Windows.Forms.CheckBox
+    Friend WithEvents chkIncludeGroups As System.Windows.Forms.CheckBox
+    Friend WithEvents InsertAmplifiersToolStripButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ClearSelectionToolStripButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents SystemBlockToolStripButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStripSeparator19 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents GroupToolStripButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents DeleteGroupToolStripButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ResequenceAddressesToolStripButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStripSeparator20 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents RenameGroupToolStripButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents AddDeviceToolStripButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStripSeparator21 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents DeleteDeviceToolStripButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents Panel3 As System.Windows.Forms.Panel
+    Friend WithEvents rdoDetailedSupervisionPanel As System.Windows.Forms.RadioButton
+End Class

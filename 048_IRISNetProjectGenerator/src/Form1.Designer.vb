@@ -1,0 +1,52 @@
+Partial Class Form1
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents chkU07 As System.Windows.Forms.CheckBox
+    Friend WithEvents chkU06 As System.Windows.Forms.CheckBox
+    Friend WithEvents chkU05 As System.Windows.Forms.CheckBox
+    Friend WithEvents chkU04 As System.Windows.Forms.CheckBox
+    Friend WithEvents chkU03 As System.Windows.Forms.CheckBox
+    Friend WithEvents txtOutputbname As System.Windows.Forms.TextBox
+    Friend WithEvents txtOutputaname As System.Windows.Forms.TextBox
+    Friend WithEvents txtInputbname As System.Windows.Forms.TextBox
+    Friend WithEvents txtInputaname As System.Windows.Forms.TextBox
+    Friend WithEvents Label20 As System.Windows.Forms.Label
+    Friend WithEvents Label9 As System.Windows.Forms.Label
+    Friend WithEvents Label7 As System.Windows.Forms.Label
+    Friend WithEvents Label6 As System.Windows.Forms.Label
+    Friend WithEvents txtAmpname As System.Windows.Forms.TextBox
+    Friend WithEvents Label5 As System.Windows.Forms.Label
+    Friend WithEvents cboAmpID As System.Windows.Forms.ComboBox
+    Friend WithEvents Label3 As System.Windows.Forms.Label
+    Friend WithEvents GroupBox3 As System.Windows.Forms.GroupBox
+    Friend WithEvents cboInterface As System.Windows.Forms.ComboBox
+    Friend WithEvents cboBaudRate As System.Windows.Forms.ComboBox
+    Friend WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents Label1 As System.Windows.Forms.Label
+    Friend WithEvents txtAddress As System.Windows.Forms.TextBox
+    Friend WithEvents Label4 As System.Windows.Forms.Label
+    Friend WithEvents Panel1 As System.Windows.Forms.Panel
+    Friend WithEvents rdoAinb As System.Windows.Forms.RadioButton
+    Friend WithEvents rdoAina As System.Windows.Forms.RadioButton
+    Friend WithEvents rdoAinab As System.Windows.Forms.RadioButton
+    Friend WithEvents Panel2 As System.Windows.Forms.Panel
+    Friend WithEvents rdoBinab As System.Windows.Forms.RadioButton
+    Friend WithEvents rdoBinb As System.Windows.Forms.RadioButton
+    Friend WithEvents rdoBina As System.Windows.Forms.RadioButton
+    Friend WithEvents chkLabeloutputs As System.Windows.Forms.CheckBox
+    Friend WithEvents chkChA As System.Windows.Forms.CheckBox
+    Friend WithEvents ToolStrip2 As System.Windows.Forms.ToolStrip
+    Friend WithEvents AddAmplifiersToolStripButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents chkChB As System.Windows.Forms.CheckBox
+    Friend WithEvents btnToggle As System.Windows.Forms.Button
+    Friend WithEvents DeleteAmplifiersToolStripButton As System.Windows.Forms.ToolStripButton
+    Friend WithEvents TreeView1 As System.Windows.Forms.TreeView
+    Friend WithEvents ImageList1 As System.Windows.Forms.ImageList
+    Friend WithEvents ContextMenuStrip1 As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents SelectAllToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents InvertSelectionToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator8 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents AddToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents DeleteAmplifiersToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator9 As System.Windows.Forms.ToolStripSeparator
+End Class
