@@ -32,6 +32,7 @@ namespace Tools.Tests
             ProgramRunner.Main(typeof(RemoveDesktopIcon.Program), name);
 
             Assert.True(Directory.Exists(Path.Combine(Desktop, name)));
+            Directory.Delete(Path.Combine(Desktop, name));
             Assert.Contains("Cannot remove file " + Path.Combine(Desktop, name) + ".", File.ReadAllText(Log));
         }
 
