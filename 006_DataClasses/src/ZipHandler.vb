@@ -6,8 +6,7 @@ Imports ICSharpCode.SharpZipLib.Core
 Imports System.Threading
 
 ''' <summary>
-''' Wraps SharpZipLib to list, read, extract and create archives. Paths are joined with "\", so
-''' they follow Windows separators.
+''' Wraps SharpZipLib to list, read, extract and create archives. Paths are joined with the platform's separator.
 ''' </summary>
 Public Class ZipHandler
 
@@ -81,7 +80,7 @@ Public Class ZipHandler
         ' asks for up to 2049.
         Dim data(iRead) As Byte 'buffer for read/write
 
-        Dim zipstream As InflaterInputStream = Nothing
+        Dim zipstream As Stream = Nothing
 
         memstream = New MemoryStream
         sWriter = New StreamWriter(memstream)
@@ -141,7 +140,7 @@ Public Class ZipHandler
     Public Sub UnZipFileToDisc(ByVal fileName As String, ByVal sourceFile As String, Optional ByVal destinationFile As String = "")
         Dim zipfile As ZipFile = Nothing
         Dim zipentry As ZipEntry = Nothing
-        Dim zipstream As InflaterInputStream = Nothing
+        Dim zipstream As Stream = Nothing
         Dim destinationName As String = ""
         Dim destinationDirectoryName As String = ""
         Try
@@ -150,7 +149,7 @@ Public Class ZipHandler
             If (destinationFile <> "") Then
                 ' Creates the folder of an explicit destination so the write below has a
                 ' parent.
-                destinationDirectoryName = System.IO.Path.GetDirectoryName(destinationFile) & "\"
+                destinationDirectoryName = System.IO.Path.GetDirectoryName(destinationFile) & Path.DirectorySeparatorChar
                 If Not Directory.Exists(destinationDirectoryName) Then
                     Directory.CreateDirectory(destinationDirectoryName)
                 End If
@@ -158,7 +157,7 @@ Public Class ZipHandler
 
             ' IIf evaluates both branches, so zipentry.Name is read even when destinationFile
             ' is given; an entry name not in the archive therefore throws here.
-            destinationName = CType(IIf(destinationFile = "", System.IO.Path.GetDirectoryName(sourceFile) & "\" & zipentry.Name, destinationFile), String)
+            destinationName = CType(IIf(destinationFile = "", System.IO.Path.GetDirectoryName(sourceFile) & Path.DirectorySeparatorChar & zipentry.Name, destinationFile), String)
             If destinationFile = "" Then
                 ' Only the default path is checked, since it is built from the entry name; an
                 ' explicit destination is used as given.
@@ -190,10 +189,10 @@ Public Class ZipHandler
     ''' </summary>
     Public Sub UnzipFolderToDisc(ByVal sourceFile As String, Optional ByVal destinationFolder As String = "")
         Dim targetDirectory As String
-        Dim zipfolder As String = CType(IIf(destinationFolder = "", System.IO.Path.GetDirectoryName(sourceFile) & "\" & System.IO.Path.GetFileNameWithoutExtension(sourceFile), destinationFolder), String)
+        Dim zipfolder As String = CType(IIf(destinationFolder = "", System.IO.Path.GetDirectoryName(sourceFile) & Path.DirectorySeparatorChar & System.IO.Path.GetFileNameWithoutExtension(sourceFile), destinationFolder), String)
         Dim zipfile As ZipFile = Nothing
         Dim zipentry As ZipEntry = Nothing
-        Dim zipstream As InflaterInputStream = Nothing
+        Dim zipstream As Stream = Nothing
         Try
 
 
@@ -206,7 +205,7 @@ Public Class ZipHandler
                 Dim folderstring As String = System.IO.Path.GetDirectoryName(zipentry.Name)
 
                 If zipentry.IsDirectory Then
-                    targetDirectory = zipfolder & "\" & folderstring
+                    targetDirectory = zipfolder & Path.DirectorySeparatorChar & folderstring
                     ' The check runs before anything is created or written; an entry escaping
                     ' zipfolder throws IOException out of this Sub, leaving earlier entries
                     ' already on disk.
@@ -215,17 +214,17 @@ Public Class ZipHandler
                 Else
                     If String.IsNullOrEmpty(folderstring) Then
                         targetDirectory = zipfolder
-                        CheckInsideFolder(zipfolder, targetDirectory & "\" & zipentry.Name)
+                        CheckInsideFolder(zipfolder, targetDirectory & Path.DirectorySeparatorChar & zipentry.Name)
                         zipstream = zipfile.GetInputStream(zipentry)
-                        ReadZipData(zipstream, targetDirectory & "\" & zipentry.Name)
+                        ReadZipData(zipstream, targetDirectory & Path.DirectorySeparatorChar & zipentry.Name)
                     Else
-                        targetDirectory = zipfolder & "\" & folderstring
+                        targetDirectory = zipfolder & Path.DirectorySeparatorChar & folderstring
                         CheckInsideFolder(zipfolder, targetDirectory)
                         If Not Directory.Exists(targetDirectory) Then Directory.CreateDirectory(targetDirectory)
                         zipstream = zipfile.GetInputStream(zipentry)
                         ' Only the file name is appended because targetDirectory already holds
                         ' the entry's folders.
-                        ReadZipData(zipstream, targetDirectory & "\" & System.IO.Path.GetFileName(zipentry.Name))
+                        ReadZipData(zipstream, targetDirectory & Path.DirectorySeparatorChar & System.IO.Path.GetFileName(zipentry.Name))
                     End If
                 End If
 
@@ -247,10 +246,10 @@ Public Class ZipHandler
     ''' </summary>
     Public Sub UnzipSPSfolderToDisc(ByVal sourceFile As String, ByVal subFolder As String, Optional ByVal destinationFolder As String = "")
         Dim targetDirectory As String = ""
-        Dim zipfolder As String = CType(IIf(destinationFolder = "", System.IO.Path.GetDirectoryName(sourceFile) & "\" & System.IO.Path.GetFileNameWithoutExtension(sourceFile), destinationFolder), String)
+        Dim zipfolder As String = CType(IIf(destinationFolder = "", System.IO.Path.GetDirectoryName(sourceFile) & Path.DirectorySeparatorChar & System.IO.Path.GetFileNameWithoutExtension(sourceFile), destinationFolder), String)
         Dim zipfile As ZipFile = Nothing
         Dim zipentry As ZipEntry = Nothing
-        Dim zipstream As InflaterInputStream = Nothing
+        Dim zipstream As Stream = Nothing
         Dim createsubfolder As Boolean = False
         Try
 
@@ -263,18 +262,18 @@ Public Class ZipHandler
                 folderstring = System.IO.Path.GetDirectoryName(zipentry.Name)
 
                 If zipentry.IsDirectory Then
-                    targetDirectory = zipfolder & "\" & folderstring
+                    targetDirectory = zipfolder & Path.DirectorySeparatorChar & folderstring
                     CheckInsideFolder(zipfolder, targetDirectory)
                     If Not Directory.Exists(targetDirectory) Then Directory.CreateDirectory(targetDirectory)
                 Else
                     If String.IsNullOrEmpty(folderstring) Then
                         targetDirectory = zipfolder
-                        CheckInsideFolder(zipfolder, targetDirectory & "\" & zipentry.Name)
+                        CheckInsideFolder(zipfolder, targetDirectory & Path.DirectorySeparatorChar & zipentry.Name)
                         zipstream = zipfile.GetInputStream(zipentry)
-                        ReadZipData(zipstream, targetDirectory & "\" & zipentry.Name)
+                        ReadZipData(zipstream, targetDirectory & Path.DirectorySeparatorChar & zipentry.Name)
                     ElseIf Not String.IsNullOrEmpty(folderstring) Then
 
-                        targetDirectory = zipfolder & "\" & folderstring
+                        targetDirectory = zipfolder & Path.DirectorySeparatorChar & folderstring
                         CheckInsideFolder(zipfolder, targetDirectory)
                         If Not Directory.Exists(targetDirectory) Then
                             Directory.CreateDirectory(targetDirectory)
@@ -287,7 +286,7 @@ Public Class ZipHandler
                             ZipFilename = zipentry.Name
                         End If
                         zipstream = zipfile.GetInputStream(zipentry)
-                        ReadZipData(zipstream, targetDirectory & "\" & System.IO.Path.GetFileName(ZipFilename))
+                        ReadZipData(zipstream, targetDirectory & Path.DirectorySeparatorChar & System.IO.Path.GetFileName(ZipFilename))
 
                     End If
                 End If
@@ -312,10 +311,10 @@ Public Class ZipHandler
     ''' </summary>
     Public Sub UnzipSubfolderToDisc(ByVal sourceFile As String, ByVal subFolder As String, ByVal newSubFolderName As String, Optional ByVal destinationFolder As String = "")
         Dim targetDirectory As String
-        Dim zipfolder As String = CType(IIf(destinationFolder = "", System.IO.Path.GetDirectoryName(sourceFile) & "\" & System.IO.Path.GetFileNameWithoutExtension(sourceFile), destinationFolder), String)
+        Dim zipfolder As String = CType(IIf(destinationFolder = "", System.IO.Path.GetDirectoryName(sourceFile) & Path.DirectorySeparatorChar & System.IO.Path.GetFileNameWithoutExtension(sourceFile), destinationFolder), String)
         Dim zipfile As ZipFile = Nothing
         Dim zipentry As ZipEntry = Nothing
-        Dim zipstream As InflaterInputStream = Nothing
+        Dim zipstream As Stream = Nothing
         targetDirectory = ""
         Dim createsubfolder As Boolean = False
 
@@ -323,7 +322,7 @@ Public Class ZipHandler
             If Not Directory.Exists(zipfolder) Then Directory.CreateDirectory(zipfolder)
             zipfile = New ZipFile(sourceFile)
             For Each zipentry In zipfile
-                targetDirectory = zipfolder & "\" & newSubFolderName
+                targetDirectory = zipfolder & Path.DirectorySeparatorChar & newSubFolderName
                 Dim folderstring As String
                 folderstring = System.IO.Path.GetDirectoryName(zipentry.Name)
 
@@ -344,8 +343,8 @@ Public Class ZipHandler
                     ' newSubFolderName\eth, while a one-level "net" goes straight into
                     ' newSubFolderName.
                     If Not String.IsNullOrEmpty(System.IO.Path.GetDirectoryName(folderstring)) Then
-                        targetDirectory = zipfolder + "\" + newSubFolderName + "\" + folderstring.Substring(folderstring.LastIndexOf("\") + 1)
-                        CheckInsideFolder(zipfolder + "\" + newSubFolderName, targetDirectory)
+                        targetDirectory = zipfolder + Path.DirectorySeparatorChar + newSubFolderName + Path.DirectorySeparatorChar + folderstring.Substring(folderstring.LastIndexOf(Path.DirectorySeparatorChar) + 1)
+                        CheckInsideFolder(zipfolder + Path.DirectorySeparatorChar + newSubFolderName, targetDirectory)
                         If Not Directory.Exists(targetDirectory) Then Directory.CreateDirectory(targetDirectory)
                     End If
 
@@ -361,7 +360,7 @@ Public Class ZipHandler
                     End If
 
                     zipstream = zipfile.GetInputStream(zipentry)
-                    ReadZipData(zipstream, targetDirectory & "\" & System.IO.Path.GetFileName(ZipFilename))
+                    ReadZipData(zipstream, targetDirectory & Path.DirectorySeparatorChar & System.IO.Path.GetFileName(ZipFilename))
 
 
                 End If
@@ -381,9 +380,9 @@ Public Class ZipHandler
     ''' to basePath stops "C:\out2" from counting as inside "C:\out".
     ''' </summary>
     Private Shared Sub CheckInsideFolder(ByVal baseFolder As String, ByVal targetPath As String)
-        ' Adding "\" before trimming gives the same basePath whether or not the caller passed
+        ' Adding a separator before trimming gives the same basePath whether or not the caller passed
         ' a trailing separator.
-        Dim basePath As String = Path.GetFullPath(baseFolder & "\").TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar)
+        Dim basePath As String = Path.GetFullPath(baseFolder & Path.DirectorySeparatorChar).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar)
         Dim fullPath As String = Path.GetFullPath(targetPath).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar)
         If Not fullPath.Equals(basePath, StringComparison.OrdinalIgnoreCase) AndAlso _
            Not fullPath.StartsWith(basePath & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then
@@ -395,7 +394,7 @@ Public Class ZipHandler
     ''' Copies the rest of zipStream into destinationFile, replacing any existing content since
     ''' FileMode.Create truncates. zipStream is left open for the caller to close.
     ''' </summary>
-    Private Sub ReadZipData(ByVal zipStream As InflaterInputStream, ByVal destinationFile As String)
+    Private Sub ReadZipData(ByVal zipStream As Stream, ByVal destinationFile As String)
         Dim fs As FileStream = Nothing
         Dim iRead As Integer = 2048
         Dim data(iRead) As Byte 'buffer for read/write
@@ -480,12 +479,12 @@ Public Class ZipHandler
 
         Try
 
-            Dim theFiles() As String = Directory.GetFiles(rootFolder & "\" & subFolder)
+            Dim theFiles() As String = Directory.GetFiles(rootFolder & Path.DirectorySeparatorChar & subFolder)
             For Each theFile As String In theFiles
 
                 Dim relativeFile As String = Path.GetFileName(theFile)
                 If subFolder <> "" Then
-                    relativeFile = subFolder & "\" & relativeFile
+                    relativeFile = subFolder & Path.DirectorySeparatorChar & relativeFile
                 End If
 
                 'open the file to be zipped
@@ -518,7 +517,7 @@ Public Class ZipHandler
 
         End Try
 
-        Dim theFolders() As String = Directory.GetDirectories(rootFolder & "\" & subFolder)
+        Dim theFolders() As String = Directory.GetDirectories(rootFolder & Path.DirectorySeparatorChar & subFolder)
         For Each theFolder As String In theFolders
             Dim relativeFolder As String = theFolder
             ' Strips rootFolder and one separator, e.g. root "C:\cfg" and folder

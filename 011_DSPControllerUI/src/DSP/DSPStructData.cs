@@ -98,6 +98,9 @@ namespace DSP
         /// This shares the value 0 with PEQ, so converting 0 back to a name is ambiguous.
         /// </summary>
         SYMMETRICAL_Q = 0,
+        // Named by the EQ windows' flatten logic (Linkwitz and LORFB bands keep their type); no copy gives their codes.
+        LINKWITZ = 13,
+        LORFB = 14,
     }
 
     [ComVisible(true), StructLayout(LayoutKind.Sequential, Pack = 2)]
@@ -284,6 +287,8 @@ namespace DSP
         NULL_SLOPE = 0,
         SIX_DB_SLOPE = 1,
         TWELVE_DB_SLOPE = 2,
+        // A band with no slope set; the slope combo shows it as index -1 (AsymmetricEQControl.slope).
+        NONE = -1,
     }
 
     /// <summary>

@@ -246,7 +246,7 @@ namespace DSPControllerUI
 
         public int DiagramNotify(DynamicDiagramControl.NotifyInfo ni)
         {
-            DynamicDiagramControl.NOFIFYINFO cm = (ni as DynamicDiagramControl.NotifyInfo).ni;
+            DynamicDiagramControl.NOFIFYINFO cm = ni.ni;
 
             if(cm == DynamicDiagramControl.NOFIFYINFO.FREQGAIN)
             {

@@ -128,7 +128,7 @@ namespace DSPControllerUI
 		/// Unlike UpdateSpeakerPosition, this does not check delay for null, so the array must
 		/// already be bound.
 		/// </summary>
-		private void UpdateLeds()
+		public void UpdateLeds()
 		{
 			if (delay[Channel].bypass)
 			{

@@ -1,6 +1,7 @@
 using System;
 
 namespace DSP {
+#if !DSP_DELAY_ONLY // plug-ins that build their own XOVER (011 DSP/xover.cs) take only Delay from this file
 	// A cross-over :
 	// analogue XOver
 	public class XOVER {
@@ -241,6 +242,7 @@ namespace DSP {
 		}
 	}
 
+#endif
 	// Delay conversion class
 	public class Delay {
 		// fDelayFact : units per second (distances at the speed of sound at 0^C)
