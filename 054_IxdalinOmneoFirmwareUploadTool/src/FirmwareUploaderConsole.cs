@@ -186,7 +186,8 @@ namespace Ixdalin.Omneo.FirmwareUploadTool
                         // The handler sits in a static field so the garbage collector does not
                         // collect the delegate while native code still holds it.
                         m_consoleHandler = new HandlerRoutine(ConsoleCtrlCheck);
-                        NativeMethods.SetConsoleCtrlHandler(m_consoleHandler, true);
+                        try { NativeMethods.SetConsoleCtrlHandler(m_consoleHandler, true); }
+                        catch (TypeLoadException) { } // Kernel32 is Windows' only: elsewhere DllNotFound/EntryPointNotFound (both TypeLoadException)
                         Console.WriteLine(String.Format(CultureInfo.InvariantCulture, "Upload started"));
                         // No timeout. This waits until the manager raises UploadInProgress with
                         // false.
