@@ -86,7 +86,7 @@ namespace GraphicMILANO
                 StreamReader sr = new StreamReader(directory);
                 while (sr.EndOfStream == false)
                 {
-                    var linecontent = new DSLine.CLine();
+                    DSLine.CLine linecontent;
                     linecontent = new DSLine.CLine(sr.ReadLine());
 
                     if (linecontent.GetKeyword() == "maindialog")

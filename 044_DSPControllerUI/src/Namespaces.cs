@@ -1,0 +1,2 @@
+// Namespaces that the 044 sources name only in using lines and that 011/src/Namespaces.cs does not declare; nothing is taken from them.
+namespace IRISNET { }
