@@ -219,6 +219,13 @@ namespace DSPControllerUI
         AMPGAIN,
         ARRAYTRIM,
         ARRAYPOLARITY,
+        // The graphic-EQ plug-in (GraphicMILANO) sends these; appended, as the note above asks.
+        GAIN,
+        EQQUALITY,
+        EQTYPE,
+        BYPASS,
+        CAPTION,
+        GRAPHICSEQ,
     }
     #endregion
 
