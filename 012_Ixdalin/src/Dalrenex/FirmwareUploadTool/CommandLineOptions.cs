@@ -2,9 +2,9 @@ using System;
 using System.IO;
 using System.Xml.XPath;
 using System.Xml.Serialization;
-using Ixdalin.Dalrenex.FirmwareUploadInterface;
+using Ixdalin.Omneo.FirmwareUploadTool.Upload;
 
-namespace Ixdalin.Dalrenex.FirmwareUploadTool
+namespace Ixdalin.Omneo.FirmwareUploadTool
 {
     /// <summary>
     /// Command line options that can be stored to and loaded from an XML file
