@@ -53,6 +53,18 @@ namespace Oca.Occ.DataTypes.Framework
         PartiallySucceeded = 12,
         Timeout = 13,
         BufferOverflow = 14,
+        // Further names the project's callers use for these codes and for controller-side results.
+        Ok = OK,
+        STATUS_OK = OK,
+        OCA_STATUS_OK = OK,
+        Unsupported = NotImplemented,
+        ERROR = 0x100,
+        Busy = 0x101,
+        Disconnected = 0x102,
+        LOST_CONNECTION = 0x103,
+        DEVICE_WRONG_MODE = 0x104,
+        STATUS_PENDING = 0x105,
+        STATUS_IN_PROGRESS = 0x106,
     }
 
     /// <summary>Version of one device component.</summary>
@@ -90,7 +102,7 @@ namespace Oca.Occ.DataTypes.Management
 
     /// <summary>Device state bits.</summary>
     [Flags]
-    public enum OcaDeviceState : ushort
+    public enum OcaDeviceState : uint
     {
         None = 0,
         Operational = 1,
@@ -98,6 +110,25 @@ namespace Oca.Occ.DataTypes.Management
         Error = 4,
         Initializing = 8,
         Updating = 16,
+        UpdateFailed = 32,
+        // Further state names the project's callers test for.
+        Unknown = 0x40,
+        Init = 0x80,
+        InitInProgress = 0x100,
+        NoFirmware = 0x200,
+        MissingFirmware = 0x400,
+        ReadyForUpload = 0x800,
+        ReadyForHostProcessorUpdate = 0x1000,
+        UploadInProgress = 0x2000,
+        UpdatePrerequisites = 0x4000,
+        UpdateInProgress = 0x8000,
+        Running = Operational,
+        PoweredUp = Operational,
+        PowerSave = Disabled,
+        InBootloader = Initializing,
+        Emergency = Error,
+        HasDuplicateNwPriAddr = Error,
+        HasDuplicateNwSecAddr = Error,
     }
 
     /// <summary>Model GUID: reserved byte, 3-byte manufacturer code, 4-byte model code.</summary>
@@ -105,8 +136,8 @@ namespace Oca.Occ.DataTypes.Management
     {
         public OcaModelGUID(ulong value) { Value = value; }
         public ulong Value { get; }
-        public uint ManufacturerCode => (uint)(Value >> 32) & 0xFFFFFF;
-        public uint ModelCode => (uint)Value;
+        public uint MfrCodeAsUInt32 => (uint)(Value >> 32) & 0xFFFFFF;
+        public uint ModelCodeAsUInt32 => (uint)Value;
         public bool Equals(OcaModelGUID other) => Value == other.Value;
         public override bool Equals(object obj) => obj is OcaModelGUID o && Equals(o);
         public override int GetHashCode() => Value.GetHashCode();

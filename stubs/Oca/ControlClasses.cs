@@ -1,0 +1,156 @@
+// Stand-in for the outside OCA controller library (Oca.Occ.ControlClasses, Oca.Occ.Proxies.Events /
+// .Managers.Events): the local OCA objects (root block, agents, networks, event handlers) and the event data.
+using System;
+using System.Collections.Generic;
+using Oca.Occ.DataTypes;
+using Oca.Occ.DataTypes.EventSubscription;
+using Oca.Occ.DataTypes.Framework;
+using Oca.Occ.DataTypes.Management;
+
+namespace Oca.Occ.ControlClasses
+{
+    /// <summary>Base of every local OCA object.</summary>
+    public partial class OcaRoot : IDisposable
+    {
+        protected OcaRoot() { }
+
+        protected OcaRoot(OcaONo objectNumber, OcaBoolean lockable, OcaString role)
+        {
+            ObjectNumber = objectNumber; Lockable = lockable; Role = role ?? new OcaString();
+        }
+
+        public OcaONo ObjectNumber { get; protected set; }
+        public OcaBoolean Lockable { get; protected set; }
+        public OcaString Role { get; protected set; }
+
+        public void Dispose()
+        {
+            Dispose(true);
+            GC.SuppressFinalize(this);
+        }
+
+        protected virtual void Dispose(bool disposing) { }
+    }
+}
+
+namespace Oca.Occ.ControlClasses.Agents
+{
+    public partial class OcaAgent : Oca.Occ.ControlClasses.OcaRoot
+    {
+        protected OcaAgent() { }
+        protected OcaAgent(OcaONo objectNumber, OcaBoolean lockable, OcaString role) : base(objectNumber, lockable, role) { }
+    }
+
+    /// <summary>Local object whose OnEvent method receives the notifications of a subscription.</summary>
+    public partial class OcaEventHandler : OcaAgent
+    {
+        /// <summary>Method id of OnEvent (class level 3, method 1).</summary>
+        public static readonly OcaMethodID OnEventMethodID = new OcaMethodID(3, 1);
+
+        protected OcaEventHandler() { }
+        public OcaEventHandler(OcaONo objectNumber, OcaBoolean lockable, OcaString role) : base(objectNumber, lockable, role) { }
+
+        /// <summary>A notification for this handler.</summary>
+        public virtual void OnEvent(OcaSessionID sessionID, OcaEvent ocaEvent, object eventData) { }
+    }
+
+    /// <summary>Base of the network control classes of the local device.</summary>
+    public partial class OcaNetwork : OcaAgent
+    {
+        protected OcaNetwork() { }
+        protected OcaNetwork(OcaONo objectNumber, OcaBoolean lockable, OcaString role) : base(objectNumber, lockable, role) { }
+
+        public virtual OcaBoolean Initialize(int a, int b, int c, uint messageBufferSize) { return true; }
+        public virtual OcaStatus Startup() { return OcaStatus.OK; }
+        public virtual OcaStatus Shutdown() { return OcaStatus.OK; }
+        public virtual void Teardown() { }
+    }
+}
+
+namespace Oca.Occ.ControlClasses.Workers.BlockMatrix
+{
+    /// <summary>Block of the local device; RootBlock holds the device's objects.</summary>
+    public partial class OcaBlock : Oca.Occ.ControlClasses.OcaRoot
+    {
+        public static readonly OcaONo RootBlockObjectNumber = new OcaONo(100);
+        private static readonly OcaBlock s_root = new OcaBlock(RootBlockObjectNumber, false, new OcaString("Root"));
+        private static uint s_lastONo = 10000;
+        private readonly Dictionary<uint, Oca.Occ.ControlClasses.OcaRoot> m_members = new Dictionary<uint, Oca.Occ.ControlClasses.OcaRoot>();
+
+        public OcaBlock(OcaONo objectNumber, OcaBoolean lockable, OcaString role) : base(objectNumber, lockable, role) { }
+
+        public static OcaBlock RootBlock => s_root;
+
+        /// <summary>An object number no local object has yet.</summary>
+        public static OcaONo GetNewObjectNumber()
+        {
+            lock (s_root.m_members) return new OcaONo(++s_lastONo);
+        }
+
+        public OcaBoolean AddObject(Oca.Occ.ControlClasses.OcaRoot member)
+        {
+            lock (m_members)
+            {
+                if (member == null || m_members.ContainsKey(member.ObjectNumber)) return false;
+                m_members.Add(member.ObjectNumber, member);
+                return true;
+            }
+        }
+
+        public OcaBoolean RemoveObject(OcaONo objectNumber)
+        {
+            lock (m_members) return m_members.Remove(objectNumber);
+        }
+
+        public Oca.Occ.ControlClasses.OcaRoot FindObject(OcaONo objectNumber)
+        {
+            lock (m_members) { Oca.Occ.ControlClasses.OcaRoot r; return m_members.TryGetValue(objectNumber, out r) ? r : null; }
+        }
+    }
+}
+
+namespace Oca.Occ.Proxies.Events
+{
+    public partial class OcaEventArgs : EventArgs
+    {
+        public OcaEventArgs(OcaSessionID sessionID, OcaONo emitterONo) { SessionID = sessionID; EmitterONo = emitterONo; }
+        public OcaSessionID SessionID { get; }
+        public OcaONo EmitterONo { get; }
+    }
+
+    public static partial class OcaRootEventHandler
+    {
+        /// <summary>PropertyChanged event of OcaRoot (class level 1, event 1).</summary>
+        public static readonly OcaEventID PropertyChangedEventID = new OcaEventID(1, 1);
+    }
+}
+
+namespace Oca.Occ.Proxies.Managers.Events
+{
+    public partial class OcaDeviceManagerStateChangedEventArgs : Oca.Occ.Proxies.Events.OcaEventArgs
+    {
+        public OcaDeviceManagerStateChangedEventArgs(OcaSessionID sessionID, OcaONo emitterONo, OcaDeviceState state)
+            : base(sessionID, emitterONo)
+        {
+            DeviceState = state;
+        }
+
+        public OcaDeviceState DeviceState { get; }
+    }
+
+    /// <summary>Event handler object for device manager notifications: raises StateChanged on a State change.</summary>
+    public partial class OcaDeviceManagerEventHandler : Oca.Occ.ControlClasses.Agents.OcaEventHandler
+    {
+        public OcaDeviceManagerEventHandler(OcaONo objectNumber, OcaBoolean lockable, OcaString role) : base(objectNumber, lockable, role) { }
+
+        public event EventHandler<OcaDeviceManagerStateChangedEventArgs> StateChanged;
+
+        public override void OnEvent(OcaSessionID sessionID, OcaEvent ocaEvent, object eventData)
+        {
+            if (ocaEvent.EventID.Equals(Oca.Occ.Proxies.Events.OcaRootEventHandler.PropertyChangedEventID) && eventData is OcaDeviceState)
+            {
+                StateChanged?.Invoke(this, new OcaDeviceManagerStateChangedEventArgs(sessionID, ocaEvent.EmitterONo, (OcaDeviceState)eventData));
+            }
+        }
+    }
+}
