@@ -26,6 +26,7 @@ namespace Ixdalin.Omneo.Helpers.Bootp
 
         private int m_maxLeaseTime;
         private IPAddress m_ipAddress;
+        private IPAddress m_replyAddress;
         private int m_serverPort;
         private int m_clientPort;
 
@@ -131,7 +132,12 @@ namespace Ixdalin.Omneo.Helpers.Bootp
                 this.m_notificationQueue = new BlockingQueue<BootpRequestEventArgs>();
             }
 
-            IPEndPoint ep = new IPEndPoint(this.m_ipAddress, this.m_serverPort);
+            // A set BootpReplyAddress (an address of this machine) takes the place of the broadcast
+            // address for replies and of the server address for listening.
+            string replyAddress = Properties.Settings.Default.BootpReplyAddress;
+            this.m_replyAddress = string.IsNullOrEmpty(replyAddress) ? IPAddress.Broadcast : IPAddress.Parse(replyAddress);
+
+            IPEndPoint ep = new IPEndPoint(string.IsNullOrEmpty(replyAddress) ? this.m_ipAddress : this.m_replyAddress, this.m_serverPort);
 
             this.m_server = new UdpClient(ep);
 
@@ -331,12 +337,12 @@ namespace Ixdalin.Omneo.Helpers.Bootp
 
                                         if (this.m_server != null)
                                         {
-                                            this.m_server.Send(sendBytes, sendBytes.Length, IPAddress.Broadcast.ToString(), this.m_clientPort);
+                                            this.m_server.Send(sendBytes, sendBytes.Length, this.m_replyAddress.ToString(), this.m_clientPort);
                                         }
                                     }
 
                                     // Add this to the notification queue
-                                    BootpRequestEventArgs evnt = new BootpRequestEventArgs((clientIpAddress != null) ? BootpRequestState.Success : BootpRequestState.Failed, 
+                                    BootpRequestEventArgs evnt = new BootpRequestEventArgs((clientIpAddress != null) ? BootpRequestState.Handled : BootpRequestState.Discarded, 
                                                                                             bootpMessage.HardwareAddress, 
                                                                                             bootpMessage.SecondsBooting, 
                                                                                             bootpMessage.ClientAddress, 

@@ -1,0 +1,79 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Net.NetworkInformation;
+using System.Net.Sockets;
+using System.Threading;
+using Ixdalin.Omneo.Helpers;
+using Ixdalin.Omneo.Helpers.Bootp;
+using Ixdalin.Omneo.Helpers.Properties;
+using Xunit;
+
+namespace OmneoHelpers.Tests
+{
+    public class HelpersTests
+    {
+        [Fact]
+        public void AnswersBootRequestAtThisMachine()
+        {
+            Settings.Default.BootpReplyAddress = "127.0.0.1";
+            int serverPort;
+            using (UdpClient probe = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0)))
+            {
+                serverPort = ((IPEndPoint)probe.Client.LocalEndPoint).Port;
+            }
+
+            try
+            {
+                using (UdpClient client = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0)))
+                using (BootpServer server = new BootpServer(60, IPAddress.Parse("169.254.1.1"), serverPort, ((IPEndPoint)client.Client.LocalEndPoint).Port))
+                {
+                    BootpRequestEventArgs request = null;
+                    ManualResetEventSlim notified = new ManualResetEventSlim();
+                    server.BootRequest += (s, e) => { request = e; notified.Set(); };
+                    server.Initialize();
+
+                    PhysicalAddress mac = PhysicalAddress.Parse("001C44000001");
+                    byte[] bytes = new BootpRequestMessage(BootpMessage.HardwareType.Ethernet, 1234, 0, mac, 0, 3, null).GetMarshalledData();
+                    client.Send(bytes, bytes.Length, new IPEndPoint(IPAddress.Loopback, serverPort));
+
+                    client.Client.ReceiveTimeout = 5000;
+                    IPEndPoint from = null;
+                    BootpMessage reply = BootpMessage.Create(client.Receive(ref from));
+
+                    Assert.Equal(BootpMessage.MessageType.BOOTP_REPLY, reply.Type);
+                    Assert.Equal(1234, reply.TransactionId);
+                    Assert.Equal(mac, reply.HardwareAddress);
+                    Assert.Equal(IPAddress.Parse("169.254.255.1"), reply.AssignedClientAddress);
+                    Assert.True(notified.Wait(5000));
+                    Assert.Equal(BootpRequestState.Handled, request.State);
+                    Assert.Equal("169.254.255.1", request.AssignedAddress);
+                }
+            }
+            finally
+            {
+                Settings.Default.BootpReplyAddress = string.Empty;
+            }
+        }
+
+        [Fact]
+        public void WritesLogFile()
+        {
+            string dir = Path.Combine(Path.GetTempPath(), "log-" + Guid.NewGuid().ToString("N"));
+            try
+            {
+                FileLogger logger = new FileLogger(dir, "upload_");
+                logger.AddLogMessage("device 1 updated");
+                logger.Shutdown();
+
+                string file = Directory.GetFiles(dir, "upload_*.txt").Single();
+                Assert.Equal("device 1 updated", File.ReadAllText(file).Trim());
+            }
+            finally
+            {
+                Directory.Delete(dir, true);
+            }
+        }
+    }
+}
