@@ -163,6 +163,26 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
         }
 
         /// <summary>
+        /// Initializes the host interface with the platform factory and starts the polling thread
+        /// </summary>
+        /// <param name="factory">Platform factory</param>
+        unsafe public void Initialize(OmneoHostInterfaceFactory factory, int arg1, int arg2)
+        {
+            this.m_factory = factory;
+            Module1.Omneo_Host_Interface_Initialize(factory.op_Implicit(), arg1, arg2);
+            this.StartThread();
+        }
+
+        /// <summary>
+        /// Stops the polling thread and terminates the native host
+        /// </summary>
+        unsafe public void Terminate()
+        {
+            this.StopThread();
+            Module1.Omneo_Host_Interface_Terminate(Module1.dow());
+        }
+
+        /// <summary>
         /// Retrieves the current OmneoServiceBrowser
         /// </summary>
         /// <returns>OmneoServiceBrowser instance</returns>

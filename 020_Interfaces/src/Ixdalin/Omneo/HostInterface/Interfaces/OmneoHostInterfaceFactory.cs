@@ -97,6 +97,11 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
         public abstract bool NetworkHealthy { get; }
 
         /// <summary>
+        /// Releases the native factory
+        /// </summary>
+        public abstract void Dispose();
+
+        /// <summary>
         /// Each subclass supplies the native factory it wraps.
         /// </summary>
         unsafe protected abstract global::OmneoHostInterfaceFactory* Native { get; }

@@ -5,7 +5,7 @@ using Ixdalin.Omneo.HostInterface.Interfaces;
 
 namespace Ixdalin.Omneo.HostInterface.Windows
 {
-    public partial class OmneoHostInterfaceWindowsFactory : OmneoHostInterfaceFactory, IDisposable
+    public partial class OmneoHostInterfaceWindowsFactory : Ixdalin.Omneo.HostInterface.Interfaces.OmneoHostInterfaceFactory, IDisposable
     {
         public override ushort NumberOfConnectedControllers
         {
