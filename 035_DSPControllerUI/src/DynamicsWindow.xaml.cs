@@ -182,7 +182,7 @@ namespace DSPControllerUI
                 // capacity for the device to fill in on a read.
                 StringBuilder sb = new StringBuilder(256);
                 sb.Append(globaldevicedata.amplifier[i]);
-                if (DeviceInterface.DeviceMessage(globaldevicedata.hdev, REQUESTTYPE.READ, (DSP.PARAMETER)DSP.PARAMETER.AMPLIFIER, i, 0, sb) == 1)
+                if (DeviceInterface.DeviceMessage(globaldevicedata.hdev, REQUESTTYPE.READ, PARAMETER.AMPLIFIER, i, 0, sb) == 1)
                 {
                     globaldevicedata.amplifier[i] = sb.ToString();
                     dynamicscontrols[i].SetAmplifier(globaldevicedata.amplifier[i]);
@@ -192,7 +192,7 @@ namespace DSPControllerUI
             globaldevicedata.mr.type = MDATATYPE.TYPE_FLOAT;
             for (int i = 0; i < 1; i++)
             {
-                if (DeviceInterface.DeviceMessage(globaldevicedata.hdev, REQUESTTYPE.READ, (DSP.PARAMETER)DSP.PARAMETER.AMPLIFIERGAIN, i, 0, ref globaldevicedata.amplifiergain[i]) == 1)
+                if (DeviceInterface.DeviceMessage(globaldevicedata.hdev, REQUESTTYPE.READ, PARAMETER.AMPLIFIERGAIN, i, 0, ref globaldevicedata.amplifiergain[i]) == 1)
                 {
                     dynamicscontrols[i].SetTresh(globaldevicedata.dynamicsarray[i].limiter.threshold);
                     dynamicsdiagram.SetLimiterPoint(i, globaldevicedata.dynamicsarray[i].limiter.threshold);
@@ -215,7 +215,7 @@ namespace DSPControllerUI
                     dynamicscontrols[i].SetParameter(ref globaldevicedata.dynamicsarray[i].limiter);
                     dynamicsdiagram.SetLimiterPoint(i, globaldevicedata.dynamicsarray[i].limiter.threshold);
                 }
-                if (DeviceInterface.DeviceMessage(globaldevicedata.hdev, REQUESTTYPE.READ, (DSP.PARAMETER)DSP.PARAMETER.TEMPLIMITERBYPASS, i, 0, ref globaldevicedata.dynamicsarray[i].thermolimiter.bypass) == 1)
+                if (DeviceInterface.DeviceMessage(globaldevicedata.hdev, REQUESTTYPE.READ, PARAMETER.TEMPLIMITERBYPASS, i, 0, ref globaldevicedata.dynamicsarray[i].thermolimiter.bypass) == 1)
                 {
                     dynamicscontrols[i].SetLimiterActivated(globaldevicedata.dynamicsarray[i].thermolimiter.bypass == 0);
                 }
@@ -334,7 +334,7 @@ namespace DSPControllerUI
 
         private void d_Parameter(object sender, RoutedEventArgs e)
         {
-            System.Windows.Controls.DynamicDiagramParameterEventArgs dpe = e as System.Windows.Controls.DynamicDiagramParameterEventArgs;
+            DynamicDiagramParameterEventArgs dpe = e as DynamicDiagramParameterEventArgs;
             DynamicDiagramControl lc = sender as DynamicDiagramControl;
             int channel = int.Parse(lc.Tag.ToString());
             // The diagram's lim value is scaled by 10.5 to obtain the stored threshold. Example:
@@ -371,7 +371,7 @@ namespace DSPControllerUI
             globaldevicedata.mr.idc = globaldevicedata.amplifierid[channel];
             StringBuilder sb = new StringBuilder(256);
             sb.Append(dpe.amplifier);
-            DeviceInterface.DeviceMessage(globaldevicedata.hdev, REQUESTTYPE.WRITE, (DSP.PARAMETER)DSP.PARAMETER.AMPLIFIER, channel, 0, sb);
+            DeviceInterface.DeviceMessage(globaldevicedata.hdev, REQUESTTYPE.WRITE, PARAMETER.AMPLIFIER, channel, 0, sb);
             // The diagram point is redrawn with the unchanged threshold so it reflects the new
             // amplifier selection.
             dynamicsdiagram.SetLimiterPoint(channel, globaldevicedata.dynamicsarray[channel].limiter.threshold);

@@ -978,7 +978,7 @@ for (int index = 0; index < entries; index++)
             tabcontrol.RenderTransform = new SkewTransform(20, 20, 50, 50);
             bodeplot.RenderTransform = new SkewTransform(20, 20, 50, 50);
         }
-        private static String defaulttheme = "../XAMLs/Theme.xaml";
+        private static String defaulttheme = "XAMLs/Theme.xaml";
         private void ThemeButton_Click(object sender, RoutedEventArgs e)
         {
             Application app = Application.Current;

@@ -39,7 +39,10 @@ namespace DSP
         PROPORTIONAL_Q,
         CONSTANT_Q,
         BANDPASS,
-        NOTCH
+        NOTCH,
+        // A band switched off; the EQ windows keep its type when flattening (one state, two names in the windows).
+        OFF,
+        BLANK = OFF
     }
 
     public enum SLOPE_TYPES
@@ -49,14 +52,7 @@ namespace DSP
         TWELVE_DB_SLOPE
     }
 
-    public enum XOVERTYPE
-    {
-        BUTTERWORTH,
-        BESSEL,
-        LINKWITZ,
-        USER,
-        R_BESSEL
-    }
+    // XOVERTYPE: the crossover codes stand in XOVER.cs (THRU ... LINKWITZ_TWENTYFOUR_DB), which the windows use.
 
     public enum FIRTYPES
     {
