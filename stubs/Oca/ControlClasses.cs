@@ -23,7 +23,10 @@ namespace Oca.Occ.ControlClasses
         public OcaBoolean Lockable { get; protected set; }
         public OcaString Role { get; protected set; }
 
-        public void Dispose()
+        /// <summary>Native object of the object (an opaque handle the protocol forms set).</summary>
+        public IntPtr Native { get; protected set; }
+
+        public virtual void Dispose()
         {
             Dispose(true);
             GC.SuppressFinalize(this);

@@ -5,6 +5,7 @@ using System.Linq;
 
 namespace Oca.Occ.DataTypes
 {
+    [Serializable]
     public partial struct OcaBoolean : IEquatable<OcaBoolean>
     {
         public static readonly OcaBoolean TRUE = new OcaBoolean(true);
@@ -24,6 +25,7 @@ namespace Oca.Occ.DataTypes
         public override string ToString() => Value.ToString();
     }
 
+    [Serializable]
     public partial struct OcaUint8 : IEquatable<OcaUint8>
     {
         public OcaUint8(byte value) { Value = value; }
@@ -36,6 +38,7 @@ namespace Oca.Occ.DataTypes
         public override string ToString() => Value.ToString();
     }
 
+    [Serializable]
     public partial struct OcaUint16 : IEquatable<OcaUint16>
     {
         public OcaUint16(ushort value) { Value = value; }
@@ -48,6 +51,7 @@ namespace Oca.Occ.DataTypes
         public override string ToString() => Value.ToString();
     }
 
+    [Serializable]
     public partial struct OcaUint32 : IEquatable<OcaUint32>
     {
         public OcaUint32(uint value) { Value = value; }
@@ -60,6 +64,7 @@ namespace Oca.Occ.DataTypes
         public override string ToString() => Value.ToString();
     }
 
+    [Serializable]
     public partial struct OcaUint64 : IEquatable<OcaUint64>
     {
         public OcaUint64(ulong value) { Value = value; }
@@ -73,6 +78,7 @@ namespace Oca.Occ.DataTypes
     }
 
     /// <summary>OCA string (Unicode text).</summary>
+    [Serializable]
     public partial class OcaString : IEquatable<OcaString>
     {
         public OcaString() : this(string.Empty) { }
@@ -85,6 +91,37 @@ namespace Oca.Occ.DataTypes
         public override bool Equals(object obj) => Equals(obj as OcaString);
         public override int GetHashCode() => Value.GetHashCode();
         public override string ToString() => Value;
+
+        /// <summary>Native form of the string: an opaque handle to this (immutable) object, valid while it lives.</summary>
+        public IntPtr op_Implicit()
+        {
+            if (m_handle == IntPtr.Zero)
+            {
+                m_handle = System.Runtime.InteropServices.GCHandle.ToIntPtr(System.Runtime.InteropServices.GCHandle.Alloc(this, System.Runtime.InteropServices.GCHandleType.Weak));
+            }
+            return m_handle;
+        }
+
+        /// <summary>The string a native handle stands for.</summary>
+        public static OcaString FromNative(IntPtr handle)
+        {
+            return handle == IntPtr.Zero ? null : System.Runtime.InteropServices.GCHandle.FromIntPtr(handle).Target as OcaString;
+        }
+
+        [NonSerialized]
+        private IntPtr m_handle;
+    }
+
+    /// <summary>OCA blob of fixed length (e.g. a MAC address).</summary>
+    [Serializable]
+    public partial class OcaBlobFixedLen : IEquatable<OcaBlobFixedLen>
+    {
+        private readonly OcaUint8[] m_value;
+        public OcaBlobFixedLen(byte[] data) { m_value = (data ?? new byte[0]).Select(b => new OcaUint8(b)).ToArray(); }
+        public OcaUint8[] GetValue() => (OcaUint8[])m_value.Clone();
+        public bool Equals(OcaBlobFixedLen other) => other != null && m_value.SequenceEqual(other.m_value);
+        public override bool Equals(object obj) => Equals(obj as OcaBlobFixedLen);
+        public override int GetHashCode() => m_value.Length;
     }
 
     /// <summary>OCA blob (variable-length byte sequence).</summary>

@@ -163,3 +163,40 @@ namespace Oca.Occ.Proxies.Workers.BlockMatrix
         }
     }
 }
+
+namespace Oca.Occ.DataTypes.Network
+{
+    public enum OcaNetworkLinkType
+    {
+        None = 0,
+        EthernetWired = 1,
+        EthernetWireless = 2,
+        USB = 3,
+        SerialP2P = 4,
+    }
+}
+
+namespace Oca.Occ.DataTypes.Addressing
+{
+    /// <summary>Port number of an OCA address.</summary>
+    public enum OcaPortMode
+    {
+        Input = 1,
+        Output = 2,
+    }
+}
+
+namespace Oca.Occ.Proxies.Agents.Events
+{
+    /// <summary>Forwards a network's notifications to application code.</summary>
+    public partial class OcaNetworkEventHandler : IDisposable
+    {
+        public void Dispose()
+        {
+            Dispose(true);
+            GC.SuppressFinalize(this);
+        }
+
+        protected virtual void Dispose(bool disposing) { }
+    }
+}
