@@ -93,8 +93,13 @@ namespace DSPControllerUI
         public DSP.MDELAY[] outputdelay = new DSP.MDELAY[1];
         public DSP.XOVER[] xoverarray = new DSP.XOVER[] { new DSP.XOVER() };
         public DSP.MDYNAMICS[] dynamicsarray = new DSP.MDYNAMICS[1];
-        public DSP.FIRPARAMETER[] firparameter = new DSP.FIRPARAMETER[1];
+        public DSP.MFIRPARAMETER[] firparameter = new DSP.MFIRPARAMETER[1];
         public int[] firbypass = new int[1];
+        // Read by the plot and EQ views borrowed from 011 (one channel here, as in the arrays above).
+        public int nrofchannels = 1;
+        public DSP.AsymmetricEQ[,] asymmetriceqarray = new DSP.AsymmetricEQ[,] { { new DSP.AsymmetricEQ(), new DSP.AsymmetricEQ() } };
+        public int[] arraypolarity = new int[1];
+        public float[] arraytrim = new float[1];
 
         // gui data
         public string[] description = new string[] { "" };
@@ -211,7 +216,7 @@ namespace DSPControllerUI
                 devicesetting.oc[i1].loadrange = new LOADRANGE();
                 supervision.outputdetect[i1].flags = new byte[3];
                 // 41 chars of FIR header text space.
-                firparameter[i1].firheader.header = new char[41];
+                firparameter[i1].header.header = new char[41];
                 model[i1] = "No Speaker";
                 nrofspk[i1] = 0;
                 // Default amplifier gain is 35 dB.

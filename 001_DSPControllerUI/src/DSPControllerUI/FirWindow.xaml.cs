@@ -35,7 +35,7 @@ namespace DSPControllerUI
 			fircontrols[0].channellabel.Style = (Style)this.FindResource("GreenLabelStyle");
 		}
 		[DllImport("RCM28DSPUI")]
-		private static extern int GetFirPoints(long h, int chan, ref DSP.FIRPARAMETER firheader, int points, double[] l, double[] ph, double[] ll, double[] r);
+		private static extern int GetFirPoints(long h, int chan, ref DSP.MFIRPARAMETER firheader, int points, double[] l, double[] ph, double[] ll, double[] r);
 		[DllImport("RCM28DSPUI")]
 		private static extern int fnIntCommand(long h, CMD cmd, int c, int idx, int val);
 		[DllImport("RCM28DSPUI")]
@@ -49,7 +49,7 @@ namespace DSPControllerUI
 		[DllImport("RCM28DSPUI")]
 		private static extern int LoadFirFile(long h, int chan, ref DSP.FIRHEADER firheader, int points, double[] log, double[] ph, double[] lin, double[] r);
 		[DllImport("RCM28DSPUI")]
-		private static extern int CopyPasteFir(long h, int chan, ref DSP.FIRPARAMETER fir, int copy, int points, double[] log, double[] ph, double[] lin, double[] r);
+		private static extern int CopyPasteFir(long h, int chan, ref DSP.MFIRPARAMETER fir, int copy, int points, double[] log, double[] ph, double[] lin, double[] r);
 		public static object RawDeserialize(byte[] rawData, int position, Type anyType)
 		{
 			int rawsize = Marshal.SizeOf(anyType);
@@ -92,7 +92,7 @@ namespace DSPControllerUI
 			bodeplot.CalculateFilter0(DATATYPE.FIRHEADER, c);
 			fircontrols[c].SetMute(Convert.ToBoolean(globaldevicedata.mute[c]));
 			fircontrols[c].SetTrim(globaldevicedata.xoverarray[c].xoverex.trim);
-			fircontrols[c].SetParameter(ref globaldevicedata.firparameter[c].firheader);
+			fircontrols[c].SetParameter(ref globaldevicedata.firparameter[c].header);
 			fircontrols[c].SetBypass(Convert.ToBoolean(globaldevicedata.firbypass[c]));
 		}
 
@@ -114,10 +114,10 @@ namespace DSPControllerUI
 						fircontrols[Channel].firinfolabel.Background = new SolidColorBrush(Colors.Transparent);
 					break;
 				case Bodeplot.NOFIFYINFO.FREQGAIN:
-					fircontrols[Channel].SetParameter(ref globaldevicedata.firparameter[Channel].firheader);
+					fircontrols[Channel].SetParameter(ref globaldevicedata.firparameter[Channel].header);
 					// The header changed on the plot is sent to the device first, then the curve
 					// is recalculated from the same stored header.
-					fnPtrCommand(globaldevicedata.hdev, CMD.FIRHEADER, Channel, 0, ref globaldevicedata.firparameter[Channel].firheader);
+					fnPtrCommand(globaldevicedata.hdev, CMD.FIRHEADER, Channel, 0, ref globaldevicedata.firparameter[Channel].header);
 					bodeplot.CalculateFirFilter((int)bodeplot.bodeplot.Width, Channel, globaldevicedata.firbypass[Channel] != 0);
 					bodeplot.CalculateFilter0(DATATYPE.FIRHEADER, Channel);
 					bodeplot.UpdatePolyLine0(Channel);
@@ -133,9 +133,9 @@ namespace DSPControllerUI
 			int c = chan;
 			// Store the new header before sending it, because the device command and the redraw
 			// both read it from globaldevicedata.
-			globaldevicedata.firparameter[c].firheader = fe.firheader;
-			fnPtrCommand(globaldevicedata.hdev, CMD.FIRHEADER, c, 0, ref globaldevicedata.firparameter[c].firheader);
-			fircontrols[c].SetParameter(ref globaldevicedata.firparameter[c].firheader);
+			globaldevicedata.firparameter[c].header = fe.firheader;
+			fnPtrCommand(globaldevicedata.hdev, CMD.FIRHEADER, c, 0, ref globaldevicedata.firparameter[c].header);
+			fircontrols[c].SetParameter(ref globaldevicedata.firparameter[c].header);
 			bodeplot.CalculateFirFilter((int)bodeplot.bodeplot.Width, c, globaldevicedata.firbypass[c] != 0);
 			bodeplot.CalculateFilter0(DATATYPE.FIRHEADER, c);
 			bodeplot.UpdatePolyLine0(c);
@@ -234,7 +234,7 @@ namespace DSPControllerUI
 			return false;
 		}
 
-		public void PasteFir(ref DSP.FIRPARAMETER firparameter,int chan)
+		public void PasteFir(ref DSP.MFIRPARAMETER firparameter,int chan)
 		{
 			int asize = (int)bodeplot.bodeplot.Width;
 			DSP.PIXELS[] pix = bodeplot.GetPixels();
@@ -258,7 +258,7 @@ namespace DSPControllerUI
 				pix[chan].linM[i] = fa[i];
 				pix[chan].radPh[i] = pa[i];
 			}
-			fircontrols[chan].SetParameter(ref globaldevicedata.firparameter[chan].firheader);
+			fircontrols[chan].SetParameter(ref globaldevicedata.firparameter[chan].header);
 			bodeplot.CalculateFirFilter((int)bodeplot.bodeplot.Width, chan,globaldevicedata.firbypass[chan] != 0);
 			bodeplot.CalculateFilter0(DATATYPE.FIRHEADER, chan);
 			bodeplot.UpdatePolyLine0(chan);
@@ -284,21 +284,21 @@ namespace DSPControllerUI
 			// The clipboard payload is the raw marshalled bytes of one FIRPARAMETER, as written by
 			// copyfir_Click. Both sides must use the same struct layout, or the fields are
 			// misread.
-			int rawsize = Marshal.SizeOf(default(DSP.FIRPARAMETER));
+			int rawsize = Marshal.SizeOf(default(DSP.MFIRPARAMETER));
 			byte[] rawData = new byte[rawsize];
 			ms.Read(rawData, 0, rawsize);
 			IntPtr buffer = Marshal.AllocHGlobal(rawsize);
 			Marshal.Copy(rawData, 0, buffer, rawsize);
 			// This replaces the whole parameter block for the channel, header included, before
 			// PasteFir pushes it to the plot and controls.
-			globaldevicedata.firparameter[chan] = (DSP.FIRPARAMETER)Marshal.PtrToStructure(buffer, typeof(DSP.FIRPARAMETER));
+			globaldevicedata.firparameter[chan] = (DSP.MFIRPARAMETER)Marshal.PtrToStructure(buffer, typeof(DSP.MFIRPARAMETER));
 			Marshal.FreeHGlobal(buffer);
 			PasteFir(ref globaldevicedata.firparameter[chan],chan);
 		}
 
 		private void copyfir_Click(object sender, RoutedEventArgs e)
 		{
-			DSP.FIRPARAMETER fir = new DSP.FIRPARAMETER();
+			DSP.MFIRPARAMETER fir = new DSP.MFIRPARAMETER();
 			int chan;
 			MenuItem did = sender as MenuItem;
 			if (did != null)
@@ -342,7 +342,7 @@ namespace DSPControllerUI
 				for (int i = 0; i < 1; i++)
 				{
 					FilterUpdated(i);
-					firheader[i] = globaldevicedata.firparameter[i].firheader;
+					firheader[i] = globaldevicedata.firparameter[i].header;
 				}
 				// Switch the plot to FIR mode before setting the active channel and syncing the
 				// toggle buttons to the plot's current flags.
@@ -380,7 +380,7 @@ namespace DSPControllerUI
 			}
 			try
 			{
-				int ret = ClearFir(globaldevicedata.hdev, c, ref globaldevicedata.firparameter[c].firheader, asize, fe, pe, fa, pa);
+				int ret = ClearFir(globaldevicedata.hdev, c, ref globaldevicedata.firparameter[c].header, asize, fe, pe, fa, pa);
 				if (ret != 0)
 				{
 					for (int i = 0; i < asize; i++)
@@ -390,7 +390,7 @@ namespace DSPControllerUI
 						pix[c].linM[i] = fa[i];
 						pix[c].radPh[i] = pa[i];
 					}
-					fircontrols[c].SetParameter(ref globaldevicedata.firparameter[c].firheader);
+					fircontrols[c].SetParameter(ref globaldevicedata.firparameter[c].header);
 					bodeplot.CalculateFirFilter((int)bodeplot.bodeplot.Width, c, globaldevicedata.firbypass[c] != 0);
 					bodeplot.CalculateFilter0(DATATYPE.FIRHEADER, c);
 					bodeplot.UpdatePolyLine0(c);
@@ -425,7 +425,7 @@ namespace DSPControllerUI
 				// The arrays are passed in swapped roles here, so fa receives the log magnitude
 				// and fe the linear amplitude. fe is preset to 1.0 because it sits in the linear
 				// slot, and the copy below maps each array back to its matching pixel field.
-				int ret = LoadFirFile(globaldevicedata.hdev, c, ref globaldevicedata.firparameter[c].firheader, asize, fa, pe, fe, pa);
+				int ret = LoadFirFile(globaldevicedata.hdev, c, ref globaldevicedata.firparameter[c].header, asize, fa, pe, fe, pa);
 				if (ret != 0)
 				{
 					for (int i = 0; i < asize; i++)
@@ -435,7 +435,7 @@ namespace DSPControllerUI
 						pix[c].linM[i] = fe[i];
 						pix[c].radPh[i] = pa[i];
 					}
-					fircontrols[chan].SetParameter(ref globaldevicedata.firparameter[c].firheader);
+					fircontrols[chan].SetParameter(ref globaldevicedata.firparameter[c].header);
 					bodeplot.CalculateFirFilter((int)bodeplot.bodeplot.Width, c, globaldevicedata.firbypass[c] != 0);
 					bodeplot.CalculateFilter0(DATATYPE.FIRHEADER, c);
 					bodeplot.UpdatePolyLine0(c);

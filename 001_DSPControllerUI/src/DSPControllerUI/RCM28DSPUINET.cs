@@ -130,6 +130,8 @@ namespace DSPControllerUI
         SAVEPRESET = 0x29,
         SETREF = 0x2e,
         SIDECHAIN_LIMITER = 0x40,
+        // Sent by the asymmetric EQ views borrowed from 011; no copy gives its code, so it takes the next free one (value unknown).
+        ASYMMETRICEQ = 0x41,
         SIDECHAIN_LIMITER_ACTIVE = 0x3f,
         SPEAKER = 15,
         SPEAKERPROTECTION = 0x10,
@@ -197,7 +199,9 @@ namespace DSPControllerUI
         MXOVER = 7,
         OUTPUTDELAY = 6,
         SPEAKER = 0x11,
-        CHANNELEQ = 1
+        CHANNELEQ = 1,
+        // The borrowed 011 plot's asymmetric EQ curves; the next free value.
+        ASYMMETRICEQ = 18
     }
 
     [StructLayout(LayoutKind.Sequential, Pack=4), ComVisible(true)]
@@ -251,6 +255,12 @@ namespace DSPControllerUI
         [MarshalAs(UnmanagedType.ByValArray, SizeConst=2)]
         public DSPControllerUI.OUTPUTCHANSETTING[] oc;
         public DSPControllerUI.AUDIO_AES audio_aes;
+
+        // Written only by the borrowed 011 mini dynamics view (SetAmpGain, which nothing in this plug-in
+        // calls). The host's block has no such field, so it is a property over a static, which
+        // PtrToStructure leaves out.
+        static float[] ampgain = new float[1];
+        public float[] amp_gain { get { return ampgain; } }
     }
 
     /// <summary>

@@ -565,16 +565,16 @@ namespace DSPControllerUI
             for (int j=0;j < 1; j++)
             {
                 p.routing[j] = globaldevicedata.routing[j];
-                p.oc[j].channeleqb.nrofeq = 6;
-                p.oc[j].channeleqb.eqs = new DSP.EQPARAMETER[10];
+                p.oc[j].channeleqb.eqbank.nrofeq = 6;
+                p.oc[j].channeleqb.eqbank.eqs = new DSP.EQPARAMETER[10];
                 for (int k = 0; k < 6; k++)
-                    p.oc[j].channeleqb.eqs[k] = globaldevicedata.channeleqarray[j, k].eq;
+                    p.oc[j].channeleqb.eqbank.eqs[k] = globaldevicedata.channeleqarray[j, k].eq;
                 // The line array EQ carries 5 bands in its 10-entry buffer, one fewer than the
                 // channel EQ.
-                p.oc[j].arrayeqb.nrofeq = 5;
-                p.oc[j].arrayeqb.eqs = new DSP.EQPARAMETER[10];
+                p.oc[j].arrayeqb.eqbank.nrofeq = 5;
+                p.oc[j].arrayeqb.eqbank.eqs = new DSP.EQPARAMETER[10];
                 for (int k = 0; k < 5; k++) 
-                    p.oc[j].arrayeqb.eqs[k] = globaldevicedata.linearrayeqarray[j, k].eq;
+                    p.oc[j].arrayeqb.eqbank.eqs[k] = globaldevicedata.linearrayeqarray[j, k].eq;
                 p.oc[j].channelmdly = globaldevicedata.outputdelay[j];
                 p.oc[j].arraymdly = globaldevicedata.linearraydelay[j];
                 p.oc[j].xov = globaldevicedata.xoverarray[j].xoverex;

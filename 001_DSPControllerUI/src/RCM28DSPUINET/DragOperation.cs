@@ -5,7 +5,7 @@ using System.Windows.Controls;
 using System.Windows.Controls.Primitives;
 using System.Windows.Data;
 
-using DSP = RCM28DSPUI.DSP.DSP;
+using DSP;
 
 namespace RCM28DSPUINET
 {

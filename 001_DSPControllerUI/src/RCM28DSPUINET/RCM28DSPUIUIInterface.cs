@@ -2,7 +2,7 @@ using System;
 using System.Windows;
 using System.Windows.Interop;
 using System.Runtime.InteropServices;
-using DSP = RCM28DSPUI.DSP.DSP;
+using DSP;
 
 namespace RCM28DSPUINET
 {
@@ -281,8 +281,8 @@ namespace RCM28DSPUINET
                     break;
                 case DSPControllerUI.CMD.FIRHEADER:
                     int sfh = Marshal.SizeOf(typeof(DSP.FIRHEADER));
-                    int sfp = Marshal.SizeOf(typeof(DSP.FIRPARAMETER));
-                    m_window.globaldevicedata.firparameter[c].firheader = ((DSP.FIRHEADER)Marshal.PtrToStructure(ptr, typeof(DSP.FIRHEADER)));
+                    int sfp = Marshal.SizeOf(typeof(DSP.MFIRPARAMETER));
+                    m_window.globaldevicedata.firparameter[c].header = ((DSP.FIRHEADER)Marshal.PtrToStructure(ptr, typeof(DSP.FIRHEADER)));
                     m_window.firwindow.FilterUpdated(c);
                     m_window.signalflowwindow.minifir[c].FilterUpdated(c);
                     break;
