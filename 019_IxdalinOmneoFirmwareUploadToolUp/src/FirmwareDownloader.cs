@@ -10,7 +10,6 @@ using Ixdalin.CAP.OCP.Data;
 using Ixdalin.Omneo.DataTypes;
 using Ixdalin.Omneo.FirmwareImageHandling;
 using Oca.Occ.DataTypes.Framework;
-using Oca.Occ.StandardLibrary.Framework;
 using Oca.Ocp1;
 
 namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
@@ -415,7 +414,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
             {
                 foreach (OcaVersion version in m_versions)
                 {
-                    components.Add(version.Component);
+                    components.Add((OmneoComponent)version.Component);
                 }
             }
             // A device counts as in the bootloader when its versions list an Undefined component

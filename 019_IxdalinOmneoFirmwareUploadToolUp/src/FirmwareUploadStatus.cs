@@ -16,6 +16,13 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
         Active,
         Finished,
         Failed,
+
+        // Names the UI (003) shows; they stand in no copy of this enum.
+        Start,
+        Checking,
+        Uploading,
+        Done,
+        Error,
     }
 
     /// <summary>
@@ -51,8 +58,12 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
         /// <summary>
         /// Failsafe mode
         /// </summary>
-        Failsafe
-        
+        Failsafe,
+
+        // Names the UI (003) shows; they stand in no copy of this enum.
+        Discovered,
+        ConnectionFailed,
+        FirmwareNotSupported,
     }
 
     #endregion // Enumerations
