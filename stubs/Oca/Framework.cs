@@ -138,6 +138,7 @@ namespace Oca.Occ.DataTypes.Management
         public ulong Value { get; }
         public uint MfrCodeAsUInt32 => (uint)(Value >> 32) & 0xFFFFFF;
         public uint ModelCodeAsUInt32 => (uint)Value;
+        public ulong ToUint64() => Value;
         public bool Equals(OcaModelGUID other) => Value == other.Value;
         public override bool Equals(object obj) => obj is OcaModelGUID o && Equals(o);
         public override int GetHashCode() => Value.GetHashCode();

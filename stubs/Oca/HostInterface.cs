@@ -26,13 +26,25 @@ namespace Oca.HostInterface.Interfaces
         IPv6dual = 2,
     }
 
-    public abstract partial class Ocp1HostInterfaceFactory : IDisposable
+    /// <summary>Platform services of the OCP.1 host interface: socket library and byte order, network events.</summary>
+    public abstract unsafe partial class Ocp1HostInterfaceFactory : IDisposable
     {
+        public abstract int StartupSocketLibrary();
+        public abstract int CleanupSocketLibrary();
+        public abstract ushort ConvertFromHostByteOrderToNetworkOrder(ushort hostshort);
+        public abstract uint ConvertFromHostByteOrderToNetworkOrder(uint hostlong);
+        public abstract ulong ConvertFromHostByteOrderToNetworkOrder(ulong hostlonglong);
+        public abstract ushort ConvertFromNetworkOrderToHostByteOrder(ushort netshort);
+        public abstract uint ConvertFromNetworkOrderToHostByteOrder(uint netlong);
+        public abstract ulong ConvertFromNetworkOrderToHostByteOrder(ulong netlonglong);
+        public abstract void HandleNetworkEvent(void* eventHandler, int eventID, byte* eventData);
         public virtual void Dispose() { }
     }
 
-    public abstract partial class DanteHostInterfaceFactory : IDisposable
+    /// <summary>Platform services of the Dante host interface.</summary>
+    public abstract unsafe partial class DanteHostInterfaceFactory : IDisposable
     {
+        public abstract void HandleDanteNodeEvent(void* eventHandler, int eventID, byte* eventData);
         public virtual void Dispose() { }
     }
 

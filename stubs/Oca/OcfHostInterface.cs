@@ -32,8 +32,22 @@ namespace Oca.HostInterface.Interfaces
     }
 
     /// <summary>Platform factory the OCF host interface is initialized with.</summary>
-    public abstract partial class OcfHostInterfaceFactory : IDisposable
+    public abstract unsafe partial class OcfHostInterfaceFactory : IDisposable
     {
+        public abstract void MarkUpgradeOnReset(bool bSecureOnly);
+        public abstract void SoftReset();
+        public abstract bool GetFirstPendingPlatformEvent(int* eventID, byte** eventData);
+        public abstract void RemoveFirstPendingPlatformEvent();
+        public abstract void HandleConfigurationEvent(void* eventHandler, int eventID, byte* eventData);
+        public abstract void* CreateSelectableSet(ushort nrObjects);
+        public abstract void AddToSelectableSet(void* platformSet, int descriptor);
+        public abstract int SelectObjects(int fdMax, void* readSet, void* writeSet, void* exceptSet, int timeout, uint* nrEvents);
+        public abstract int SelectError { get; }
+        public abstract bool SelectableSetContains(void* platformSet, int descriptor);
+        public abstract void DestroySelectableSet(void* platformSet);
+        public abstract void ThreadSleep(int interval);
+        public abstract uint TimerTickCount { get; }
+
         public virtual void Dispose()
         {
         }
