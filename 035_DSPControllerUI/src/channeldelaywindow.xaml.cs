@@ -16,32 +16,18 @@ namespace DSPControllerUI
     using System.Windows.Media.Imaging;
     using System.Windows.Shapes;
 
-    public class ChannelDelayWindow : UserControl, IComponentConnector
+    public partial class ChannelDelayWindow : UserControl
     {
         public DEVICE globaldevicedata;
         private int fingerprint;
         public Bodeplot bodeplot;
         private bool enable_events;
-        internal Grid LayoutRoot;
-        internal Canvas diagram;
-        internal Line h0;
-        internal Line h6;
-        internal Line v0;
-        internal Line v27;
-        internal Image SpeakerGreen;
-        internal LinAxis XAxis;
-        internal ComboBox delayunit;
-        internal QuasaRel.UpDownControl tempvalue;
-        internal ComboBox tempunit;
-        internal Grid delaybank;
-        internal DelayControl delay1;
-        private bool _contentLoaded;
         private float fDelayMax = 1000f;
         private DragOperation drag = new DragOperation();
         private System.Windows.Controls.Image[] speaker = new System.Windows.Controls.Image[1];
         private DelayControl[] delaycontrols = new DelayControl[1];
         private string[] uri = new string[1];
-        private string bypassimageuri = string.Format("pack://application:,,,/DSPController2UI;component/images/speakergray.png", new object[0]);
+        private string bypassimageuri = string.Format("pack://application:,,,/DSPControllerUI;component/images/speakergray.png", new object[0]);
 
         public ChannelDelayWindow()
         {
@@ -50,7 +36,7 @@ namespace DSPControllerUI
             this.drag.chan = 0;
             this.delaycontrols[0] = this.delay1;
             this.speaker[0] = this.SpeakerGreen;
-            this.uri[0] = string.Format("pack://application:,,,/DSPController2UI;component/images/speakergreen.png", new object[0]);
+            this.uri[0] = string.Format("pack://application:,,,/DSPControllerUI;component/images/speakergreen.png", new object[0]);
             for (int i = 0; i < 1; i++)
             {
                 this.speaker[i].Source = new BitmapImage(new Uri(this.uri[i]));
@@ -515,93 +501,6 @@ namespace DSPControllerUI
         private void tempvalue_ValueCancelled(object sender, RoutedEventArgs e)
         {
             this.temp(this.globaldevicedata.delaytemp);
-        }
-
-        [GeneratedCode("PresentationBuildTasks", "4.0.0.0"), DebuggerNonUserCode]
-        public void InitializeComponent()
-        {
-            if (!this._contentLoaded)
-            {
-                this._contentLoaded = true;
-                Uri resourceLocator = new Uri("/DSPController2UI;component/dsp%20dialogs/channeldelaywindow.xaml", UriKind.Relative);
-                Application.LoadComponent(this, resourceLocator);
-            }
-        }
-
-        [DebuggerNonUserCode, GeneratedCode("PresentationBuildTasks", "4.0.0.0"), EditorBrowsable(EditorBrowsableState.Never)]
-        void IComponentConnector.Connect(int connectionId, object target)
-        {
-            switch (connectionId)
-            {
-                case 1:
-                    ((ChannelDelayWindow)target).Loaded += new RoutedEventHandler(this.UserControl_Loaded);
-                    return;
-
-                case 2:
-                    this.LayoutRoot = (Grid)target;
-                    return;
-
-                case 3:
-                    this.diagram = (Canvas)target;
-                    this.diagram.MouseMove += new System.Windows.Input.MouseEventHandler(this.diagram_MouseMove);
-                    this.diagram.MouseLeftButtonUp += new System.Windows.Input.MouseButtonEventHandler(this.diagram_MouseLeftButtonUp);
-                    this.diagram.SizeChanged += new SizeChangedEventHandler(this.diagram_SizeChanged);
-                    this.diagram.IsVisibleChanged += new DependencyPropertyChangedEventHandler(this.diagram_IsVisibleChanged);
-                    return;
-
-                case 4:
-                    this.h0 = (Line)target;
-                    return;
-
-                case 5:
-                    this.h6 = (Line)target;
-                    return;
-
-                case 6:
-                    this.v0 = (Line)target;
-                    return;
-
-                case 7:
-                    this.v27 = (Line)target;
-                    return;
-
-                case 8:
-                    this.SpeakerGreen = (System.Windows.Controls.Image)target;
-                    this.SpeakerGreen.IsMouseDirectlyOverChanged += new DependencyPropertyChangedEventHandler(this.diagram_IsMouseDirectlyOverChanged);
-                    this.SpeakerGreen.IsMouseCapturedChanged += new DependencyPropertyChangedEventHandler(this.diagram_IsMouseCapturedChanged);
-                    return;
-
-                case 9:
-                    this.XAxis = (LinAxis)target;
-                    return;
-
-                case 10:
-                    this.delayunit = (ComboBox)target;
-                    this.delayunit.SelectionChanged += new SelectionChangedEventHandler(this.delayunit_SelectionChanged);
-                    return;
-
-                case 11:
-                    this.tempvalue = (QuasaRel.UpDownControl)target;
-                    this.tempvalue.ValueDown += new RoutedEventHandler(this.tempvalue_ValueDown);
-                    this.tempvalue.ValueUp += new RoutedEventHandler(this.tempvalue_ValueUp);
-                    this.tempvalue.ValueChanged += new RoutedEventHandler(this.tempvalue_ValueChanged);
-                    this.tempvalue.ValueCancelled += new RoutedEventHandler(this.tempvalue_ValueCancelled);
-                    return;
-
-                case 12:
-                    this.tempunit = (ComboBox)target;
-                    this.tempunit.SelectionChanged += new SelectionChangedEventHandler(this.tempunit_SelectionChanged);
-                    return;
-
-                case 13:
-                    this.delaybank = (Grid)target;
-                    return;
-
-                case 14:
-                    this.delay1 = (DelayControl)target;
-                    return;
-            }
-            this._contentLoaded = true;
         }
     }
 }
