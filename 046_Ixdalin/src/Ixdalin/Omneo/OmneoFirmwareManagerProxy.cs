@@ -15,5 +15,31 @@ namespace Ixdalin.Omneo
 			: base(sessionID)
 		{
 		}
+
+		/// <summary>
+		/// Retrieves the installed version of an operating system component package
+		/// </summary>
+		/// <param name="packageName">Package name</param>
+		/// <param name="version">Installed version, null if the package is not installed</param>
+		public OcaStatus GetOperatingSystemComponentVersion(OcaString packageName, out OcaString version)
+		{
+			string installed = null;
+			OcaStatus status = Execute(s =>
+			{
+				installed = s.Device.GetPackageVersion(packageName.Value);
+				return null != installed ? OcaStatus.OK : OcaStatus.ParameterOutOfRange;
+			});
+			version = null != installed ? new OcaString(installed) : null;
+			return status;
+		}
+
+		/// <summary>
+		/// Verifies the received image against its CRC (verify data: the CRC, 4 bytes big-endian)
+		/// </summary>
+		public OcaStatus VerifyImage(Ixdalin.Omneo.DataTypes.OmneoCrc crc)
+		{
+			uint value = crc.Crc;
+			return VerifyImage(new OcaBlob(new byte[] { (byte)(value >> 24), (byte)(value >> 16), (byte)(value >> 8), (byte)value }));
+		}
 	}
 }

@@ -21,7 +21,7 @@ namespace Ixdalin.Omneo.DataTypes
         /// constructor rebuilds native storage from it.
         /// </summary>
         [NonSerialized]
-        private unsafe global::OmneoCrc* m_native;
+        private unsafe global::Natives.OmneoCrc* m_native;
         
         #region Standard CS boilerplate
         
@@ -32,7 +32,7 @@ namespace Ixdalin.Omneo.DataTypes
             unsafe
             {
                 m_native = null;
-                global::OmneoCrc* temp = null;
+                global::Natives.OmneoCrc* temp = null;
                 
                 OcaUint32 crcManaged = (OcaUint32)info.GetValue("Crc", typeof(OcaUint32));
                 
@@ -41,7 +41,7 @@ namespace Ixdalin.Omneo.DataTypes
                 // allocation.
                 bool allocOk = false; try
                 {
-                    temp = (global::OmneoCrc*)NativeModule.@new(20u);
+                    temp = (global::Natives.OmneoCrc*)NativeModule.@new(20u);
                     if (temp != null)
                     {
                         m_native = NativeModule.ConstructOmneoCrc(temp, (uint)crcManaged);
@@ -76,11 +76,11 @@ namespace Ixdalin.Omneo.DataTypes
             unsafe
             {
                 m_native = null;
-                global::OmneoCrc* temp = null;
+                global::Natives.OmneoCrc* temp = null;
 
                 bool allocOk = false; try
                 {
-                    temp = (global::OmneoCrc*)NativeModule.@new(20u);
+                    temp = (global::Natives.OmneoCrc*)NativeModule.@new(20u);
                     if (temp != null)
                     {
                         m_native = NativeModule.ConstructOmneoCrc(temp, (uint)crc);
@@ -165,18 +165,18 @@ namespace Ixdalin.Omneo.DataTypes
             {
                 OcaUint32 managedCrc;
                 managedCrc = this.Crc;
-                info.AddValue("Crc", managedCrc);
+                info.AddValue("Crc", (object)managedCrc);
             }
         }
         
         [SpecialName]
-        public unsafe global::OmneoCrc* op_Implicit()
+        public unsafe global::Natives.OmneoCrc* op_Implicit()
         {
             // implemented due to the weird way C++.net handles implicit conversion operators
             return this.m_native;
         }
 
-        public static unsafe explicit operator OmneoCrc(global::OmneoCrc* value)
+        public static unsafe explicit operator OmneoCrc(global::Natives.OmneoCrc* value)
         {
             return new OmneoCrc(value);
         }

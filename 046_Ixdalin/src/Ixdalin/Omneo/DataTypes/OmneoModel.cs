@@ -139,5 +139,21 @@ namespace Ixdalin.Omneo.DataTypes
                 return (OcaUint32)13u;
             }
         }
+
+        public static OcaUint32 OmneoBrowserModelId
+        {
+            get
+            {
+                return (OcaUint32)NativeModule.OmneoBrowserModelId();
+            }
+        }
+
+        public static OcaUint32 DocentToolModelId
+        {
+            get
+            {
+                return (OcaUint32)NativeModule.DocentToolModelId();
+            }
+        }
     }
 }
