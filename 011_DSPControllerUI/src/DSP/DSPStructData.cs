@@ -98,9 +98,10 @@ namespace DSP
         /// This shares the value 0 with PEQ, so converting 0 back to a name is ambiguous.
         /// </summary>
         SYMMETRICAL_Q = 0,
-        // Named by the EQ windows' flatten logic (Linkwitz and LORFB bands keep their type); no copy gives their codes.
+        // Named by the EQ windows' flatten logic (Linkwitz, LORFB and switched-off bands keep their type); no copy gives their codes.
         LINKWITZ = 13,
         LORFB = 14,
+        OFF = 15,
     }
 
     [ComVisible(true), StructLayout(LayoutKind.Sequential, Pack = 2)]
