@@ -71,7 +71,7 @@ namespace DSPControllerUI
         private DragOperation drag = new DragOperation();
         private Image[] speaker = new Image[1];
         private DelayControl[] delaycontrols = new DelayControl[1];
-        string bypassimageuri = "pack://application:,,,/DSPController2UI;component/images/speakergray.png";
+        string bypassimageuri = "pack://application:,,,/DSPControllerUI;component/images/speakergray.png";
         private string[] uri = new string[1];
         
 
@@ -86,7 +86,7 @@ namespace DSPControllerUI
             delaycontrols[0] = this.delay1;
            
             speaker[0] = this.SpeakerGreen;
-            uri[0] = "pack://application:,,,/DSPController2UI;component/images/speakergreen.png";
+            uri[0] = "pack://application:,,,/DSPControllerUI;component/images/speakergreen.png";
             
             for (int i = 0; i < 1; i++)
             {
