@@ -19,7 +19,7 @@ namespace Ixdalin.Omneo {
 				throw new global::System.ArgumentNullException("address");
 			}
 			#pragma warning disable 618
-			global::OcaStatus result = Natives.Methods.methodOmneoOcp1Network_ConfigureIPLogging((global::OmneoOcp1Network*) this.Native, (byte) logLevel, (global::Ocp1NetworkAddress*) address);
+			global::Natives.OcaStatus result = Natives.Methods.methodOmneoOcp1Network_ConfigureIPLogging((global::Natives.OmneoOcp1Network*) this.Native, (byte) logLevel, address.op_Implicit());
 			#pragma warning restore 618
 			// Keeps the address object alive until the native call has returned, so the finalizer
 			// cannot release its native memory while the pointer is still in use.
@@ -28,7 +28,7 @@ namespace Ixdalin.Omneo {
 		}
 		unsafe public OcaStatus SetCurrentDeviceType(OmneoDeviceType deviceType) {
 			#pragma warning disable 618
-			global::OcaStatus result = Natives.Methods.methodOmneoOcp1Network_SetCurrentDeviceType((global::OmneoOcp1Network*) this.Native, (global::OmneoDeviceType) deviceType);
+			global::Natives.OcaStatus result = Natives.Methods.methodOmneoOcp1Network_SetCurrentDeviceType((global::Natives.OmneoOcp1Network*) this.Native, (global::Natives.OmneoDeviceType) deviceType);
 			#pragma warning restore 618
 			return (OcaStatus) ((byte) result);
 		}

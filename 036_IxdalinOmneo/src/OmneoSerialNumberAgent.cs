@@ -1,9 +1,9 @@
-using Oca.Occ.DataTypes;
-using Oca.Occ.DataTypes.Framework;
-using Oca.Occ.Proxies.Agents;
-
 namespace Ixdalin.Omneo
 {
+    using Oca.Occ.DataTypes;
+    using Oca.Occ.DataTypes.Framework;
+    using Oca.Occ.Proxies.Agents;
+
     /// <summary>
     /// OMNEO serial number agent (no copy holds it; 055 finds it among a device's block members by its class id)
     /// </summary>
