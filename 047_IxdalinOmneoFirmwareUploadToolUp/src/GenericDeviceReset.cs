@@ -1,7 +1,6 @@
 using Ixdalin.CAP.OCP.Data;
 using Ixdalin.Omneo.Helpers;
 using Ixdalin.Omneo.HostInterface.Interfaces;
-using Ixdalin.Omneo.Interface.NetworkManager;
 using Oca.Ocf;
 using Oca.Occ.DataTypes;
 using Oca.Occ.DataTypes.Framework;

@@ -16,9 +16,9 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
         public const int MAXIMUM_NUMBER_HANDLERS = 100;
 
         /// <summary>
-        /// Port on which the TFTP server runs
+        /// Port on which the TFTP server runs (app setting TftpServerPort, 0 = any free port; default 6708)
         /// </summary>
-        private const int SERVER_PORT = 6708;
+        private static readonly int SERVER_PORT = int.Parse(System.Configuration.ConfigurationManager.AppSettings["TftpServerPort"] ?? "6708");
 
         /// <summary>
         /// Object to lock...

@@ -4,10 +4,8 @@ using System.Linq;
 using System.Threading;
 using Ixdalin.Omneo.DataTypes;
 using Ixdalin.Omneo.FirmwareUploadTool.Upload;
-using Ocp1.DataTypes;
 using Oca.HostInterface.Interfaces;
 using Oca.Occ.DataTypes.Framework;
-using Control.UserInterface.Common;
 using System.Diagnostics;
 using System.Runtime.CompilerServices;
 
