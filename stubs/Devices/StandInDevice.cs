@@ -67,6 +67,7 @@ namespace Stubs.Devices
         private readonly SortedDictionary<uint, byte[]> m_pending = new SortedDictionary<uint, byte[]>();
         private ushort m_updateComponent;
         private bool m_updating;
+        private bool m_verified;
         private DeviceState m_state;
 
         public string Name { get; set; }
@@ -163,6 +164,7 @@ namespace Stubs.Devices
             {
                 if (m_updating) return false;
                 m_updating = true;
+                m_verified = false;
                 m_updateComponent = component;
                 m_pending.Clear();
             }
@@ -189,7 +191,23 @@ namespace Stubs.Devices
                 if (!m_updating) return false;
                 image = m_pending.Values.SelectMany(b => b).ToArray();
             }
-            return Crc(image) == crc;
+            bool ok = Crc(image) == crc;
+            lock (m_lock) m_verified = ok;
+            return ok;
+        }
+
+        /// <summary>Ends an update the OCP way: a verified image is installed, an unverified one dropped.</summary>
+        public bool FinishImageUpdate()
+        {
+            bool verified;
+            lock (m_lock)
+            {
+                if (!m_updating) return false;
+                verified = m_verified;
+            }
+            if (verified) return EndImageUpdate();
+            AbortImageUpdate();
+            return false;
         }
 
         /// <summary>Ends the update: the image is stored, the device restarts and reports the new version.</summary>
@@ -252,7 +270,11 @@ namespace Stubs.Devices
             {
                 m_images[component] = image;
                 ComponentVersion version = VersionOf(component, image);
-                if (version != null) m_versions[component] = version;
+                if (version != null)
+                {
+                    m_versions[version.Component] = version;
+                    m_images[version.Component] = image;
+                }
             }
             Restart();
             SetState(DeviceState.Operational);
@@ -269,8 +291,8 @@ namespace Stubs.Devices
         }
 
         /// <summary>
-        /// The version an image carries: a payload that starts with the text line "VERSION major.minor.build"
-        /// reports that version; another payload keeps the component's version.
+        /// The version an image carries: a payload that starts with the text line "VERSION major.minor.build [component]"
+        /// reports that version (for the named component, else the updated one); another payload keeps the version.
         /// </summary>
         private static ComponentVersion VersionOf(ushort component, byte[] image)
         {
@@ -279,8 +301,14 @@ namespace Stubs.Devices
             if (end <= Tag.Length) return null;
             string line = Encoding.ASCII.GetString(image, 0, end).Trim();
             if (!line.StartsWith(Tag, StringComparison.Ordinal)) return null;
-            try { return ComponentVersion.Parse(component, line.Substring(Tag.Length)); }
+            string[] parts = line.Substring(Tag.Length).Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
+            try
+            {
+                ushort target = parts.Length > 1 ? ushort.Parse(parts[1], CultureInfo.InvariantCulture) : component;
+                return ComponentVersion.Parse(target, parts[0]);
+            }
             catch (FormatException) { return null; }
+            catch (OverflowException) { return null; }
         }
 
         public static uint Crc(byte[] data)

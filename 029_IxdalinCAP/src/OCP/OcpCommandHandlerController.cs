@@ -245,7 +245,7 @@ namespace Ixdalin.CAP.OCP
 			UInt16* outputParamSize)
 		{
 			global::OcpCommandHandlerController* native = GetCommandHandlerController();
-			return native->SendCommandWithResponse(sessionID, targetONo, methodID, handle, outputParameters, outputParamSize);
+			return (OcpStatus)native->SendCommandWithResponse(sessionID, targetONo, methodID, handle, outputParameters, outputParamSize);
 		}
 
 		/// <summary>
@@ -271,7 +271,7 @@ namespace Ixdalin.CAP.OCP
 			UInt16* outputParamSize)
 		{
 			global::OcpCommandHandlerController* native = GetCommandHandlerController();
-			return native->EndSendCommandWithResponse(handle, outputParameters, outputParamSize);
+			return (OcpStatus)native->EndSendCommandWithResponse(handle, outputParameters, outputParamSize);
 		}
 
 		protected override unsafe global::OcpCommandHandler* NativeObject

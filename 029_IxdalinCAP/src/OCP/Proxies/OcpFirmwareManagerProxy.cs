@@ -9,7 +9,7 @@ namespace Ixdalin.CAP.OCP.Proxies
 	/// <summary>
 	/// Host processor update steps: begin, send image data, verify, then end.
 	/// </summary>
-	public class OcpFirmwareManagerProxy : OcpManagerProxy
+	public partial class OcpFirmwareManagerProxy : OcpManagerProxy
 	{
 		#region Dispose
 		[HandleProcessCorruptedStateExceptions]

@@ -105,18 +105,18 @@ namespace Ixdalin.CAP.OCP.Proxies
 		}
 
 		[return: MarshalAs(UnmanagedType.U1)]
-		protected bool SendCommand(OcpMethodID methodID, Byte[] inputParams)
+		protected bool SendCommand(Data.OcpMethodID methodID, Byte[] inputParams)
 		{
 			return OcpCommandHandlerController.Instance.SendCommand(m_sessionID, m_targetONo, methodID, inputParams);
 		}
 
-		protected OcpStatus SendCommandWithResponse(OcpMethodID methodID, Byte[] inputParams, out Byte[] outputParams)
+		protected OcpStatus SendCommandWithResponse(Data.OcpMethodID methodID, Byte[] inputParams, out Byte[] outputParams)
 		{
 			return OcpCommandHandlerController.Instance.SendCommandWithResponse(m_sessionID, m_targetONo, methodID, inputParams, out outputParams);
 		}
 
 		[return: MarshalAs(UnmanagedType.U1)]
-		protected bool BeginSendCommandWithResponse(OcpMethodID methodID, Byte[] inputParams, IntPtr context, out UInt32 handle)
+		protected bool BeginSendCommandWithResponse(Data.OcpMethodID methodID, Byte[] inputParams, IntPtr context, out UInt32 handle)
 		{
 			return OcpCommandHandlerController.Instance.BeginSendCommandWithResponse(m_sessionID, m_targetONo, methodID, inputParams, context, out handle);
 		}
@@ -137,10 +137,10 @@ namespace Ixdalin.CAP.OCP.Proxies
 
 		#region Events
 		// Event IDs - used with Subcribe() / Unsubscribe()
-		private static OcpEventID PROPERTY_CHANGED_EVENT_ID
+		private static Data.OcpEventID PROPERTY_CHANGED_EVENT_ID
 		{
 			// Event index 1 of this proxy's class is property changed.
-			get { return new OcpEventID(ClassID, 1); }
+			get { return new Data.OcpEventID(ClassID, 1); }
 		}
 
 		// Private event handling functions
