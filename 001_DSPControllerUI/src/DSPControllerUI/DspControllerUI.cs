@@ -79,8 +79,9 @@ namespace DSPControllerUI
 
     [StructLayout(LayoutKind.Sequential, Pack=4)]
     public struct THRM_HR_TRS {
-        public float min;
-        public float max;
+        // Named as in 011 MTHRM_HR_TRS (lo, hys), the names the 025 supervision view reads.
+        public float lo;
+        public float hys;
     }
 
     [StructLayout(LayoutKind.Sequential, Pack=4)]

@@ -132,6 +132,14 @@ namespace DSPControllerUI
         SIDECHAIN_LIMITER = 0x40,
         // Sent by the asymmetric EQ views borrowed from 011; no copy gives its code, so it takes the next free one (value unknown).
         ASYMMETRICEQ = 0x41,
+        // Sent by the RCM28RemoteAmpsUINET (025) views; no copy gives their codes, so they take the next free ones (values unknown).
+        XOVERLINKAB = 0x42,
+        BREAKIN = 0x43,
+        LOCK = 0x44,
+        UNLOCK = 0x45,
+        OWNERPASSWORD = 0x46,
+        INPUTNAME = 0x47,
+        OUTPUTNAME = 0x48,
         SIDECHAIN_LIMITER_ACTIVE = 0x3f,
         SPEAKER = 15,
         SPEAKERPROTECTION = 0x10,
@@ -407,6 +415,13 @@ namespace DSPControllerUI
         /// </summary>
         [MarshalAs(UnmanagedType.ByValArray, SizeConst=3)]
         public DSPControllerUI.CHANNELFLAGS[] channel;
+
+        // Bit numbers in device, channel[].ic and channel[].oc, as the 025 state flag dialog
+        // indexes its check boxes by them. No copy gives their values: numbered in the order the
+        // dialog lists them.
+        public enum device_bit { PUSH_TO_MAIC, PUSH_TO_PRE, CUE_MASTER_DIN, CUE_MASTER_A, CUE_MASTER_B, CUE_MASTER_A_DBU, CUE_MASTER_B_DBU, LIMITTER_LINK, ALL_OUTPUT_SENDPEAK, ALL_INPUT_SENDPEAK, PREFADER_SENDPEAK, SURROUND_DECODER, PHANTOM_A }
+        public enum input_bit { PHASE_REVERSE }
+        public enum output_bit { MUTE, CUEMIX, CUEMIX_AREA_A_M, CUEMIX_AREA_A_S, CUEMIX_AREA_B_M, CUEMIX_AREA_B_S, CUEMIX_MASTER_A, CUEMIX_MASTER_B, CUEMIX_PRE, CUEMIX_2TR }
     }
 
     [StructLayout(LayoutKind.Sequential, Pack=4)]

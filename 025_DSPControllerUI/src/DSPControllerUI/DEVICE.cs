@@ -96,7 +96,12 @@ namespace DSPControllerUI
         public DSP.XOVER[]  xoverarray;
         public int xoverlinkAB;
         public DSP.MDYNAMICS[] dynamicsarray;
-        public DSP.FIRPARAMETER[] firparameter;
+        public DSP.MFIRPARAMETER[] firparameter;
+        // Read by the plot and EQ views borrowed from 011.
+        public int nrofchannels = NROFOUTCHAN;
+        public DSP.AsymmetricEQ[,] asymmetriceqarray = new DSP.AsymmetricEQ[,] { { new DSP.AsymmetricEQ(), new DSP.AsymmetricEQ() }, { new DSP.AsymmetricEQ(), new DSP.AsymmetricEQ() } };
+        public int[] arraypolarity = new int[NROFOUTCHAN];
+        public float[] arraytrim = new float[NROFOUTCHAN];
         public int[]          firbypass;                   
 
         public String[] description;
@@ -243,7 +248,7 @@ namespace DSPControllerUI
             xoverarray[1] = new DSP.XOVER();
          
             dynamicsarray = new DSP.MDYNAMICS[NROFOUTCHAN];
-            firparameter = new DSP.FIRPARAMETER[NROFOUTCHAN];
+            firparameter = new DSP.MFIRPARAMETER[NROFOUTCHAN];
             firbypass = new int[NROFOUTCHAN];
 
             description = new String[NROFOUTCHAN]{"", ""};
@@ -393,7 +398,7 @@ namespace DSPControllerUI
                     xx = Math.Exp((o+1) * e / 7);
                     }
 
-                firparameter[m].firheader.header = new char[41];
+                firparameter[m].header.header = new char[41];
             
                 model[m] = "No Speaker";
                 nrofspk[m] = 0;

@@ -187,7 +187,7 @@ namespace DSPControllerUI
 
         public struct INPUTCHANNEL
         {
-            public DSP.EQBANK mastereqb;
+            public DSP.EQSETTING mastereqb;
             public DSP.GRAPHICEQBANK graphiceqb;
             public DSP.MDELAY mastermdly;
         }
@@ -865,11 +865,11 @@ namespace DSPControllerUI
             {
                 // Only the first 6 master EQ bands are filled. The remaining entries of the
                 // 10-slot array keep default values.
-                pr.ic[ch].mastereqb.nrofeq = 6;
-                pr.ic[ch].mastereqb.eqs = new DSP.EQPARAMETER[10];
+                pr.ic[ch].mastereqb.eqbank.nrofeq = 6;
+                pr.ic[ch].mastereqb.eqbank.eqs = new DSP.EQPARAMETER[10];
                 for (int i = 0; i < 6; i++)
                 {
-                    pr.ic[ch].mastereqb.eqs[i] =
+                    pr.ic[ch].mastereqb.eqbank.eqs[i] =
                         this.globaldevicedata.mastereqarray[ch, i].eq;
                 }
                 pr.ic[ch].mastermdly = this.globaldevicedata.masterdelay[ch];
@@ -890,21 +890,21 @@ namespace DSPControllerUI
             {
                 pr.routing[ch] = this.globaldevicedata.routing[ch];
 
-                pr.oc[ch].channeleqb.nrofeq = 6;
-                pr.oc[ch].channeleqb.eqs = new DSP.EQPARAMETER[10];
+                pr.oc[ch].channeleqb.eqbank.nrofeq = 6;
+                pr.oc[ch].channeleqb.eqbank.eqs = new DSP.EQPARAMETER[10];
                 for (int i = 0; i < 6; i++)
                 {
-                    pr.oc[ch].channeleqb.eqs[i] =
+                    pr.oc[ch].channeleqb.eqbank.eqs[i] =
                         this.globaldevicedata.channeleqarray[ch, i].eq;
                 }
 
 
                 // The line-array EQ fills 5 of its 10 slots.
-                pr.oc[ch].arrayeqb.nrofeq = 5;
-                pr.oc[ch].arrayeqb.eqs = new DSP.EQPARAMETER[10];
+                pr.oc[ch].arrayeqb.eqbank.nrofeq = 5;
+                pr.oc[ch].arrayeqb.eqbank.eqs = new DSP.EQPARAMETER[10];
                 for (int i = 0; i < 5; i++)
                 {
-                    pr.oc[ch].arrayeqb.eqs[i] =
+                    pr.oc[ch].arrayeqb.eqbank.eqs[i] =
                         this.globaldevicedata.linearrayeqarray[ch, i].eq;
                 }
 

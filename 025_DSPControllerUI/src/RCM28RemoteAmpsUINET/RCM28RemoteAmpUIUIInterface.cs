@@ -315,10 +315,10 @@ namespace RCM28RemoteAmpsUINET
 			case DSPControllerUI.CMD.FIRHEADER:
 			{
 				int headerSize = Marshal.SizeOf(typeof(DSP.FIRHEADER));
-				int parameterSize = Marshal.SizeOf(typeof(DSP.FIRPARAMETER));
+				int parameterSize = Marshal.SizeOf(typeof(DSP.MFIRPARAMETER));
 				// Only the header is copied; any coefficient data after it in the pointed memory
 				// is not read.
-				m_window.globaldevicedata.firparameter[c].firheader = (DSP.FIRHEADER)Marshal.PtrToStructure(ptr, typeof(DSP.FIRHEADER));
+				m_window.globaldevicedata.firparameter[c].header = (DSP.FIRHEADER)Marshal.PtrToStructure(ptr, typeof(DSP.FIRHEADER));
 				m_window.firwindow.FilterUpdated(c);
 				m_window.signalflowwindow.minifir[c].FilterUpdated(c);
 				break;
