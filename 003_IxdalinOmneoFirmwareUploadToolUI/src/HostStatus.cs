@@ -426,7 +426,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                         {
                             foreach (OcaVersion version in device.Versions)
                             {
-                                OmneoComponent componentId = version.Component;
+                                OmneoComponent componentId = (OmneoComponent)version.Component;
                                 if (!subDeviceComponents.Contains(componentId))
                                 {
                                     subDeviceComponents.Add(componentId);
@@ -1071,7 +1071,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                     m_listViewItem.SubItems.Add(new EXListViewSubItem((device.Port.ToString(CultureInfo.InvariantCulture))));
                     m_listViewItem.SubItems.Add(new EXListViewSubItem(UploadHelpers.MACAddressUInt64ToString(device.MACaddress)));
 
-                    OmneoComponent component = version.Component;
+                    OmneoComponent component = (OmneoComponent)version.Component;
 
                     m_listViewItem.SubItems.Add(new EXListViewSubItem(component.ToString()));
                     m_listViewItem.SubItems.Add(new EXListViewSubItem(CreateVersionString(version)));
