@@ -1,6 +1,7 @@
 using System.IO;
 using System.Runtime.Serialization.Formatters.Binary;
 using Ixdalin.Omneo.DataTypes;
+using Ixdalin.Omneo.DataTypes.NeighborDiscovery;
 using Oca.Occ.DataTypes;
 using Xunit;
 
@@ -45,6 +46,26 @@ namespace Omneo.Tests
 
                 Assert.Equal(0x12345678u, (uint)copy.Crc);
                 Assert.True(copy == new OmneoCrc(0x12345678u));
+            }
+        }
+
+        [Fact]
+        public void ChassisIdComparesSubtypeAndIdAndSurvivesSerialization()
+        {
+            var id = new OmneoNeighborDiscoveryChassisId((OmneoNeighborDiscoveryChassisIdSubType)4, new OcaString("00:1c:44:00:00:01"));
+
+            Assert.True(id == new OmneoNeighborDiscoveryChassisId((OmneoNeighborDiscoveryChassisIdSubType)4, new OcaString("00:1c:44:00:00:01")));
+            Assert.True(id != new OmneoNeighborDiscoveryChassisId((OmneoNeighborDiscoveryChassisIdSubType)7, new OcaString("00:1c:44:00:00:01")));
+            Assert.True(id != new OmneoNeighborDiscoveryChassisId((OmneoNeighborDiscoveryChassisIdSubType)4, new OcaString("other")));
+            using (var stream = new MemoryStream())
+            {
+                new BinaryFormatter().Serialize(stream, id);
+                stream.Position = 0;
+                var copy = (OmneoNeighborDiscoveryChassisId)new BinaryFormatter().Deserialize(stream);
+
+                Assert.Equal("00:1c:44:00:00:01", copy.ChassisId.Value);
+                Assert.Equal((OmneoNeighborDiscoveryChassisIdSubType)4, copy.ChassisIdSubType);
+                Assert.True(copy == id);
             }
         }
     }

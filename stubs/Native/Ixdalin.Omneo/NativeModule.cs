@@ -17,7 +17,7 @@ namespace Natives
     }
 }
 
-internal static unsafe class NativeModule
+internal static unsafe partial class NativeModule
 {
     /// <summary>operator new</summary>
     internal static void* @new(uint size)

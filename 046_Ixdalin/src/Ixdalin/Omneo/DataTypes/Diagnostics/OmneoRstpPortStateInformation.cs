@@ -16,7 +16,7 @@ namespace Ixdalin.Omneo.DataTypes.Diagnostics
         /// Points at 28 bytes of native storage holding the port state fields; every property reads
         /// straight through it.
         /// </summary>
-        private unsafe global::OmneoRstpPortStateInformation* m_native;
+        private unsafe global::Natives.OmneoRstpPortStateInformation* m_native;
         
         #region Standard CS boilerplate
         
@@ -27,7 +27,7 @@ namespace Ixdalin.Omneo.DataTypes.Diagnostics
             unsafe
             {
                 m_native = null;
-                global::OmneoRstpPortStateInformation* temp = null;
+                global::Natives.OmneoRstpPortStateInformation* temp = null;
                 
                 // The key names read here must match the ones written in GetObjectData, including
                 // the spelling "Linkup".
@@ -42,10 +42,10 @@ namespace Ixdalin.Omneo.DataTypes.Diagnostics
                 // during construction causes the allocation to be freed in the finally block.
                 bool allocOk = false; try
                 {
-                    temp = (global::OmneoRstpPortStateInformation*)NativeModule.@new(28u);
+                    temp = (global::Natives.OmneoRstpPortStateInformation*)NativeModule.@new(28u);
                     if (temp != null)
                     {
-                        m_native = NativeModule.ConstructOmneoRstpPortStateInformation(temp, (bool)linkUpManaged, (uint)priorityManaged, (global::OmneoRstpPortState)stateManaged, (uint)portPathCostManaged, (global::OmneoRstpPortRole)roleManaged, (uint)secsSinceLastChangeManaged);
+                        m_native = NativeModule.ConstructOmneoRstpPortStateInformation(temp, (bool)linkUpManaged, (uint)priorityManaged, (global::Natives.OmneoRstpPortState)stateManaged, (uint)portPathCostManaged, (global::Natives.OmneoRstpPortRole)roleManaged, (uint)secsSinceLastChangeManaged);
                     }
                     else
                     {
@@ -109,7 +109,7 @@ namespace Ixdalin.Omneo.DataTypes.Diagnostics
                 unsafe
                 {
                     OmneoRstpPortState retVal;
-                    global::OmneoRstpPortState p0;
+                    global::Natives.OmneoRstpPortState p0;
                     
                     p0 = m_native->m_state;
                     retVal = (OmneoRstpPortState)p0;
@@ -139,7 +139,7 @@ namespace Ixdalin.Omneo.DataTypes.Diagnostics
                 unsafe
                 {
                     OmneoRstpPortRole retVal;
-                    global::OmneoRstpPortRole p0;
+                    global::Natives.OmneoRstpPortRole p0;
                     
                     p0 = m_native->m_portRole;
                     retVal = (OmneoRstpPortRole)p0;
@@ -251,13 +251,13 @@ namespace Ixdalin.Omneo.DataTypes.Diagnostics
         }
         
         [SpecialName]
-        public unsafe global::OmneoRstpPortStateInformation* op_Implicit()
+        public unsafe global::Natives.OmneoRstpPortStateInformation* op_Implicit()
         {
             // implemented due to the weird way C++.net handles implicit conversion operators
             return this.m_native;
         }
 
-        public static unsafe explicit operator OmneoRstpPortStateInformation(global::OmneoRstpPortStateInformation* value)
+        public static unsafe explicit operator OmneoRstpPortStateInformation(global::Natives.OmneoRstpPortStateInformation* value)
         {
             return new OmneoRstpPortStateInformation(value);
         }
@@ -292,7 +292,7 @@ namespace Ixdalin.Omneo.DataTypes.Diagnostics
             return (false == (lhs == rhs));
         }
         
-        protected unsafe global::OmneoRstpPortStateInformation* Native
+        protected unsafe global::Natives.OmneoRstpPortStateInformation* Native
         {
             get
             {

@@ -15,7 +15,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
         /// <summary>
         /// Points at 40 bytes of native storage holding the subtype and the chassis id string.
         /// </summary>
-        private unsafe global::OmneoNeighborDiscoveryChassisId* m_native;
+        private unsafe global::Natives.OmneoNeighborDiscoveryChassisId* m_native;
         
         #region Standard CS boilerplate
         
@@ -26,7 +26,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             unsafe
             {
                 m_native = null;
-                global::OmneoNeighborDiscoveryChassisId* temp = null;
+                global::Natives.OmneoNeighborDiscoveryChassisId* temp = null;
                 
                 // The keys "Type" and "ChassisId" must match those written by GetObjectData.
                 OmneoNeighborDiscoveryChassisIdSubType typeManaged = (OmneoNeighborDiscoveryChassisIdSubType)info.GetValue("Type", typeof(OmneoNeighborDiscoveryChassisIdSubType));
@@ -38,10 +38,10 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
                 // constructor frees the allocation.
                 bool allocOk = false; try
                 {
-                    temp = (global::OmneoNeighborDiscoveryChassisId*)NativeModule.@new(40u);
+                    temp = (global::Natives.OmneoNeighborDiscoveryChassisId*)NativeModule.@new(40u);
                     if (temp != null)
                     {
-                        m_native = NativeModule.ConstructOmneoNeighborDiscoveryChassisId(temp, (global::OmneoNeighborDiscoveryChassisIdSubType)typeManaged, (global::OcaString*)chassisId_OcaStringManaged.op_Implicit());
+                        m_native = NativeModule.ConstructOmneoNeighborDiscoveryChassisId(temp, (global::Natives.OmneoNeighborDiscoveryChassisIdSubType)typeManaged, (global::OcaString*)chassisId_OcaStringManaged.op_Implicit());
                     }
                     else
                     {
@@ -75,15 +75,15 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             unsafe
             {
                 m_native = null;
-                global::OmneoNeighborDiscoveryChassisId* temp = null;
+                global::Natives.OmneoNeighborDiscoveryChassisId* temp = null;
                 bool allocOk = false; try
                 {
-                    temp = (global::OmneoNeighborDiscoveryChassisId*)NativeModule.@new(40u);
+                    temp = (global::Natives.OmneoNeighborDiscoveryChassisId*)NativeModule.@new(40u);
                     if (temp != null)
                     {
                         // The native constructor receives the OcaString's own native pointer, so
                         // chassisId must stay alive until the call returns.
-                        m_native = NativeModule.ConstructOmneoNeighborDiscoveryChassisId(temp, (global::OmneoNeighborDiscoveryChassisIdSubType)type, (global::OcaString*)chassisId.op_Implicit());
+                        m_native = NativeModule.ConstructOmneoNeighborDiscoveryChassisId(temp, (global::Natives.OmneoNeighborDiscoveryChassisIdSubType)type, (global::OcaString*)chassisId.op_Implicit());
                     }
                     else
                     {
@@ -110,7 +110,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
                 unsafe
                 {
                     OmneoNeighborDiscoveryChassisIdSubType retVal;
-                    global::OmneoNeighborDiscoveryChassisIdSubType p0;
+                    global::Natives.OmneoNeighborDiscoveryChassisIdSubType p0;
                     
                     // The native subtype is cast straight to the managed enum, so both enums must
                     // keep the same numeric values.
@@ -174,13 +174,13 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
         }
         
         [SpecialName]
-        public unsafe global::OmneoNeighborDiscoveryChassisId* op_Implicit()
+        public unsafe global::Natives.OmneoNeighborDiscoveryChassisId* op_Implicit()
         {
             // implemented due to the weird way C++.net handles implicit conversion operators
             return this.m_native;
         }
 
-        public static unsafe explicit operator OmneoNeighborDiscoveryChassisId(global::OmneoNeighborDiscoveryChassisId* value)
+        public static unsafe explicit operator OmneoNeighborDiscoveryChassisId(global::Natives.OmneoNeighborDiscoveryChassisId* value)
         {
             return new OmneoNeighborDiscoveryChassisId(value);
         }
@@ -213,7 +213,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             return (false == (lhs == rhs));
         }
         
-        protected unsafe global::OmneoNeighborDiscoveryChassisId* Native
+        protected unsafe global::Natives.OmneoNeighborDiscoveryChassisId* Native
         {
             get
             {

@@ -15,7 +15,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
         /// <summary>
         /// Points at 40 bytes of native storage holding the subtype and the port id string.
         /// </summary>
-        private unsafe global::OmneoNeighborDiscoveryPortId* m_native;
+        private unsafe global::Natives.OmneoNeighborDiscoveryPortId* m_native;
         
         #region Standard CS boilerplate
         
@@ -26,7 +26,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             unsafe
             {
                 m_native = null;
-                global::OmneoNeighborDiscoveryPortId* temp = null;
+                global::Natives.OmneoNeighborDiscoveryPortId* temp = null;
                 
                 // The keys "Type" and "PortId" must match those written by GetObjectData.
                 OmneoNeighborDiscoveryPortIdSubType typeManaged = (OmneoNeighborDiscoveryPortIdSubType)info.GetValue("Type", typeof(OmneoNeighborDiscoveryPortIdSubType));
@@ -38,10 +38,10 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
                 // constructor frees the allocation.
                 bool allocOk = false; try
                 {
-                    temp = (global::OmneoNeighborDiscoveryPortId*)NativeModule.@new(40u);
+                    temp = (global::Natives.OmneoNeighborDiscoveryPortId*)NativeModule.@new(40u);
                     if (temp != null)
                     {
-                        m_native = NativeModule.ConstructOmneoNeighborDiscoveryPortId(temp, (global::OmneoNeighborDiscoveryPortIdSubType)typeManaged, (global::OcaString*)portId_OcaStringManaged.op_Implicit());
+                        m_native = NativeModule.ConstructOmneoNeighborDiscoveryPortId(temp, (global::Natives.OmneoNeighborDiscoveryPortIdSubType)typeManaged, (global::OcaString*)portId_OcaStringManaged.op_Implicit());
                     }
                     else
                     {
@@ -75,15 +75,15 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             unsafe
             {
                 m_native = null;
-                global::OmneoNeighborDiscoveryPortId* temp = null;
+                global::Natives.OmneoNeighborDiscoveryPortId* temp = null;
                 bool allocOk = false; try
                 {
-                    temp = (global::OmneoNeighborDiscoveryPortId*)NativeModule.@new(40u);
+                    temp = (global::Natives.OmneoNeighborDiscoveryPortId*)NativeModule.@new(40u);
                     if (temp != null)
                     {
                         // The native constructor receives the OcaString's own native pointer, so
                         // portId must stay alive until the call returns.
-                        m_native = NativeModule.ConstructOmneoNeighborDiscoveryPortId(temp, (global::OmneoNeighborDiscoveryPortIdSubType)portIdSubType, (global::OcaString*)portId.op_Implicit());
+                        m_native = NativeModule.ConstructOmneoNeighborDiscoveryPortId(temp, (global::Natives.OmneoNeighborDiscoveryPortIdSubType)portIdSubType, (global::OcaString*)portId.op_Implicit());
                     }
                     else
                     {
@@ -110,7 +110,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
                 unsafe
                 {
                     OmneoNeighborDiscoveryPortIdSubType retVal;
-                    global::OmneoNeighborDiscoveryPortIdSubType p0;
+                    global::Natives.OmneoNeighborDiscoveryPortIdSubType p0;
                     
                     // The native subtype is cast straight to the managed enum, so both enums must
                     // keep the same numeric values.
@@ -174,13 +174,13 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
         }
         
         [SpecialName]
-        public unsafe global::OmneoNeighborDiscoveryPortId* op_Implicit()
+        public unsafe global::Natives.OmneoNeighborDiscoveryPortId* op_Implicit()
         {
             // implemented due to the weird way C++.net handles implicit conversion operators
             return this.m_native;
         }
 
-        public static unsafe explicit operator OmneoNeighborDiscoveryPortId(global::OmneoNeighborDiscoveryPortId* value)
+        public static unsafe explicit operator OmneoNeighborDiscoveryPortId(global::Natives.OmneoNeighborDiscoveryPortId* value)
         {
             return new OmneoNeighborDiscoveryPortId(value);
         }
@@ -213,7 +213,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             return (false == (lhs == rhs));
         }
         
-        protected unsafe global::OmneoNeighborDiscoveryPortId* Native
+        protected unsafe global::Natives.OmneoNeighborDiscoveryPortId* Native
         {
             get
             {
