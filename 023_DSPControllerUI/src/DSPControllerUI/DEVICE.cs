@@ -57,6 +57,8 @@ namespace DSPControllerUI
 
         public int fingerprint;
         public bool tgx;
+        // Read by the dynamics and FIR views (BELLEVEL channel labels when true); nothing in this plug-in sets it.
+        public bool bellevel;
 
         // labels
         public string[] tgxchannellabel =

@@ -288,9 +288,9 @@ public class TGXRemoteAmpUIUIInterface : ISolreNor
 	/// <summary>
 	/// The ptr argument must point to native memory laid out like the struct chosen by cmd. It is
 	/// copied with PtrToStructure, so the host keeps ownership of that memory. Always returns
-	/// IntPtr.Zero.
+	/// 0.
 	/// </summary>
-	public IntPtr SetPtrData(DSPControllerUI.CMD cmd, int c, int idx, IntPtr ptr)
+	public int SetPtrData(DSPControllerUI.CMD cmd, int c, int idx, IntPtr ptr)
 	{
 		switch(cmd)
 		{
@@ -632,7 +632,7 @@ public class TGXRemoteAmpUIUIInterface : ISolreNor
 			m_window.globaldevicedata.dynamicsarray[c].limitereq.eq = limeq.eq;
 			break;
 		}
-		return IntPtr.Zero;
+		return 0;
 	}
 }
 } //End of namespace SolreNor
