@@ -21,7 +21,8 @@ namespace Stubs.Native
             {
                 string env = Environment.GetEnvironmentVariable("NATIVE_SETTINGS");
                 if (!string.IsNullOrEmpty(env)) return Path.GetFullPath(env);
-                return s_path ?? Path.Combine(Path.GetDirectoryName(typeof(NativeSettings).Assembly.Location), "NativeSettings.xml");
+                // CodeBase: the folder the assembly was loaded from, also when a test runner shadow-copies it.
+                return s_path ?? Path.Combine(Path.GetDirectoryName(new Uri(typeof(NativeSettings).Assembly.CodeBase).LocalPath), "NativeSettings.xml");
             }
             set
             {

@@ -31,7 +31,7 @@ namespace Oca.Occ.DataTypes
         public OcaUint8(byte value) { Value = value; }
         public byte Value { get; }
         public static implicit operator OcaUint8(byte value) => new OcaUint8(value);
-        public static implicit operator byte(OcaUint8 value) => value.Value;
+        public static explicit operator byte(OcaUint8 value) => value.Value;
         public bool Equals(OcaUint8 other) => Value == other.Value;
         public override bool Equals(object obj) => obj is OcaUint8 o && Equals(o);
         public override int GetHashCode() => Value.GetHashCode();
@@ -44,7 +44,7 @@ namespace Oca.Occ.DataTypes
         public OcaUint16(ushort value) { Value = value; }
         public ushort Value { get; }
         public static implicit operator OcaUint16(ushort value) => new OcaUint16(value);
-        public static implicit operator ushort(OcaUint16 value) => value.Value;
+        public static explicit operator ushort(OcaUint16 value) => value.Value;
         public bool Equals(OcaUint16 other) => Value == other.Value;
         public override bool Equals(object obj) => obj is OcaUint16 o && Equals(o);
         public override int GetHashCode() => Value.GetHashCode();
@@ -57,7 +57,7 @@ namespace Oca.Occ.DataTypes
         public OcaUint32(uint value) { Value = value; }
         public uint Value { get; }
         public static implicit operator OcaUint32(uint value) => new OcaUint32(value);
-        public static implicit operator uint(OcaUint32 value) => value.Value;
+        public static explicit operator uint(OcaUint32 value) => value.Value;
         public bool Equals(OcaUint32 other) => Value == other.Value;
         public override bool Equals(object obj) => obj is OcaUint32 o && Equals(o);
         public override int GetHashCode() => Value.GetHashCode();
@@ -70,7 +70,7 @@ namespace Oca.Occ.DataTypes
         public OcaUint64(ulong value) { Value = value; }
         public ulong Value { get; }
         public static implicit operator OcaUint64(ulong value) => new OcaUint64(value);
-        public static implicit operator ulong(OcaUint64 value) => value.Value;
+        public static explicit operator ulong(OcaUint64 value) => value.Value;
         public bool Equals(OcaUint64 other) => Value == other.Value;
         public override bool Equals(object obj) => obj is OcaUint64 o && Equals(o);
         public override int GetHashCode() => Value.GetHashCode();

@@ -135,6 +135,7 @@ namespace Oca.Occ.DataTypes.Management
     public partial struct OcaModelGUID : IEquatable<OcaModelGUID>
     {
         public OcaModelGUID(ulong value) { Value = value; }
+        public OcaModelGUID(OcaUint64 value) { Value = value.Value; }
         public ulong Value { get; }
         public uint MfrCodeAsUInt32 => (uint)(Value >> 32) & 0xFFFFFF;
         public uint ModelCodeAsUInt32 => (uint)Value;

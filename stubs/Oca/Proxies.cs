@@ -72,8 +72,8 @@ namespace Oca.Occ.Proxies
             lock (m_results)
             {
                 OcaStatus status;
-                if (!m_results.TryGetValue(handle, out status)) return OcaStatus.InvalidRequest;
-                m_results.Remove(handle);
+                if (!m_results.TryGetValue((uint)handle, out status)) return OcaStatus.InvalidRequest;
+                m_results.Remove((uint)handle);
                 return status;
             }
         }
@@ -230,7 +230,7 @@ namespace Oca.Occ.Proxies.Managers
         public OcaBoolean BeginAddImageData(OcaUint32 id, OcaBlob imageData, out OcaUint32 handle, IntPtr context)
         {
             byte[] data = imageData?.Data ?? new byte[0];
-            return BeginCommand(s => s.Device.AddImageData(id, data) ? OcaStatus.OK : OcaStatus.InvalidRequest, out handle, context);
+            return BeginCommand(s => s.Device.AddImageData((uint)id, data) ? OcaStatus.OK : OcaStatus.InvalidRequest, out handle, context);
         }
 
         public OcaStatus EndAddImageData(OcaUint32 handle) { return EndCommand(handle); }

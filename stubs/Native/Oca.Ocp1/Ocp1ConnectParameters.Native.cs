@@ -13,10 +13,10 @@ namespace Oca.Ocp1
         /// secure (TLS-PSK on the port) and the PSK identity.</summary>
         public Ocp1ConnectParameters(OcaString destinationHostOrIPAddress, OcaUint16 port, SocketNetworkProtocolType socketNetworkProtocolType,
             Ocp1ServiceBrowser serviceBrowser, OcaString deviceName, OcaBoolean secure, OcaString pskIdentity)
-            : base(destinationHostOrIPAddress, port, secure, serviceBrowser, deviceName, pskIdentity)
+            : base(destinationHostOrIPAddress, (ushort)port, secure, serviceBrowser, deviceName, pskIdentity)
         {
             m_native = (global::Ocp1ConnectParameters*)Natives.NewArray((uint)sizeof(global::Ocp1ConnectParameters));
-            Natives.Attach(m_native, new ConnectState { Port = port, Secure = secure, Protocol = socketNetworkProtocolType });
+            Natives.Attach(m_native, new ConnectState { Port = (ushort)port, Secure = secure, Protocol = socketNetworkProtocolType });
         }
 
         private void OcaOP1ConnectParametersRelease_Wrapper()

@@ -21,7 +21,7 @@ namespace Oca.Ocp1
 
         public override string NetworkHost => DestinationHostOrIPAddress.Value;
 
-        public override ushort NetworkPort => Port;
+        public override ushort NetworkPort => (ushort)Port;
 
         private static void* ZNewArray(uint size) { return Natives.NewArray(size); }
 
