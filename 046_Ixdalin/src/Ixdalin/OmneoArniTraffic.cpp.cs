@@ -15,20 +15,20 @@ namespace Ixdalin
 				/// Points at a 20-byte native record; the four counters are read from byte offsets
 				/// 4, 8, 12 and 16.
 				/// </summary>
-				private unsafe global::OmneoArniTraffic* m_native;
+				private unsafe global::Natives.OmneoArniTraffic* m_native;
 				
 				protected unsafe OmneoArniTraffic(SerializationInfo info, StreamingContext context)
 				{
 					m_native = null;
-					global::OmneoArniTraffic* native = null;
-					global::OmneoArniTraffic* result = null;
+					global::Natives.OmneoArniTraffic* native = null;
+					global::Natives.OmneoArniTraffic* result = null;
 					Oca.Occ.DataTypes.OcaUint32 rxTraffic = (Oca.Occ.DataTypes.OcaUint32)info.GetValue("RxTraffic", typeof(Oca.Occ.DataTypes.OcaUint32));
 					Oca.Occ.DataTypes.OcaUint32 rxErrors = (Oca.Occ.DataTypes.OcaUint32)info.GetValue("RxErrors", typeof(Oca.Occ.DataTypes.OcaUint32));
 					Oca.Occ.DataTypes.OcaUint32 txTraffic = (Oca.Occ.DataTypes.OcaUint32)info.GetValue("TxTraffic", typeof(Oca.Occ.DataTypes.OcaUint32));
 					Oca.Occ.DataTypes.OcaUint32 txErrors = (Oca.Occ.DataTypes.OcaUint32)info.GetValue("TxErrors", typeof(Oca.Occ.DataTypes.OcaUint32));
 					// If giu throws, the finally below deletes this allocation so it cannot leak.
 					// A null allocation leaves m_native null.
-					native = (global::OmneoArniTraffic*)Module1.@new(20u);
+					native = (global::Natives.OmneoArniTraffic*)Module1.@new(20u);
 					bool constructed = false;
 					try
 					{
@@ -126,11 +126,11 @@ namespace Ixdalin
 					Oca.Occ.DataTypes.OcaUint32 txErrors = TxErrors;
 					info.AddValue("TxErrors", (object)(txErrors));
 				}
-				public unsafe global::OmneoArniTraffic* op_Implicit()
+				public unsafe global::Natives.OmneoArniTraffic* op_Implicit()
 				{
 					return m_native;
 				}
-				public static unsafe explicit operator OmneoArniTraffic(global::OmneoArniTraffic* value)
+				public static unsafe explicit operator OmneoArniTraffic(global::Natives.OmneoArniTraffic* value)
 				{
 					return new OmneoArniTraffic(value);
 				}

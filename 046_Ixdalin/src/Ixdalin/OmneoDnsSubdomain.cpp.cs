@@ -11,18 +11,18 @@ namespace Ixdalin
 			[Serializable]
 			public sealed partial class OmneoDnsSubdomain : ISerializable
 			{
-				private unsafe global::OmneoDnsSubdomain* m_native;
+				private unsafe global::Natives.OmneoDnsSubdomain* m_native;
 				
 				protected unsafe OmneoDnsSubdomain(SerializationInfo info, StreamingContext context)
 				{
 					m_native = null;
-					global::OmneoDnsSubdomain* native = null;
-					global::OmneoDnsSubdomain* result = null;
+					global::Natives.OmneoDnsSubdomain* native = null;
+					global::Natives.OmneoDnsSubdomain* result = null;
 					Oca.Occ.DataTypes.OcaString ipAddress = (Oca.Occ.DataTypes.OcaString)info.GetValue("IpAddress", typeof(Oca.Occ.DataTypes.OcaString));
 					Oca.Occ.DataTypes.OcaString subdomain = (Oca.Occ.DataTypes.OcaString)info.GetValue("Subdomain", typeof(Oca.Occ.DataTypes.OcaString));
 					// The 68-byte native record is built by ghu from both strings' native
 					// pointers. If ghu throws, the finally frees the allocation.
-					native = (global::OmneoDnsSubdomain*)Module1.@new(68u);
+					native = (global::Natives.OmneoDnsSubdomain*)Module1.@new(68u);
 					bool constructed = false;
 					try
 					{
@@ -59,8 +59,8 @@ namespace Ixdalin
 					{
 						throw new System.ArgumentNullException("subdomain");
 					}
-					global::OmneoDnsSubdomain* native = (global::OmneoDnsSubdomain*)Module1.@new(68u);
-					global::OmneoDnsSubdomain* result = null;
+					global::Natives.OmneoDnsSubdomain* native = (global::Natives.OmneoDnsSubdomain*)Module1.@new(68u);
+					global::Natives.OmneoDnsSubdomain* result = null;
 					bool constructed = false;
 					try
 					{
@@ -109,11 +109,11 @@ namespace Ixdalin
 					info.AddValue("IpAddress", (object)(IpAddress));
 					info.AddValue("Subdomain", (object)(Subdomain));
 				}
-				public unsafe global::OmneoDnsSubdomain* op_Implicit()
+				public unsafe global::Natives.OmneoDnsSubdomain* op_Implicit()
 				{
 					return m_native;
 				}
-				public static unsafe explicit operator OmneoDnsSubdomain(global::OmneoDnsSubdomain* value)
+				public static unsafe explicit operator OmneoDnsSubdomain(global::Natives.OmneoDnsSubdomain* value)
 				{
 					return new OmneoDnsSubdomain(value);
 				}

@@ -38,7 +38,7 @@ namespace Ixdalin.Omneo
 		/// </summary>
 		public OcaStatus VerifyImage(Ixdalin.Omneo.DataTypes.OmneoCrc crc)
 		{
-			uint value = crc.Crc;
+			uint value = (uint)crc.Crc;
 			return VerifyImage(new OcaBlob(new byte[] { (byte)(value >> 24), (byte)(value >> 16), (byte)(value >> 8), (byte)value }));
 		}
 	}

@@ -16,7 +16,7 @@ namespace Ixdalin.Omneo.DataTypes
         /// </summary>
         protected unsafe OmneoRedundantUnicastDevice(SerializationInfo info, StreamingContext context)
         {
-            global::OmneoRedundantUnicastDevice* native;
+            global::Natives.OmneoRedundantUnicastDevice* native;
 
             OcaString virtualIpAddress = (OcaString)info.GetValue("VirtualIpAddress", typeof(OcaString));
             OcaString deviceAddress1 = (OcaString)info.GetValue("DeviceAddress1", typeof(OcaString));
@@ -24,7 +24,7 @@ namespace Ixdalin.Omneo.DataTypes
 
             // Each native record is 100 bytes, the same stride the collection converter uses to
             // walk native lists.
-            native = (global::OmneoRedundantUnicastDevice*)NativeMethods.AllocateNative(100u);
+            native = (global::Natives.OmneoRedundantUnicastDevice*)NativeMethods.AllocateNative(100u);
             try
             {
                 // A null allocation leaves m_native null rather than throwing, so callers may see
@@ -48,7 +48,7 @@ namespace Ixdalin.Omneo.DataTypes
         /// </summary>
         public unsafe OmneoRedundantUnicastDevice(OcaString virtualIpAddress, OcaString deviceIpAddress1, OcaString deviceIpAddress2)
         {
-            global::OmneoRedundantUnicastDevice* native;
+            global::Natives.OmneoRedundantUnicastDevice* native;
 
             if (null == ((object) virtualIpAddress))
             {
@@ -65,7 +65,7 @@ namespace Ixdalin.Omneo.DataTypes
                 throw new ArgumentNullException("deviceIpAddress2");
             }  
 
-            native = (global::OmneoRedundantUnicastDevice*)NativeMethods.AllocateNative(100u);
+            native = (global::Natives.OmneoRedundantUnicastDevice*)NativeMethods.AllocateNative(100u);
             try
             {
                 native = (null != native) ? NativeMethods.ConstructRedundantUnicastDevice(native, (global::OcaString*)virtualIpAddress.op_Implicit(), (global::OcaString*)deviceIpAddress1.op_Implicit(), (global::OcaString*)deviceIpAddress2.op_Implicit()) : null;
@@ -115,14 +115,14 @@ namespace Ixdalin.Omneo.DataTypes
         }
 
         [SpecialName]
-        public unsafe global::OmneoRedundantUnicastDevice* op_Implicit()
+        public unsafe global::Natives.OmneoRedundantUnicastDevice* op_Implicit()
         {
             // Returns the raw pointer without transferring ownership; it stays valid only while
             // this wrapper is alive.
-            return (global::OmneoRedundantUnicastDevice*)m_native;
+            return (global::Natives.OmneoRedundantUnicastDevice*)m_native;
         }
 
-        public static unsafe explicit operator OmneoRedundantUnicastDevice(global::OmneoRedundantUnicastDevice *value)
+        public static unsafe explicit operator OmneoRedundantUnicastDevice(global::Natives.OmneoRedundantUnicastDevice *value)
         {
             return new OmneoRedundantUnicastDevice(value);
         }
@@ -156,11 +156,11 @@ namespace Ixdalin.Omneo.DataTypes
             return !(lhs == rhs);
         }        
 
-        protected unsafe  global::OmneoRedundantUnicastDevice* Native
+        protected unsafe  global::Natives.OmneoRedundantUnicastDevice* Native
         {
             get
             {
-                return (global::OmneoRedundantUnicastDevice*)m_native;
+                return (global::Natives.OmneoRedundantUnicastDevice*)m_native;
             }
         }
         
@@ -174,6 +174,6 @@ namespace Ixdalin.Omneo.DataTypes
             }
         }
         
-        private unsafe global::OmneoRedundantUnicastDevice *m_native;
+        private unsafe global::Natives.OmneoRedundantUnicastDevice *m_native;
     }
 }

@@ -20,13 +20,13 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
 
             // Allocates 80 bytes, the native record size that NativeLocalPortListConverter also
             // steps by; both must change together.
-            m_native = (global::OmneoNeighborDiscoveryLocalPort*)global::Module1.@new(80u);
+            m_native = (global::Natives.OmneoNeighborDiscoveryLocalPort*)global::Module1.@new(80u);
             try
             {
                 // The construction call runs only when allocation returned non-null, and its
                 // return value replaces m_native.
                 if (m_native != null)
-                    m_native = (global::OmneoNeighborDiscoveryLocalPort*)global::Module1.chy(m_native, portId.op_Implicit(), (byte)portIndex, (global::OcaString*)portDescription.op_Implicit());
+                    m_native = (global::Natives.OmneoNeighborDiscoveryLocalPort*)global::Module1.chy(m_native, portId.op_Implicit(), (byte)portIndex, (global::OcaString*)portDescription.op_Implicit());
             }
             catch
             {
@@ -50,11 +50,11 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             if ((object)portDescription == null)
                 throw new ArgumentNullException("portDescription");
 
-            m_native = (global::OmneoNeighborDiscoveryLocalPort*)global::Module1.@new(80u);
+            m_native = (global::Natives.OmneoNeighborDiscoveryLocalPort*)global::Module1.@new(80u);
             try
             {
                 if (m_native != null)
-                    m_native = (global::OmneoNeighborDiscoveryLocalPort*)global::Module1.chy(m_native, portId.op_Implicit(), (byte)portIndex, (global::OcaString*)portDescription.op_Implicit());
+                    m_native = (global::Natives.OmneoNeighborDiscoveryLocalPort*)global::Module1.chy(m_native, portId.op_Implicit(), (byte)portIndex, (global::OcaString*)portDescription.op_Implicit());
             }
             catch
             {
@@ -125,14 +125,14 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
         }
 
         [SpecialName]
-        public unsafe global::OmneoNeighborDiscoveryLocalPort* op_Implicit()
+        public unsafe global::Natives.OmneoNeighborDiscoveryLocalPort* op_Implicit()
         {
             return m_native;
         }
 
-        public static unsafe explicit operator OmneoNeighborDiscoveryLocalPort(global::OmneoNeighborDiscoveryLocalPort* value)
+        public static unsafe explicit operator OmneoNeighborDiscoveryLocalPort(global::Natives.OmneoNeighborDiscoveryLocalPort* value)
         {
-            return new OmneoNeighborDiscoveryLocalPort((global::OmneoNeighborDiscoveryLocalPort*)value);
+            return new OmneoNeighborDiscoveryLocalPort((global::Natives.OmneoNeighborDiscoveryLocalPort*)value);
         }
 
         /// <summary>
@@ -164,7 +164,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             return !(lhs == rhs);
         }
 
-        protected unsafe global::OmneoNeighborDiscoveryLocalPort* Native
+        protected unsafe global::Natives.OmneoNeighborDiscoveryLocalPort* Native
         {
             get
             {
@@ -182,6 +182,6 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             }
         }
 
-        private unsafe global::OmneoNeighborDiscoveryLocalPort* m_native;
+        private unsafe global::Natives.OmneoNeighborDiscoveryLocalPort* m_native;
     }
 }

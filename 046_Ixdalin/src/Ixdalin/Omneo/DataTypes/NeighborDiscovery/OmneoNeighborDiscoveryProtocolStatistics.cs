@@ -23,13 +23,13 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             Oca.Occ.DataTypes.OcaUint32 deleted = (Oca.Occ.DataTypes.OcaUint32)info.GetValue("Deleted", typeof (Oca.Occ.DataTypes.OcaUint32));
 
             // 32 bytes is enough to hold the seven 32-bit counters, which take 28 bytes.
-            m_native = (global::OmneoNeighborDiscoveryProtocolStatistics*)global::Module1.@new(32u);
+            m_native = (global::Natives.OmneoNeighborDiscoveryProtocolStatistics*)global::Module1.@new(32u);
             try
             {
                 // Counters go to the native call in the same order they are read: transmitted,
                 // received, discarded, unrecognized, agedout, inserted, deleted.
                 if (m_native != null)
-                    m_native = (global::OmneoNeighborDiscoveryProtocolStatistics*)global::Module1.gpi(m_native, (uint)transmitted, (uint)received, (uint)discarded, (uint)unrecognized, (uint)agedout, (uint)inserted, (uint)deleted);
+                    m_native = (global::Natives.OmneoNeighborDiscoveryProtocolStatistics*)global::Module1.gpi(m_native, (uint)transmitted, (uint)received, (uint)discarded, (uint)unrecognized, (uint)agedout, (uint)inserted, (uint)deleted);
             }
             catch
             {
@@ -167,14 +167,14 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
         }
 
         [SpecialName]
-        public unsafe global::OmneoNeighborDiscoveryProtocolStatistics* op_Implicit()
+        public unsafe global::Natives.OmneoNeighborDiscoveryProtocolStatistics* op_Implicit()
         {
             return m_native;
         }
 
-        public static unsafe explicit operator OmneoNeighborDiscoveryProtocolStatistics(global::OmneoNeighborDiscoveryProtocolStatistics* value)
+        public static unsafe explicit operator OmneoNeighborDiscoveryProtocolStatistics(global::Natives.OmneoNeighborDiscoveryProtocolStatistics* value)
         {
-            return new OmneoNeighborDiscoveryProtocolStatistics((global::OmneoNeighborDiscoveryProtocolStatistics*)value);
+            return new OmneoNeighborDiscoveryProtocolStatistics((global::Natives.OmneoNeighborDiscoveryProtocolStatistics*)value);
         }
 
         /// <summary>
@@ -205,7 +205,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             return !(lhs == rhs);
         }
 
-        protected unsafe global::OmneoNeighborDiscoveryProtocolStatistics* Native
+        protected unsafe global::Natives.OmneoNeighborDiscoveryProtocolStatistics* Native
         {
             get
             {
@@ -223,6 +223,6 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             }
         }
 
-        private unsafe global::OmneoNeighborDiscoveryProtocolStatistics* m_native;
+        private unsafe global::Natives.OmneoNeighborDiscoveryProtocolStatistics* m_native;
     }
 }

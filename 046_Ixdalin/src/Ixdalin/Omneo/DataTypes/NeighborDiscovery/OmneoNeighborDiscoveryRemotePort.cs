@@ -25,11 +25,11 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
 
             // 240 bytes is the native record size; NativeRemotePortListConverter uses the same
             // stride.
-            m_native = (global::OmneoNeighborDiscoveryRemotePort*)global::Module1.@new(240u);
+            m_native = (global::Natives.OmneoNeighborDiscoveryRemotePort*)global::Module1.@new(240u);
             try
             {
                 if (m_native != null)
-                    m_native = (global::OmneoNeighborDiscoveryRemotePort*)global::Module1.cio(m_native, (ulong)secondsKnown, (global::OmneoNeighborDiscoveryProtocolType)protocolType, localPortId.op_Implicit(), remoteChassisId.op_Implicit(), remotePortId.op_Implicit(), (global::OcaString*)remoteSystemName.op_Implicit(), (global::OcaString*)remoteSystemDescription.op_Implicit(), (global::OcaString*)remoteSystemManagementIP.op_Implicit());
+                    m_native = (global::Natives.OmneoNeighborDiscoveryRemotePort*)global::Module1.cio(m_native, (ulong)secondsKnown, (global::Natives.OmneoNeighborDiscoveryProtocolType)protocolType, localPortId.op_Implicit(), remoteChassisId.op_Implicit(), remotePortId.op_Implicit(), (global::OcaString*)remoteSystemName.op_Implicit(), (global::OcaString*)remoteSystemDescription.op_Implicit(), (global::OcaString*)remoteSystemManagementIP.op_Implicit());
             }
             catch
             {
@@ -65,11 +65,11 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             if ((object)remoteSystemManagementIP == null)
                 throw new ArgumentNullException("remoteSystemManagementIP");
 
-            m_native = (global::OmneoNeighborDiscoveryRemotePort*)global::Module1.@new(240u);
+            m_native = (global::Natives.OmneoNeighborDiscoveryRemotePort*)global::Module1.@new(240u);
             try
             {
                 if (m_native != null)
-                    m_native = (global::OmneoNeighborDiscoveryRemotePort*)global::Module1.cio(m_native, (ulong)secondsKnown, (global::OmneoNeighborDiscoveryProtocolType)protocolType, localPortId.op_Implicit(), remoteChassisId.op_Implicit(), remotePortId.op_Implicit(), (global::OcaString*)remoteSystemName.op_Implicit(), (global::OcaString*)remoteSystemDescription.op_Implicit(), (global::OcaString*)remoteSystemManagementIP.op_Implicit());
+                    m_native = (global::Natives.OmneoNeighborDiscoveryRemotePort*)global::Module1.cio(m_native, (ulong)secondsKnown, (global::Natives.OmneoNeighborDiscoveryProtocolType)protocolType, localPortId.op_Implicit(), remoteChassisId.op_Implicit(), remotePortId.op_Implicit(), (global::OcaString*)remoteSystemName.op_Implicit(), (global::OcaString*)remoteSystemDescription.op_Implicit(), (global::OcaString*)remoteSystemManagementIP.op_Implicit());
             }
             catch
             {
@@ -187,14 +187,14 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
         }
 
         [SpecialName]
-        public unsafe global::OmneoNeighborDiscoveryRemotePort* op_Implicit()
+        public unsafe global::Natives.OmneoNeighborDiscoveryRemotePort* op_Implicit()
         {
             return m_native;
         }
 
-        public static unsafe explicit operator OmneoNeighborDiscoveryRemotePort(global::OmneoNeighborDiscoveryRemotePort* value)
+        public static unsafe explicit operator OmneoNeighborDiscoveryRemotePort(global::Natives.OmneoNeighborDiscoveryRemotePort* value)
         {
-            return new OmneoNeighborDiscoveryRemotePort((global::OmneoNeighborDiscoveryRemotePort*)value);
+            return new OmneoNeighborDiscoveryRemotePort((global::Natives.OmneoNeighborDiscoveryRemotePort*)value);
         }
 
         /// <summary>
@@ -224,7 +224,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             return !(lhs == rhs);
         }
 
-        protected unsafe global::OmneoNeighborDiscoveryRemotePort* Native
+        protected unsafe global::Natives.OmneoNeighborDiscoveryRemotePort* Native
         {
             get
             {
@@ -242,6 +242,6 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             }
         }
 
-        private unsafe global::OmneoNeighborDiscoveryRemotePort* m_native;
+        private unsafe global::Natives.OmneoNeighborDiscoveryRemotePort* m_native;
     }
 }
