@@ -96,8 +96,32 @@ namespace Stubs.Devices
 
         public event EventHandler<DeviceStateChangedEventArgs> StateChanged;
 
-        /// <summary>Raised when the device restarts (sessions to it are lost).</summary>
+        /// <summary>Raised when the device restarts or goes off (sessions to it are lost).</summary>
         public event EventHandler Restarted;
+
+        /// <summary>False while the device is off the network (PowerOff).</summary>
+        public bool IsPoweredOn { get; private set; } = true;
+
+        /// <summary>Takes the device off the network: its service goes, open sessions are lost, connects fail.</summary>
+        public void PowerOff()
+        {
+            lock (m_lock)
+            {
+                IsPoweredOn = false;
+                m_updating = false;
+                m_pending.Clear();
+                LockedBy = 0;
+            }
+            ServiceRegistry.Unregister(ServiceEntry);
+            Restarted?.Invoke(this, EventArgs.Empty);
+        }
+
+        /// <summary>Brings the device back: it announces its service again.</summary>
+        public void PowerOn()
+        {
+            lock (m_lock) IsPoweredOn = true;
+            ServiceRegistry.Register(ServiceEntry);
+        }
 
         public DeviceState State
         {
@@ -268,7 +292,10 @@ namespace Stubs.Devices
         {
             lock (m_lock)
             {
+                if (!IsPoweredOn) return;
                 m_images[component] = image;
+                string package, packageVersion;
+                if (RpmNameAndVersion(image, out package, out packageVersion)) SetPackageVersion(package, packageVersion);
                 ComponentVersion version = VersionOf(component, image);
                 if (version != null)
                 {
@@ -309,6 +336,23 @@ namespace Stubs.Devices
             }
             catch (FormatException) { return null; }
             catch (OverflowException) { return null; }
+        }
+
+        /// <summary>
+        /// Name and "version-release" of an RPM package image (lead magic ED AB EE DB, "name-version-release" at offset 10,
+        /// 66 bytes), which the device installs as an operating system component package.
+        /// </summary>
+        private static bool RpmNameAndVersion(byte[] image, out string name, out string version)
+        {
+            name = version = null;
+            if (image.Length < 96 || image[0] != 0xED || image[1] != 0xAB || image[2] != 0xEE || image[3] != 0xDB) return false;
+            string full = Encoding.ASCII.GetString(image, 10, 66).TrimEnd('\0');
+            int release = full.LastIndexOf('-');
+            int ver = release > 0 ? full.LastIndexOf('-', release - 1) : -1;
+            if (ver <= 0) return false;
+            name = full.Substring(0, ver);
+            version = full.Substring(ver + 1);
+            return true;
         }
 
         public static uint Crc(byte[] data)
@@ -353,6 +397,7 @@ namespace Stubs.Devices
             string mac = (string)e.Attribute("Mac");
             if (mac != null) d.MacAddress = mac.Split(':', '-').Select(x => byte.Parse(x, NumberStyles.HexNumber, CultureInfo.InvariantCulture)).ToArray();
             d.m_state = (DeviceState)Enum.Parse(typeof(DeviceState), (string)e.Attribute("State") ?? "Operational", true);
+            foreach (XElement p in e.Elements("Package")) d.SetPackageVersion((string)p.Attribute("Name"), (string)p.Attribute("Version"));
             foreach (XElement c in e.Elements("Component"))
             {
                 ushort id = (ushort)ParseUInt((string)c.Attribute("Id"));
@@ -416,6 +461,7 @@ namespace Stubs.Devices
             string h = (host ?? string.Empty).TrimEnd('.');
             foreach (StandInDevice d in Devices)
             {
+                if (!d.IsPoweredOn) continue;
                 bool nameMatch = string.Equals(h, d.Name, StringComparison.OrdinalIgnoreCase) ||
                                  string.Equals(h, d.HostName.TrimEnd('.'), StringComparison.OrdinalIgnoreCase) ||
                                  h == d.IpAddress || h == "localhost";

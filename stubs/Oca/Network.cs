@@ -138,6 +138,9 @@ namespace Oca.Occ.Proxies.Workers.BlockMatrix
     {
         public OcaBlockProxy(OcaSessionID sessionID, OcaONo targetONo) : base(sessionID, targetONo) { }
 
+        /// <summary>Object number of the device stand-in's serial number agent.</summary>
+        public static readonly OcaONo SerialNumberAgentONo = new OcaONo(0x10001);
+
         public OcaStatus GetMembers(out ReadOnlyCollection<OcaObjectIdentification> members)
         {
             var list = new List<OcaObjectIdentification>();
@@ -146,6 +149,8 @@ namespace Oca.Occ.Proxies.Workers.BlockMatrix
                 list.Add(new OcaObjectIdentification(new OcaONo(1), new OcaClassIdentification("1.3.1", 2)));
                 list.Add(new OcaObjectIdentification(new OcaONo(3), new OcaClassIdentification("1.3.3", 2)));
                 list.Add(new OcaObjectIdentification(new OcaONo(4), new OcaClassIdentification("1.3.4", 2)));
+                // OMNEO devices hold a serial number agent (class id: setting Omneo.SerialNumberAgentClassID).
+                list.Add(new OcaObjectIdentification(SerialNumberAgentONo, new OcaClassIdentification(Stubs.Native.NativeSettings.Get("Omneo.SerialNumberAgentClassID"), 1)));
                 return OcaStatus.OK;
             });
             members = list.AsReadOnly();
