@@ -16,13 +16,36 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
         Active,
         Finished,
         Failed,
+        Aborted,
 
         // Names the UI (003) shows; they stand in no copy of this enum.
-        Start,
-        Checking,
-        Uploading,
-        Done,
-        Error,
+        Start = Active,
+        Checking = Active,
+        Uploading = Active,
+        Done = Finished,
+        Error = Failed,
+
+        // Names the engine (055), its plug-ins and the console (054) use for the same states; each uploader
+        // reports its start, success and failure under its own names.
+        IDLE = Idle,
+        WAITING = Waiting,
+        WaitingForUpload = Waiting,
+        ACTIVE = Active,
+        Preparing = Active,
+        Started = Active,
+        InProgress = Active,
+        Connected = Active,
+        FIRMWARE_UPLOAD_STATUS_STARTED = Active,
+        PASS = Finished,
+        Succeeded = Finished,
+        UploadSucceeded = Finished,
+        Completed = Finished,
+        UploadCompleted = Finished,
+        Updated = Finished,
+        FIRMWARE_UPLOAD_STATUS_FINISHED = Finished,
+        FAILED = Failed,
+        UploadFailed = Failed,
+        FIRMWARE_UPLOAD_STATUS_ERROR = Failed,
     }
 
     /// <summary>
@@ -60,10 +83,20 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
         /// </summary>
         Failsafe,
 
-        // Names the UI (003) shows; they stand in no copy of this enum.
+        // Names the UI (003) and the engine (055) use; they stand in no copy of this enum.
         Discovered,
-        ConnectionFailed,
         FirmwareNotSupported,
+        NOT_DISCOVERED,
+        Idle,
+        Application,
+        Bootstrap,
+        ExternalUploadStarted,
+
+        // Other names of the states above.
+        ConnectionFailed = FailedToConnect,
+        NONE = None,
+        PARTIAL = PartiallyDiscovered,
+        DISCOVERED = Discovered,
     }
 
     #endregion // Enumerations
