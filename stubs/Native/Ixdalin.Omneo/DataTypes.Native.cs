@@ -297,7 +297,7 @@ namespace Natives
 }
 
 /// <summary>Native functions of the redundant unicast device record (046 NativeMethods names).</summary>
-internal static unsafe class NativeMethods
+internal static unsafe partial class NativeMethods
 {
     internal static void* AllocateNative(uint size)
     {

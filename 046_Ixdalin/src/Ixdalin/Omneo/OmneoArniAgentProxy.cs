@@ -12,13 +12,18 @@ namespace Ixdalin.Omneo
     /// </summary>
     public class OmneoArniAgentProxy : OcaAgentProxy
     {
+        public OmneoArniAgentProxy(OcaSessionID sessionID, OcaONo targetONo)
+            : base(sessionID, targetONo)
+        {
+        }
+
         /// <summary>
         /// Every string argument is required and is checked before anything is sent, so a null
         /// fails without a partial request.
         /// </summary>
         public unsafe OcaStatus ConfigureGeneral(OmneoArniDeviceType deviceType, OcaString deviceName, OcaString ipAddress, OcaString subNetMask, OcaString defaultGateway, OcaString primaryDnsServer, OcaString secondaryDnsServer, OcaString dnsDomainName)
         {
-            global::OcaStatus marshalReturn;
+            global::Natives.OcaStatus marshalReturn;
             
             if (null == (object) deviceName)
             {
@@ -50,7 +55,7 @@ namespace Ixdalin.Omneo
             }
             
             // The session ID is truncated to 16 bits for the native call.
-            marshalReturn = NativeMethods.ArniConfigureGeneral(((ushort) base.SessionID), (global::OmneoArniDeviceType) deviceType, (global::OcaString*) deviceName.op_Implicit(), (global::OcaString*) ipAddress.op_Implicit(), (global::OcaString*) subNetMask.op_Implicit(), (global::OcaString*) defaultGateway.op_Implicit(), (global::OcaString*) primaryDnsServer.op_Implicit(), (global::OcaString*) secondaryDnsServer.op_Implicit(), (global::OcaString*) dnsDomainName.op_Implicit());
+            marshalReturn = NativeMethods.ArniConfigureGeneral(((ushort) base.SessionID), (global::Natives.OmneoArniDeviceType) deviceType, (global::OcaString*) deviceName.op_Implicit(), (global::OcaString*) ipAddress.op_Implicit(), (global::OcaString*) subNetMask.op_Implicit(), (global::OcaString*) defaultGateway.op_Implicit(), (global::OcaString*) primaryDnsServer.op_Implicit(), (global::OcaString*) secondaryDnsServer.op_Implicit(), (global::OcaString*) dnsDomainName.op_Implicit());
             // Keeps each string wrapper alive until the native call has finished reading through
             // its pointer.
             GC.KeepAlive(deviceName);
@@ -79,7 +84,7 @@ namespace Ixdalin.Omneo
         /// </summary>
         public unsafe OcaStatus ConfigureDhcp(OcaBoolean enable, OcaString peerAddress, OcaString dhcpSubnet, OcaString subNetMask, OcaString dnsServer, OcaString defaultGateway, OcaString rangeStart, OcaString rangeEnd)
         {
-            global::OcaStatus marshalReturn;
+            global::Natives.OcaStatus marshalReturn;
             
             if (null == (object) peerAddress)
             {
@@ -147,7 +152,7 @@ namespace Ixdalin.Omneo
         /// </summary>
         public unsafe OcaStatus ConfigureDns(OcaBoolean redundant, OcaString dnsDomainName, OcaString subnet, OcaString netmask, OcaString peerAddress, OcaString parentAddress)
         {
-            global::OcaStatus marshalReturn;
+            global::Natives.OcaStatus marshalReturn;
             
             if (null == (object) dnsDomainName)
             {
@@ -189,7 +194,7 @@ namespace Ixdalin.Omneo
         /// </summary>
         public unsafe OcaStatus ConfigureCarp(OcaBoolean enabled, OcaUint16 virtualHostId, OcaString sharedIpAddress)
         {
-            global::OcaStatus marshalReturn;
+            global::Natives.OcaStatus marshalReturn;
             
             if (null == (object) sharedIpAddress)
             {
@@ -225,7 +230,7 @@ namespace Ixdalin.Omneo
         /// </summary>
         public unsafe OcaStatus ConfigureDiagnosticsView(OcaBoolean bEnable, OcaString userName, OcaString passwordHash)
         {
-            global::OcaStatus marshalReturn;
+            global::Natives.OcaStatus marshalReturn;
             
             if (null == (object) userName)
             {

@@ -9,6 +9,11 @@ namespace Ixdalin.Omneo
     /// </summary>
     public class OmneoBridgeAgentProxy : OcaAgentProxy
     {
+        public OmneoBridgeAgentProxy(OcaSessionID sessionID, OcaONo targetONo)
+            : base(sessionID, targetONo)
+        {
+        }
+
          
         /// <summary>
         /// Completes a set-remote-bridges request identified by the native handle.

@@ -14,6 +14,11 @@ namespace Ixdalin.Omneo.Diagnostics
     /// </summary>
     public class OmneoDiagnosticsProxy : OcaAgentProxy
     {
+        public OmneoDiagnosticsProxy(OcaSessionID sessionID, OcaONo targetONo)
+            : base(sessionID, targetONo)
+        {
+        }
+
         public OcaStatus ClearHeapStatistics()
         {
             return (OcaStatus)NativeModule.OmneoDiagnosticsClearHeapStatistics((ushort)this.SessionID);

@@ -1,0 +1,75 @@
+// Stand-in for the native (C++) half of the OMNEO agent proxies (part 046: ARNI agent, bridge agent, diagnostics):
+// each call is a command to the agent of the session's device. The stand-in devices (stubs/Devices) hold no ARNI,
+// bridge or diagnostics agent, so a device answers BadONo (no such object); without an open session the command
+// is an invalid request.
+using Oca.Ocf;
+
+namespace Natives
+{
+    public enum OmneoArniDeviceType : byte
+    {
+    }
+}
+
+internal static unsafe partial class NativeMethods
+{
+    /// <summary>The answer of the session's device to a command for an agent it does not hold.</summary>
+    private static Natives.OcaStatus AgentCommand(ushort sessionID)
+    {
+        return OcaCommandHandlerController.Instance.IsSessionIDValid(sessionID)
+            ? (Natives.OcaStatus)(byte)Oca.Occ.DataTypes.Framework.OcaStatus.BadONo
+            : (Natives.OcaStatus)(byte)Oca.Occ.DataTypes.Framework.OcaStatus.InvalidRequest;
+    }
+
+    internal static Natives.OcaStatus ArniConfigureGeneral(ushort sessionID, Natives.OmneoArniDeviceType deviceType, global::OcaString* deviceName, global::OcaString* ipAddress, global::OcaString* subNetMask, global::OcaString* defaultGateway, global::OcaString* primaryDnsServer, global::OcaString* secondaryDnsServer, global::OcaString* dnsDomainName) { return AgentCommand(sessionID); }
+    internal static Natives.OcaStatus ArniEndConfigureGeneral(ushort sessionID, uint handle) { return AgentCommand(sessionID); }
+    internal static Natives.OcaStatus ArniConfigureDhcp(ushort sessionID, bool enable, global::OcaString* peerAddress, global::OcaString* dhcpSubnet, global::OcaString* subNetMask, global::OcaString* dnsServer, global::OcaString* defaultGateway, global::OcaString* rangeStart, global::OcaString* rangeEnd) { return AgentCommand(sessionID); }
+    internal static Natives.OcaStatus ArniEndConfigureDhcp(ushort sessionID, uint handle) { return AgentCommand(sessionID); }
+    internal static Natives.OcaStatus ArniConfigureIgmp(ushort sessionID, bool state, ushort version, ushort repetitionRate) { return AgentCommand(sessionID); }
+    internal static Natives.OcaStatus ArniEndConfigureIgmp(ushort sessionID, uint handle) { return AgentCommand(sessionID); }
+    internal static Natives.OcaStatus ArniConfigureDns(ushort sessionID, bool redundant, global::OcaString* dnsDomainName, global::OcaString* subnet, global::OcaString* netmask, global::OcaString* peerAddress, global::OcaString* parentAddress) { return AgentCommand(sessionID); }
+    internal static Natives.OcaStatus ArniEndConfigureDns(ushort sessionID, uint handle) { return AgentCommand(sessionID); }
+    internal static Natives.OcaStatus ArniConfigureCarp(ushort sessionID, bool enabled, ushort virtualHostId, global::OcaString* sharedIpAddress) { return AgentCommand(sessionID); }
+    internal static Natives.OcaStatus ArniEndConfigureCarp(ushort sessionID, uint handle) { return AgentCommand(sessionID); }
+    internal static Natives.OcaStatus ArniResetToDefault(ushort sessionID) { return AgentCommand(sessionID); }
+    internal static Natives.OcaStatus ArniEndResetToDefault(ushort sessionID, uint handle) { return AgentCommand(sessionID); }
+    internal static Natives.OcaStatus ArniConfigureDiagnosticsView(ushort sessionID, bool enable, global::OcaString* userName, global::OcaString* passwordHash) { return AgentCommand(sessionID); }
+    internal static Natives.OcaStatus ArniEndConfigureDiagnosticsView(ushort sessionID, uint handle) { return AgentCommand(sessionID); }
+    internal static Natives.OcaStatus BridgeEndSetRemoteBridges(ushort sessionID, uint handle) { return AgentCommand(sessionID); }
+}
+
+internal static unsafe partial class NativeModule
+{
+    internal static Natives.OcaStatus OmneoDiagnosticsClearHeapStatistics(ushort sessionID) { return NativeMethods.DiagnosticsCommand(sessionID); }
+    internal static Natives.OcaStatus OmneoDiagnosticsEndClearHeapStatistics(ushort sessionID, uint handle) { return NativeMethods.DiagnosticsCommand(sessionID); }
+    internal static Natives.OcaStatus OmneoDiagnosticsClearStackStatistics(ushort sessionID) { return NativeMethods.DiagnosticsCommand(sessionID); }
+    internal static Natives.OcaStatus OmneoDiagnosticsEndClearStackStatistics(ushort sessionID, uint handle) { return NativeMethods.DiagnosticsCommand(sessionID); }
+    internal static Natives.OcaStatus OmneoDiagnosticsClearPerformanceIndicators(ushort sessionID) { return NativeMethods.DiagnosticsCommand(sessionID); }
+    internal static Natives.OcaStatus OmneoDiagnosticsEndClearPerformanceIndicators(ushort sessionID, uint handle) { return NativeMethods.DiagnosticsCommand(sessionID); }
+}
+
+internal static unsafe partial class NativeMethods
+{
+    internal static Natives.OcaStatus DiagnosticsCommand(ushort sessionID)
+    {
+        return AgentCommand(sessionID);
+    }
+}
+
+// Namespaces of the outside OCA library that OmneoNeighborDiscoveryAgentProxy.cs imports and uses no type of:
+// the stand-in declares them empty.
+namespace Oca.Occ.DataTypes.Framework.DataModel
+{
+}
+
+namespace Oca.Occ.Proxies.Dispatching
+{
+}
+
+namespace Oca.Occ.Proxies.OcaSession
+{
+}
+
+namespace Oca.Occ.Diagnostics
+{
+}
