@@ -75,6 +75,9 @@ namespace Oca.Occ.ControlClasses.Workers.BlockMatrix
     /// <summary>Block of the local device; RootBlock holds the device's objects.</summary>
     public partial class OcaBlock : Oca.Occ.ControlClasses.OcaRoot
     {
+        /// <summary>Class id of OcaBlock (AES70: 1.1.3).</summary>
+        public static string ClassID => "1.1.3";
+
         public static readonly OcaONo RootBlockObjectNumber = new OcaONo(100);
         private static readonly OcaBlock s_root = new OcaBlock(RootBlockObjectNumber, false, new OcaString("Root"));
         private static uint s_lastONo = 10000;

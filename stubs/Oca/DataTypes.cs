@@ -32,6 +32,8 @@ namespace Oca.Occ.DataTypes
         public byte Value { get; }
         public static implicit operator OcaUint8(byte value) => new OcaUint8(value);
         public static explicit operator byte(OcaUint8 value) => value.Value;
+        public static bool operator ==(OcaUint8 a, OcaUint8 b) => a.Value == b.Value;
+        public static bool operator !=(OcaUint8 a, OcaUint8 b) => a.Value != b.Value;
         public bool Equals(OcaUint8 other) => Value == other.Value;
         public override bool Equals(object obj) => obj is OcaUint8 o && Equals(o);
         public override int GetHashCode() => Value.GetHashCode();
@@ -45,6 +47,8 @@ namespace Oca.Occ.DataTypes
         public ushort Value { get; }
         public static implicit operator OcaUint16(ushort value) => new OcaUint16(value);
         public static explicit operator ushort(OcaUint16 value) => value.Value;
+        public static bool operator ==(OcaUint16 a, OcaUint16 b) => a.Value == b.Value;
+        public static bool operator !=(OcaUint16 a, OcaUint16 b) => a.Value != b.Value;
         public bool Equals(OcaUint16 other) => Value == other.Value;
         public override bool Equals(object obj) => obj is OcaUint16 o && Equals(o);
         public override int GetHashCode() => Value.GetHashCode();
@@ -58,6 +62,8 @@ namespace Oca.Occ.DataTypes
         public uint Value { get; }
         public static implicit operator OcaUint32(uint value) => new OcaUint32(value);
         public static explicit operator uint(OcaUint32 value) => value.Value;
+        public static bool operator ==(OcaUint32 a, OcaUint32 b) => a.Value == b.Value;
+        public static bool operator !=(OcaUint32 a, OcaUint32 b) => a.Value != b.Value;
         public bool Equals(OcaUint32 other) => Value == other.Value;
         public override bool Equals(object obj) => obj is OcaUint32 o && Equals(o);
         public override int GetHashCode() => Value.GetHashCode();
@@ -71,6 +77,8 @@ namespace Oca.Occ.DataTypes
         public ulong Value { get; }
         public static implicit operator OcaUint64(ulong value) => new OcaUint64(value);
         public static explicit operator ulong(OcaUint64 value) => value.Value;
+        public static bool operator ==(OcaUint64 a, OcaUint64 b) => a.Value == b.Value;
+        public static bool operator !=(OcaUint64 a, OcaUint64 b) => a.Value != b.Value;
         public bool Equals(OcaUint64 other) => Value == other.Value;
         public override bool Equals(object obj) => obj is OcaUint64 o && Equals(o);
         public override int GetHashCode() => Value.GetHashCode();

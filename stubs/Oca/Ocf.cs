@@ -56,8 +56,35 @@ namespace Oca.Ocf
         public bool Secure { get; }
     }
 
-    public sealed partial class OcaCommandHandlerController
+    /// <summary>Base of the command handlers: message buffer size and the end of all sessions.</summary>
+    public abstract partial class OcaCommandHandler : IDisposable
     {
+        /// <summary>Size of the message buffer given to Initialize.</summary>
+        public uint MessageBufferSize { get; private set; }
+
+        public void Initialize(uint messageBufferSize)
+        {
+            MessageBufferSize = messageBufferSize;
+        }
+
+        /// <summary>Closes every open session.</summary>
+        public abstract void Shutdown();
+
+        public void Dispose()
+        {
+            Shutdown();
+        }
+    }
+
+    public sealed partial class OcaCommandHandlerController : OcaCommandHandler
+    {
+        public override void Shutdown()
+        {
+            List<ushort> ids;
+            lock (m_sessions) ids = m_sessions.Keys.ToList();
+            foreach (ushort id in ids) Disconnect(id);
+        }
+
         private static readonly OcaCommandHandlerController s_instance = new OcaCommandHandlerController();
         private readonly Dictionary<ushort, OcaSession> m_sessions = new Dictionary<ushort, OcaSession>();
         private ushort m_lastID;

@@ -123,6 +123,9 @@ namespace Oca.HostInterface.Interfaces
 
         public static void LogDebug(string format, params object[] args) { Log(LogLevel.Debug, format, args); }
 
+        /// <summary>Trace messages go out at the Debug level.</summary>
+        public static void LogTrace(string format, params object[] args) { Log(LogLevel.Debug, format, args); }
+
         public static void Log(LogLevel level, string format, params object[] args)
         {
             if ((s_logLevel & level) == 0)
