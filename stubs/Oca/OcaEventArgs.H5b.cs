@@ -30,7 +30,3 @@ namespace Oca.Occ.Proxies.Events
     }
 }
 
-// Namespace of the library's exceptions: the OMNEO event args import it and use none of its types.
-namespace Oca.Occ.Exceptions
-{
-}

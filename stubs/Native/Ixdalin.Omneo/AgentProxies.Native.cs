@@ -56,7 +56,8 @@ internal static unsafe partial class NativeMethods
     }
 }
 
-// Namespaces of the outside OCA library that OmneoNeighborDiscoveryAgentProxy.cs imports and uses no type of:
+// Namespaces of the outside OCA library that OmneoNeighborDiscoveryAgentProxy.cs and the neighbour-discovery
+// event args import and use no type of:
 // the stand-in declares them empty.
 namespace Oca.Occ.DataTypes.Framework.DataModel
 {
@@ -71,5 +72,9 @@ namespace Oca.Occ.Proxies.OcaSession
 }
 
 namespace Oca.Occ.Diagnostics
+{
+}
+
+namespace Oca.Occ.Exceptions
 {
 }
