@@ -1619,7 +1619,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.HostProcessor
             }
         }
 
-        private void OnResponseReceived(Object sender, ResponseReceivedEventArgs e)
+        private void OnResponseReceived(Object sender, Ixdalin.CAP.OCP.ResponseReceivedEventArgs e)
         {
             lock (m_receivedResponses)
             {

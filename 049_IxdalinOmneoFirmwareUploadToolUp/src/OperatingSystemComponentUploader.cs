@@ -757,7 +757,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.OperatingSystemComponent
                             // The lock is released before EndAddImageData, so the response handler
                             // is not blocked by that call.
                             Monitor.Enter(m_receivedResponses);
-                            if (m_receivedResponses.Contains(m_ocaCommandHandle))
+                            if (m_receivedResponses.Contains((uint)m_ocaCommandHandle))
                             {
                                 // Clear removes every stored handle, including stale ones, so the
                                 // next packet's check sees only new responses.
@@ -884,7 +884,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.OperatingSystemComponent
                     if ((System.DateTime.Now - m_startEndUploadTime).TotalMilliseconds <= UPLOAD_END_TIME_OUT)
                     {
                         Monitor.Enter(m_receivedResponses);
-                        if (m_receivedResponses.Contains(m_ocaCommandHandle))
+                        if (m_receivedResponses.Contains((uint)m_ocaCommandHandle))
                         {
                             m_receivedResponses.Clear();
                             Monitor.Exit(m_receivedResponses);
@@ -1362,7 +1362,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.OperatingSystemComponent
         {
             lock (m_receivedResponses)
             {
-                m_receivedResponses.Add(e.Handle);
+                m_receivedResponses.Add((uint)e.Handle);
             }
         }
         #endregion

@@ -21,7 +21,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool
     /// </summary>
     public class FirmwareUploaderConsole : BaseClass
     {
-        private const int WAITFORALLNODESTIMEOUT = 45000; // Grace Timeout To Wait For All Nodes To Be Discovered
+        private static readonly int WAITFORALLNODESTIMEOUT = int.Parse(System.Configuration.ConfigurationManager.AppSettings["WaitForAllNodesTimeout"] ?? "45000"); // Grace Timeout To Wait For All Nodes To Be Discovered (app setting)
         private const int WAITFORUPLOADSTART = 30000; // Grace Timeout To Wait For Controller To Indicate Upload Progress Has Started
 
         private IFirmwareUploadToolSettings m_userSettings;

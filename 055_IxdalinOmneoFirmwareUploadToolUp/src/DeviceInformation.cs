@@ -468,7 +468,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                             {
                                 // On failure the service is reconfirmed through the browser, so a
                                 // discovery entry that has gone stale can be checked again.
-                                serviceBrowser.ReconfirmService(this.GetType().ToString(), hostName, 0, domainName);
+                                serviceBrowser.ReconfirmService(hostName, 0, domainName);
                             }
                         }
                     }

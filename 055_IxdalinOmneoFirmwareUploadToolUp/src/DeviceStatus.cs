@@ -597,10 +597,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                             // A component listed in several versions is tracked once. Devices with
                             // no version list get no components, and their status is then always
                             // IDLE.
-                            if (!components.ContainsKey(version.Component))
+                            if (!components.ContainsKey((OmneoComponent)version.Component))
                             {
-                                components.Add(version.Component, FirmwareUploadStatus.IDLE);
-                                progress.Add(version.Component, 0);
+                                components.Add((OmneoComponent)version.Component, FirmwareUploadStatus.IDLE);
+                                progress.Add((OmneoComponent)version.Component, 0);
                             }
                         }
                     }

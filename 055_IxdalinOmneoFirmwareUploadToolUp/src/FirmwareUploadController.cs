@@ -583,12 +583,12 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                 lock (this.m_activeUploadsLocker)
                 {
                     this.m_activeHosts.Remove(uploader.HostOrIpAddress);
-                    if (this.m_activeComponentTypes.ContainsKey(uploader.ComponentType))
+                    if (this.m_activeComponentTypes.ContainsKey((OmneoComponent)uploader.ComponentType))
                     {
                         // The counter is only decremented, and it is a uint, so an extra Idle or
                         // Done for an uploader that never started would wrap it to a very large
                         // value.
-                        this.m_activeComponentTypes[uploader.ComponentType]--;
+                        this.m_activeComponentTypes[(OmneoComponent)uploader.ComponentType]--;
                     }
                 }
             }
@@ -657,7 +657,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                 }
                 // The limit is looked up by component type; a type without a plugin entry throws
                 // KeyNotFoundException here once it has an active count.
-                if (this.m_activeComponentTypes.ContainsKey(uploader.ComponentType) && (this.m_activeComponentTypes[uploader.ComponentType] >= this.m_maximumConcurrentUploads[uploader.ComponentType]))
+                if (this.m_activeComponentTypes.ContainsKey((OmneoComponent)uploader.ComponentType) && (this.m_activeComponentTypes[(OmneoComponent)uploader.ComponentType] >= this.m_maximumConcurrentUploads[(OmneoComponent)uploader.ComponentType]))
                 {
                     allowStart = false;
                 }
@@ -666,13 +666,13 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                 if (allowStart)
                 {
                     this.m_activeHosts.Add(uploader.HostOrIpAddress);
-                    if (this.m_activeComponentTypes.ContainsKey(uploader.ComponentType))
+                    if (this.m_activeComponentTypes.ContainsKey((OmneoComponent)uploader.ComponentType))
                     {
-                        this.m_activeComponentTypes[uploader.ComponentType]++;
+                        this.m_activeComponentTypes[(OmneoComponent)uploader.ComponentType]++;
                     }
                     else
                     {
-                        this.m_activeComponentTypes.Add(uploader.ComponentType, 1);
+                        this.m_activeComponentTypes.Add((OmneoComponent)uploader.ComponentType, 1);
                     }
                 }
 
@@ -712,15 +712,15 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                                         // The first plugin found for a component type is kept;
                                         // later ones are only logged. The result depends on the
                                         // order of directories and files.
-                                        if(!this.m_uploaders.ContainsKey(uploader.ComponentType))
+                                        if(!this.m_uploaders.ContainsKey((OmneoComponent)uploader.ComponentType))
                                         {
-                                            this.m_uploaders.Add(uploader.ComponentType, t);
-                                            this.m_maximumConcurrentUploads.Add(uploader.ComponentType, uploader.MaximumConcurrentUploads);
+                                            this.m_uploaders.Add((OmneoComponent)uploader.ComponentType, t);
+                                            this.m_maximumConcurrentUploads.Add((OmneoComponent)uploader.ComponentType, (uint)uploader.MaximumConcurrentUploads);
                                             OcfHostInterface.LogInfo("Found uploader for type {0} in '{1}'", new object[] { uploader.ComponentType, file });
                                         }
                                         else
                                         {
-                                            OcfHostInterface.LogWarning("Uploader for type {0} already registered; registered class: {1}; assembly: '{2}'", new object[] { uploader.ComponentType, this.m_uploaders[uploader.ComponentType].Name, this.m_uploaders[uploader.ComponentType].Assembly.CodeBase });
+                                            OcfHostInterface.LogWarning("Uploader for type {0} already registered; registered class: {1}; assembly: '{2}'", new object[] { uploader.ComponentType, this.m_uploaders[(OmneoComponent)uploader.ComponentType].Name, this.m_uploaders[(OmneoComponent)uploader.ComponentType].Assembly.CodeBase });
                                         }
 
                                         // The instance is created only to read ComponentType and
