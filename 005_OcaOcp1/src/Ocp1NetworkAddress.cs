@@ -245,7 +245,7 @@ namespace Oca.Ocp1
                 // constructor.
                 info.AddValue("DestHostOrIP", DestinationHostOrIPAddress);
                 OcaUint16 port = (OcaUint16)Port;
-                info.AddValue("Port", port);
+                info.AddValue("Port", (object)port);
             }
         }
 

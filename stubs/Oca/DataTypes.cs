@@ -31,7 +31,7 @@ namespace Oca.Occ.DataTypes
         public OcaUint8(byte value) { Value = value; }
         public byte Value { get; }
         public static implicit operator OcaUint8(byte value) => new OcaUint8(value);
-        public static explicit operator byte(OcaUint8 value) => value.Value;
+        public static implicit operator byte(OcaUint8 value) => value.Value;
         public static bool operator ==(OcaUint8 a, OcaUint8 b) => a.Value == b.Value;
         public static bool operator !=(OcaUint8 a, OcaUint8 b) => a.Value != b.Value;
         public bool Equals(OcaUint8 other) => Value == other.Value;
@@ -46,7 +46,7 @@ namespace Oca.Occ.DataTypes
         public OcaUint16(ushort value) { Value = value; }
         public ushort Value { get; }
         public static implicit operator OcaUint16(ushort value) => new OcaUint16(value);
-        public static explicit operator ushort(OcaUint16 value) => value.Value;
+        public static implicit operator ushort(OcaUint16 value) => value.Value;
         public static bool operator ==(OcaUint16 a, OcaUint16 b) => a.Value == b.Value;
         public static bool operator !=(OcaUint16 a, OcaUint16 b) => a.Value != b.Value;
         public bool Equals(OcaUint16 other) => Value == other.Value;
@@ -61,7 +61,7 @@ namespace Oca.Occ.DataTypes
         public OcaUint32(uint value) { Value = value; }
         public uint Value { get; }
         public static implicit operator OcaUint32(uint value) => new OcaUint32(value);
-        public static explicit operator uint(OcaUint32 value) => value.Value;
+        public static implicit operator uint(OcaUint32 value) => value.Value;
         public static bool operator ==(OcaUint32 a, OcaUint32 b) => a.Value == b.Value;
         public static bool operator !=(OcaUint32 a, OcaUint32 b) => a.Value != b.Value;
         public bool Equals(OcaUint32 other) => Value == other.Value;
@@ -76,7 +76,7 @@ namespace Oca.Occ.DataTypes
         public OcaUint64(ulong value) { Value = value; }
         public ulong Value { get; }
         public static implicit operator OcaUint64(ulong value) => new OcaUint64(value);
-        public static explicit operator ulong(OcaUint64 value) => value.Value;
+        public static implicit operator ulong(OcaUint64 value) => value.Value;
         public static bool operator ==(OcaUint64 a, OcaUint64 b) => a.Value == b.Value;
         public static bool operator !=(OcaUint64 a, OcaUint64 b) => a.Value != b.Value;
         public bool Equals(OcaUint64 other) => Value == other.Value;

@@ -22,6 +22,7 @@ namespace Oca.HostInterface.Interfaces
         TCP = 0,
         Tcp = TCP,
         Ocp1 = TCP,
+        OneTcp = TCP,
         UDP = 1,
         IPv6dual = 2,
     }

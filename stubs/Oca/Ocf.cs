@@ -62,6 +62,14 @@ namespace Oca.Ocf
         /// <summary>Size of the message buffer given to Initialize.</summary>
         public uint MessageBufferSize { get; private set; }
 
+        /// <summary>A session ended without Disconnect (the device went away or restarted).</summary>
+        public event EventHandler<ConnectionLostEventArgs> ConnectionLost;
+
+        protected void OnConnectionLost(OcaSessionID sessionID)
+        {
+            ConnectionLost?.Invoke(this, new ConnectionLostEventArgs(sessionID));
+        }
+
         public void Initialize(uint messageBufferSize)
         {
             MessageBufferSize = messageBufferSize;
@@ -94,8 +102,6 @@ namespace Oca.Ocf
         public static OcaCommandHandlerController Instance => s_instance;
 
         public ushort HeartbeatTime { get; set; } = 30;
-
-        public event EventHandler<ConnectionLostEventArgs> ConnectionLost;
 
         /// <summary>
         /// Opens a session with the device at the parameters' host and port. A secure session needs the PSK
@@ -178,7 +184,7 @@ namespace Oca.Ocf
                 s.Device.Restarted -= OnDeviceRestarted;
                 s.Device.StateChanged -= OnDeviceStateChanged;
                 OcaSubscriptions.RemoveSession(s.ID);
-                ConnectionLost?.Invoke(this, new ConnectionLostEventArgs(s.ID));
+                OnConnectionLost(s.ID);
             }
         }
     }
