@@ -207,7 +207,7 @@ namespace DSPControllerUI {
                         globaldevicedata.linearrayeqarray[Channel, i].eq.type == FILTERTYPES.HISHELV ||
                         globaldevicedata.linearrayeqarray[Channel, i].eq.type == FILTERTYPES.LOSHELVQ ||
                         globaldevicedata.linearrayeqarray[Channel, i].eq.type == FILTERTYPES.HISHELVQ ||
-                        globaldevicedata.linearrayeqarray[Channel, i].eq.type == FILTERTYPES.NONE) {
+                        globaldevicedata.linearrayeqarray[Channel, i].eq.type == FILTERTYPES.OFF) {
                         globaldevicedata.linearrayeqarray[Channel, i].eq.gain = 0f;
                     } else {
                         globaldevicedata.linearrayeqarray[Channel, i].eq.type = FILTERTYPES.PEQ;

@@ -459,7 +459,7 @@ namespace DSPControllerUI
             if (this.protectdetect[c] == null)
                 return;
             this.inputpilotdetectdetect[c].IsChecked = BIT.getonebit(ref detect, 0);
-            this.inputpilotdetectlogging[c].IsChecked = BIT.getonebit(ref globaldevicedata.supervision.logging, c==0 ? 7U : 14U);
+            this.inputpilotdetectlogging[c].IsChecked = BIT.getonebit(ref globaldevicedata.supervision.logging, c==0 ? 7 : 14);
         }
 
         /// <summary>
@@ -1115,22 +1115,22 @@ namespace DSPControllerUI
                     BIT.setonebit(ref globaldevicedata.supervision.logging, 16, val);
                     break;
                 case 10:
-                    BIT.setonebit(ref globaldevicedata.supervision.logging, c == 0 ? 3U : 10U, val);
+                    BIT.setonebit(ref globaldevicedata.supervision.logging, c == 0 ? 3 : 10, val);
                     break;
                 case 11:
-                    BIT.setonebit(ref globaldevicedata.supervision.logging, c == 0 ? 4U : 11U, val);
+                    BIT.setonebit(ref globaldevicedata.supervision.logging, c == 0 ? 4 : 11, val);
                     break;
                 case 12:
-                    BIT.setonebit(ref globaldevicedata.supervision.logging, c == 0 ? 5U : 12U, val);
+                    BIT.setonebit(ref globaldevicedata.supervision.logging, c == 0 ? 5 : 12, val);
                     break;
                 case 13:
-                    BIT.setonebit(ref globaldevicedata.supervision.logging, c == 0 ? 6U : 13U, val);
+                    BIT.setonebit(ref globaldevicedata.supervision.logging, c == 0 ? 6 : 13, val);
                     break;
                 case 14:
-                    BIT.setonebit(ref globaldevicedata.supervision.logging, c == 0 ? 7U : 14U, val);
+                    BIT.setonebit(ref globaldevicedata.supervision.logging, c == 0 ? 7 : 14, val);
                     break;
                 case 15:
-                    BIT.setonebit(ref globaldevicedata.supervision.logging, c == 0 ? 8U : 15U, val);
+                    BIT.setonebit(ref globaldevicedata.supervision.logging, c == 0 ? 8 : 15, val);
                     break;
                 case 30:
                     BIT.setonebit(ref globaldevicedata.supervision.logging, 17, val);
