@@ -24,6 +24,16 @@ public struct Ocp1ConnectParameters { public IntPtr State; }
 
 public struct Ocp1Network { public IntPtr State; }
 
+public struct OcaNetworkNodeID { public IntPtr State; }
+
+public struct Ocp1NetworkNodeID { public IntPtr State; }
+
+public struct OcaNetworkSystemInterfaceDescriptor { public IntPtr State; }
+
+public struct Ocp1NetworkSystemInterfaceDescriptor { public IntPtr State; }
+
+public struct Ocp1UdpNetwork { public IntPtr State; }
+
 namespace Stubs.Native.Ocp1
 {
     /// <summary>State of a native network address.</summary>
@@ -53,6 +63,23 @@ namespace Stubs.Native.Ocp1
             o != null && InterfaceIndex == o.InterfaceIndex && IpAddress == o.IpAddress && SubnetMaskLength == o.SubnetMaskLength &&
             DefaultGateway == o.DefaultGateway && DnsServer == o.DnsServer && DnsDomainName == o.DnsDomainName && LinkUp == o.LinkUp &&
             AdapterSpeed == o.AdapterSpeed && IpParametersType == o.IpParametersType && Convert.ToBase64String(MacAddress) == Convert.ToBase64String(o.MacAddress);
+    }
+
+    /// <summary>State of a native node id.</summary>
+    public sealed class NodeState
+    {
+        public Oca.Occ.DataTypes.OcaString NodeID;
+    }
+
+    /// <summary>State of a native system interface descriptor.</summary>
+    public sealed class DescriptorState
+    {
+        public uint InterfaceIndex;
+        public byte SubnetMaskLength;
+        public bool LinkUp;
+        public ulong AdapterSpeed;
+        public byte ParametersType;
+        public int LinkType;
     }
 
     /// <summary>State of native connect parameters.</summary>
