@@ -36,6 +36,51 @@ namespace Oca.Occ.ControlClasses
     }
 }
 
+namespace Oca.Occ.ControlClasses.Managers
+{
+    /// <summary>Base of the managers of the local OCA device.</summary>
+    public partial class OcaManager : Oca.Occ.ControlClasses.OcaRoot
+    {
+        /// <summary>Set once a derived manager has released its resources.</summary>
+        protected bool m_bDisposed;
+
+        protected OcaManager() { }
+
+        protected OcaManager(OcaONo objectNumber, OcaString role) : base(objectNumber, false, role) { }
+
+        public bool IsInitialized { get; private set; }
+
+        /// <summary>Adds the manager to the local device (its root block).</summary>
+        public virtual OcaBoolean Initialize()
+        {
+            IsInitialized = true;
+            Oca.Occ.ControlClasses.Workers.BlockMatrix.OcaBlock.RootBlock.AddObject(this);
+            return true;
+        }
+
+        /// <summary>Takes the manager out of the local device.</summary>
+        public virtual OcaBoolean Shutdown()
+        {
+            bool wasInitialized = IsInitialized;
+            IsInitialized = false;
+            Oca.Occ.ControlClasses.Workers.BlockMatrix.OcaBlock.RootBlock.RemoveObject(ObjectNumber);
+            return wasInitialized;
+        }
+    }
+
+    /// <summary>Firmware manager of the local OCA device (ONo 3).</summary>
+    public partial class OcaFirmwareManager : OcaManager
+    {
+        protected OcaFirmwareManager() : base(new OcaONo(3), new OcaString("FirmwareManager")) { }
+    }
+
+    /// <summary>Device time manager of the local OCA device (ONo 10).</summary>
+    public partial class OcaDeviceTimeManager : OcaManager
+    {
+        protected OcaDeviceTimeManager() : base(new OcaONo(10), new OcaString("DeviceTimeManager")) { }
+    }
+}
+
 namespace Oca.Occ.ControlClasses.Agents
 {
     public partial class OcaAgent : Oca.Occ.ControlClasses.OcaRoot

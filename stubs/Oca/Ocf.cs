@@ -189,14 +189,32 @@ namespace Oca.Ocf
         }
     }
 
-    /// <summary>Builds the objects of the local OCA device.</summary>
+    /// <summary>Builds the objects of the local OCA device (its managers).</summary>
     public partial class OcaDeviceBuilder
     {
         public OcaDeviceBuilder() { }
 
-        public virtual void ConstructObjects() { }
+        /// <summary>Builds the device's managers; false if one fails.</summary>
+        public virtual bool ConstructObjects()
+        {
+            return BuildFirmwareManager();
+        }
 
-        public virtual void DestructObjects() { }
+        public virtual bool DestructObjects()
+        {
+            return DestroyFirmwareManager();
+        }
+
+        /// <summary>The local device has no firmware manager unless a platform builder makes one.</summary>
+        public virtual bool BuildFirmwareManager() { return true; }
+
+        public virtual bool DestroyFirmwareManager() { return true; }
+    }
+
+    /// <summary>Device builder of a local audio device.</summary>
+    public partial class OcaAudioDeviceBuilder : OcaDeviceBuilder
+    {
+        public OcaAudioDeviceBuilder() { }
     }
 
     /// <summary>Runs the device builder of the local OCA device.</summary>
