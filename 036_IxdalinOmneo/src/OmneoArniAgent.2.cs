@@ -5,6 +5,10 @@ namespace Ixdalin.Omneo
     /// </summary>
     public partial class OmneoArniAgent
     {
+        private static OmneoArniAgent s_singleton;
+
+        private bool m_bDisposed;
+
         /// <summary>
         /// Postfix of the ARNI discovery domains
         /// </summary>

@@ -8,6 +8,7 @@ using System.Runtime.InteropServices;
 
 namespace Ixdalin.Omneo
 {
+    using OcaString = Oca.Occ.DataTypes.OcaString;
     public partial class OmneoArniAgent : OcaAgent, IDisposable
     {
         public unsafe OcaBoolean Initialize()

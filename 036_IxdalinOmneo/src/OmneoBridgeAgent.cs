@@ -34,7 +34,7 @@ namespace Ixdalin.Omneo
         {
           // The native pointer is read from Native and passed in; the wrapper must not be
           // collected while the call runs.
-          var returnValue = Module1.OmneoBridgeAgentInitialize((global::OmneoBridgeAgent*)Native);
+          var returnValue = Module1.OmneoBridgeAgentInitialize((global::Natives.OmneoBridgeAgent*)Native);
           // Without this, the GC could finalize the wrapper and free the native object while the
           // call is still running.
           GC.KeepAlive(this); // Keep the object alive until the native function exits
@@ -43,7 +43,7 @@ namespace Ixdalin.Omneo
 
         public unsafe OcaBoolean Shutdown()
         {
-          var returnValue = Module1.OmneoBridgeAgentShutdown((global::OmneoBridgeAgent*)Native);
+          var returnValue = Module1.OmneoBridgeAgentShutdown((global::Natives.OmneoBridgeAgent*)Native);
           GC.KeepAlive(this); // Keep the object alive until the native function exits
           return (OcaBoolean)returnValue;
         }
@@ -85,6 +85,8 @@ namespace Ixdalin.Omneo
 
 
 
+        private bool m_bDisposed;
+
         protected OmneoBridgeAgent()
         {
           m_bDisposed = false;
@@ -111,8 +113,7 @@ namespace Ixdalin.Omneo
             }
             finally
             {
-              // On the finalizer path, base finalization runs even if native release throws.
-              base.Finalize();
+              // The base finalizer runs after this one on its own (C# chains finalizers).
             }
           }
         }

@@ -66,13 +66,13 @@ namespace Ixdalin.Omneo.Diagnostics
         /// The wrapper is kept reachable until the native call returns.
         /// </summary>
         public unsafe OcaBoolean Initialize() {
-          var returnValue = Module1.OmneoDiagnosticsInitialize((global::OmneoDiagnostics*)Native);
+          var returnValue = Module1.OmneoDiagnosticsInitialize((global::Natives.OmneoDiagnostics*)Native);
           GC.KeepAlive(this); // Keep the object alive until the native function exits
           return (OcaBoolean)returnValue; 
         }
 
         public unsafe OcaBoolean Shutdown() {
-          var returnValue = Module1.OmneoDiagnosticsShutdown((global::OmneoDiagnostics*)Native);
+          var returnValue = Module1.OmneoDiagnosticsShutdown((global::Natives.OmneoDiagnostics*)Native);
           GC.KeepAlive(this); // Keep the object alive until the native function exits
           return (OcaBoolean)returnValue; 
         }
@@ -83,27 +83,29 @@ namespace Ixdalin.Omneo.Diagnostics
         /// </summary>
         public unsafe Oca.Occ.DataTypes.Framework.OcaStatus ClearHeapStatistics()
         {
-          var returnValue = Module1.OmneoDiagnosticsClearHeapStatistics((global::OmneoDiagnostics*)Native);
+          var returnValue = Module1.OmneoDiagnosticsClearHeapStatistics((global::Natives.OmneoDiagnostics*)Native);
           GC.KeepAlive(this); // Keep the object alive until the native function exits
           return (Oca.Occ.DataTypes.Framework.OcaStatus)returnValue;
         }
 
         public unsafe Oca.Occ.DataTypes.Framework.OcaStatus ClearStackStatistics()
         {
-          var returnValue = Module1.OmneoDiagnosticsClearStackStatistics((global::OmneoDiagnostics*)Native);
+          var returnValue = Module1.OmneoDiagnosticsClearStackStatistics((global::Natives.OmneoDiagnostics*)Native);
           GC.KeepAlive(this); // Keep the object alive until the native function exits
           return (Oca.Occ.DataTypes.Framework.OcaStatus)returnValue;
         }
 
         public unsafe Oca.Occ.DataTypes.Framework.OcaStatus ClearPerformanceIndicators()
         {
-          var returnValue = Module1.OmneoDiagnosticsClearPerformanceIndicators((global::OmneoDiagnostics*)Native);
+          var returnValue = Module1.OmneoDiagnosticsClearPerformanceIndicators((global::Natives.OmneoDiagnostics*)Native);
           GC.KeepAlive(this); // Keep the object alive until the native function exits
           return (Oca.Occ.DataTypes.Framework.OcaStatus)returnValue;
         }
 
 
 
+
+        private bool m_bDisposed;
 
         protected OmneoDiagnostics()
         {
@@ -131,8 +133,7 @@ namespace Ixdalin.Omneo.Diagnostics
             }
             finally
             {
-              // Base finalization always runs, even when native release throws.
-              base.Finalize();
+              // The base finalizer runs after this one on its own (C# chains finalizers).
             }
           }
         }

@@ -29,9 +29,9 @@ namespace Ixdalin.Omneo.NeighborDiscovery
           m_native = null;
           // 192 bytes are allocated for the native object; the same size must be passed to delete
           // below.
-          var nativeReturn = (global::OmneoNeighborDiscoveryAgent*)Module1.@new(192ul);
+          var nativeReturn = (global::Natives.OmneoNeighborDiscoveryAgent*)Module1.@new(192ul);
           var safeReturn = false;
-          global::OmneoNeighborDiscoveryAgent* cppReturn;
+          global::Natives.OmneoNeighborDiscoveryAgent* cppReturn;
           try
           {
             // If allocation returns null, the wrapper keeps a null native pointer instead of
@@ -81,13 +81,13 @@ namespace Ixdalin.Omneo.NeighborDiscovery
         /// The wrapper is kept alive until the native call exits.
         /// </summary>
         public unsafe OcaBoolean Initialize() {
-          var returnValue = Module1.OmneoNeighborDiscoveryAgentInitialize((global::OmneoNeighborDiscoveryAgent*)Native);
+          var returnValue = Module1.OmneoNeighborDiscoveryAgentInitialize((global::Natives.OmneoNeighborDiscoveryAgent*)Native);
           GC.KeepAlive(this); // Keep the object alive until the native function exits
           return (OcaBoolean)returnValue; 
         }
 
         public unsafe OcaBoolean Shutdown() {
-          var returnValue = Module1.OmneoNeighborDiscoveryAgentShutdown((global::OmneoNeighborDiscoveryAgent*)Native);
+          var returnValue = Module1.OmneoNeighborDiscoveryAgentShutdown((global::Natives.OmneoNeighborDiscoveryAgent*)Native);
           GC.KeepAlive(this); // Keep the object alive until the native function exits
           return (OcaBoolean)returnValue; 
         }
@@ -114,8 +114,7 @@ namespace Ixdalin.Omneo.NeighborDiscovery
             }
             finally
             {
-              // Base finalization always runs after native release.
-              base.Finalize();
+              // The base finalizer runs after this one on its own (C# chains finalizers).
             }
           }
         }

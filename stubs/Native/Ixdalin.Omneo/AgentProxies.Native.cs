@@ -78,3 +78,12 @@ namespace Oca.Occ.Diagnostics
 namespace Oca.Occ.Exceptions
 {
 }
+
+// Namespaces of the outside OCA library that the OMNEO agents import and use no type of.
+namespace Oca.Occ.ControlClasses.Framework
+{
+}
+
+namespace Oca.Occ.ControlClasses.Network
+{
+}

@@ -24,9 +24,9 @@ namespace Ixdalin.Omneo.DataTypes.Network
         Oca.Occ.DataTypes.OcaString host = (Oca.Occ.DataTypes.OcaString)info.GetValue("Host", typeof(Oca.Occ.DataTypes.OcaString));
         OcaUint16 port = (OcaUint16)info.GetValue("Port", typeof(OcaUint16));
         // 32 bytes are allocated for the native address; delete below must use the same size.
-        var nativeReturn = (global::OmneoNetworkAddress*)Module1.@new(32ul);
+        var nativeReturn = (global::Natives.OmneoNetworkAddress*)Module1.@new(32ul);
         var safeReturn = false;
-        global::OmneoNetworkAddress* cppReturn;
+        global::Natives.OmneoNetworkAddress* cppReturn;
         try
         {
           if (null != nativeReturn)
@@ -62,9 +62,9 @@ namespace Ixdalin.Omneo.DataTypes.Network
           // Checked before allocating, so a null source allocates no native memory.
           if(null == (object)source)
             throw new ArgumentNullException("source");
-          var nativeReturn = (global::OmneoNetworkAddress*)Module1.@new(32ul);
+          var nativeReturn = (global::Natives.OmneoNetworkAddress*)Module1.@new(32ul);
           var safeReturn = false;
-          global::OmneoNetworkAddress* cppReturn;
+          global::Natives.OmneoNetworkAddress* cppReturn;
           try
           {
             if (null != nativeReturn)
@@ -98,9 +98,9 @@ namespace Ixdalin.Omneo.DataTypes.Network
           if(null == (object)host)
             throw new ArgumentNullException("host");
 
-          var nativeReturn = (global::OmneoNetworkAddress*)Module1.@new(32ul);
+          var nativeReturn = (global::Natives.OmneoNetworkAddress*)Module1.@new(32ul);
           var safeReturn = false;
-          global::OmneoNetworkAddress* cppReturn;
+          global::Natives.OmneoNetworkAddress* cppReturn;
           try
           {
             if (null != nativeReturn)
@@ -170,14 +170,14 @@ namespace Ixdalin.Omneo.DataTypes.Network
           }
         }
         [System.Runtime.CompilerServices.SpecialName]
-        public unsafe global::OmneoNetworkAddress* op_Implicit()
+        public unsafe global::Natives.OmneoNetworkAddress* op_Implicit()
         {
           // Exposes the raw native pointer; it is valid only while this wrapper is alive and not
           // disposed.
           return m_native;
         }
 
-        public static unsafe explicit operator OmneoNetworkAddress(global::OmneoNetworkAddress* value)
+        public static unsafe explicit operator OmneoNetworkAddress(global::Natives.OmneoNetworkAddress* value)
         {
           return new OmneoNetworkAddress(value);
         }
