@@ -1235,7 +1235,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.ApplicationProcessor
                 {
                     // A device that comes back under the Dante safe-mode type counts as a failed
                     // restart.
-                    if (FirmwareUploadManagerHelpers.REG_TYPE_DANTE_SAFE.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase))
+                    if (FirmwareUploadManagerHelpers.REG_TYPE_DANTE_FAILSAFE.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase))
                     {
                         m_bFailed = true;
                         m_uploadState = UploadState.Finished;

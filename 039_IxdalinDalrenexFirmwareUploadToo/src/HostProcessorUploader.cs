@@ -6,6 +6,10 @@ using Ixdalin.Omneo.DataTypes;
 using Ixdalin.Omneo.Helpers;
 using Ixdalin.Omneo.HostInterface.Interfaces;
 using Ixdalin.Omneo.FirmwareUploadTool.Upload;
+using DalrenexComponent = Ixdalin.Omneo.DataTypes.OmneoComponent;
+using DalrenexServiceBrowser = Ixdalin.Omneo.HostInterface.Interfaces.OmneoServiceBrowser;
+using DalrenexHostInterface = Ixdalin.Omneo.HostInterface.Interfaces.OmneoHostInterface;
+using DalrenexModel = Ixdalin.Omneo.DataTypes.OmneoModel;
 using Oca.HostInterface.Interfaces;
 using Oca.Occ.DataTypes;
 using Oca.Occ.DataTypes.Framework;
@@ -627,8 +631,8 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.HostProcessor
             if (delta.TotalMilliseconds <= INITIAL_CONNECT_TIME_OUT)
             {
                 OcfHostInterface.LogInfo("Trying to make a{0} connection to {1}:{2}", (Secure) ? " secure" : "n insecure", HostOrIpAddress, Port);
-                if (FirmwareUploadManagerHelpers.REG_TYPE_OCP_STR.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase) ||
-                    FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPD_STR.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase))
+                if (FirmwareUploadManagerHelpers.REG_TYPE_OCP.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase) ||
+                    FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPDT.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase))
                 {
                     IServiceBrowser serviceBrowser = null;
                     if (null != m_firmwareUploadManager)
@@ -710,8 +714,8 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.HostProcessor
         /// </summary>
         private void Start()
         {
-            if (FirmwareUploadManagerHelpers.REG_TYPE_OCP_STR.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase) ||
-                FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPD_STR.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase))
+            if (FirmwareUploadManagerHelpers.REG_TYPE_OCP.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase) ||
+                FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPDT.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase))
             {
                 SessionID ocpSessionID = m_ocpSessionID;
                 if (SessionID.INVALID != ocpSessionID)
@@ -878,8 +882,8 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.HostProcessor
                 // Reconnecting succeeds only once discovery reports an OCP type. Right after the
                 // begin-update command the device is still under an OCA type, so that branch just
                 // sleeps and polls.
-                if (FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPD_STR.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase) ||
-                    FirmwareUploadManagerHelpers.REG_TYPE_OCP_STR.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase))
+                if (FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPDT.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase) ||
+                    FirmwareUploadManagerHelpers.REG_TYPE_OCP.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase))
                 {
                     IServiceBrowser serviceBrowser = null;
                     if (null != m_firmwareUploadManager)
@@ -940,8 +944,8 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.HostProcessor
         {
             // Only the OCP protocols can transfer data. For OCA devices, WaitForReconnect keeps
             // waiting until discovery reports an OCP type, and only then does SendData run.
-            if (FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPD_STR.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase) ||
-                FirmwareUploadManagerHelpers.REG_TYPE_OCP_STR.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase))
+            if (FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPDT.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase) ||
+                FirmwareUploadManagerHelpers.REG_TYPE_OCP.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase))
             {
                 // The session was cleared, usually by OnOcpConnectionLost. The whole image is
                 // resent from packet 1 after a reconnect, at most MAX_BOOTLOADER_RETRY times (5),
@@ -1118,8 +1122,8 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.HostProcessor
         /// </summary>
         private void VerifyData()
         {
-            if (FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPD_STR.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase) ||
-                FirmwareUploadManagerHelpers.REG_TYPE_OCP_STR.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase))
+            if (FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPDT.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase) ||
+                FirmwareUploadManagerHelpers.REG_TYPE_OCP.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase))
             {
                 if (DateTime.MinValue == m_startCommandTime)
                 {
@@ -1241,16 +1245,16 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.HostProcessor
                 OcfHostInterface.LogInfo("Disonnected from device on {0}:{1} (session = {2})", HostOrIpAddress, Port, m_ocpSessionID);
                 m_ocpSessionID = SessionID.INVALID;
             }
-            if (FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPD_STR.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase) ||
-                FirmwareUploadManagerHelpers.REG_TYPE_OCP_STR.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase))
+            if (FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPDT.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase) ||
+                FirmwareUploadManagerHelpers.REG_TYPE_OCP.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase))
             {
                 // Only the OCP path reaches this state normally. An OCA type seen here means
                 // discovery changed it, and that ends the upload as failed.
                 m_uploadState = UploadState.WaitingForResetFinished;
                 // basically we bank on the fact that the device will be reset and come back in our target mode
-                if ((null != m_firmwareUploadManager) && (FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPD_STR == m_registrationType))
+                if ((null != m_firmwareUploadManager) && (FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPDT == m_registrationType))
                 {
-                    m_firmwareUploadManager.ReconfirmService(HostOrIpAddress, FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPD_STR, m_domainName);
+                    m_firmwareUploadManager.ReconfirmService(HostOrIpAddress, FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPDT, m_domainName);
                 }
             }
             else
@@ -1283,7 +1287,7 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.HostProcessor
                 // model. For example, the bar still moves without ever reaching 100 before Finish
                 // reports it.
                 NotifyUploadProgress(ProgressCalculator.CalculateAsymptoticProgress(DATA_TRANSPORT_PROGRESS_PART, (DATA_TRANSPORT_PROGRESS_PART / 4), deltaT, m_bArniDetected ? RESET_TIME_OUT_ARNI : RESET_TIME_OUT));
-                if (FirmwareUploadManagerHelpers.REG_TYPE_OCP_STR.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase))
+                if (FirmwareUploadManagerHelpers.REG_TYPE_OCP.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase))
                 {
                     OcfHostInterface.LogInfo("Trying to make a new {0} connection to {1}:{2}", (Secure ? "secure" : "insecure"), HostOrIpAddress, Port);
                     IServiceBrowser serviceBrowser = null;
@@ -1396,7 +1400,7 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.HostProcessor
                         }
                     }
                 }
-                else if (FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPD_STR.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase))
+                else if (FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPDT.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase))
                 {
                     // after some time without receiving a confirm for the service we try to reconfirm the service. The reason to do it this way is that for every reconfirm the device announces
                     // itself and re-announcing too much can cause announcements to get lost. However it can happen that the reset cycle triggered above has terminated before the device 
@@ -1410,7 +1414,7 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.HostProcessor
                         // the update type.
                         if (m_waitForReconfirmSent <= MAX_WAIT_FOR_RECONNECT_RETRY)
                         {
-                            OcfHostInterface.LogInfo("Reconfirm {0} {1} during WaitForResetFinished", HostOrIpAddress, FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPD_STR);
+                            OcfHostInterface.LogInfo("Reconfirm {0} {1} during WaitForResetFinished", HostOrIpAddress, FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPDT);
                             // Clearing the registration type parks the state machine. Neither this
                             // branch nor the non-empty branch below matches an empty string, so
                             // each step only re-checks the timeout until OnDeviceDiscovered
@@ -1419,7 +1423,7 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.HostProcessor
                             m_waitForReconfirmSent++;
                             if ((null != m_firmwareUploadManager))
                             {
-                                m_firmwareUploadManager.ReconfirmService(HostOrIpAddress, FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPD_STR, m_domainName);
+                                m_firmwareUploadManager.ReconfirmService(HostOrIpAddress, FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPDT, m_domainName);
                             }
                         }
                         else

@@ -1101,7 +1101,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                 {
                     // The TFTP finished state is written by OnSessionFinished before the event is
                     // set, so it is valid once WaitOne returns true.
-                    if (m_dataTransferFinishedState == TftpFinishedEventArgs.TftpFinishedState.Sucessful)
+                    if (m_dataTransferFinishedState == TftpFinishedEventArgs.TftpFinishedState.Success)
                     {
                         m_uploadState = UploadState.WaitingForStateOperational;
 

@@ -11,6 +11,9 @@ using Ixdalin.Omneo.Helpers;
 using Ixdalin.Omneo.Helpers.Tftp;
 using Ixdalin.Omneo.HostInterface.Interfaces;
 using Ixdalin.Omneo.FirmwareUploadTool.Upload;
+using DalrenexComponent = Ixdalin.Omneo.DataTypes.OmneoComponent;
+using DalrenexServiceBrowser = Ixdalin.Omneo.HostInterface.Interfaces.OmneoServiceBrowser;
+using DalrenexHostInterface = Ixdalin.Omneo.HostInterface.Interfaces.OmneoHostInterface;
 using Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze;
 using Oca.HostInterface.Interfaces;
 using Oca.Occ.ControlClasses.Agents;
@@ -941,7 +944,7 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.NetworkProcessor
 				{
 
 					// Transfer finished
-					if (m_dataTransferFinishedState == TftpFinishedEventArgs.TftpFinishedState.Ok)
+					if (m_dataTransferFinishedState == TftpFinishedEventArgs.TftpFinishedState.Success)
 					{
 						// Next state
 						m_uploadState = UploadState.Reconnecting;
@@ -1510,7 +1513,7 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.NetworkProcessor
 				if (100 == e.Progress)
 				{
 					OcfHostInterface.LogInfo("File transfer 100% {0}", m_imageFileName);
-					OnSessionFinished(sender, new TftpFinishedEventArgs(e.Host, e.Port, e.FileName, TftpFinishedEventArgs.TftpFinishedState.Ok));
+					OnSessionFinished(sender, new TftpFinishedEventArgs(e.Host, e.Port, e.FileName, TftpFinishedEventArgs.TftpFinishedState.Success));
 				}
 			}
 		}
