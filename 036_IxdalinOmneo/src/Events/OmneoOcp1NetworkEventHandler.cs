@@ -8,6 +8,7 @@ namespace Ixdalin.Omneo.Events {
 	using global::Oca.Ocp1;
 	using global::Oca.Ocp1.Events;
 	using Ixdalin.Omneo.DataTypes;
+	using OcaPropertyChangeType = global::Oca.Occ.DataTypes.EventSubscription.OcaPropertyChangeType;
 	public partial class OmneoOcp1NetworkEventHandler : Oca.Ocp1.Events.Ocp1NetworkEventHandler {
 		private EventHandler<OmneoCurrentDeviceTypeChangedEventArgs> currentDeviceTypeChangedHandler;
 		/// <summary>

@@ -1,0 +1,26 @@
+// Stand-in for the native (C++) types the OMNEO event handlers receive from the native notification code
+// (part 036): the notification context blob.
+using System;
+using System.Runtime.InteropServices;
+
+/// <summary>Native OCA blob: a pointer to its bytes and their count.</summary>
+[StructLayout(LayoutKind.Sequential)]
+internal struct OcaBlob
+{
+    public IntPtr m_data;
+    public int m_length;
+}
+
+internal static unsafe partial class NativeModule
+{
+    /// <summary>A managed copy of a native blob (an empty blob for none).</summary>
+    internal static Oca.Occ.DataTypes.OcaBlob ToManagedBlob(global::OcaBlob* blob)
+    {
+        byte[] data = new byte[blob == null ? 0 : blob->m_length];
+        if (data.Length > 0)
+        {
+            Marshal.Copy(blob->m_data, data, 0, data.Length);
+        }
+        return new Oca.Occ.DataTypes.OcaBlob(data);
+    }
+}
