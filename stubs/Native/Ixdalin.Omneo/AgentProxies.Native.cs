@@ -87,3 +87,11 @@ namespace Oca.Occ.ControlClasses.Framework
 namespace Oca.Occ.ControlClasses.Network
 {
 }
+
+namespace Oca.Occ.Proxies.Framework
+{
+}
+
+namespace Oca.Occ.Proxies.Framework.Events
+{
+}

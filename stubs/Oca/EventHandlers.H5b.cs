@@ -1,0 +1,33 @@
+// Stand-in for the outside OCA controller library (Oca.Occ.Proxies.Agents.Events, .Managers.Events): the bases of
+// the event handlers through which the OMNEO agent and firmware manager notifications of Ixdalin.Omneo arrive.
+using System;
+
+namespace Oca.Occ.Proxies.Agents.Events
+{
+    /// <summary>Receives the notifications of an agent.</summary>
+    public partial class OcaAgentEventHandler : IDisposable
+    {
+        public void Dispose()
+        {
+            Dispose(true);
+            GC.SuppressFinalize(this);
+        }
+
+        protected virtual void Dispose(bool disposing) { }
+    }
+}
+
+namespace Oca.Occ.Proxies.Managers.Events
+{
+    /// <summary>Receives the notifications of a firmware manager.</summary>
+    public partial class OcaFirmwareManagerEventHandler : IDisposable
+    {
+        public void Dispose()
+        {
+            Dispose(true);
+            GC.SuppressFinalize(this);
+        }
+
+        protected virtual void Dispose(bool disposing) { }
+    }
+}
