@@ -1,11 +1,23 @@
 // Stand-in for the outside OCA controller library (Oca.Occ.Proxies.Agents.Events, .Managers.Events): the bases of
-// the event handlers through which the OMNEO agent and firmware manager notifications of Ixdalin.Omneo arrive.
+// the event handlers through which the OMNEO agent, media clock and firmware manager notifications of Ixdalin.Omneo arrive.
 using System;
 
 namespace Oca.Occ.Proxies.Agents.Events
 {
     /// <summary>Receives the notifications of an agent.</summary>
     public partial class OcaAgentEventHandler : IDisposable
+    {
+        public void Dispose()
+        {
+            Dispose(true);
+            GC.SuppressFinalize(this);
+        }
+
+        protected virtual void Dispose(bool disposing) { }
+    }
+
+    /// <summary>Receives the notifications of a media clock.</summary>
+    public partial class OcaMediaClockEventHandler : IDisposable
     {
         public void Dispose()
         {

@@ -10,6 +10,7 @@ using System.Runtime.InteropServices;
 
 namespace Ixdalin.Omneo.Events
 {
+    using OcaPropertyChangeType = Oca.Occ.DataTypes.EventSubscription.OcaPropertyChangeType;
     public partial class OmneoDanteMediaClockEventHandler : OcaMediaClockEventHandler
     {
         public event EventHandler<OmneoSubdomainNameChangedEventArgs> SubdomainNameChanged

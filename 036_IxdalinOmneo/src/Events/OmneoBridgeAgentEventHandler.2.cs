@@ -1,0 +1,17 @@
+namespace Ixdalin.Omneo.Events
+{
+    /// <summary>
+    /// The members of OmneoBridgeAgentEventHandler that no copy holds.
+    /// </summary>
+    public partial class OmneoBridgeAgentEventHandler
+    {
+        private bool m_bDisposed;
+
+        /// <summary>
+        /// Releases the native part of the handler; this stand-in handler holds none.
+        /// </summary>
+        private void NativeDispose()
+        {
+        }
+    }
+}
