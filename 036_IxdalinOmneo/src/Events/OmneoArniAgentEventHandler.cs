@@ -16,6 +16,8 @@ using System.Security.Permissions;
 
 namespace Ixdalin.Omneo.Events
 {
+    using OmneoArniDeviceType = Ixdalin.Omneo.DataTypes.OmneoArniDeviceType;
+    using OmneoArniPortState = Ixdalin.Omneo.DataTypes.OmneoArniPortState;
     public partial class OmneoArniAgentEventHandler : Oca.Occ.Proxies.Agents.Events.OcaAgentEventHandler
     {
         /// <summary>
