@@ -119,7 +119,8 @@ namespace Natives
     {
     }
 
-    [StructLayout(LayoutKind.Sequential)]
+    /// <summary>Native local port; 80 bytes, the stride of the native local port lists.</summary>
+    [StructLayout(LayoutKind.Sequential, Size = 80)]
     public struct OmneoNeighborDiscoveryLocalPort
     {
         public OmneoNeighborDiscoveryPortId m_localPort;

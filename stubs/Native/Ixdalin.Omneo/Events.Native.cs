@@ -24,3 +24,19 @@ internal static unsafe partial class NativeModule
         return new Oca.Occ.DataTypes.OcaBlob(data);
     }
 }
+
+/// <summary>Native list of local ports: begin and end of an array of 80-byte local port records.</summary>
+[StructLayout(LayoutKind.Sequential)]
+internal unsafe struct NativeLocalPortList
+{
+    public Natives.OmneoNeighborDiscoveryLocalPort* m_begin;
+    public Natives.OmneoNeighborDiscoveryLocalPort* m_end;
+}
+
+namespace Natives
+{
+    /// <summary>Native neighbour information of a neighbours-changed notification.</summary>
+    public struct OmneoNeighborsChangedEventData
+    {
+    }
+}

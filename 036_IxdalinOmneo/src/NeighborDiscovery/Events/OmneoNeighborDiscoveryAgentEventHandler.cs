@@ -16,6 +16,9 @@ using System.Security.Permissions;
 
 namespace Ixdalin.Omneo.NeighborDiscovery.Events
 {
+    using OcaPropertyChangeType = Oca.Occ.DataTypes.EventSubscription.OcaPropertyChangeType;
+    using OmneoNeighborsChangedEventData = global::Natives.OmneoNeighborsChangedEventData;
+    using ProxyRecordRp = global::NativeLocalPortList;
     public partial class OmneoNeighborDiscoveryAgentEventHandler : Oca.Occ.Proxies.Agents.Events.OcaAgentEventHandler
     {
         /// <summary>
