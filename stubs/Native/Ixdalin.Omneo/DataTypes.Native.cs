@@ -128,7 +128,8 @@ namespace Natives
         public IntPtr m_portDescription;
     }
 
-    [StructLayout(LayoutKind.Sequential)]
+    /// <summary>Native remote port; 240 bytes, the stride of the native remote port lists.</summary>
+    [StructLayout(LayoutKind.Sequential, Size = 240)]
     public struct OmneoNeighborDiscoveryRemotePort
     {
         public ulong m_secondsKnown;

@@ -40,3 +40,19 @@ namespace Natives
     {
     }
 }
+
+/// <summary>Native list of remote ports: begin and end of an array of 240-byte remote port records.</summary>
+[StructLayout(LayoutKind.Sequential)]
+internal unsafe struct NativeRemotePortList
+{
+    public Natives.OmneoNeighborDiscoveryRemotePort* m_begin;
+    public Natives.OmneoNeighborDiscoveryRemotePort* m_end;
+}
+
+/// <summary>Native list of RSTP port states: first and past-the-end item.</summary>
+[StructLayout(LayoutKind.Sequential)]
+internal unsafe struct NativeRstpPortStateList
+{
+    public Natives.OmneoRstpPortStateInformation* m_items;
+    public Natives.OmneoRstpPortStateInformation* m_items_end;
+}

@@ -18,7 +18,7 @@ namespace Oca.Occ.DataTypes
             List<OmneoRstpPortStateInformation> list = new List<OmneoRstpPortStateInformation>();
             unsafe
             {
-                global::OmneoRstpPortStateInformation* itemArray = native->m_items;
+                global::Natives.OmneoRstpPortStateInformation* itemArray = native->m_items;
                 // The count is the pointer difference between end and start, truncated to ushort,
                 // so lists longer than 65535 entries would wrap around.
                 ushort itemArrayLength = (ushort)(native->m_items_end - native->m_items);
@@ -26,7 +26,7 @@ namespace Oca.Occ.DataTypes
                 {
                     // Each wrapper is built from a pointer into the native array, so its lifetime
                     // is tied to that list's storage.
-                    list.Add((OmneoRstpPortStateInformation)(global::OmneoRstpPortStateInformation*)(itemArray + index));
+                    list.Add((OmneoRstpPortStateInformation)(global::Natives.OmneoRstpPortStateInformation*)(itemArray + index));
                 }
             }
             return new ReadOnlyCollection<OmneoRstpPortStateInformation>(list);
