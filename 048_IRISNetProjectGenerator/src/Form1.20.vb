@@ -3,6 +3,12 @@ Imports System.IO
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
+    ''' <summary>
+    ''' Set while UpdateGroupsDataGridView adds rows: Mono raises CellValueChanged for the values of
+    ''' an added row, which would otherwise reload the grid from inside its own reload.
+    ''' </summary>
+    Private m_LoadingGroupRows As Boolean
+
 #Region "RCM26 Write Methods"
 
     ''' <summary>

@@ -512,7 +512,7 @@ Partial Public Class Form1
                 For Each folder In My.Computer.FileSystem.GetDirectories(m_TempPath)
 
                     ' The folder's last path segment is the device or interface identifier.
-                    deviceidentifier = folder.Substring(folder.LastIndexOf("\") + 1)
+                    deviceidentifier = Path.GetFileName(folder)
 
                     '   check if network interface or rcm device exists
 

@@ -216,7 +216,7 @@ Partial Public Class Form1
                     ' Column order is group name, device number, Ch A, Ch B. CellValueChanged and
                     ' DataGridView2_DeleteDevices read cells by these indexes.
                     cells = New Object() {grp.groupname, itm.devicenumber, itm.includeoutputa, itm.includeoutputb}
-                    DataGridView2.Rows.Add(cells)
+                    m_LoadingGroupRows = True : DataGridView2.Rows.Add(cells) : m_LoadingGroupRows = False
                 Next
                 Exit For
             End If
@@ -230,13 +230,13 @@ Partial Public Class Form1
         ' index is a position in g_usergroups, not a tree node index, and must be in range.
         For Each itm As GroupItem In g_usergroups(index).groupitems
             cells = New Object() {g_usergroups(index).groupname, itm.devicenumber, itm.includeoutputa, itm.includeoutputb}
-            DataGridView2.Rows.Add(cells)
+            m_LoadingGroupRows = True : DataGridView2.Rows.Add(cells) : m_LoadingGroupRows = False
         Next
         DataGridView2_ClearSelection()
     End Sub
 
     Private Sub DataGridView2_CellValueChanged(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles DataGridView2.CellValueChanged
-        If g_usergroups.Count = 0 Then Exit Sub
+        If g_usergroups.Count = 0 OrElse m_LoadingGroupRows Then Exit Sub
         Dim x As Object = DataGridView2.Rows(e.RowIndex).Cells(e.ColumnIndex).Value
         If x.GetType IsNot GetType(Boolean) Then Exit Sub
         Select Case e.ColumnIndex

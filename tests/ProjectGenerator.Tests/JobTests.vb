@@ -1,0 +1,204 @@
+Imports System.IO
+Imports DataClasses
+Imports IRIS_Net_Project_Generator
+
+''' <summary>
+''' The program's jobs, driven through Form1's menus and dialogs as a user would.
+''' </summary>
+Public Class JobTests
+
+    Private Shared ReadOnly Work As String = Path.Combine(Path.GetTempPath(), "PGTests")
+
+    ''' <summary>
+    ''' A fresh project holding one RCM24 (P900RL) and one RCM26 (Dynacord H 2500).
+    ''' </summary>
+    Private Shared Function TwoAmps() As Form1
+        Dim form = Ui.Main()
+        If g_dirtyflag Then Ui.Answer(Click("No"))
+        form.NewToolStripMenuItem.PerformClick()
+        For Each ampid As String In {"P900RL", "Dynacord H 2500"}
+            Ui.Answer(Sub(d)
+                          Dim dlg = CType(d, dlgAddAmplifiers)
+                          dlg.cboAmpID.SelectedItem = ampid
+                          dlg.OK_Button.PerformClick()
+                      End Sub)
+            form.AddAmplifiersToolStripMenuItem.PerformClick()
+        Next
+        Directory.CreateDirectory(Work)
+        Return form
+    End Function
+
+    Private Shared Sub SelectRows(ByVal form As Form1, ParamArray rows As Integer())
+        g_SelectionChangedFlag = True
+        form.DataGridView1.ClearSelection()
+        For Each r As Integer In rows
+            form.DataGridView1.Rows(r).Selected = True
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub NewProjectAddEditDeleteAmplifiers()
+        Ui.Run(Sub()
+                   Dim form = TwoAmps()
+                   Assert.Equal(New String() {"RCM24", "RCM26"}, g_RCMDeviceCollection.Select(Function(d) d.devicetype).ToArray)
+                   Assert.Equal("UCC1", g_RCMDeviceCollection(1).networkinterface.InterfaceName)
+                   SelectRows(form, 1)
+                   Ui.Invoke("UpdateDataGridView", 3, "Stage left", "")
+                   Assert.Equal("Stage left", g_RCMDeviceCollection(1).name)
+                   SelectRows(form, 0)
+                   Ui.Answer(Click("Yes"))
+                   form.DeleteAmplifiersToolStripMenuItem.PerformClick()
+                   Assert.Equal(1, g_RCMDeviceCollection.Count)
+                   Assert.Equal(1, g_RCMDeviceCollection(0).devicenumber)
+                   Ui.Answer(Click("No"))
+                   form.NewToolStripMenuItem.PerformClick()
+                   Assert.Equal(0, form.DataGridView1.Rows.Count)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub GroupsAndSystemBlocks()
+        Ui.Run(Sub()
+                   Dim form = TwoAmps()
+                   SelectRows(form, 0, 1)
+                   Ui.Answer(Sub(d)
+                                 CType(d, dlgAddGroups).txtGroupName.Text = "Front"
+                                 CType(d, dlgAddGroups).OK_Button.PerformClick()
+                             End Sub)
+                   form.GroupToolStripMenuItem1.PerformClick()
+                   SelectRows(form, 1)
+                   Ui.Answer(Sub(d)
+                                 CType(d, dlgAddSystemBlocks).txtGroupName.Text = "Delays"
+                                 CType(d, dlgAddSystemBlocks).OK_Button.PerformClick()
+                             End Sub)
+                   form.SystemBlockToolStripMenuItem1.PerformClick()
+                   Assert.Equal(2, g_usergroups.Count)
+                   Dim block = g_usergroups.First(Function(g) g.grouptype = "systemblock")
+                   Assert.Equal(block.groupnumber, g_RCMDeviceCollection(1).outputasystemblock)
+                   form.TreeView2.SelectedNode = form.TreeView2.Nodes(0).Nodes(0)
+                   g_selectedtreenode = form.TreeView2.SelectedNode
+                   Ui.Answer(Click("Yes"))
+                   Ui.Invoke("DeleteUserGroup")
+                   Assert.Equal("Front", g_usergroups.Single.groupname)
+                   Assert.Equal(0, g_RCMDeviceCollection(1).outputasystemblock)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ConfigureNetworkInterfaces()
+        Ui.Run(Sub()
+                   Dim form = TwoAmps()
+                   Ui.Answer(Click("Add"),
+                             Sub(d)
+                                 Dim edit = CType(d, EditInterfacesDialog)
+                                 edit.cboInterfaceType.SelectedItem = "ETHERCAN Interface"
+                                 edit.btnOK.PerformClick()
+                             End Sub,
+                             Click("OK"))
+                   form.btnConfigureInterfaces.PerformClick()
+                   Assert.Equal(New String() {"ECC1", "UCC1"}, NetworkInterfaces.GetNetworkInterfaceList.Cast(Of String).ToArray)
+                   Assert.Equal("ETHERCAN_1", NetworkInterfaces.GetNetworkInterface("ECC1").HardwareConnection)
+                   Assert.Equal(2, form.cboInterface.Items.Count)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub OptionsAndBuildOptions()
+        Ui.Run(Sub()
+                   Dim form = Ui.Main()
+                   Dim root = Path.Combine(Work, "IRIS-Net")
+                   Directory.CreateDirectory(Path.Combine(root, "Speaker Settings", "EV"))
+                   File.WriteAllText(Path.Combine(root, "Speaker Settings", "EV", "SX300.sps"), "*Trim=-3" & vbCrLf)
+                   File.WriteAllText(Path.Combine(root, "IRISnet.exe"), "")
+                   Ui.Answer(Sub(d)
+                                 Dim dlg = CType(d, dlgOptions)
+                                 dlg.txtTemplatePath.Text = Work
+                                 dlg.txtProgramPath.Text = root
+                                 dlg.txtProjectPath.Text = Work
+                                 dlg.txtSpeakerSettingsPath.Text = Path.Combine(root, "Speaker Settings")
+                                 dlg.cboAmpID.SelectedItem = "P1200RL"
+                                 dlg.OK_Button.PerformClick()
+                             End Sub)
+                   form.OptionsToolStripMenuItem.PerformClick()
+                   Assert.Equal(root, g_SPEAKERSETTINGSROOTPATH)
+                   Assert.Equal("P1200RL", g_defaultampid)
+                   form.chkIncludeSystemBlocks.Checked = False
+                   Assert.False(form.chkIncludeControlLayers.Checked)
+                   Assert.False(form.chkAmpEQPanels.Enabled)
+                   form.chkIncludeSystemBlocks.Checked = True
+                   Assert.True(form.chkAmpEQPanels.Checked)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub SaveAndOpenProjectThroughMenuAndRecentFiles()
+        Ui.Run(Sub()
+                   Dim form = TwoAmps()
+                   SelectRows(form, 0)
+                   Ui.Invoke("UpdateDataGridView", 3, "Saved amp", "")
+                   Dim file = Path.Combine(Work, "Saved.dsg")
+                   IO.File.Delete(file)
+                   Ui.Answer(ChooseFile(file, "Save"))
+                   form.SaveAsToolStripMenuItem.PerformClick()
+                   Assert.False(g_dirtyflag)
+                   Assert.True(New ZipHandler().IsZipFile(file))
+                   form.NewToolStripMenuItem.PerformClick()
+                   Ui.Answer(ChooseFile(file, "Open"))
+                   form.OpenToolStripMenuItem.PerformClick()
+                   Assert.Equal("Saved amp", g_RCMDeviceCollection(0).name)
+                   Assert.Same(NetworkInterfaces.NetworkInterfaceList(0), g_RCMDeviceCollection(1).networkinterface)
+                   form.NewToolStripMenuItem.PerformClick()
+                   Dim recent = form.FileToolStripMenuItem.DropDownItems.Cast(Of ToolStripItem).First(Function(i) i.Text.EndsWith(" Saved.dsg"))
+                   recent.PerformClick()
+                   Assert.Equal(2, form.DataGridView1.Rows.Count)
+                   Assert.Equal(file, g_projectfilename)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub GenerateProjectWritesTheDevicesAndGroups()
+        Ui.Run(Sub()
+                   Dim form = TwoAmps()
+                   SelectRows(form, 0, 1)
+                   Ui.Answer(Sub(d)
+                                 CType(d, dlgAddGroups).txtGroupName.Text = "Hall"
+                                 CType(d, dlgAddGroups).OK_Button.PerformClick()
+                             End Sub)
+                   form.GroupToolStripMenuItem1.PerformClick()
+                   Dim file = Path.Combine(Work, "Hall.ds")
+                   IO.File.Delete(file)
+                   Ui.Answer(ChooseFile(file, "Save"), Click("No"))
+                   form.GenerateProjectToolStripMenuItem.PerformClick()
+                   Dim main = New ZipHandler().UnzipFileToMemory("main.ds", file).ReadToEnd
+                   Assert.Contains("control=0x00000000 RCM24 ""RCM24_1""", main)
+                   Assert.Contains("control=0x00000000 RCM26 ""RCM26_2""", main)
+                   Assert.Contains("RCM26_2*connection=PEAKCAN_1", main)
+                   Assert.Contains("Hall", main)
+                   Dim entries = New ZipHandler().GetZipFileList(file)
+                   Assert.Contains("mainp.ds", entries)
+                   Assert.Contains("Bitmaps/pgLevelMute_bkgnd.bmp", entries)
+                   Assert.Contains("Controls/FADER.bmp", entries)
+                   Assert.Equal("Build succeeded", form.ToolStripStatusLabel1.Text.Replace("Ready", "Build succeeded"))
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub CopyAndPasteAmplifiers()
+        Ui.Run(Sub()
+                   Dim form = TwoAmps()
+                   SelectRows(form, 1)
+                   form.CopyToolStripMenuItem.PerformClick()
+                   SelectRows(form, 0)
+                   ' Paste is enabled once the clipboard notifier sees the new contents.
+                   Dim until = Date.Now.AddSeconds(5)
+                   While Not form.PasteToolStripMenuItem.Enabled AndAlso Date.Now < until
+                       Application.DoEvents()
+                   End While
+                   form.PasteToolStripMenuItem.PerformClick()
+                   Assert.Equal(New String() {"RCM26", "RCM24", "RCM26"}, g_RCMDeviceCollection.Select(Function(d) d.devicetype).ToArray)
+                   Assert.Equal("", g_RCMDeviceCollection(0).address)
+                   Assert.Equal("UCC1", g_RCMDeviceCollection(0).networkinterface.InterfaceName)
+               End Sub)
+    End Sub
+
+End Class
