@@ -1,4 +1,5 @@
-// Stand-in for the outside OCA controller library (Oca.Occ.Proxies.Agents.Events, .Managers.Events): the bases of
+// Stand-in for the outside OCA controller library (Oca.Occ.Proxies.Agents.Events, .Managers.Events,
+// Oca.Occ.ControlClasses.Agents): the stream network agent base, and the bases of
 // the event handlers through which the OMNEO agent, media clock and firmware manager notifications of Ixdalin.Omneo arrive.
 using System;
 
@@ -41,5 +42,14 @@ namespace Oca.Occ.Proxies.Managers.Events
         }
 
         protected virtual void Dispose(bool disposing) { }
+    }
+}
+
+namespace Oca.Occ.ControlClasses.Agents
+{
+    /// <summary>Base of the stream network agents (the OMNEO stream network bridge of Ixdalin.Omneo).</summary>
+    public partial class OcaStreamNetwork : OcaAgent
+    {
+        protected OcaStreamNetwork() { }
     }
 }

@@ -95,3 +95,11 @@ namespace Oca.Occ.Proxies.Framework
 namespace Oca.Occ.Proxies.Framework.Events
 {
 }
+
+namespace Oca.Occ.DataTypes.Framework.Errors
+{
+}
+
+namespace Oca.Occ.DataTypes.Framework.Metadata
+{
+}
