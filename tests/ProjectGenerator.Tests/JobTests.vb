@@ -102,31 +102,61 @@ Public Class JobTests
                End Sub)
     End Sub
 
+    ''' <summary>
+    ''' Tools > Options pointed at a made-up IRIS-Net folder with one speaker settings file.
+    ''' </summary>
+    Private Shared Function SetOptions(ByVal form As Form1) As String
+        Dim root = Path.Combine(Work, "IRIS-Net")
+        Directory.CreateDirectory(Path.Combine(root, "Speaker Settings", "EV"))
+        File.WriteAllText(Path.Combine(root, "Speaker Settings", "EV", "SX300.sps"), "*Trim=-3" & vbCrLf & "*XOver=HP,80 Hz,OFF,20000 Hz" & vbCrLf)
+        File.WriteAllText(Path.Combine(root, "IRISnet.exe"), "")
+        Ui.Answer(Sub(d)
+                      Dim dlg = CType(d, dlgOptions)
+                      dlg.txtTemplatePath.Text = Work
+                      dlg.txtProgramPath.Text = root
+                      dlg.txtProjectPath.Text = Work
+                      dlg.txtSpeakerSettingsPath.Text = Path.Combine(root, "Speaker Settings")
+                      dlg.cboAmpID.SelectedItem = "P1200RL"
+                      dlg.OK_Button.PerformClick()
+                  End Sub)
+        form.OptionsToolStripMenuItem.PerformClick()
+        Return root
+    End Function
+
     <Fact>
     Public Sub OptionsAndBuildOptions()
         Ui.Run(Sub()
-                   Dim form = Ui.Main()
-                   Dim root = Path.Combine(Work, "IRIS-Net")
-                   Directory.CreateDirectory(Path.Combine(root, "Speaker Settings", "EV"))
-                   File.WriteAllText(Path.Combine(root, "Speaker Settings", "EV", "SX300.sps"), "*Trim=-3" & vbCrLf)
-                   File.WriteAllText(Path.Combine(root, "IRISnet.exe"), "")
-                   Ui.Answer(Sub(d)
-                                 Dim dlg = CType(d, dlgOptions)
-                                 dlg.txtTemplatePath.Text = Work
-                                 dlg.txtProgramPath.Text = root
-                                 dlg.txtProjectPath.Text = Work
-                                 dlg.txtSpeakerSettingsPath.Text = Path.Combine(root, "Speaker Settings")
-                                 dlg.cboAmpID.SelectedItem = "P1200RL"
-                                 dlg.OK_Button.PerformClick()
-                             End Sub)
-                   form.OptionsToolStripMenuItem.PerformClick()
-                   Assert.Equal(root, g_SPEAKERSETTINGSROOTPATH)
+                   Dim form = TwoAmps()
+                   Assert.Equal(SetOptions(form), g_SPEAKERSETTINGSROOTPATH)
                    Assert.Equal("P1200RL", g_defaultampid)
                    form.chkIncludeSystemBlocks.Checked = False
                    Assert.False(form.chkIncludeControlLayers.Checked)
                    Assert.False(form.chkAmpEQPanels.Enabled)
                    form.chkIncludeSystemBlocks.Checked = True
                    Assert.True(form.chkAmpEQPanels.Checked)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub SpeakerSettingsReachTheGeneratedProject()
+        Ui.Run(Sub()
+                   Dim form = TwoAmps()
+                   SetOptions(form)
+                   Dim folder = form.TreeView1.Nodes(0).Nodes(0)
+                   folder.Expand()
+                   SelectRows(form, 0, 1)
+                   Ui.Invoke("UpdateDataGridView", 7, folder.Nodes(0).Text, folder.Nodes(0).FullPath)
+                   Assert.Equal("SX300", g_RCMDeviceCollection(1).outputbspeakersettings)
+                   Assert.Equal("SX300", g_RCMDeviceCollection(1).outputaname)
+                   Dim file = Path.Combine(Work, "Speakers.ds")
+                   IO.File.Delete(file)
+                   Ui.Answer(ChooseFile(file, "Save"), Click("No"))
+                   form.GenerateProjectToolStripMenuItem.PerformClick()
+                   Dim main = New ZipHandler().UnzipFileToMemory("main.ds", file).ReadToEnd
+                   Assert.Contains("RCM24_1*outputatrim=-3", main)
+                   Assert.Contains("RCM24_1*outputbxover=HP,80 Hz,OFF,20000 Hz", main)
+                   Assert.Contains("RCM26_2*outputbtrim=-3", main)
+                   Assert.Contains("RCM26_2*U02:outputatrim=-3", main)
                End Sub)
     End Sub
 

@@ -2,6 +2,9 @@ Imports System.Reflection
 Imports System.Threading
 Imports IRIS_Net_Project_Generator
 
+' The program keeps its project in shared state, so the tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Runs test steps on one UI thread that keeps a message loop, answers the dialogs the program
 ''' opens, and reaches Form1's own methods.
