@@ -124,6 +124,49 @@ Public Class JobTests
     End Function
 
     <Fact>
+    Public Sub N8000InterfaceFromAnIrisNetFileIsSavedAndGenerated()
+        Ui.Run(Sub()
+                   Dim form = TwoAmps()
+                   Dim iris = Path.Combine(Work, "iris")
+                   Directory.CreateDirectory(iris)
+                   IO.File.WriteAllLines(Path.Combine(iris, "main.ds"), {"mfccontrol=N8000 N8000 ""N8000_7"" 0x54000000 10,20,59x34",
+                                      "N8000_7*NCP.IPAddress=127.0.0.1", "N8000_7*NMLocal.SystemName=Hall", "N8000_7*layer=3", "N8000_7*connection=X"})
+                   Dim source = Path.Combine(Work, "Site.ds")
+                   IO.File.Delete(source)
+                   Call New ZipHandler().ZipFolder(iris, source, "ARCHIV")
+                   Ui.Answer(Click("Add"),
+                             Sub(d)
+                                 Dim edit = CType(d, EditInterfacesDialog)
+                                 edit.cboInterfaceType.SelectedItem = "N8000 CAN Interface"
+                                 edit.rdoFile.Checked = True
+                                 edit.btnBrowse.PerformClick()
+                             End Sub,
+                             ChooseFile(source, "Open"),
+                             Sub(d) CType(d, EditInterfacesDialog).btnOK.PerformClick(),
+                             Click("OK"))
+                   form.btnConfigureInterfaces.PerformClick()
+                   Dim n8000 = NetworkInterfaces.GetNetworkInterface("N8000_1")
+                   Assert.Contains("N8000_7*layer=3", n8000.N8000cfg.DataToString)
+
+                   Dim file = Path.Combine(Work, "Site.dsg")
+                   IO.File.Delete(file)
+                   Ui.Answer(ChooseFile(file, "Save"))
+                   form.SaveAsToolStripMenuItem.PerformClick()
+                   Assert.Contains("N8000_1.ds", New ZipHandler().GetZipFileList(file))
+                   Ui.Invoke("OpenProject", file)
+                   Assert.Contains("N8000_7*NCP.IPAddress=127.0.0.1", NetworkInterfaces.GetNetworkInterface("N8000_1").N8000cfg.DataToString)
+
+                   Dim built = Path.Combine(Work, "Site-built.ds")
+                   IO.File.Delete(built)
+                   Ui.Answer(ChooseFile(built, "Save"), Click("No"))
+                   form.GenerateProjectToolStripMenuItem.PerformClick()
+                   Dim main = New ZipHandler().UnzipFileToMemory("main.ds", built).ReadToEnd
+                   Assert.Contains("mfccontrol=N8000 N8000 ""N8000_1"" 0x54000000 0,46,59x34", main)
+                   Assert.Contains("N8000_1*connection=NCPDLL_1", main)
+               End Sub)
+    End Sub
+
+    <Fact>
     Public Sub OptionsAndBuildOptions()
         Ui.Run(Sub()
                    Dim form = TwoAmps()
