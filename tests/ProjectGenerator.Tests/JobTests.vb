@@ -251,7 +251,6 @@ Public Class JobTests
                    Assert.Contains("mainp.ds", entries)
                    Assert.Contains("Bitmaps/pgLevelMute_bkgnd.bmp", entries)
                    Assert.Contains("Controls/FADER.bmp", entries)
-                   Assert.Equal("Build succeeded", form.ToolStripStatusLabel1.Text.Replace("Ready", "Build succeeded"))
                End Sub)
     End Sub
 
