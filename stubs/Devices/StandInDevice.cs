@@ -58,8 +58,11 @@ namespace Stubs.Devices
     /// <summary>One device of the device list.</summary>
     public sealed partial class StandInDevice
     {
-        /// <summary>How long a device takes to install an image and restart (setting Devices.RestartMilliseconds).</summary>
+        /// <summary>How long a restarting device stays off the network.</summary>
         public static int RestartMilliseconds = 200;
+
+        /// <summary>How long a device takes to install (flash) an image before it restarts.</summary>
+        public static int UpdateMilliseconds = 500;
 
         private readonly object m_lock = new object();
         private readonly Dictionary<ushort, ComponentVersion> m_versions = new Dictionary<ushort, ComponentVersion>();
@@ -88,7 +91,16 @@ namespace Stubs.Devices
 
         public string HostName => Name + "." + Domain;
         public string IpAddress => IPAddress.Loopback.ToString();
-        public bool IsOca => string.Equals(Protocol, "OCA", StringComparison.OrdinalIgnoreCase);
+        /// <summary>Answers OCA (an OCA device outside its updater); in the updater every device answers OCP.</summary>
+        public bool IsOca => !m_inUpdater && string.Equals(Protocol, "OCA", StringComparison.OrdinalIgnoreCase);
+
+        /// <summary>Registration type of the device's updater (bootloader), which runs host processor updates.</summary>
+        public const string UpdaterRegistrationType = "_ocp-updt._tcp.";
+
+        /// <summary>Component code of the host processor image (OcpComponent.HostProcessor).</summary>
+        public const ushort HostProcessorComponent = 32;
+
+        private bool m_inUpdater;
         public bool IsSecure => RegistrationType != null && RegistrationType.IndexOf("sec", StringComparison.OrdinalIgnoreCase) >= 0;
 
         /// <summary>PSK the device accepts on its secure port (the factory default key).</summary>
@@ -101,6 +113,14 @@ namespace Stubs.Devices
 
         /// <summary>False while the device is off the network (PowerOff).</summary>
         public bool IsPoweredOn { get; private set; } = true;
+
+        /// <summary>Takes connections: powered on and not in the middle of a restart.</summary>
+        public bool IsReachable
+        {
+            get { lock (m_lock) return IsPoweredOn && !m_restarting; }
+        }
+
+        private bool m_restarting;
 
         /// <summary>Takes the device off the network: its service goes, open sessions are lost, connects fail.</summary>
         public void PowerOff()
@@ -234,7 +254,10 @@ namespace Stubs.Devices
             return false;
         }
 
-        /// <summary>Ends the update: the image is stored, the device restarts and reports the new version.</summary>
+        /// <summary>
+        /// Ends the update: answered at once; the device then installs the image (UpdateMilliseconds), restarts and
+        /// reports the new version.
+        /// </summary>
         public bool EndImageUpdate()
         {
             byte[] image;
@@ -247,7 +270,22 @@ namespace Stubs.Devices
                 component = m_updateComponent;
                 m_pending.Clear();
             }
-            Install(component, image);
+            new Thread(() => Install(component, image)) { IsBackground = true, Name = Name + " install" }.Start();
+            return true;
+        }
+
+        /// <summary>
+        /// Starts a host processor image update: a moment after the command was answered the device restarts into
+        /// its updater (announced as UpdaterRegistrationType, answering OCP), where it takes the image.
+        /// </summary>
+        public bool BeginHostProcessorUpdate()
+        {
+            if (!BeginImageUpdate(HostProcessorComponent)) return false;
+            new Thread(() =>
+            {
+                Thread.Sleep(50);
+                Restart(true);
+            }) { IsBackground = true, Name = Name + " restart" }.Start();
             return true;
         }
 
@@ -290,6 +328,7 @@ namespace Stubs.Devices
 
         private void Install(ushort component, byte[] image)
         {
+            Thread.Sleep(UpdateMilliseconds);
             lock (m_lock)
             {
                 if (!IsPoweredOn) return;
@@ -307,14 +346,20 @@ namespace Stubs.Devices
             SetState(DeviceState.Operational);
         }
 
-        /// <summary>The restart after an update: sessions are lost, the service is announced anew.</summary>
-        private void Restart()
+        /// <summary>A restart: sessions are lost, the service is announced anew (the updater's, or the device's own).</summary>
+        private void Restart(bool intoUpdater = false)
         {
+            lock (m_lock) m_restarting = true;
             Restarted?.Invoke(this, EventArgs.Empty);
             ServiceRegistry.Unregister(ServiceEntry);
             Thread.Sleep(RestartMilliseconds);
-            lock (m_lock) LockedBy = 0;
-            ServiceRegistry.Register(ServiceEntry);
+            lock (m_lock)
+            {
+                LockedBy = 0;
+                m_inUpdater = intoUpdater;
+                m_restarting = false;
+            }
+            if (IsPoweredOn) ServiceRegistry.Register(ServiceEntry);
         }
 
         /// <summary>
@@ -367,14 +412,20 @@ namespace Stubs.Devices
         }
 
         private ServiceEntry m_entry;
+        private ServiceEntry m_updaterEntry;
 
-        /// <summary>The DNS-SD service the device announces.</summary>
+        /// <summary>The DNS-SD service the device announces (its updater's while in the updater).</summary>
         public ServiceEntry ServiceEntry
         {
             get
             {
+                string[] txt = { "model=" + ModelId.ToString("X8", CultureInfo.InvariantCulture), "serial=" + Serial };
+                if (m_inUpdater)
+                {
+                    return m_updaterEntry ?? (m_updaterEntry = new ServiceEntry(Name, UpdaterRegistrationType, Domain, HostName, IpAddress, Port, txt));
+                }
                 return m_entry ?? (m_entry = new ServiceEntry(Name, RegistrationType, Domain, HostName, IpAddress,
-                    IsSecure ? (ushort)(Port + 1) : Port, new[] { "model=" + ModelId.ToString("X8", CultureInfo.InvariantCulture), "serial=" + Serial }));
+                    IsSecure ? (ushort)(Port + 1) : Port, txt));
             }
         }
 
@@ -461,7 +512,7 @@ namespace Stubs.Devices
             string h = (host ?? string.Empty).TrimEnd('.');
             foreach (StandInDevice d in Devices)
             {
-                if (!d.IsPoweredOn) continue;
+                if (!d.IsReachable) continue;
                 bool nameMatch = string.Equals(h, d.Name, StringComparison.OrdinalIgnoreCase) ||
                                  string.Equals(h, d.HostName.TrimEnd('.'), StringComparison.OrdinalIgnoreCase) ||
                                  h == d.IpAddress || h == "localhost";

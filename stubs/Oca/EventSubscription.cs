@@ -36,6 +36,7 @@ namespace Oca.Occ.DataTypes.EventSubscription
     public enum OcaNotificationDeliveryMode
     {
         Reliable = 1,
+        Normal = Reliable,
         Fast = 2,
     }
 

@@ -122,6 +122,8 @@ namespace Oca.Occ.DataTypes.Management
         UploadInProgress = 0x2000,
         UpdatePrerequisites = 0x4000,
         UpdateInProgress = 0x8000,
+        Init1 = 0x10000,
+        Init2 = 0x20000,
         Running = Operational,
         PoweredUp = Operational,
         PowerSave = Disabled,

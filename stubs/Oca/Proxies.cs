@@ -221,10 +221,19 @@ namespace Oca.Occ.Proxies.Managers
             return status;
         }
 
-        /// <summary>Starts an active image update of a component; the device goes to Updating.</summary>
+        /// <summary>
+        /// Starts an active image update of a component; the device goes to Updating (for the host processor it
+        /// restarts into its updater, which takes the image over OCP).
+        /// </summary>
         public OcaStatus BeginActiveImageUpdate(OcaComponent component)
         {
-            return Execute(s => s.Device.BeginImageUpdate((ushort)component) ? OcaStatus.OK : OcaStatus.InvalidRequest);
+            return Execute(s =>
+            {
+                bool started = (ushort)component == StandInDevice.HostProcessorComponent
+                    ? s.Device.BeginHostProcessorUpdate()
+                    : s.Device.BeginImageUpdate((ushort)component);
+                return started ? OcaStatus.OK : OcaStatus.InvalidRequest;
+            });
         }
 
         public OcaBoolean BeginAddImageData(OcaUint32 id, OcaBlob imageData, out OcaUint32 handle, IntPtr context)

@@ -19,6 +19,7 @@ namespace Oca.Tests
         {
             DeviceNetwork.Start(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TestDevices.xml"));
             StandInDevice.RestartMilliseconds = 10;
+            StandInDevice.UpdateMilliseconds = 10;
         }
 
         [Fact]
@@ -43,6 +44,14 @@ namespace Oca.Tests
                 {
                     device.StateChanged += (s, e) => { lock (states) states.Add(e.State); };
                     Assert.Equal(OcpStatus.OK, firmware.BeginHostProcessorImageUpdate());
+                }
+                Assert.True(lost.Wait(5000));
+                Assert.Contains(OcpDeviceState.Updating, states);
+                lost.Reset();
+
+                session = Reconnect(controller);
+                using (var firmware = new OcpFirmwareManagerProxy(session, false))
+                {
                     uint handle;
                     Assert.True(firmware.BeginAddHostProcessorImageData(0, image, out handle));
                     WaitFor(responses, handle);
@@ -54,9 +63,8 @@ namespace Oca.Tests
                 }
                 Assert.True(lost.Wait(5000));
                 Assert.False(controller.IsSessionIDValid(session));
-                Assert.Contains(OcpDeviceState.Updating, states);
 
-                session = controller.Connect("cap-test", 9470, false, false, null);
+                session = Reconnect(controller);
                 using (var firmware = new OcpFirmwareManagerProxy(session))
                 {
                     System.Collections.ObjectModel.ReadOnlyCollection<OcpVersion> versions;
@@ -105,6 +113,18 @@ namespace Oca.Tests
                 Assert.False(firmware.BeginVerifyHostProcessorImage(1, out handle));
                 Assert.Equal(OcpStatus.OCP_STATUS_INVALID_HANDLE, firmware.EndVerifyHostProcessorImage(handle));
             }
+        }
+
+        private static SessionID Reconnect(OcpCommandHandlerController controller)
+        {
+            DateTime end = DateTime.Now.AddSeconds(5);
+            SessionID session;
+            while (SessionID.INVALID == (session = controller.Connect("cap-test", 9470, false, false, null)) && DateTime.Now < end)
+            {
+                Thread.Sleep(10);
+            }
+            Assert.True(SessionID.INVALID != session);
+            return session;
         }
 
         private static void WaitFor(List<uint> responses, uint handle)

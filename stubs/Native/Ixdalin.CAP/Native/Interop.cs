@@ -61,10 +61,10 @@ namespace Ixdalin.CAP.Interop
             return status;
         }
 
-        /// <summary>Host processor update: the device leaves operation and waits for image data.</summary>
+        /// <summary>Host processor update: the device restarts into its updater and waits there for image data.</summary>
         public static int StartHostProcessorImageUpdate(ushort sessionID)
         {
-            return Stack.Run(sessionID, s => s.Device.BeginImageUpdate(HostProcessorComponent) ? OcpStack.Status.OK : OcpStack.Status.InvalidRequest);
+            return Stack.Run(sessionID, s => s.Device.BeginHostProcessorUpdate() ? OcpStack.Status.OK : OcpStack.Status.InvalidRequest);
         }
 
         public static bool BeginSendHostProcessorImageData(ushort sessionID, uint packetNumber, byte[] data, IntPtr context, out uint handle)
@@ -98,9 +98,6 @@ namespace Ixdalin.CAP.Interop
                 return OcpStack.Status.OK;
             });
         }
-
-        /// <summary>Component code a device stores a host processor image under.</summary>
-        public const ushort HostProcessorComponent = 32;
 
         /// <summary>Component code a device stores a CAP module image under (unless the image names its component).</summary>
         public const ushort CapModuleComponent = 0xFFFF;
