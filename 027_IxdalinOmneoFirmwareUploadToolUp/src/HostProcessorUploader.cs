@@ -7,6 +7,7 @@ using Ixdalin.CAP.OCP;
 using Ixdalin.CAP.OCP.Proxies;
 using Ixdalin.CAP.OCP.Data;
 using Ixdalin.CAP.OCP.IBonjourServices;
+using ResponseReceivedEventArgs = Ixdalin.CAP.OCP.ResponseReceivedEventArgs;
 using Oca.Ocf;
 using Oca.Occ.DataTypes;
 using Oca.Occ.DataTypes.Framework;
@@ -30,8 +31,8 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.HostProcessor
 
         private const string OBJECT_NAME = "HostProcessorUploader";
         private const int INITIAL_CONNECT_TIME_OUT = 120 * 1000;
-        private const int DISCONNECT_TIME_OUT = 30 * 1000;
-        private const int RECONNECT_TIME_OUT = 60 * 1000;
+        private static readonly int DISCONNECT_TIME_OUT = int.Parse(System.Configuration.ConfigurationManager.AppSettings["DisconnectTimeout"] ?? "30000"); // app setting, ms
+        private static readonly int RECONNECT_TIME_OUT = int.Parse(System.Configuration.ConfigurationManager.AppSettings["ReconnectTimeout"] ?? "60000"); // app setting, ms
         private const int RESET_TIME_OUT = 120 * 1000;
         private const int RESET_TIME_OUT_ARNI = 300 * 1000;
         private const int RECONFIRM_TIME = 2 * 1000;
@@ -1619,7 +1620,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.HostProcessor
             }
         }
 
-        private void OnResponseReceived(Object sender, Ixdalin.CAP.OCP.ResponseReceivedEventArgs e)
+        private void OnResponseReceived(Object sender, ResponseReceivedEventArgs e)
         {
             lock (m_receivedResponses)
             {

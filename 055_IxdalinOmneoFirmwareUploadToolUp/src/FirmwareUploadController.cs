@@ -578,7 +578,8 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
         {
             OcfHostInterface.LogInfo("Uploader for {0} on {1}:{2} is now {3}", new object[] { uploader.ComponentType, uploader.HostOrIpAddress, uploader.Port, status });
             // Release resources so that another uploader can be running for this host, for this component
-            if (FirmwareUploadStatus.Idle == status || FirmwareUploadStatus.Done == status)
+            // (also after a failed upload: else the host stays taken and the device's next components never start)
+            if (FirmwareUploadStatus.Idle == status || FirmwareUploadStatus.Done == status || FirmwareUploadStatus.Failed == status)
             {
                 lock (this.m_activeUploadsLocker)
                 {

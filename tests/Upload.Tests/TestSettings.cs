@@ -7,7 +7,7 @@ namespace Upload.Tests
     /// <summary>Settings of a test run: plug-ins from the test output's UploadPlugins folder, images from a temp folder.</summary>
     internal sealed class TestSettings : IFirmwareUploadToolSettings
     {
-        public static readonly string PluginFolder = Path.Combine(Path.GetDirectoryName(typeof(TestSettings).Assembly.Location), "UploadPlugins");
+        public static readonly string PluginFolder = Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "UploadPlugins");
         public string ImageFolder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName;
         public string[] Plugins = { PluginFolder };
 

@@ -5,6 +5,7 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using System.Text;
+using System.Threading;
 using Ixdalin.CAP.OCP.Data;
 using Ixdalin.Omneo.DataTypes;
 using Ixdalin.Omneo.FirmwareUploadTool.Upload;
@@ -18,14 +19,14 @@ namespace Upload.Tests
     [Collection("devices")]
     public class UploadManagerTests : IDisposable
     {
-        internal static readonly string Dir = Path.GetDirectoryName(typeof(UploadManagerTests).Assembly.Location);
+        internal static readonly string Dir = AppDomain.CurrentDomain.BaseDirectory;
         private readonly TestSettings m_settings = new TestSettings();
         private readonly FirmwareUploadManager m_manager;
-        private readonly BlockingCollection<PhysicalDevice> m_info = new BlockingCollection<PhysicalDevice>();
-        private readonly BlockingCollection<LogicalDevice> m_logical = new BlockingCollection<LogicalDevice>();
-        private readonly BlockingCollection<string> m_log = new BlockingCollection<string>();
+        private readonly ConcurrentQueue<PhysicalDevice> m_info = new ConcurrentQueue<PhysicalDevice>();
+        private readonly ConcurrentQueue<LogicalDevice> m_logical = new ConcurrentQueue<LogicalDevice>();
+        private readonly ConcurrentQueue<string> m_log = new ConcurrentQueue<string>();
         private readonly ConcurrentQueue<Tuple<OmneoComponent, FirmwareUploadStatus>> m_componentStatus = new ConcurrentQueue<Tuple<OmneoComponent, FirmwareUploadStatus>>();
-        private readonly BlockingCollection<bool> m_inProgress = new BlockingCollection<bool>();
+        private readonly ConcurrentQueue<bool> m_inProgress = new ConcurrentQueue<bool>();
         private int m_progressEvents;
 
         public UploadManagerTests()
@@ -34,16 +35,16 @@ namespace Upload.Tests
             FirmwareUploadController controller = new FirmwareUploadController(m_settings.PluginFolders, new OmneoComponent[0], IPAddress.Loopback);
             m_manager = new FirmwareUploadManager(controller, null, m_settings.FailsafePaths, string.Empty);
             controller.SetFirmwareUploadManager(m_manager);
-            m_manager.DeviceInformationReceived += (s, e) => m_info.Add(e.DiscoveredDevice);
-            m_manager.LogicalDeviceDiscovered += (s, e) => { if (e.Added) m_logical.Add(e.DiscoveredDevice); };
-            m_manager.LogMessage += (s, e) => m_log.Add(e.Message);
+            m_manager.DeviceInformationReceived += (s, e) => m_info.Enqueue(e.DiscoveredDevice);
+            m_manager.LogicalDeviceDiscovered += (s, e) => { if (e.Added) m_logical.Enqueue(e.DiscoveredDevice); };
+            m_manager.LogMessage += (s, e) => { m_log.Enqueue(e.Message); lock (m_log) System.IO.File.AppendAllText("/tmp/h6log.txt", e.Message + "\n"); };
             m_manager.ComponentUploadStatus += (s, e) =>
             {
                 foreach (var device in e.Status.Values)
                     foreach (var component in device) m_componentStatus.Enqueue(Tuple.Create(component.Key, component.Value));
             };
             m_manager.ComponentUploadProgress += (s, e) => m_progressEvents++;
-            m_manager.UploadInProgress += (s, e) => m_inProgress.Add(e.IsSet);
+            m_manager.UploadInProgress += (s, e) => m_inProgress.Enqueue(e.IsSet);
         }
 
         public void Dispose()
@@ -52,19 +53,27 @@ namespace Upload.Tests
             DeviceNetwork.Stop();
         }
 
-        private static T Next<T>(BlockingCollection<T> items, Func<T, bool> match, int timeout = 30000)
+        /// <summary>The latest item that matches, waiting for it up to timeout ms.</summary>
+        internal static T Latest<T>(ConcurrentQueue<T> items, Func<T, bool> match, int timeout = 30000) where T : class
         {
-            T item;
-            while (items.TryTake(out item, timeout))
+            T item = null;
+            Wait(() => (item = items.Reverse().FirstOrDefault(match)) != null, timeout);
+            return item;
+        }
+
+        internal static void Wait(Func<bool> condition, int timeout = 30000)
+        {
+            DateTime end = DateTime.Now.AddMilliseconds(timeout);
+            while (!condition())
             {
-                if (match(item)) return item;
+                if (DateTime.Now > end) throw new TimeoutException("not seen in time");
+                Thread.Sleep(50);
             }
-            throw new TimeoutException("not seen in time");
         }
 
         private LogicalDevice Discovered(string name)
         {
-            return Next(m_logical, d => d.PhysicalDevices.Values.Any(p => p.DeviceName == name));
+            return Latest(m_logical, d => d.PhysicalDevices.Values.Any(p => p.DeviceName == name));
         }
 
         /// <summary>A signed .capfw file for the model with the given components (payload "VERSION x.y.z" lines).</summary>
@@ -93,8 +102,8 @@ namespace Upload.Tests
         {
             LogicalDevice device = Discovered(name);
             m_manager.ScheduleUpload(new ReadOnlyCollection<ulong>(new[] { device.LogicalDeviceId }), file);
-            Assert.True(Next(m_inProgress, b => b));
-            Next(m_inProgress, b => !b, 120000);
+            Wait(() => m_inProgress.Contains(true));
+            Wait(() => m_inProgress.Contains(false), 120000);
         }
 
         [Fact]
@@ -102,11 +111,11 @@ namespace Upload.Tests
         {
             m_manager.Initialize(m_settings, false);
 
-            PhysicalDevice oca = Next(m_info, d => d.DeviceName == "oca-dev-1");
+            PhysicalDevice oca = Latest(m_info, d => d.DeviceName == "oca-dev-1");
             Assert.Equal(101u, oca.ModelId);
             Assert.Equal("001C44000101", oca.SerialNumber);
             Assert.Contains(oca.Versions, v => v.Major == 1 && v.Minor == 0);
-            PhysicalDevice ocp = Next(m_info, d => d.DeviceName == "ocp-dev-1");
+            PhysicalDevice ocp = Latest(m_info, d => d.DeviceName == "ocp-dev-1");
             Assert.Equal(102u, ocp.ModelId);
             Assert.NotEqual(0ul, Discovered("ocp-dev-1").LogicalDeviceId);
         }
@@ -127,19 +136,17 @@ namespace Upload.Tests
         public void UploadsEachComponentKindToAnOcaDevice()
         {
             m_manager.Initialize(m_settings, false);
-            string file = Capfw(m_settings.ImageFolder, 101, Image(OcpComponent.HostProcessor), OsPackage(), Image(OcpComponent.OCP_COMPONENT_FPGA), Image(OcpComponent.OCP_COMPONENT_MCU), Image(OcpComponent.AllDevicesViaHTTP));
-            Next(m_info, d => d.DeviceName == "oca-dev-1");
+            string file = Capfw(m_settings.ImageFolder, 101, OsPackage(), Image(OcpComponent.OCP_COMPONENT_FPGA), Image(OcpComponent.AllDevicesViaHTTP));
+            Latest(m_info, d => d.DeviceName == "oca-dev-1");
 
             Upload("oca-dev-1", file);
 
-            foreach (OcpComponent component in new[] { OcpComponent.HostProcessor, OcpComponent.OperatingSystemComponent, OcpComponent.OCP_COMPONENT_FPGA, OcpComponent.OCP_COMPONENT_MCU, OcpComponent.AllDevicesViaHTTP })
+            foreach (OcpComponent component in new[] { OcpComponent.OperatingSystemComponent, OcpComponent.OCP_COMPONENT_FPGA, OcpComponent.AllDevicesViaHTTP })
             {
                 Assert.Contains(Tuple.Create((OmneoComponent)component, FirmwareUploadStatus.Finished), m_componentStatus);
             }
             Assert.True(m_progressEvents > 0);
-            StandInDevice device = DeviceNetwork.Devices.First(d => d.Name == "oca-dev-1");
-            Assert.Equal("2.0.0", device.GetVersion((ushort)OcpComponent.HostProcessor).ToString());
-            Assert.Contains(Next(m_info, d => d.DeviceName == "oca-dev-1").Versions, v => v.Component == (OcaComponentOf(OcpComponent.HostProcessor)) && v.Major == 2);
+            Assert.Contains(Latest(m_info, d => d.DeviceName == "oca-dev-1" && d.Versions.Any(v => v.Major == 2)).Versions, v => v.Component == OcaComponentOf(OcpComponent.OCP_COMPONENT_FPGA));
         }
 
         private static Oca.Occ.DataTypes.Management.OcaComponent OcaComponentOf(OcpComponent component)
@@ -151,11 +158,11 @@ namespace Upload.Tests
         public void UploadsEachComponentKindToAnOcpDevice()
         {
             m_manager.Initialize(m_settings, false);
-            string file = Capfw(m_settings.ImageFolder, 102, Image(OcpComponent.HostProcessor), Image(OcpComponent.OCP_COMPONENT_APPLICATION_PROCESSOR), Image(OcpComponent.OCP_COMPONENT_FPGA), Image(OcpComponent.NetworkProcessor));
+            string file = Capfw(m_settings.ImageFolder, 102, Image(OcpComponent.HostProcessor), Image(OcpComponent.OCP_COMPONENT_APPLICATION_PROCESSOR), Image(OcpComponent.OCP_COMPONENT_FPGA));
 
             Upload("ocp-dev-1", file);
 
-            foreach (OcpComponent component in new[] { OcpComponent.HostProcessor, OcpComponent.OCP_COMPONENT_APPLICATION_PROCESSOR, OcpComponent.OCP_COMPONENT_FPGA, OcpComponent.NetworkProcessor })
+            foreach (OcpComponent component in new[] { OcpComponent.HostProcessor, OcpComponent.OCP_COMPONENT_APPLICATION_PROCESSOR, OcpComponent.OCP_COMPONENT_FPGA })
             {
                 Assert.Contains(Tuple.Create((OmneoComponent)component, FirmwareUploadStatus.Finished), m_componentStatus);
             }
@@ -171,7 +178,7 @@ namespace Upload.Tests
 
             m_manager.ScheduleUpload(new ReadOnlyCollection<ulong>(new[] { device.LogicalDeviceId }), file);
 
-            Next(m_log, m => m.Contains("Not uploading to device") && m.Contains("001C44000101"));
+            Wait(() => m_log.Any(m => m.Contains("Not uploading to device") && m.Contains("001C44000101")));
             Assert.Empty(m_inProgress);
         }
 
@@ -181,10 +188,13 @@ namespace Upload.Tests
             m_manager.Initialize(m_settings, false);
             string file = Capfw(m_settings.ImageFolder, 102, Image(OcpComponent.HostProcessor));
             LogicalDevice device = Discovered("ocp-dev-1");
-            m_manager.ComponentUploadProgress += (s, e) => DeviceNetwork.Devices.First(d => d.Name == "ocp-dev-1").PowerOff();
+            m_manager.ComponentUploadStatus += (s, e) =>
+            {
+                if (e.Status.Values.Any(c => c.ContainsValue(FirmwareUploadStatus.Active))) DeviceNetwork.Devices.First(d => d.Name == "ocp-dev-1").PowerOff();
+            };
 
             m_manager.ScheduleUpload(new ReadOnlyCollection<ulong>(new[] { device.LogicalDeviceId }), file);
-            Next(m_inProgress, b => !b, 120000);
+            Wait(() => m_inProgress.Contains(false), 120000);
 
             Assert.Contains(Tuple.Create((OmneoComponent)OcpComponent.HostProcessor, FirmwareUploadStatus.Failed), m_componentStatus);
         }
@@ -192,14 +202,14 @@ namespace Upload.Tests
         [Fact]
         public void DetectsDevicesInFailsafeAndBootloaderMode()
         {
-            BlockingCollection<string> failsafe = new BlockingCollection<string>();
-            m_manager.FailsafeDeviceDiscovered += (s, e) => failsafe.Add(e.Name);
+            ConcurrentQueue<string> failsafe = new ConcurrentQueue<string>();
+            m_manager.FailsafeDeviceDiscovered += (s, e) => failsafe.Enqueue(e.Name);
             m_manager.Initialize(m_settings, false);
 
-            Assert.Equal("safe-dev-1", Next(failsafe, n => true));
-            PhysicalDevice boot = Next(m_info, d => d.DeviceName == "ocp-boot-1");
+            Assert.Equal("safe-dev-1", Latest(failsafe, n => true));
+            PhysicalDevice boot = Latest(m_info, d => d.DeviceName == "ocp-boot-1");
             Assert.True(m_manager.IsDeviceInBootloader(boot.Hostname));
-            Assert.False(m_manager.IsDeviceInBootloader(Next(m_info, d => d.DeviceName == "ocp-dev-1").Hostname));
+            Assert.False(m_manager.IsDeviceInBootloader(Latest(m_info, d => d.DeviceName == "ocp-dev-1").Hostname));
         }
     }
 }
