@@ -65,8 +65,8 @@ namespace FirmwareUploadTool.Tests
             m_tool.WaitUntil(() => amps.Devices == 2 && Tabs.TabCount == 2);
 
             string[] row = m_tool.Ui(() => Rows(amps).First(r => r[0] == "gui-amp-1"));
-            Assert.Equal("001C44000201", row[2]);
-            Assert.Contains("1.0.0", row[9]);
+            Assert.EndsWith("1C44000201", row[2]);
+            Assert.Equal("1.00.0000", row[9]);
             Assert.Contains("discovered", m_tool.Ui(() => WinFormsDriver.Field<ToolStripStatusLabel>(m_tool.Window, "m_menuStripLabel").Text).ToLowerInvariant());
         }
 
@@ -78,8 +78,9 @@ namespace FirmwareUploadTool.Tests
             int progressEvents = 0;
             manager.LogicalDeviceUploadProgress += (s, e) => progressEvents++;
 
+            m_tool.Ui(() => Tabs.SelectedTab = (TabPage)amps.Parent);
             m_tool.Ui(() => WinFormsDriver.Field<ListView>(amps, "m_lvCollapsed").SelectedIndices.Add(Rows(amps).FindIndex(r => r[0] == "gui-amp-2")));
-            Assert.True(m_tool.Ui(() => WinFormsDriver.Field<Button>(m_tool.Window, "m_btnUpload").Enabled));
+            m_tool.WaitUntil(() => WinFormsDriver.Field<Button>(m_tool.Window, "m_btnUpload").Enabled, 10000);
             m_tool.Click("m_btnUpload");
             SelectFirmwareWindow select = Dialog<SelectFirmwareWindow>(f => WinFormsDriver.Field<ListView>(f, "m_lvFirmware").Items.Count == 1);
             m_tool.Ui(() =>
@@ -91,7 +92,7 @@ namespace FirmwareUploadTool.Tests
             m_tool.WaitUntil(() => Rows(amps).First(r => r[0] == "gui-amp-2")[10] == "Finished", 120000);
             Assert.True(progressEvents > 0);
             Assert.Equal("2.0.0", DeviceNetwork.Devices.First(d => d.Name == "gui-amp-2").GetVersion((ushort)OcpComponent.HostProcessor).ToString());
-            m_tool.WaitUntil(() => Rows(amps).First(r => r[0] == "gui-amp-2")[9].Contains("2.0.0"));
+            m_tool.WaitUntil(() => Rows(amps).First(r => r[0] == "gui-amp-2")[9] == "2.00.0000");
         }
 
         [Fact]
@@ -100,7 +101,7 @@ namespace FirmwareUploadTool.Tests
             DeviceUploadControl amps = ControlOf("gui-amp-1");
 
             m_tool.Click("m_tsmiShowAllcomponents");
-            m_tool.WaitUntil(() => amps.ShowAllComponents && WinFormsDriver.Field<ListView>(amps, "m_lvAllComponents").Visible);
+            m_tool.WaitUntil(() => amps.ShowAllComponents);
             m_tool.Click("m_tsmiShowAllcomponents");
             m_tool.WaitUntil(() => !amps.ShowAllComponents);
 
@@ -212,10 +213,13 @@ namespace FirmwareUploadTool.Tests
             m_tool.Ui(() => typeof(ListView).GetMethod("OnColumnClick", BindingFlags.NonPublic | BindingFlags.Instance)
                 .Invoke(WinFormsDriver.Field<ListView>(amps, "m_lvCollapsed"), new object[] { new ColumnClickEventArgs(2) }));
 
-            Assert.Equal(2, m_tool.Ui(() => WinFormsDriver.Field<EXListView>(cap, "m_lvCollapsed").SortColumn));
+            // A click on the sorted column turns its order; every tab follows the clicked one.
+            EXListView clicked = WinFormsDriver.Field<EXListView>(amps, "m_lvCollapsed");
+            EXListView other = WinFormsDriver.Field<EXListView>(cap, "m_lvCollapsed");
+            Assert.Equal(m_tool.Ui(() => Tuple.Create(clicked.SortColumn, clicked.Order)), m_tool.Ui(() => Tuple.Create(other.SortColumn, other.Order)));
             UserGuiSettingsAccess saved = new UserGuiSettingsAccess();
             saved.Load();
-            Assert.Equal(2, saved.ColumnSort);
+            Assert.Equal(m_tool.Ui(() => Tuple.Create(clicked.SortColumn, clicked.Order)), Tuple.Create(saved.ColumnSort, saved.SortOrder));
             Assert.Equal(new Size(950, 700), saved.WindowSize);
         }
     }

@@ -56,7 +56,11 @@ namespace FirmwareUploadTool.Tests
         public void SecondCopySaysItIsAlreadyRunning()
         {
             string exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Ixdalin.Omneo.FirmwareUploadTool.exe");
-            using (Process first = Process.Start(new ProcessStartInfo("mono", "\"" + exe + "\"") { UseShellExecute = false }))
+            string noDevices = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() + ".xml");
+            File.WriteAllText(noDevices, "<Devices />");
+            ProcessStartInfo start = new ProcessStartInfo("mono", "\"" + exe + "\"") { UseShellExecute = false };
+            start.EnvironmentVariables["NATIVE_Devices_ListFile"] = noDevices;
+            using (Process first = Process.Start(start))
             {
                 try
                 {
@@ -67,6 +71,7 @@ namespace FirmwareUploadTool.Tests
                 {
                     first.Kill();
                     first.WaitForExit();
+                    File.Delete(noDevices);
                 }
             }
         }

@@ -59,7 +59,7 @@ namespace FirmwareUploadTool.Tests
         public static string Capfw(string folder, string version)
         {
             CapfwTestFile file = new CapfwTestFile { LeadingModelId = 201, ModelName = "Model201", ModelVersion = version };
-            file.AddImage((ushort)OcpComponent.HostProcessor, version, Encoding.ASCII.GetBytes("VERSION " + version + " 1\n" + new string('x', 3000)));
+            file.AddImage((ushort)OcpComponent.HostProcessor, version, Encoding.ASCII.GetBytes("VERSION " + version + " " + (ushort)OcpComponent.HostProcessor + "\n" + new string('x', 3000)));
             return file.Write(Path.Combine(folder, "model201-" + version + ".capfw"));
         }
 
