@@ -51,6 +51,20 @@ namespace Oca.Tests
         }
 
         [Fact]
+        public void Aes67ServiceIdEqualityAndSerialization()
+        {
+            var id = new Oca.Aes67.DataTypes.OcaMediaTransportNetworkAes67ServiceID(new OcaString("stream-1"));
+            Assert.True(id == new Oca.Aes67.DataTypes.OcaMediaTransportNetworkAes67ServiceID(new OcaString("stream-1")));
+            Assert.True(id != new Oca.Aes67.DataTypes.OcaMediaTransportNetworkAes67ServiceID(new OcaString("stream-2")));
+
+            var formatter = new BinaryFormatter();
+            var stream = new MemoryStream();
+            formatter.Serialize(stream, id);
+            stream.Position = 0;
+            Assert.True(id == (Oca.Aes67.DataTypes.OcaMediaTransportNetworkAes67ServiceID)formatter.Deserialize(stream));
+        }
+
+        [Fact]
         public void OcpSessionIdsAndVersionText()
         {
             Assert.True(SessionID.INVALID == (SessionID)(ushort)0);

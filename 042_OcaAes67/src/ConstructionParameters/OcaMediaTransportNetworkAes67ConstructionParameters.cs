@@ -49,7 +49,6 @@ namespace Oca.Aes67.ConstructionParameters {
                 finally
                 {
                     // The base finalizer still runs if the release throws.
-                    base.Finalize();
                 }
             }
         }

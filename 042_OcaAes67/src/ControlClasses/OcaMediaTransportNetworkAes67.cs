@@ -49,7 +49,6 @@ namespace Oca.Aes67.ControlClasses {
                 finally
                 {
                     // The base finalizer runs even if ReleaseNative throws.
-                    base.Finalize();
                 }
             }
         }

@@ -7,6 +7,9 @@ using Oca.Occ.DataTypes.Worker;
 using Oca.Occ.DataTypes.Network.MediaStream;
 using System.Runtime.Serialization;
 namespace Oca.Aes67.DataTypes {
+    using OcaString = Oca.Occ.DataTypes.OcaString;
+    using Ocp1NetworkAddress = Oca.Ocp1.Ocp1NetworkAddress;
+    using OcaMediaStreamParameters = Oca.Occ.DataTypes.Network.MediaStream.OcaMediaStreamParameters;
     /// <summary>OcaMediaStreamParametersAes67 class</summary>
     /// <remarks>None</remarks>
     [Serializable]

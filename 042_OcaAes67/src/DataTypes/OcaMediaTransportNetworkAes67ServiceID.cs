@@ -6,6 +6,8 @@ using Oca.Occ.DataTypes.Network;
 using Oca.Occ.DataTypes;
 using System.Runtime.Serialization;
 namespace Oca.Aes67.DataTypes {
+    using OcaString = Oca.Occ.DataTypes.OcaString;
+    using OcaApplicationNetworkServiceID = Oca.Occ.DataTypes.Network.OcaApplicationNetworkServiceID;
     /// <summary>OcaMediaTransportNetworkAes67ServiceID class</summary>
     /// <remarks>None</remarks>
     [Serializable]
