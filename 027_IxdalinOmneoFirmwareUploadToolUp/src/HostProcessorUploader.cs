@@ -33,7 +33,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.HostProcessor
         private const int INITIAL_CONNECT_TIME_OUT = 120 * 1000;
         private static readonly int DISCONNECT_TIME_OUT = int.Parse(System.Configuration.ConfigurationManager.AppSettings["DisconnectTimeout"] ?? "30000"); // app setting, ms
         private static readonly int RECONNECT_TIME_OUT = int.Parse(System.Configuration.ConfigurationManager.AppSettings["ReconnectTimeout"] ?? "60000"); // app setting, ms
-        private const int RESET_TIME_OUT = 120 * 1000;
+        private static readonly int RESET_TIME_OUT = int.Parse(System.Configuration.ConfigurationManager.AppSettings["ResetTimeout"] ?? "120000"); // app setting, ms
         private const int RESET_TIME_OUT_ARNI = 300 * 1000;
         private const int RECONFIRM_TIME = 2 * 1000;
 

@@ -34,6 +34,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool
             userSettings.Load();
             userSettings.NetworkInterfaceIndex = (int)options.InterfaceIndex;
             userSettings.UseSecureConnection = options.Secure;
+            userSettings.SelectedIdentityUI = UserSettings.DEFAULT_PSK_ID_EXTERNAL; // the identity UploadFirmware stores the PSK under
 
             // The local address and DNS suffix of the interface given by its IPv4 index, as PrintUsage lists it.
             IPAddress localAddress = IPAddress.Loopback;

@@ -21,10 +21,13 @@ namespace Upload.Tests
         public ConsoleTests()
         {
             DeviceNetwork.Start(Path.Combine(UploadManagerTests.Dir, "TestDevices.xml"));
+            // an update lasts longer than the engine's 1 s status interval, so the console sees the upload start
+            StandInDevice.UpdateMilliseconds = 1500;
         }
 
         public void Dispose()
         {
+            StandInDevice.UpdateMilliseconds = 500;
             DeviceNetwork.Stop();
         }
 
@@ -34,6 +37,7 @@ namespace Upload.Tests
             ConsoleCommandLineOptions options = ConsoleCommandLineOptions.Parse(args);
             Assert.NotNull(options);
             m_settings.UseSecureConnection = options.Secure;
+            m_settings.SelectedIdentity = OmneoHostInterface.DefaultPskIdentity;
             FirmwareUploadController controller = new FirmwareUploadController(m_settings.PluginFolders, new OmneoComponent[0], IPAddress.Loopback);
             FirmwareUploadManager manager = new FirmwareUploadManager(controller, null, m_settings.FailsafePaths, string.Empty);
             controller.SetFirmwareUploadManager(manager);
@@ -43,9 +47,9 @@ namespace Upload.Tests
             }
         }
 
-        private string File(ulong modelId, string version = "3.0.0")
+        private string File(ulong modelId, OcpComponent component = OcpComponent.HostProcessor)
         {
-            return UploadManagerTests.Capfw(m_settings.ImageFolder, modelId, UploadManagerTests.Image(OcpComponent.HostProcessor, version));
+            return UploadManagerTests.Capfw(m_settings.ImageFolder, modelId, UploadManagerTests.Image(component, "3.0.0"));
         }
 
         [Fact]
@@ -58,14 +62,16 @@ namespace Upload.Tests
         [Fact]
         public void UploadsSeveralModelsFiles()
         {
-            Assert.Equal(0, Run("/firmware0", File(101), "/devices0", "oca-dev-1", "/f1", File(102), "/d1", "ocp-dev-1", "/i", "1"));
-            Assert.All(DeviceNetwork.Devices.Where(d => d.Name.EndsWith("-dev-1")), d => Assert.Equal("3.0.0", d.GetVersion((ushort)OcpComponent.HostProcessor).ToString()));
+            Assert.Equal(0, Run("/firmware0", File(101, OcpComponent.OCP_COMPONENT_FPGA), "/devices0", "oca-dev-1", "/f1", File(102), "/d1", "ocp-dev-1", "/i", "1"));
+            Assert.Equal("3.0.0", DeviceNetwork.Devices.First(d => d.Name == "oca-dev-1").GetVersion((ushort)OcpComponent.OCP_COMPONENT_FPGA).ToString());
+            Assert.Equal("3.0.0", DeviceNetwork.Devices.First(d => d.Name == "ocp-dev-1").GetVersion((ushort)OcpComponent.HostProcessor).ToString());
         }
 
         [Fact]
         public void ConnectsSecurelyWithThePreSharedKey()
         {
-            Assert.Equal(0, Run("/firmware", File(102), "/devices", "ocp-dev-1", "/secure", "true"));
+            Assert.Equal(0, Run("/firmware", File(105, OcpComponent.OCP_COMPONENT_FPGA), "/devices", "oca-sec-1", "/secure", "true"));
+            Assert.Equal("3.0.0", DeviceNetwork.Devices.First(d => d.Name == "oca-sec-1").GetVersion((ushort)OcpComponent.OCP_COMPONENT_FPGA).ToString());
         }
 
         [Fact]

@@ -37,7 +37,7 @@ namespace Upload.Tests
             controller.SetFirmwareUploadManager(m_manager);
             m_manager.DeviceInformationReceived += (s, e) => m_info.Enqueue(e.DiscoveredDevice);
             m_manager.LogicalDeviceDiscovered += (s, e) => { if (e.Added) m_logical.Enqueue(e.DiscoveredDevice); };
-            m_manager.LogMessage += (s, e) => { m_log.Enqueue(e.Message); lock (m_log) System.IO.File.AppendAllText("/tmp/h6log.txt", e.Message + "\n"); };
+            m_manager.LogMessage += (s, e) => m_log.Enqueue(e.Message);
             m_manager.ComponentUploadStatus += (s, e) =>
             {
                 foreach (var device in e.Status.Values)
@@ -136,12 +136,12 @@ namespace Upload.Tests
         public void UploadsEachComponentKindToAnOcaDevice()
         {
             m_manager.Initialize(m_settings, false);
-            string file = Capfw(m_settings.ImageFolder, 101, OsPackage(), Image(OcpComponent.OCP_COMPONENT_FPGA), Image(OcpComponent.AllDevicesViaHTTP));
+            string file = Capfw(m_settings.ImageFolder, 101, Image(OcpComponent.OCP_COMPONENT_FPGA), OsPackage(), Image(OcpComponent.AllDevicesViaHTTP));
             Latest(m_info, d => d.DeviceName == "oca-dev-1");
 
             Upload("oca-dev-1", file);
 
-            foreach (OcpComponent component in new[] { OcpComponent.OperatingSystemComponent, OcpComponent.OCP_COMPONENT_FPGA, OcpComponent.AllDevicesViaHTTP })
+            foreach (OcpComponent component in new[] { OcpComponent.OCP_COMPONENT_FPGA, OcpComponent.OperatingSystemComponent, OcpComponent.AllDevicesViaHTTP })
             {
                 Assert.Contains(Tuple.Create((OmneoComponent)component, FirmwareUploadStatus.Finished), m_componentStatus);
             }
@@ -158,11 +158,11 @@ namespace Upload.Tests
         public void UploadsEachComponentKindToAnOcpDevice()
         {
             m_manager.Initialize(m_settings, false);
-            string file = Capfw(m_settings.ImageFolder, 102, Image(OcpComponent.HostProcessor), Image(OcpComponent.OCP_COMPONENT_APPLICATION_PROCESSOR), Image(OcpComponent.OCP_COMPONENT_FPGA));
+            string file = Capfw(m_settings.ImageFolder, 102, Image(OcpComponent.HostProcessor), Image(OcpComponent.OCP_COMPONENT_APPLICATION_PROCESSOR), Image(OcpComponent.OCP_COMPONENT_FPGA), Image(OcpComponent.NetworkProcessor));
 
             Upload("ocp-dev-1", file);
 
-            foreach (OcpComponent component in new[] { OcpComponent.HostProcessor, OcpComponent.OCP_COMPONENT_APPLICATION_PROCESSOR, OcpComponent.OCP_COMPONENT_FPGA })
+            foreach (OcpComponent component in new[] { OcpComponent.HostProcessor, OcpComponent.OCP_COMPONENT_APPLICATION_PROCESSOR, OcpComponent.OCP_COMPONENT_FPGA, OcpComponent.NetworkProcessor })
             {
                 Assert.Contains(Tuple.Create((OmneoComponent)component, FirmwareUploadStatus.Finished), m_componentStatus);
             }
@@ -188,13 +188,14 @@ namespace Upload.Tests
             m_manager.Initialize(m_settings, false);
             string file = Capfw(m_settings.ImageFolder, 102, Image(OcpComponent.HostProcessor));
             LogicalDevice device = Discovered("ocp-dev-1");
-            m_manager.ComponentUploadStatus += (s, e) =>
+            // the device goes off the network once the uploader has connected to it
+            m_manager.LogMessage += (s, e) =>
             {
-                if (e.Status.Values.Any(c => c.ContainsValue(FirmwareUploadStatus.Active))) DeviceNetwork.Devices.First(d => d.Name == "ocp-dev-1").PowerOff();
+                if (e.Message.StartsWith("Connected to ocp-dev-1")) DeviceNetwork.Devices.First(d => d.Name == "ocp-dev-1").PowerOff();
             };
 
             m_manager.ScheduleUpload(new ReadOnlyCollection<ulong>(new[] { device.LogicalDeviceId }), file);
-            Wait(() => m_inProgress.Contains(false), 120000);
+            Wait(() => m_inProgress.Contains(false), 60000);
 
             Assert.Contains(Tuple.Create((OmneoComponent)OcpComponent.HostProcessor, FirmwareUploadStatus.Failed), m_componentStatus);
         }
