@@ -179,6 +179,12 @@ namespace Upload.Tests
             m_manager.ScheduleUpload(new ReadOnlyCollection<ulong>(new[] { device.LogicalDeviceId }), file);
 
             Wait(() => m_log.Any(m => m.Contains("Not uploading to device") && m.Contains("001C44000101")));
+
+            // a file whose image CRC is wrong is not scheduled at all
+            CapfwTestFile wrong = new CapfwTestFile { LeadingModelId = 101, WrongCrc = true };
+            wrong.AddImage((ushort)OcpComponent.HostProcessor, "2.0.0", new byte[100]);
+            m_manager.ScheduleUpload(new ReadOnlyCollection<ulong>(new[] { device.LogicalDeviceId }), wrong.Write(Path.Combine(m_settings.ImageFolder, "wrong.capfw")));
+            Wait(() => m_log.Any(m => m.StartsWith("Invalid capfw file detected")));
             Assert.Empty(m_inProgress);
         }
 
