@@ -56,6 +56,7 @@ namespace DSPControllerUI
         SPEAKER,
     }
 
+#if !SOLRENOR
     /// <summary>
     /// Pack = 2 changes field offsets compared with the Pack = 4 mirrors, so the native definition
     /// has to use the same packing.
@@ -104,6 +105,7 @@ namespace DSPControllerUI
         [MarshalAs(UnmanagedType.LPStr)]
         public System.String pszBoard;
     }
+#endif
 
     [ComVisible (true)]
     public enum CMD : int     // Mimic the ir16cmd structure.
@@ -219,6 +221,37 @@ namespace DSPControllerUI
         AMPGAIN,
         ARRAYTRIM,
         ARRAYPOLARITY,
+#if SOLRENOR
+        // SolreNor's commands that no other copy of this enum holds, ahead of GraphicMILANO's so
+        // their values stay as SolreNor sends them; their values in the TGXRemoteAmpsUI host are unknown.
+        GLOBALCHECK_DATA,
+        STATEFLAGS_DATA,
+        STFLAGINVERT,
+        WARNINGMASK,
+        GPIO_GPIDATA,
+        GPIO_GPODATA,
+        GPIO_GPIOCONFIG,
+        GPIO_RXJOBDATA,
+        GPIO_TXJOBDATA,
+        GPIO_DATA,
+        GPIO_GPIOPINS,
+        SWEEPCONFIGLEVEL,
+        SWEEPCONFIGSTARTFREQ,
+        SWEEPCONFIGSTOPFREQ,
+        AMPMODE,
+        AMPDRIVE,
+        CHANNELLABEL,
+        SAMPLERATE,
+        CONFIG_LOCK,
+        CONFIG_UNLOCK,
+        ALARMPRESET,
+        EOLLOADRANGE,
+        REFSWEEPREQUEST,
+        COPYPRESET,
+        PASTEPRESET,
+        INPUTSOURCE_DATA_VU,
+        OPEN_OCA_SCAAN,
+#endif
         // The graphic-EQ plug-in (GraphicMILANO) sends these; appended, as the note above asks.
         GAIN,
         EQQUALITY,
@@ -309,6 +342,7 @@ namespace DSPControllerUI
         public byte[] b;
     }
 
+#if !SOLRENOR
     [StructLayout (LayoutKind.Sequential, Pack = 4)]
     [ComVisible (true)]
     public struct MLOADCHANNELDATA
@@ -328,6 +362,7 @@ namespace DSPControllerUI
         [MarshalAs(UnmanagedType.ByValArray, SizeConst = 8)]
         public MLOADCHANNELDATA[] oc;
     }
+#endif
 
     [StructLayout(LayoutKind.Sequential, Pack = 4)]
     [ComVisible (true)]
@@ -365,6 +400,14 @@ namespace DSPControllerUI
         public System.String sensitivity;
         [MarshalAs(UnmanagedType.ByValTStr, SizeConst = 64)]
         public System.String breaker;
+#if SOLRENOR
+        // SolreNor's fields (their place in the host's block is unknown): amplifier mode per
+        // channel pair and drive per channel, eight bytes each as SolreNor's DEVICE allocates them.
+        [MarshalAs(UnmanagedType.ByValArray, SizeConst = 8)]
+        public byte[] ampmode;
+        [MarshalAs(UnmanagedType.ByValArray, SizeConst = 8)]
+        public byte[] ampdrive;
+#endif
     }
 
     [StructLayout(LayoutKind.Sequential, Pack = 4)]
@@ -386,8 +429,16 @@ namespace DSPControllerUI
         /// </summary>
         public MLOADRANGE    loadrange;           // Factory setting only !
         public MTHRM_HR_TRS  thrm_hr_trs;         // Factory setting only !
+#if SOLRENOR
+        // SolreNor's supervision fields (place in the host's block unknown): the pilot tone
+        // generator and the end-of-line load range.
+        public bool          pilotgenerator_enable;
+        public float         pilotgenerator_level;
+        public MLOADRANGE    eolloadrange;
+#endif
     }
 
+#if !SOLRENOR
     [StructLayout(LayoutKind.Sequential, Pack = 4)]
     [ComVisible (true)]
     public struct MLOADRANGE
@@ -395,6 +446,7 @@ namespace DSPControllerUI
         public float min;
         public float max;
     }
+#endif
 
     [StructLayout(LayoutKind.Sequential, Pack = 4)]
     [ComVisible (true)]
@@ -422,8 +474,14 @@ namespace DSPControllerUI
         public MINPUTSETTING input;
         [MarshalAs(UnmanagedType.ByValArray, SizeConst = 1)]
         public MCHANNELSETTING[] oc;
+#if SOLRENOR
+        // SolreNor's alarm preset (0-19 user, 20 factory, as the signal flow view shows it); place
+        // in the host's block unknown.
+        public ushort   alarmpreset;
+#endif
     }
 
+#if !SOLRENOR
     [StructLayout(LayoutKind.Sequential, Pack = 4)]
     [ComVisible (true)]
     public struct MINPUTSETTING            // Share number of MINPUTSOURCE.
@@ -439,6 +497,7 @@ namespace DSPControllerUI
         [MarshalAs(UnmanagedType.ByValArray, SizeConst = 20)]
         public  MSOURCELABEL[] source_label;
     }
+#endif
 
     /// <summary>
     /// Factory arrays hold 60 entries and user arrays 30; f, fcfg and ftitle line up by index, and
@@ -477,6 +536,7 @@ namespace DSPControllerUI
         public PRESETTITLE[] utitle;
     }
 
+#if !SOLRENOR
     [StructLayout(LayoutKind.Sequential, Pack = 4)]
     [ComVisible (true)]
     public struct MINPUTSOURCE_DATA
@@ -586,6 +646,7 @@ namespace DSPControllerUI
         [MarshalAs(UnmanagedType.ByValArray, SizeConst = 3)]
         public byte[] stateflags;
     }
+#endif
 
     /// <summary>
     /// No StructLayout attribute is given, so the default sequential layout with default packing
@@ -598,6 +659,7 @@ namespace DSPControllerUI
         public DSP.EQPARAMETER[] eqs;
     }
 
+#if !SOLRENOR
     [StructLayout(LayoutKind.Sequential, Pack = 4)]
     [ComVisible (true)]
     public struct MSTRING
@@ -616,6 +678,7 @@ namespace DSPControllerUI
         [MarshalAs(UnmanagedType.ByValTStr, SizeConst = 20)]
         public System.String str;
     }
+#endif
     #endregion
 
     #region Native Dante Administration

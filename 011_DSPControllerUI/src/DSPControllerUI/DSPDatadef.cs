@@ -4,6 +4,7 @@ using System.Windows;
 
 namespace DSPControllerUI
 {
+#if !SOLRENOR
 // Supervision
     [Flags] public enum dcms_mode
     {
@@ -49,6 +50,7 @@ namespace DSPControllerUI
         [MarshalAsAttribute(UnmanagedType.ByValArray, SizeConst=256)]
         public MUI[] measpts;
     };
+#endif
 
     [ComVisible(true)]
     [StructLayout(LayoutKind.Sequential,Pack=4)]
@@ -76,6 +78,7 @@ namespace DSPControllerUI
         public MSWEEPCHANNELRESULT[] scr;
     };
 
+#if !SOLRENOR
     [ComVisible(true)]
     [StructLayout(LayoutKind.Sequential,Pack=4)]
     public struct MTESTGENDLGDATA
@@ -164,6 +167,7 @@ namespace DSPControllerUI
         [MarshalAsAttribute(UnmanagedType.ByValTStr, SizeConst=30)]
         public string s;
     };
+#endif
 
     [ComVisible(true)]
     [StructLayout(LayoutKind.Sequential,Pack=4)]
@@ -173,6 +177,7 @@ namespace DSPControllerUI
         public float hys;
     };
 
+#if !SOLRENOR
     [ComVisible(true)]
     [StructLayout(LayoutKind.Sequential,Pack=4)]
     public struct MSUPERVISIONDLGDATA
@@ -195,6 +200,7 @@ namespace DSPControllerUI
         [MarshalAsAttribute(UnmanagedType.ByValArray, SizeConst=2)]
         public OUTPUTSTATEFLAGS[] outputdetect;
     };
+#endif
 
     [StructLayout(LayoutKind.Sequential,Pack=4)]
     public struct SWEEPMEASUREREQUEST
@@ -227,6 +233,7 @@ namespace DSPControllerUI
         [MarshalAs(UnmanagedType.ByValArray, SizeConst=64)] public Byte[] prm;
     };
 
+#if !SOLRENOR
     /// <summary>
     /// Both fields share offset 0, so the float bits can be read as an int without conversion. For
     /// example, 1.0f reads as 0x3F800000.
@@ -247,4 +254,5 @@ namespace DSPControllerUI
         [MarshalAsAttribute(UnmanagedType.ByValArray, SizeConst=3)] 
         public byte[] flags;
     };
+#endif
 }

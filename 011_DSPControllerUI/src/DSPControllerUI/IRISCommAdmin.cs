@@ -32,6 +32,7 @@ namespace DSPControllerUI
         public DSPControllerUI.LCDLINE[] amp_lcd;
     }
 
+#if !SOLRENOR
     [StructLayout(LayoutKind.Sequential, Pack = 4)]
     [ComVisible (true)]
     public struct MSUPERMETER_READING
@@ -44,5 +45,6 @@ namespace DSPControllerUI
         [MarshalAs(UnmanagedType.ByValArray, SizeConst = 1)]
         public MOUTPUT[] output;
     }
+#endif
     #endregion
 }

@@ -622,4 +622,35 @@ namespace DSPControllerUI {
         [MarshalAs(UnmanagedType.ByValArray, SizeConst = 20)]
         public float[] vu;
     }
+
+    // Structs no part holds, shaped from SolreNor's callers.
+
+    /// <summary>A whole device preset as the host copies and pastes it (COPYPRESET/PASTEPRESET):
+    /// its size and 73220 data bytes, put on the clipboard as "TGXPRESETDATA".</summary>
+    [StructLayout(LayoutKind.Sequential, Pack = 4)]
+    [ComVisible(true)]
+    public struct MDEVICEPRESET
+    {
+        public int size;
+        [MarshalAs(UnmanagedType.ByValArray, SizeConst = 73220)]
+        public byte[] data;
+    }
+
+    /// <summary>A MAC address, six bytes (AmplifierList prints it as 01:23:04:56:AB:CD).</summary>
+    [StructLayout(LayoutKind.Sequential, Pack = 4)]
+    [ComVisible(true)]
+    public struct MACADDESS
+    {
+        [MarshalAs(UnmanagedType.ByValArray, SizeConst = 6)]
+        public byte[] b;
+    }
+
+    /// <summary>The state flags of one channel, a bit field of four bytes (supervisionwindow allocates them so).</summary>
+    [StructLayout(LayoutKind.Sequential, Pack = 4)]
+    [ComVisible(true)]
+    public struct MCHANNELSSTATEFLAGS
+    {
+        [MarshalAs(UnmanagedType.ByValArray, SizeConst = 4)]
+        public byte[] chn;
+    }
 }
