@@ -23,6 +23,8 @@ namespace Stubs.Devices
         UpdateFailed,
         Failsafe,
         Error,
+        /// <summary>Starting up after a host processor update (initialisation after a software update).</summary>
+        Initializing,
     }
 
     /// <summary>Version of one device component.</summary>
@@ -63,6 +65,9 @@ namespace Stubs.Devices
 
         /// <summary>How long a device takes to install (flash) an image before it restarts.</summary>
         public static int UpdateMilliseconds = 500;
+
+        /// <summary>How long a device restarted after a host processor update stays Initializing before it is Operational.</summary>
+        public static int InitMilliseconds = 2000;
 
         private readonly object m_lock = new object();
         private readonly Dictionary<ushort, ComponentVersion> m_versions = new Dictionary<ushort, ComponentVersion>();
@@ -342,7 +347,9 @@ namespace Stubs.Devices
                     m_images[version.Component] = image;
                 }
             }
+            if (component == HostProcessorComponent) SetState(DeviceState.Initializing);
             Restart();
+            if (component == HostProcessorComponent) Thread.Sleep(InitMilliseconds);
             SetState(DeviceState.Operational);
         }
 

@@ -197,6 +197,7 @@ namespace Oca.Occ.Proxies.Managers
                 case DeviceState.Updating: return OcaDeviceState.Updating;
                 case DeviceState.UpdateFailed: return OcaDeviceState.UpdateFailed;
                 case DeviceState.Failsafe: return OcaDeviceState.Initializing;
+                case DeviceState.Initializing: return OcaDeviceState.Operational | OcaDeviceState.InitInProgress;
                 default: return OcaDeviceState.Error;
             }
         }

@@ -149,6 +149,18 @@ namespace Upload.Tests
             Assert.Contains(Latest(m_info, d => d.DeviceName == "oca-dev-1" && d.Versions.Any(v => v.Major == 2)).Versions, v => v.Component == OcaComponentOf(OcpComponent.OCP_COMPONENT_FPGA));
         }
 
+        [Fact]
+        public void UploadsTheHostProcessorToAnOcaDevice()
+        {
+            m_manager.Initialize(m_settings, false);
+            string file = Capfw(m_settings.ImageFolder, 101, Image(OcpComponent.HostProcessor));
+
+            Upload("oca-dev-1", file);
+
+            Assert.Contains(Tuple.Create((OmneoComponent)OcpComponent.HostProcessor, FirmwareUploadStatus.Finished), m_componentStatus);
+            Assert.Equal("2.0.0", DeviceNetwork.Devices.First(d => d.Name == "oca-dev-1").GetVersion((ushort)OcpComponent.HostProcessor).ToString());
+        }
+
         private static Oca.Occ.DataTypes.Management.OcaComponent OcaComponentOf(OcpComponent component)
         {
             return (Oca.Occ.DataTypes.Management.OcaComponent)(ushort)component;

@@ -254,6 +254,7 @@ namespace Stubs.Native.Cap
                 case DeviceState.Updating: return OcpState.Updating;
                 case DeviceState.UpdateFailed: return OcpState.UpdateFailed;
                 case DeviceState.Failsafe: return OcpState.Failsafe;
+                case DeviceState.Initializing: return OcpState.InitSoftwareUpdate;
                 default: return OcpState.Error;
             }
         }
@@ -278,6 +279,7 @@ namespace Stubs.Native.Cap
             public const byte UpdateFailed = 3;
             public const byte Failsafe = 4;
             public const byte Error = 5;
+            public const byte InitSoftwareUpdate = 9;
         }
     }
 }
