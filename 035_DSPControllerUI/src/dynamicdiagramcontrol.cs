@@ -9,6 +9,7 @@ using DSP;
 
 namespace DSPControllerUI
         {
+#if !DIAGRAM_ONLY // plug-ins whose dynamics controls raise 011's event data (DynamicsControl.xaml.cs) take only the diagram from this file
         public class DynamicsParameterEventArgs : RoutedEventArgs
                 {
                 public MLIMITER limiter;
@@ -29,6 +30,7 @@ namespace DSPControllerUI
                         {
                         }
                 }
+#endif
 
         /// <summary>
         /// Interaction logic for DynamicDiagramControl.xaml

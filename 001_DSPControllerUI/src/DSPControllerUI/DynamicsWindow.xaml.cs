@@ -188,7 +188,7 @@ namespace DSPControllerUI
                 // The diagram reports the threshold without the amplifier gain, and the gain is
                 // added back before sending. For example, a diagram value of -10 with a gain of 26
                 // stores a threshold of 16.
-                this.globaldevicedata.dynamicsarray[c].limiter.threshold = ni.threshold + this.dynamicscontrols[c].gain;
+                this.globaldevicedata.dynamicsarray[c].limiter.threshold = ni.dspthreshold + this.dynamicscontrols[c].gain;
                 this.dynamicscontrols[c].SetTresh(this.globaldevicedata.dynamicsarray[c].limiter.threshold);
                 // The whole limiter struct is sent, not just the changed threshold.
                 fnPtrCommand(this.globaldevicedata.hdev, CMD.LIMITER, c, 0, ref globaldevicedata.dynamicsarray[c].limiter);

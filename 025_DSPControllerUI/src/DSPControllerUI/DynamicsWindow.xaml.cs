@@ -153,7 +153,7 @@ public partial class DynamicsWindow : UserControl
                 // The diagram reports its threshold without the channel's gain, so the gain is
                 // added back before storing. For example, a diagram threshold of -6 with a gain of
                 // 3 stores -3.
-                globaldevicedata.dynamicsarray[Channel].limiter.threshold = ni.threshold + dynamicscontrols[Channel].gain;
+                globaldevicedata.dynamicsarray[Channel].limiter.threshold = ni.dspthreshold + dynamicscontrols[Channel].gain;
                 dynamicscontrols[Channel].SetTresh(globaldevicedata.dynamicsarray[Channel].limiter.threshold);
                 // Only the peak limiter block is sent to the device here; the stored threshold is
                 // the value that was just shown by SetTresh.
