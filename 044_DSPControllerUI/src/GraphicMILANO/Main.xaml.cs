@@ -56,6 +56,9 @@ namespace GraphicMILANO
             bodeplot.globaldevicedata = globaldevicedata;
             bodeplot.Format = DSPControllerUI.DATATYPE.GRAPHICEQ;
             bodeplot.ActiveChannel = 0;
+            // The plot's delay-unit and temperature controls set crossover delays; with no
+            // crossover view here they stay hidden.
+            bodeplot.delayoptions.Visibility = Visibility.Collapsed;
             // Plot events are forwarded to the EQ view, so changes made on the plot reach the
             // sliders.
             bodeplot.BodeplotNotify = new DSPControllerUI.Bodeplot.BodeplotNotifier(graphiceqwindow.BodeplotNotify);
