@@ -50,7 +50,7 @@ namespace DSPControllerUI
 		RowDefinition[] row = new RowDefinition[1];
 		string[] uri = new string[1];
 
-		string bypassimageuri = String.Format("pack://application:,,,/ALSALIX;component/images/speakergray.png");
+		string bypassimageuri = String.Format("pack://application:,,,/DSPControllerUI;component/images/speakergray.png");
 		bool enable_events;
 
 		public LineArrayDelayWindow() 

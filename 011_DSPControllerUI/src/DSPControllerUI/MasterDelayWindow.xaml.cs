@@ -96,7 +96,7 @@ namespace DSPControllerUI
         Label[] label = new Label[1];
         RowDefinition[] row = new RowDefinition[1];
         string[] uri = new string[1];
-        string bypassimageuri = string.Format("pack://application:,,,/ALSALIX;component/images/speakergray.png");
+        string bypassimageuri = string.Format("pack://application:,,,/DSPControllerUI;component/images/speakergray.png");
 
 
         private void selectEntry(DSP.DELAYUNIT ival)

@@ -35,7 +35,7 @@ namespace DSPControllerUI
         private RowDefinition[] row = new RowDefinition[1];
         private string[] uri = new string[1];
 
-        string bypassimageuri = string.Format("pack://application:,,,/ALSALIX;component/images/speakergray.png");
+        string bypassimageuri = string.Format("pack://application:,,,/DSPControllerUI;component/images/speakergray.png");
         int fingerprint;
         int tu;
         int channel;
