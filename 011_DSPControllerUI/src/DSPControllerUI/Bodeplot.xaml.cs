@@ -104,24 +104,24 @@ namespace DSPControllerUI
 
         DSP.COEFF coeff = new DSP.COEFF();
 
-        DSP.PIXELS[,] asymmetriceqpixels = new DSP.PIXELS[1, 2];
-        DSP.PIXELS[] asymmetriceqpixels0 = new DSP.PIXELS[1];
-        DSP.PIXELS[,] mastereqpixels = new DSP.PIXELS[1, 10];
-        DSP.PIXELS[] mastereqpixels0 = new DSP.PIXELS[1];
-        DSP.PIXELS[,] graphiceqpixels = new DSP.PIXELS[1, 31];
-        DSP.PIXELS[] graphiceqpixels0 = new DSP.PIXELS[1];
-        DSP.PIXELS[,] speakereqpixels = new DSP.PIXELS[1, 10];
-        DSP.PIXELS[] speakereqpixels0 = new DSP.PIXELS[1];
-        DSP.PIXELS[,] arrayeqpixels = new DSP.PIXELS[1, 5];
-        DSP.PIXELS[] arrayeqpixels0 = new DSP.PIXELS[1];
-        DSP.PIXELS[,] xoverpixels = new DSP.PIXELS[1, 31];
-        DSP.PIXELS[] xoverpixels0 = new DSP.PIXELS[1];
-        DSP.PIXELS[] speakerpixels = new DSP.PIXELS[1];
-        DSP.PIXELS[] firpixels = new DSP.PIXELS[1];
-        DSP.PIXELS[] firpixels0 = new DSP.PIXELS[1];
+        DSP.PIXELS[,] asymmetriceqpixels = new DSP.PIXELS[DEVICE.NROFOUTCHAN, 2];
+        DSP.PIXELS[] asymmetriceqpixels0 = new DSP.PIXELS[DEVICE.NROFOUTCHAN];
+        DSP.PIXELS[,] mastereqpixels = new DSP.PIXELS[DEVICE.NROFOUTCHAN, 10];
+        DSP.PIXELS[] mastereqpixels0 = new DSP.PIXELS[DEVICE.NROFOUTCHAN];
+        DSP.PIXELS[,] graphiceqpixels = new DSP.PIXELS[DEVICE.NROFOUTCHAN, 31];
+        DSP.PIXELS[] graphiceqpixels0 = new DSP.PIXELS[DEVICE.NROFOUTCHAN];
+        DSP.PIXELS[,] speakereqpixels = new DSP.PIXELS[DEVICE.NROFOUTCHAN, 10];
+        DSP.PIXELS[] speakereqpixels0 = new DSP.PIXELS[DEVICE.NROFOUTCHAN];
+        DSP.PIXELS[,] arrayeqpixels = new DSP.PIXELS[DEVICE.NROFOUTCHAN, 5];
+        DSP.PIXELS[] arrayeqpixels0 = new DSP.PIXELS[DEVICE.NROFOUTCHAN];
+        DSP.PIXELS[,] xoverpixels = new DSP.PIXELS[DEVICE.NROFOUTCHAN, 31];
+        DSP.PIXELS[] xoverpixels0 = new DSP.PIXELS[DEVICE.NROFOUTCHAN];
+        DSP.PIXELS[] speakerpixels = new DSP.PIXELS[DEVICE.NROFOUTCHAN];
+        DSP.PIXELS[] firpixels = new DSP.PIXELS[DEVICE.NROFOUTCHAN];
+        DSP.PIXELS[] firpixels0 = new DSP.PIXELS[DEVICE.NROFOUTCHAN];
         DSP.PIXELS sumpixel = new DSP.PIXELS(0);
         Ellipse[] filterpoints = new Ellipse[NROFFILTERPOINTS];
-        Polyline[] polyline = new Polyline[1];
+        Polyline[] polyline = new Polyline[DEVICE.NROFOUTCHAN];
 
         Point dragpoint;
         Point dragvalue;
@@ -196,6 +196,12 @@ namespace DSPControllerUI
             TranslateTransform t = new TranslateTransform(0, 0);
             this.polyline[0] = this.p01;
             this.p01.RenderTransform = t;
+            // Every further output channel of the plug-in gets a curve of its own colour.
+            for (int c = 1; c < polyline.Length; c++)
+            {
+                polyline[c] = new Polyline { StrokeThickness = 1, Stroke = new SolidColorBrush(ALSALIX.Main.GetChannelColor(c)), RenderTransform = t };
+                this.bodeplot.Children.Add(polyline[c]);
+            }
 
             psingle.RenderTransform = t;
             psum.RenderTransform = t;
@@ -244,7 +250,7 @@ namespace DSPControllerUI
         #region ######## INITIALISATION ########
         public void setNrOfChannels()
         {
-            for (int i = globaldevicedata.nrofchannels; i < 1; i++)
+            for (int i = globaldevicedata.nrofchannels; i < polyline.Length; i++)
             {
                 polyline[i].Visibility = Visibility.Hidden;
             }
@@ -276,7 +282,7 @@ namespace DSPControllerUI
             // points.
             int iFrom = this.polyline[0].Points.Count;
 
-            for (int j = 0; j < 1; j++)
+            for (int j = 0; j < polyline.Length; j++)
             {
                 if (polyline[j] != null)
                 {
@@ -346,7 +352,7 @@ namespace DSPControllerUI
             }
 
 
-            for (int j = 0; j < 1; j++)
+            for (int j = 0; j < polyline.Length; j++)
             {
                 if (polyline[j] != null)
                 {
@@ -476,7 +482,7 @@ namespace DSPControllerUI
 
                 if (this.globaldevicedata != null)
                 {
-                    for (int j = 0; j < 1; j++)
+                    for (int j = 0; j < polyline.Length; j++)
                     {
                         this.UpdatePolyLine0(j);
                     }
@@ -494,7 +500,7 @@ namespace DSPControllerUI
 
                 if (this.globaldevicedata != null)
                 {
-                    for (int j = 0; j < 1; j++)
+                    for (int j = 0; j < polyline.Length; j++)
                     {
                         this.UpdatePolyLine0(j);
                     }
@@ -1627,7 +1633,7 @@ namespace DSPControllerUI
             switch (this.Format)
             {
                 case DATATYPE.MASTEREQ:
-                    if (c < 1)
+                    if (c < polyline.Length)
                     {
                         if (!this.ShowMagnitude)
                         {
@@ -1706,7 +1712,7 @@ namespace DSPControllerUI
                     }
                     break;
                 case DATATYPE.GRAPHICEQ:
-                    if (c < 1)
+                    if (c < polyline.Length)
                     {
                         if (!this.ShowMagnitude)
                         {
