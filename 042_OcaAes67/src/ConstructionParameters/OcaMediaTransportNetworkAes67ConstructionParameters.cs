@@ -48,7 +48,7 @@ namespace Oca.Aes67.ConstructionParameters {
                 } 
                 finally
                 {
-                    // The base finalizer still runs if the release throws.
+                    // The base finalizer runs after this one on its own (C# chains finalizers).
                 }
             }
         }

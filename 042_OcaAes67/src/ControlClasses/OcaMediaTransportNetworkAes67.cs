@@ -48,7 +48,7 @@ namespace Oca.Aes67.ControlClasses {
                 } 
                 finally
                 {
-                    // The base finalizer runs even if ReleaseNative throws.
+                    // The base finalizer runs after this one on its own (C# chains finalizers).
                 }
             }
         }
