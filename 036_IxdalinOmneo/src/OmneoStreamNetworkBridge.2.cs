@@ -5,7 +5,7 @@ namespace Ixdalin.Omneo {
 	public partial class OmneoStreamNetworkBridge {
 		private bool m_bDisposed;
 		/// <summary>
-		/// Releases the native part of the bridge; this stand-in bridge holds none.
+		/// Releases the native part of the bridge; this bridge holds none.
 		/// </summary>
 		private void pvv() {
 		}

@@ -1,6 +1,6 @@
 // Stand-in for CryptoUtilities of the outside Ixdalin.Omneo.Cryptography library: derives a pre-shared key
 // from a passphrase (called by the firmware upload tool's options dialog, 033 OptionsWindow.cs).
-// Added by H7 beside H4's stand-in. The derivation is SHA-256 in counter mode over the UTF-8 passphrase,
+// The derivation is SHA-256 in counter mode over the UTF-8 passphrase,
 // so equal passphrases give equal keys of the asked length.
 using System;
 using System.Security.Cryptography;

@@ -44,7 +44,7 @@ namespace Ixdalin.Omneo.Events
         }
 
         /// <summary>
-        /// Releases the native part of the handler; this stand-in handler holds none.
+        /// Releases the native part of the handler; this handler holds none.
         /// </summary>
         private void explicit_dispose()
         {

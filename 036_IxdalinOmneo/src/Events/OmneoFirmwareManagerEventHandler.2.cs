@@ -8,7 +8,7 @@ namespace Ixdalin.Omneo.Events
         private bool m_bDisposed;
 
         /// <summary>
-        /// Releases the native part of the handler; this stand-in handler holds none.
+        /// Releases the native part of the handler; this handler holds none.
         /// </summary>
         private void NativeDispose()
         {

@@ -15,7 +15,7 @@ namespace Ixdalin.Omneo.Events {
 			raise_CurrentDeviceTypeChanged(this, args);
 		}
 		/// <summary>
-		/// Releases the native part of the handler; this stand-in handler holds none.
+		/// Releases the native part of the handler; this handler holds none.
 		/// </summary>
 		private void pvq() {
 		}

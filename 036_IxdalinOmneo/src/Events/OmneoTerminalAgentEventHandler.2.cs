@@ -29,7 +29,7 @@ namespace Ixdalin.Omneo.Events {
 			raise_CommandResponse(this, new OmneoTerminalEventArgs(sessionID, null == context ? new OcaBlob() : *context, emitterONo, null == response ? new OcaString() : *response));
 		}
 		/// <summary>
-		/// Releases the native part of the handler; this stand-in handler holds none.
+		/// Releases the native part of the handler; this handler holds none.
 		/// </summary>
 		private void pxd() {
 		}

@@ -51,7 +51,7 @@ namespace Ixdalin.Omneo.NeighborDiscovery.Events
         }
 
         /// <summary>
-        /// Releases the native part of the handler; this stand-in handler holds none.
+        /// Releases the native part of the handler; this handler holds none.
         /// </summary>
         private void NativeDispose()
         {

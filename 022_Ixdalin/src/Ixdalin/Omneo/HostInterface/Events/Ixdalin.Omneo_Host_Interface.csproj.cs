@@ -278,7 +278,7 @@ namespace Ixdalin.Omneo.HostInterface.Events
         }
     };
 
-#if OMNEO_HOST_INTERFACE_022_COPY // 022's copy stays out: 020's OmneoHostInterface is built (shared/PARTS.md); OmneoDanteNode and its handler need the std natives
+#if OMNEO_HOST_INTERFACE_022_COPY // 022's copy stays out: 020's OmneoHostInterface is built; OmneoDanteNode and its handler need the std natives
 #pragma warning disable CA1001
     internal partial class OmneoDanteNodeEventHandler : IDisposable
 #pragma warning restore CA1001
@@ -405,7 +405,7 @@ namespace Ixdalin.Omneo.HostInterface.Events
 #endif
 }
 
-#if OMNEO_HOST_INTERFACE_022_COPY // 022's copy stays out: 020's OmneoHostInterface is built (shared/PARTS.md); OmneoDanteNode and its handler need the std natives
+#if OMNEO_HOST_INTERFACE_022_COPY // 022's copy stays out: 020's OmneoHostInterface is built; OmneoDanteNode and its handler need the std natives
 namespace Ixdalin.Omneo.HostInterface.Interfaces
 {
     /// <summary>
