@@ -33,12 +33,8 @@ namespace Ixdalin.Omneo
         /// </summary>
         public OcaStatus GetSerialNumber(out OcaString serialNumber)
         {
-            string serial = null;
-            OcaStatus status = Execute(s =>
-            {
-                serial = s.Device.Serial;
-                return OcaStatus.OK;
-            });
+            string serial;
+            OcaStatus status = (OcaStatus)NativeModule.OmneoSerialNumberAgentGetSerialNumber((ushort)this.SessionID, out serial);
             serialNumber = null != serial ? new OcaString(serial) : null;
             return status;
         }

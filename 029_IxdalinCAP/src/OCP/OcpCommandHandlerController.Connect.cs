@@ -3,8 +3,6 @@ using Ixdalin.CAP.OCP.IBonjourServices;
 
 using System;
 using System.Runtime.InteropServices;
-using Stubs.Native;
-using Stubs.Native.Cap;
 
 namespace Ixdalin.CAP.OCP
 {
@@ -18,7 +16,7 @@ namespace Ixdalin.CAP.OCP
 			Action<uint, IntPtr> onResponse = (handle, context) => OnResponseReceived(handle, (void*)context);
 			m_asyncDelegate = (ControllerAsyncDelegate*)Marshal.AllocHGlobal(sizeof(ControllerAsyncDelegate));
 			m_asyncDelegate->Base.Callback = GCHandle.ToIntPtr(GCHandle.Alloc(onResponse));
-			OcpStack.Instance.SetAsyncCallback(m_asyncDelegate->Base.Callback);
+			m_native->set_AsyncDelegate(AsyncDelegate);
 
 			Action<ushort> onLost = OnConnectionLost;
 			m_connectionLostDelegate = (ControllerConnectionLostDelegate*)Marshal.AllocHGlobal(sizeof(ControllerConnectionLostDelegate));
@@ -34,26 +32,29 @@ namespace Ixdalin.CAP.OCP
 		/// Opens a session with the OCP device at host and port; secure uses TLS with the PSK set by SetPskKey and the
 		/// given PSK identity. INVALID if the device does not answer or refuses the key.
 		/// </summary>
-		public SessionID Connect(string host, UInt16 port, bool secure, string pskIdentity, IServiceBrowser serviceBrowser)
+		public unsafe SessionID Connect(string host, UInt16 port, bool secure, string pskIdentity, IServiceBrowser serviceBrowser)
 		{
-			UInt16 id = OcpStack.Instance.Connect(host, port, secure, pskIdentity);
+			global::OcpCommandHandlerController* native = GetCommandHandlerController();
+			UInt16 id = native->Connect(host, port, secure, pskIdentity);
 			return (SessionID)id;
 		}
 
 		/// <summary>
-		/// Connect with the default OCP PSK identity (setting Ocp.DefaultPskIdentity); every caller passes false for reserved.
+		/// Connect with the native stack's default OCP PSK identity; every caller passes false for reserved.
 		/// </summary>
-		public SessionID Connect(string host, UInt16 port, bool secure, bool reserved, IServiceBrowser serviceBrowser)
+		public unsafe SessionID Connect(string host, UInt16 port, bool secure, bool reserved, IServiceBrowser serviceBrowser)
 		{
-			return Connect(host, port, secure, NativeSettings.Get("Ocp.DefaultPskIdentity"), serviceBrowser);
+			global::OcpCommandHandlerController* native = GetCommandHandlerController();
+			return Connect(host, port, secure, native->get_DefaultPskIdentity(), serviceBrowser);
 		}
 
 		/// <summary>
 		/// Sets the pre-shared key of secure connections; false for an empty key.
 		/// </summary>
-		public bool SetPskKey(Byte[] key)
+		public unsafe bool SetPskKey(Byte[] key)
 		{
-			return OcpStack.Instance.SetPsk(key);
+			global::OcpCommandHandlerController* native = GetCommandHandlerController();
+			return native->SetPskKey(key);
 		}
 
 		[return: MarshalAs(UnmanagedType.U1)]

@@ -1,7 +1,8 @@
-// Stand-in for the native (C++) half of the OMNEO agent proxies (part 046: ARNI agent, bridge agent, diagnostics):
-// each call is a command to the agent of the session's device. The stand-in devices (stubs/Devices) hold no ARNI,
-// bridge or diagnostics agent, so a device answers BadONo (no such object); without an open session the command
-// is an invalid request.
+// Stand-in for the native (C++) half of the OMNEO proxies (part 046: ARNI agent, bridge agent, diagnostics,
+// firmware manager; 036: serial number agent): each call is a command to the session's device. The stand-in
+// devices (stubs/Devices) hold no ARNI, bridge or diagnostics agent, so a device answers BadONo (no such object);
+// the serial number and the installed OS packages come from the device. Without an open session the command is
+// an invalid request.
 using Oca.Ocf;
 
 namespace Natives
@@ -18,8 +19,10 @@ internal static unsafe partial class NativeMethods
     {
         return OcaCommandHandlerController.Instance.IsSessionIDValid(sessionID)
             ? (Natives.OcaStatus)(byte)Oca.Occ.DataTypes.Framework.OcaStatus.BadONo
-            : (Natives.OcaStatus)(byte)Oca.Occ.DataTypes.Framework.OcaStatus.InvalidRequest;
+            : NoSession;
     }
+
+    internal const Natives.OcaStatus NoSession = (Natives.OcaStatus)(byte)Oca.Occ.DataTypes.Framework.OcaStatus.InvalidRequest;
 
     internal static Natives.OcaStatus ArniConfigureGeneral(ushort sessionID, Natives.OmneoArniDeviceType deviceType, global::OcaString* deviceName, global::OcaString* ipAddress, global::OcaString* subNetMask, global::OcaString* defaultGateway, global::OcaString* primaryDnsServer, global::OcaString* secondaryDnsServer, global::OcaString* dnsDomainName) { return AgentCommand(sessionID); }
     internal static Natives.OcaStatus ArniEndConfigureGeneral(ushort sessionID, uint handle) { return AgentCommand(sessionID); }
@@ -46,6 +49,22 @@ internal static unsafe partial class NativeModule
     internal static Natives.OcaStatus OmneoDiagnosticsEndClearStackStatistics(ushort sessionID, uint handle) { return NativeMethods.DiagnosticsCommand(sessionID); }
     internal static Natives.OcaStatus OmneoDiagnosticsClearPerformanceIndicators(ushort sessionID) { return NativeMethods.DiagnosticsCommand(sessionID); }
     internal static Natives.OcaStatus OmneoDiagnosticsEndClearPerformanceIndicators(ushort sessionID, uint handle) { return NativeMethods.DiagnosticsCommand(sessionID); }
+
+    /// <summary>Serial number of the session's device.</summary>
+    internal static Natives.OcaStatus OmneoSerialNumberAgentGetSerialNumber(ushort sessionID, out string serialNumber)
+    {
+        var session = OcaCommandHandlerController.Instance.GetSession(sessionID);
+        serialNumber = session?.Device.Serial;
+        return null != session ? Natives.OcaStatus.OK : NativeMethods.NoSession;
+    }
+
+    /// <summary>Installed version of an OS component package of the session's device; ParameterOutOfRange if not installed.</summary>
+    internal static Natives.OcaStatus OmneoFirmwareManagerGetOperatingSystemComponentVersion(ushort sessionID, string packageName, out string version)
+    {
+        var session = OcaCommandHandlerController.Instance.GetSession(sessionID);
+        version = session?.Device.GetPackageVersion(packageName);
+        return null == session ? NativeMethods.NoSession : null != version ? Natives.OcaStatus.OK : Natives.OcaStatus.ParameterOutOfRange;
+    }
 }
 
 internal static unsafe partial class NativeMethods

@@ -31,7 +31,7 @@ namespace Ixdalin.CAP.OCP.Proxies
 		public OcpStatus GetSerialNumber(out UInt64 serialNumber)
 		{
 			string serial;
-			OcpStatus status = (OcpStatus)Interop.Interop.Get(SessionID.op_Implicit(), d => d.Serial, out serial);
+			OcpStatus status = (OcpStatus)Interop.Interop.GetSerialNumber(SessionID.op_Implicit(), out serial);
 			serialNumber = 0;
 			if (OcpStatus.OK == status && !UInt64.TryParse(serial, System.Globalization.NumberStyles.HexNumber, System.Globalization.CultureInfo.InvariantCulture, out serialNumber))
 			{
@@ -42,28 +42,28 @@ namespace Ixdalin.CAP.OCP.Proxies
 
 		public OcpStatus GetNodeName(out string name)
 		{
-			return (OcpStatus)Interop.Interop.Get(SessionID.op_Implicit(), d => d.Name, out name);
+			return (OcpStatus)Interop.Interop.GetNodeName(SessionID.op_Implicit(), out name);
 		}
 
 		public OcpStatus GetUserInventoryCode(out string inventoryCode)
 		{
-			return (OcpStatus)Interop.Interop.Get(SessionID.op_Implicit(), d => d.InventoryCode, out inventoryCode);
+			return (OcpStatus)Interop.Interop.GetUserInventoryCode(SessionID.op_Implicit(), out inventoryCode);
 		}
 
 		public OcpStatus GetRole(out string role)
 		{
-			return (OcpStatus)Interop.Interop.Get(SessionID.op_Implicit(), d => d.Role, out role);
+			return (OcpStatus)Interop.Interop.GetRole(SessionID.op_Implicit(), out role);
 		}
 
 		public OcpStatus GetModelID(out UInt32 modelID)
 		{
-			return (OcpStatus)Interop.Interop.Get(SessionID.op_Implicit(), d => d.ModelId, out modelID);
+			return (OcpStatus)Interop.Interop.GetModelID(SessionID.op_Implicit(), out modelID);
 		}
 
 		public OcpStatus GetMACAddress(out PhysicalAddress macAddress)
 		{
 			Byte[] mac;
-			OcpStatus status = (OcpStatus)Interop.Interop.Get(SessionID.op_Implicit(), d => d.MacAddress, out mac);
+			OcpStatus status = (OcpStatus)Interop.Interop.GetMACAddress(SessionID.op_Implicit(), out mac);
 			macAddress = null != mac ? new PhysicalAddress(mac) : PhysicalAddress.None;
 			return status;
 		}
@@ -71,7 +71,7 @@ namespace Ixdalin.CAP.OCP.Proxies
 		public OcpStatus GetNetworkConfigurationEx(out Data.OcpNetworkConfigurationEx configuration)
 		{
 			string ip;
-			OcpStatus status = (OcpStatus)Interop.Interop.Get(SessionID.op_Implicit(), d => d.IpAddress, out ip);
+			OcpStatus status = (OcpStatus)Interop.Interop.GetIPAddress(SessionID.op_Implicit(), out ip);
 			configuration = new Data.OcpNetworkConfigurationEx(ip ?? string.Empty);
 			return status;
 		}

@@ -23,12 +23,8 @@ namespace Ixdalin.Omneo
 		/// <param name="version">Installed version, null if the package is not installed</param>
 		public OcaStatus GetOperatingSystemComponentVersion(OcaString packageName, out OcaString version)
 		{
-			string installed = null;
-			OcaStatus status = Execute(s =>
-			{
-				installed = s.Device.GetPackageVersion(packageName.Value);
-				return null != installed ? OcaStatus.OK : OcaStatus.ParameterOutOfRange;
-			});
+			string installed;
+			OcaStatus status = (OcaStatus)NativeModule.OmneoFirmwareManagerGetOperatingSystemComponentVersion((ushort)this.SessionID, packageName.Value, out installed);
 			version = null != installed ? new OcaString(installed) : null;
 			return status;
 		}

@@ -33,6 +33,17 @@ public unsafe struct OcpCommandHandlerController
 
     public void remove_ConnectionLost(IConnectionLostDelegate* d) { Stack.RemoveConnectionLost(d); }
 
+    /// <summary>The callback object through which answers to the proxies' commands arrive.</summary>
+    public void set_AsyncDelegate(IAsyncDelegate* d) { Stack.SetAsyncCallback(d->Callback); }
+
+    /// <summary>Opens a session with the OCP device at host and port; 0 if none answers or it refuses the key.</summary>
+    public ushort Connect(string host, ushort port, bool secure, string pskIdentity) => Stack.Connect(host, port, secure, pskIdentity);
+
+    /// <summary>PSK identity of connections that name none (setting Ocp.DefaultPskIdentity).</summary>
+    public string get_DefaultPskIdentity() => NativeSettings.Get("Ocp.DefaultPskIdentity");
+
+    public bool SetPskKey(byte[] key) => Stack.SetPsk(key);
+
     public bool Disconnect(ushort sessionID) => Stack.Disconnect(sessionID);
 
     public bool IsSessionIDValid(ushort sessionID) => Stack.Session(sessionID) != null;

@@ -40,8 +40,22 @@ namespace Ixdalin.CAP.Interop
             return status;
         }
 
+        public static int GetSerialNumber(ushort sessionID, out string serial) => Get(sessionID, d => d.Serial, out serial);
+
+        public static int GetNodeName(ushort sessionID, out string name) => Get(sessionID, d => d.Name, out name);
+
+        public static int GetUserInventoryCode(ushort sessionID, out string inventoryCode) => Get(sessionID, d => d.InventoryCode, out inventoryCode);
+
+        public static int GetRole(ushort sessionID, out string role) => Get(sessionID, d => d.Role, out role);
+
+        public static int GetModelID(ushort sessionID, out uint modelID) => Get(sessionID, d => d.ModelId, out modelID);
+
+        public static int GetMACAddress(ushort sessionID, out byte[] macAddress) => Get(sessionID, d => d.MacAddress, out macAddress);
+
+        public static int GetIPAddress(ushort sessionID, out string ipAddress) => Get(sessionID, d => d.IpAddress, out ipAddress);
+
         /// <summary>Reads a property of the session's device.</summary>
-        public static int Get<T>(ushort sessionID, Func<StandInDevice, T> property, out T value)
+        private static int Get<T>(ushort sessionID, Func<StandInDevice, T> property, out T value)
         {
             T result = default(T);
             int status = Stack.Run(sessionID, s => { result = property(s.Device); return OcpStack.Status.OK; });
