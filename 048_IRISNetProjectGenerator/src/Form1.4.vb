@@ -101,6 +101,9 @@ Partial Public Class Form1
         'Install the notifier handle into the ClipboardChain
         m_ClipChange.Install()
 
+        ' The temp folder is created before any project from the command line is opened, which
+        ' unzips its interface folders into it.
+        CreateTemp()
         ' Only the first argument is opened. A failure is ignored so the window still opens empty.
         If My.Application.CommandLineArgs.Count > 0 Then
             Try
@@ -111,8 +114,6 @@ Partial Public Class Form1
                 'dont anything...
             End Try
         End If
-        ' The temp folder is created after any project from the command line has been opened.
-        CreateTemp()
     End Sub
 
     Private Sub Form1_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing

@@ -188,6 +188,8 @@ Partial Public Class Form1
         NetworkInterfaces.NetworkInterfaceList = g_ProjectFile.NetworkInterfaceCollection
         g_RCMDeviceCollection = g_ProjectFile.RCMDeviceCollection
         g_usergroups = g_ProjectFile.UserGroupsCollection
+        ' The next system block takes the number after the loaded ones.
+        RenumberSystemBlocks()
         ' Numbering continues after the loaded devices. With 12 devices the next device number is
         ' 13.
         g_RCMDeviceNumber = g_RCMDeviceCollection.Count + 1

@@ -93,10 +93,9 @@ Partial Public Class Form1
             ' Exit For right after the Remove is required: continuing to enumerate
             ' g_RCMDeviceCollection after changing it would raise an exception.
             For Each device As RCMDevice In g_RCMDeviceCollection
-                ' Each pass reads the first still-selected row. Removing that row from the grid
-                ' below makes the next selected row the first one, so the outer loop makes one
-                ' pass per row selected at the start.
-                If device.devicenumber = CInt(DataGridView1.SelectedRows(0).Cells(0).Value) Then
+                ' The outer loop runs over the rows selected at the start, so each pass removes
+                ' one of them, whatever the grid selects after a removal.
+                If device.devicenumber = CInt(row.Cells(0).Value) Then
                     ' Group items are removed while the device still has its old number.
                     ' RenumberRCMDevices runs only afterwards, so the numbers still match here.
                     RemoveGroupItems(device.devicenumber)
@@ -105,7 +104,7 @@ Partial Public Class Form1
                     ' number matches no device leaves them unchanged.
                     g_totalamps = g_totalamps - 1
                     g_RCMDeviceNumber = g_RCMDeviceNumber - 1
-                    DataGridView1.Rows.RemoveAt(DataGridView1.SelectedRows(0).Index)
+                    DataGridView1.Rows.Remove(row)
                     Exit For
                 End If
             Next
