@@ -45,11 +45,18 @@ Public Class JobTests
                    SelectRows(form, 1)
                    Ui.Invoke("UpdateDataGridView", 3, "Stage left", "")
                    Assert.Equal("Stage left", g_RCMDeviceCollection(1).name)
-                   SelectRows(form, 0)
+                   Ui.Answer(Sub(d)
+                                 CType(d, dlgAddAmplifiers).udQty.Value = 3
+                                 CType(d, dlgAddAmplifiers).OK_Button.PerformClick()
+                             End Sub)
+                   form.AddAmplifiersToolStripMenuItem.PerformClick()
+                   ' Rows 1 and 3 as a click and a Ctrl+click leave them, with the current cell on row 3.
+                   form.DataGridView1.CurrentCell = form.DataGridView1.Rows(2).Cells(1)
+                   SelectRows(form, 0, 2)
                    Ui.Answer(Click("Yes"))
                    form.DeleteAmplifiersToolStripMenuItem.PerformClick()
-                   Assert.Equal(1, g_RCMDeviceCollection.Count)
-                   Assert.Equal(1, g_RCMDeviceCollection(0).devicenumber)
+                   Assert.Equal(New String() {"2", "4", "5"}, g_RCMDeviceCollection.Select(Function(d) d.address).ToArray)
+                   Assert.Equal(New Integer() {1, 2, 3}, g_RCMDeviceCollection.Select(Function(d) d.devicenumber).ToArray)
                    Ui.Answer(Click("No"))
                    form.NewToolStripMenuItem.PerformClick()
                    Assert.Equal(0, form.DataGridView1.Rows.Count)
@@ -75,6 +82,21 @@ Public Class JobTests
                    Assert.Equal(2, g_usergroups.Count)
                    Dim block = g_usergroups.First(Function(g) g.grouptype = "systemblock")
                    Assert.Equal(block.groupnumber, g_RCMDeviceCollection(1).outputasystemblock)
+                   Dim file = Path.Combine(Work, "Blocks.dsg")
+                   IO.File.Delete(file)
+                   Ui.Answer(ChooseFile(file, "Save"))
+                   form.SaveAsToolStripMenuItem.PerformClick()
+                   Ui.Answer(ChooseFile(file, "Open"))
+                   form.OpenToolStripMenuItem.PerformClick()
+                   ' A second block holding a channel of the loaded one is refused when the prompt is cancelled.
+                   SelectRows(form, 1)
+                   Ui.Answer(Sub(d)
+                                 CType(d, dlgAddSystemBlocks).txtGroupName.Text = "Rear"
+                                 CType(d, dlgAddSystemBlocks).OK_Button.PerformClick()
+                             End Sub,
+                             Click("Cancel"))
+                   form.SystemBlockToolStripMenuItem1.PerformClick()
+                   Assert.Equal(2, g_usergroups.Count)
                    form.TreeView2.SelectedNode = form.TreeView2.Nodes(0).Nodes(0)
                    g_selectedtreenode = form.TreeView2.SelectedNode
                    Ui.Answer(Click("Yes"))
@@ -129,6 +151,8 @@ Public Class JobTests
                    Dim form = TwoAmps()
                    Dim iris = Path.Combine(Work, "iris")
                    Directory.CreateDirectory(iris)
+                   Directory.CreateDirectory(Path.Combine(iris, "N8000_7"))
+                   IO.File.WriteAllText(Path.Combine(iris, "N8000_7", "presets.ds"), "preset=1")
                    IO.File.WriteAllLines(Path.Combine(iris, "main.ds"), {"mfccontrol=N8000 N8000 ""N8000_7"" 0x54000000 10,20,59x34",
                                       "N8000_7*NCP.IPAddress=127.0.0.1", "N8000_7*NMLocal.SystemName=Hall", "N8000_7*layer=3", "N8000_7*connection=X"})
                    Dim source = Path.Combine(Work, "Site.ds")
@@ -153,16 +177,22 @@ Public Class JobTests
                    Ui.Answer(ChooseFile(file, "Save"))
                    form.SaveAsToolStripMenuItem.PerformClick()
                    Assert.Contains("N8000_1.ds", New ZipHandler().GetZipFileList(file))
-                   Ui.Invoke("OpenProject", file)
-                   Assert.Contains("N8000_7*NCP.IPAddress=127.0.0.1", NetworkInterfaces.GetNetworkInterface("N8000_1").N8000cfg.DataToString)
 
+                   ' The project named on the command line keeps its support files through Save and Generate.
+                   Dim started = Ui.StartWith(file)
+                   Assert.Contains("N8000_7*NCP.IPAddress=127.0.0.1", NetworkInterfaces.GetNetworkInterface("N8000_1").N8000cfg.DataToString)
+                   IO.File.Delete(file)
+                   started.SaveToolStripMenuItem.PerformClick()
+                   Assert.Contains("N8000_1/presets.ds", New ZipHandler().GetZipFileList(file))
                    Dim built = Path.Combine(Work, "Site-built.ds")
                    IO.File.Delete(built)
                    Ui.Answer(ChooseFile(built, "Save"), Click("No"))
-                   form.GenerateProjectToolStripMenuItem.PerformClick()
+                   started.GenerateProjectToolStripMenuItem.PerformClick()
+                   started.Close()
                    Dim main = New ZipHandler().UnzipFileToMemory("main.ds", built).ReadToEnd
                    Assert.Contains("mfccontrol=N8000 N8000 ""N8000_1"" 0x54000000 0,46,59x34", main)
                    Assert.Contains("N8000_1*connection=NCPDLL_1", main)
+                   Assert.Contains("N8000_1/presets.ds", New ZipHandler().GetZipFileList(built))
                End Sub)
     End Sub
 

@@ -53,6 +53,23 @@ Module Ui
         Return form
     End Function
 
+    ''' <summary>
+    ''' A second main window, started as the program starts with a project path as its argument.
+    ''' </summary>
+    Public Function StartWith(ByVal project As String) As Form1
+        Dim app = IRIS_Net_Project_Generator.My.MyProject.Application
+        Dim line = GetType(ApplicationServices.ConsoleApplicationBase).GetProperty("InternalCommandLine", BindingFlags.Instance Or BindingFlags.NonPublic)
+        Dim before = app.CommandLineArgs
+        line.SetValue(app, Array.AsReadOnly({project}))
+        Dim form As New Form1
+        Try
+            form.Show()
+        Finally
+            line.SetValue(app, before)
+        End Try
+        Return form
+    End Function
+
     Public Function Invoke(ByVal name As String, ParamArray args As Object()) As Object
         Dim types As Type() = Array.ConvertAll(args, Function(a) a.GetType)
         Return GetType(Form1).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, types, Nothing).Invoke(Main(), args)
