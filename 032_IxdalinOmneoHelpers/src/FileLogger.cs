@@ -20,6 +20,7 @@ namespace Ixdalin.Omneo.Helpers
         private string m_logLocation;
         private string m_logPrefix;
         private TextWriter m_textWriter;
+        private readonly object m_writeLocker = new object();
 
         public string LogLocation
         {
@@ -42,6 +43,7 @@ namespace Ixdalin.Omneo.Helpers
 
         public void AddLogMessage(string message)
         {
+            lock (m_writeLocker)
             if (m_textWriter != null)
             {
                 m_textWriter.WriteLine(message);
@@ -60,6 +62,7 @@ namespace Ixdalin.Omneo.Helpers
         public void Shutdown()
         {
             // stop logging, flush log and close the file 
+            lock (m_writeLocker)
             if (m_textWriter != null)
             {
                 m_textWriter.Close();

@@ -36,7 +36,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
     /// device is told to fetch it by name. Either the OCP or the OCA control protocol is used,
     /// chosen by the DNS-SD registration type of the device.
     /// </summary>
-    public abstract class FpgaMicroBlazeUploader : BaseClass, IFirmwareImageUploader, IFirmwareUploadManagerUser
+    public abstract class FpgaMicroBlazeUploader : BaseClass
     {
         private const string OBJECT_NAME = "FpgaMicroBlazeUploader";
         private const string IMAGE_FILE_NAME_EXTENSION = ".dnt";

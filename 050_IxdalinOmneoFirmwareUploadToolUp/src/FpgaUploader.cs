@@ -6,7 +6,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
     /// <summary>
     /// Manages FPGA uploads
     /// </summary>
-    public class FpgaUploader : FpgaMicroBlazeUploader
+    public class FpgaUploader : FpgaMicroBlazeUploader, IFirmwareImageUploader, IFirmwareUploadManagerUser
     {        
         /// <summary>
         /// Name of the object (for ObjectDisposedException)

@@ -6,7 +6,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
     /// <summary>
     /// Manages MicroBlaze uploads
     /// </summary>
-    public class MicroBlazeUploader : FpgaMicroBlazeUploader
+    public class MicroBlazeUploader : FpgaMicroBlazeUploader, IFirmwareImageUploader, IFirmwareUploadManagerUser
     {        
         /// <summary>
         /// Name of the object (for ObjectDisposedException)

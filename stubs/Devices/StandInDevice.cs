@@ -60,11 +60,11 @@ namespace Stubs.Devices
     /// <summary>One device of the device list.</summary>
     public sealed partial class StandInDevice
     {
-        /// <summary>How long a restarting device stays off the network.</summary>
-        public static int RestartMilliseconds = 200;
+        /// <summary>How long a restarting device stays off the network (as a device at least, longer than the engine's 1 s status interval).</summary>
+        public static int RestartMilliseconds = 1500;
 
-        /// <summary>How long a device takes to install (flash) an image before it restarts.</summary>
-        public static int UpdateMilliseconds = 500;
+        /// <summary>How long a device takes to install (flash) an image before it restarts (as a device at least).</summary>
+        public static int UpdateMilliseconds = 2000;
 
         /// <summary>How long a device restarted after a host processor update stays Initializing before it is Operational.</summary>
         public static int InitMilliseconds = 2000;
@@ -260,7 +260,7 @@ namespace Stubs.Devices
         }
 
         /// <summary>
-        /// Ends the update: answered at once; the device then installs the image (UpdateMilliseconds), restarts and
+        /// Ends the update: answered once the device has stored the image (UpdateMilliseconds); it then restarts and
         /// reports the new version.
         /// </summary>
         public bool EndImageUpdate()
@@ -275,6 +275,7 @@ namespace Stubs.Devices
                 component = m_updateComponent;
                 m_pending.Clear();
             }
+            Thread.Sleep(UpdateMilliseconds);
             new Thread(() => Install(component, image)) { IsBackground = true, Name = Name + " install" }.Start();
             return true;
         }
@@ -317,6 +318,7 @@ namespace Stubs.Devices
                     SetState(DeviceState.UpdateFailed);
                     return;
                 }
+                Thread.Sleep(UpdateMilliseconds);
                 Install(component, image);
             }) { IsBackground = true, Name = Name + " TFTP" }.Start();
         }
@@ -333,7 +335,6 @@ namespace Stubs.Devices
 
         private void Install(ushort component, byte[] image)
         {
-            Thread.Sleep(UpdateMilliseconds);
             lock (m_lock)
             {
                 if (!IsPoweredOn) return;
@@ -348,13 +349,16 @@ namespace Stubs.Devices
                 }
             }
             if (component == HostProcessorComponent) SetState(DeviceState.Initializing);
-            Restart();
+            Restart(false, component == HostProcessorComponent);
             if (component == HostProcessorComponent) Thread.Sleep(InitMilliseconds);
             SetState(DeviceState.Operational);
         }
 
-        /// <summary>A restart: sessions are lost, the service is announced anew (the updater's, or the device's own).</summary>
-        private void Restart(bool intoUpdater = false)
+        /// <summary>
+        /// A restart: sessions are lost, the service is announced anew (the updater's, or the device's own). With a new host
+        /// processor image a device listed in its updater starts up as the normal device of its protocol.
+        /// </summary>
+        private void Restart(bool intoUpdater = false, bool hostProcessorInstalled = false)
         {
             lock (m_lock) m_restarting = true;
             Restarted?.Invoke(this, EventArgs.Empty);
@@ -364,6 +368,11 @@ namespace Stubs.Devices
             {
                 LockedBy = 0;
                 m_inUpdater = intoUpdater;
+                if (hostProcessorInstalled && RegistrationType == UpdaterRegistrationType)
+                {
+                    RegistrationType = "_" + Protocol.ToLowerInvariant() + "._tcp.";
+                    m_entry = null;
+                }
                 m_restarting = false;
             }
             if (IsPoweredOn) ServiceRegistry.Register(ServiceEntry);

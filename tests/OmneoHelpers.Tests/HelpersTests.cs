@@ -5,6 +5,7 @@ using System.Net;
 using System.Net.NetworkInformation;
 using System.Net.Sockets;
 using System.Threading;
+using System.Threading.Tasks;
 using Ixdalin.Omneo.Helpers;
 using Ixdalin.Omneo.Helpers.Bootp;
 using Ixdalin.Omneo.Helpers.Properties;
@@ -64,11 +65,13 @@ namespace OmneoHelpers.Tests
             try
             {
                 FileLogger logger = new FileLogger(dir, "upload_");
-                logger.AddLogMessage("device 1 updated");
+                // the uploaders of several devices log at the same time
+                string[] messages = Enumerable.Range(0, 2000).Select(i => "device " + i + " updated").ToArray();
+                Parallel.ForEach(messages, logger.AddLogMessage);
                 logger.Shutdown();
 
                 string file = Directory.GetFiles(dir, "upload_*.txt").Single();
-                Assert.Equal("device 1 updated", File.ReadAllText(file).Trim());
+                Assert.Equal(messages.OrderBy(m => m), File.ReadAllLines(file).OrderBy(m => m));
             }
             finally
             {

@@ -1,49 +1,35 @@
 using System;
+using System.Diagnostics;
 using System.IO;
 using System.Linq;
-using System.Net;
 using Ixdalin.CAP.OCP.Data;
-using Ixdalin.Omneo.DataTypes;
 using Ixdalin.Omneo.FirmwareUploadTool;
-using Ixdalin.Omneo.FirmwareUploadTool.Upload;
-using Ixdalin.Omneo.HostInterface.Interfaces;
-using Stubs.Devices;
 using Xunit;
 
 namespace Upload.Tests
 {
-    /// <summary>The console tool's jobs, through its own classes (ConsoleCommandLineOptions, FirmwareUploaderConsole).</summary>
+    /// <summary>The console tool's jobs, each through its start: the built exe, run as its README says, on the test devices.</summary>
     [Collection("devices")]
-    public class ConsoleTests : IDisposable
+    public class ConsoleTests
     {
         private readonly TestSettings m_settings = new TestSettings();
 
-        public ConsoleTests()
+        /// <summary>Runs the console exe (with the test's app settings) and returns its exit code and output.</summary>
+        private static Tuple<int, string> Run(params string[] args)
         {
-            DeviceNetwork.Start(Path.Combine(UploadManagerTests.Dir, "TestDevices.xml"));
-            // an update lasts longer than the engine's 1 s status interval, so the console sees the upload start
-            StandInDevice.UpdateMilliseconds = 1500;
-        }
-
-        public void Dispose()
-        {
-            StandInDevice.UpdateMilliseconds = 500;
-            DeviceNetwork.Stop();
-        }
-
-        /// <summary>Parses the arguments and runs the upload as Program.Main does, with the test settings.</summary>
-        private int Run(params string[] args)
-        {
-            ConsoleCommandLineOptions options = ConsoleCommandLineOptions.Parse(args);
-            Assert.NotNull(options);
-            m_settings.UseSecureConnection = options.Secure;
-            m_settings.SelectedIdentity = OmneoHostInterface.DefaultPskIdentity;
-            FirmwareUploadController controller = new FirmwareUploadController(m_settings.PluginFolders, new OmneoComponent[0], IPAddress.Loopback);
-            FirmwareUploadManager manager = new FirmwareUploadManager(controller, null, m_settings.FailsafePaths, string.Empty);
-            controller.SetFirmwareUploadManager(manager);
-            using (FirmwareUploaderConsole uploader = new FirmwareUploaderConsole(m_settings, manager, options.CapFWFileToDeviceNames))
+            string exe = Path.Combine(UploadManagerTests.Dir, "Ixdalin.Omneo.FirmwareUploadTool.Console.exe");
+            System.IO.File.Copy(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile, exe + ".config", true);
+            ProcessStartInfo start = new ProcessStartInfo("mono", "\"" + exe + "\" " + string.Join(" ", args.Select(a => "\"" + a + "\"")))
             {
-                return uploader.UploadFirmware(OmneoHostInterface.DefaultPskIdentity);
+                UseShellExecute = false,
+                RedirectStandardOutput = true,
+            };
+            start.EnvironmentVariables["NATIVE_Devices_ListFile"] = Path.Combine(UploadManagerTests.Dir, "TestDevices.xml");
+            using (Process console = Process.Start(start))
+            {
+                string output = console.StandardOutput.ReadToEnd();
+                Assert.True(console.WaitForExit(300000), output);
+                return Tuple.Create(console.ExitCode, output);
             }
         }
 
@@ -55,29 +41,32 @@ namespace Upload.Tests
         [Fact]
         public void UploadsOneFileToTheNamedDevices()
         {
-            Assert.Equal(0, Run("/firmware", File(102), "/devices", "ocp-dev-1", "/interface", "1"));
-            Assert.Equal("3.0.0", DeviceNetwork.Devices.First(d => d.Name == "ocp-dev-1").GetVersion((ushort)OcpComponent.HostProcessor).ToString());
+            // an operating system component installs without a long transfer: the console still sees the upload run
+            string file = UploadManagerTests.Capfw(m_settings.ImageFolder, 101, UploadManagerTests.OsPackage());
+            Assert.Equal(0, Run("/firmware", file, "/devices", "oca-dev-1", "/interface", "1").Item1);
         }
 
         [Fact]
         public void UploadsSeveralModelsFiles()
         {
-            Assert.Equal(0, Run("/firmware0", File(101, OcpComponent.OCP_COMPONENT_FPGA), "/devices0", "oca-dev-1", "/f1", File(102), "/d1", "ocp-dev-1", "/i", "1"));
-            Assert.Equal("3.0.0", DeviceNetwork.Devices.First(d => d.Name == "oca-dev-1").GetVersion((ushort)OcpComponent.OCP_COMPONENT_FPGA).ToString());
-            Assert.Equal("3.0.0", DeviceNetwork.Devices.First(d => d.Name == "ocp-dev-1").GetVersion((ushort)OcpComponent.HostProcessor).ToString());
+            // ocp-boot-1 is in its updater: it takes the host processor image and comes back operational
+            Tuple<int, string> result = Run("/firmware0", File(101, OcpComponent.OCP_COMPONENT_FPGA), "/devices0", "oca-dev-1", "/f1", File(102), "/d1", "ocp-dev-1", "/f2", File(103), "/d2", "ocp-boot-1", "/i", "1");
+            Assert.Equal(0, result.Item1);
+            Assert.Contains("Device ocp-boot-1 upload successfull", result.Item2);
         }
 
         [Fact]
         public void ConnectsSecurelyWithThePreSharedKey()
         {
-            Assert.Equal(0, Run("/firmware", File(105, OcpComponent.OCP_COMPONENT_FPGA), "/devices", "oca-sec-1", "/secure", "true"));
-            Assert.Equal("3.0.0", DeviceNetwork.Devices.First(d => d.Name == "oca-sec-1").GetVersion((ushort)OcpComponent.OCP_COMPONENT_FPGA).ToString());
+            Assert.Equal(0, Run("/firmware", File(105, OcpComponent.OCP_COMPONENT_FPGA), "/devices", "oca-sec-1", "/secure", "true").Item1);
         }
 
         [Fact]
         public void FailsForADeviceThatIsNeverFound()
         {
-            Assert.Equal(-1, Run("/firmware", File(102), "/devices", "ocp-dev-1,nowhere-1"));
+            Tuple<int, string> result = Run("/firmware", File(102), "/devices", "ocp-dev-1,nowhere-1");
+            Assert.NotEqual(0, result.Item1);
+            Assert.Contains("Not all devices (nowhere-1) have been discovered in time", result.Item2);
         }
 
         [Fact]

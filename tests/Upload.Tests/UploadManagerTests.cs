@@ -90,7 +90,7 @@ namespace Upload.Tests
         }
 
         /// <summary>An RPM package as the OS component uploader expects it: lead, then "name-version-release" at offset 10.</summary>
-        private static Tuple<OcpComponent, byte[]> OsPackage()
+        internal static Tuple<OcpComponent, byte[]> OsPackage()
         {
             byte[] data = new byte[200];
             new byte[] { 0xED, 0xAB, 0xEE, 0xDB, 3, 0 }.CopyTo(data, 0);
