@@ -91,6 +91,29 @@ namespace Stubs.Devices
         public string InventoryCode { get; set; } = string.Empty;
         public string RevisionId { get; set; } = string.Empty;
 
+        /// <summary>Object number of the device's OCA network and the index of its network interface.</summary>
+        public uint NetworkONo { get; set; } = 0x1000;
+        public uint InterfaceIndex { get; set; } = 1;
+
+        /// <summary>In update mode (OCA StartUpdateProcess) until EndUpdateProcess or power-off.</summary>
+        private bool m_updateProcess;
+
+        public void StartUpdateProcess()
+        {
+            lock (m_lock) m_updateProcess = true;
+        }
+
+        /// <summary>Leaves update mode; false if the device is not in update mode.</summary>
+        public bool EndUpdateProcess()
+        {
+            lock (m_lock)
+            {
+                if (!m_updateProcess) return false;
+                m_updateProcess = false;
+                return true;
+            }
+        }
+
         /// <summary>Owner session of the firmware manager lock, 0 if unlocked.</summary>
         public int LockedBy { get; private set; }
 
@@ -134,6 +157,7 @@ namespace Stubs.Devices
             {
                 IsPoweredOn = false;
                 m_updating = false;
+                m_updateProcess = false;
                 m_pending.Clear();
                 LockedBy = 0;
             }
@@ -452,6 +476,8 @@ namespace Stubs.Devices
                 InventoryCode = (string)e.Attribute("InventoryCode") ?? string.Empty,
                 RevisionId = (string)e.Attribute("RevisionId") ?? string.Empty,
             };
+            if (e.Attribute("NetworkONo") != null) d.NetworkONo = ParseUInt((string)e.Attribute("NetworkONo"));
+            if (e.Attribute("InterfaceIndex") != null) d.InterfaceIndex = ParseUInt((string)e.Attribute("InterfaceIndex"));
             string mac = (string)e.Attribute("Mac");
             if (mac != null) d.MacAddress = mac.Split(':', '-').Select(x => byte.Parse(x, NumberStyles.HexNumber, CultureInfo.InvariantCulture)).ToArray();
             d.m_state = (DeviceState)Enum.Parse(typeof(DeviceState), (string)e.Attribute("State") ?? "Operational", true);
@@ -484,10 +510,16 @@ namespace Stubs.Devices
             {
                 lock (s_lock)
                 {
-                    if (s_devices == null) Start(NativeSettings.GetPath("Devices.ListFile"));
+                    EnsureStarted();
                     return s_devices.ToList();
                 }
             }
+        }
+
+        /// <summary>Loads the device list file of the settings unless a list is loaded; the devices then announce their services.</summary>
+        public static void EnsureStarted()
+        {
+            lock (s_lock) if (s_devices == null) Start(NativeSettings.GetPath("Devices.ListFile"));
         }
 
         /// <summary>Loads the device list file and announces each device's service.</summary>

@@ -108,10 +108,35 @@ namespace Oca.Occ.ControlClasses.Agents
         protected OcaNetwork() { }
         protected OcaNetwork(OcaONo objectNumber, OcaBoolean lockable, OcaString role) : base(objectNumber, lockable, role) { }
 
-        public virtual OcaBoolean Initialize(int a, int b, int c, uint messageBufferSize) { return true; }
-        public virtual OcaStatus Startup() { return OcaStatus.OK; }
-        public virtual OcaStatus Shutdown() { return OcaStatus.OK; }
-        public virtual void Teardown() { }
+        private bool m_initialized;
+        private bool m_running;
+
+        /// <summary>Prepares the network once; false if it is already initialized.</summary>
+        public virtual OcaBoolean Initialize(int a, int b, int c, uint messageBufferSize)
+        {
+            if (m_initialized) return false;
+            m_initialized = true;
+            return true;
+        }
+
+        /// <summary>Starts an initialized network that is not running; InvalidRequest otherwise.</summary>
+        public virtual OcaStatus Startup()
+        {
+            if (!m_initialized || m_running) return OcaStatus.InvalidRequest;
+            m_running = true;
+            return OcaStatus.OK;
+        }
+
+        /// <summary>Stops a running network; InvalidRequest if it is not running.</summary>
+        public virtual OcaStatus Shutdown()
+        {
+            if (!m_running) return OcaStatus.InvalidRequest;
+            m_running = false;
+            return OcaStatus.OK;
+        }
+
+        /// <summary>Undoes Initialize (and a Startup not shut down).</summary>
+        public virtual void Teardown() { m_initialized = m_running = false; }
     }
 }
 

@@ -152,8 +152,7 @@ namespace Oca.HostInterface.Interfaces
         /// <summary>Starts browsing; services already present are reported at once.</summary>
         public virtual bool Browse(uint interfaceIndex, string registrationType, string domain, bool resolve)
         {
-            // The devices on this machine announce their services once the device list is loaded.
-            DeviceNetwork.Devices.GetHashCode();
+            DeviceNetwork.EnsureStarted();
             lock (m_browses)
             {
                 m_interfaceIndex = interfaceIndex;

@@ -183,7 +183,7 @@ namespace Oca.Occ.DataTypes.Network
 
 namespace Oca.Occ.DataTypes.Addressing
 {
-    /// <summary>Port number of an OCA address.</summary>
+    /// <summary>Direction of an OCA port; the one type of this namespace, which Ocp1Network imports.</summary>
     public enum OcaPortMode
     {
         Input = 1,

@@ -110,18 +110,11 @@ namespace Oca.HostInterface.Interfaces
             s_logLevel = logLevel;
         }
 
-        public static LogLevel GetLogLevel()
-        {
-            return s_logLevel;
-        }
-
         public static void LogError(string format, params object[] args) { Log(LogLevel.Error, format, args); }
 
         public static void LogWarning(string format, params object[] args) { Log(LogLevel.Warning, format, args); }
 
         public static void LogInfo(string format, params object[] args) { Log(LogLevel.Info, format, args); }
-
-        public static void LogDebug(string format, params object[] args) { Log(LogLevel.Debug, format, args); }
 
         /// <summary>Trace messages go out at the Debug level.</summary>
         public static void LogTrace(string format, params object[] args) { Log(LogLevel.Debug, format, args); }

@@ -117,10 +117,18 @@ namespace Oca.Occ.Proxies.Agents
     {
         public OcaNetworkProxy(OcaSessionID sessionID, OcaONo targetONo) : base(sessionID, targetONo) { }
 
+        /// <summary>The device's network answers OCP.1 (the protocol of the session); BadONo for an object it does not have.</summary>
         public OcaStatus GetControlProtocol(out OcaNetworkControlProtocol protocol)
         {
-            protocol = OcaNetworkControlProtocol.OCP1;
-            return Execute(s => OcaStatus.OK);
+            OcaNetworkControlProtocol result = OcaNetworkControlProtocol.None;
+            OcaStatus status = Execute(s =>
+            {
+                if (s.Device.NetworkONo != TargetONo.Value) return OcaStatus.BadONo;
+                result = OcaNetworkControlProtocol.OCP1;
+                return OcaStatus.OK;
+            });
+            protocol = result;
+            return status;
         }
 
         /// <summary>The device's interface: OCP.1 form (ifIndex, IP address, MAC) as OcaNetworkSystemInterfaceID.</summary>
@@ -129,7 +137,8 @@ namespace Oca.Occ.Proxies.Agents
             var list = new List<OcaNetworkSystemInterfaceID>();
             OcaStatus status = Execute(s =>
             {
-                list.Add(new OcaNetworkSystemInterfaceID(1, s.Device.IpAddress, s.Device.MacAddress));
+                if (s.Device.NetworkONo != TargetONo.Value) return OcaStatus.BadONo;
+                list.Add(new OcaNetworkSystemInterfaceID(s.Device.InterfaceIndex, s.Device.IpAddress, s.Device.MacAddress));
                 return OcaStatus.OK;
             });
             interfaces = list.AsReadOnly();
@@ -262,11 +271,6 @@ namespace Oca.Occ.Proxies.Managers
 
         public OcaStatus EndEndActiveImageUpdate(OcaUint32 handle) { return EndCommand(handle); }
 
-        public OcaStatus EndActiveImageUpdate()
-        {
-            return Execute(s => s.Device.EndImageUpdate() ? OcaStatus.OK : OcaStatus.InvalidRequest);
-        }
-
         /// <summary>The device pulls the component image by TFTP from the server address and installs it.</summary>
         public OcaStatus BeginPassiveComponentUpdate(OcaComponent component, OcaNetworkAddress serverAddress, OcaString updateFileName)
         {
@@ -279,15 +283,16 @@ namespace Oca.Occ.Proxies.Managers
             });
         }
 
-        /// <summary>Asks the device to prepare an update (it leaves normal operation).</summary>
+        /// <summary>Puts the device in update mode.</summary>
         public OcaStatus StartUpdateProcess()
         {
-            return Execute(s => OcaStatus.OK);
+            return Execute(s => { s.Device.StartUpdateProcess(); return OcaStatus.OK; });
         }
 
+        /// <summary>Takes the device out of update mode; InvalidRequest if it is not in update mode.</summary>
         public OcaStatus EndUpdateProcess()
         {
-            return Execute(s => OcaStatus.OK);
+            return Execute(s => s.Device.EndUpdateProcess() ? OcaStatus.OK : OcaStatus.InvalidRequest);
         }
     }
 
@@ -313,14 +318,16 @@ namespace Oca.Occ.Proxies.Managers
     public partial class OcaNetworkManagerProxy : OcaManagerProxy
     {
         public static readonly OcaONo NetworkManagerONo = new OcaONo(6);
-        public static readonly OcaONo DeviceNetworkONo = new OcaONo(0x1000);
 
         public OcaNetworkManagerProxy(OcaSessionID sessionID) : base(sessionID, NetworkManagerONo) { }
 
+        /// <summary>The device's network objects.</summary>
         public OcaStatus GetNetworks(out ReadOnlyCollection<OcaONo> networks)
         {
-            networks = new List<OcaONo> { DeviceNetworkONo }.AsReadOnly();
-            return Execute(s => OcaStatus.OK);
+            var list = new List<OcaONo>();
+            OcaStatus status = Execute(s => { list.Add(new OcaONo(s.Device.NetworkONo)); return OcaStatus.OK; });
+            networks = list.AsReadOnly();
+            return status;
         }
     }
 }

@@ -20,11 +20,6 @@ internal static unsafe class Module1
     private static readonly Dictionary<IntPtr, HashSet<int>> s_sets = new Dictionary<IntPtr, HashSet<int>>();
     private static int s_lastSet;
 
-    /// <summary>Set by MarkUpgradeOnReset: the next soft reset starts an upgrade (secure only if true).</summary>
-    internal static bool? UpgradeOnReset;
-
-    internal static int SoftResets;
-
     public static ushort ConvertToNetworkByteOrderShort(ushort v) => (ushort)IPAddress.HostToNetworkOrder((short)v);
     public static uint ConvertToNetworkByteOrderLong(uint v) => (uint)IPAddress.HostToNetworkOrder((int)v);
     public static ulong ConvertToNetworkByteOrderLongLong(ulong v) => (ulong)IPAddress.HostToNetworkOrder((long)v);
@@ -32,14 +27,19 @@ internal static unsafe class Module1
     public static uint ConvertToHostByteOrderLong(uint v) => (uint)IPAddress.NetworkToHostOrder((int)v);
     public static ulong ConvertToHostByteOrderLongLong(ulong v) => (ulong)IPAddress.NetworkToHostOrder((long)v);
 
-    public static void MarkUpgradeOnReset(bool secureOnly) { UpgradeOnReset = secureOnly; }
+    /// <summary>The factory's reset calls; no part marks an upgrade or soft-resets the host, so they hold nothing.</summary>
+    public static void MarkUpgradeOnReset(bool secureOnly) { }
 
-    public static void HostInterfaceSoftReset() { Interlocked.Increment(ref SoftResets); }
+    public static void HostInterfaceSoftReset() { }
 
-    /// <summary>Queues a platform event for GetFirstPendingPlatformEvent.</summary>
+    /// <summary>Queues a platform event for GetFirstPendingPlatformEvent and wakes a waiting SelectObjects.</summary>
     public static void PostEvent(int eventID, IntPtr eventData)
     {
-        lock (s_lock) s_events.Enqueue(new KeyValuePair<int, IntPtr>(eventID, eventData));
+        lock (s_lock)
+        {
+            s_events.Enqueue(new KeyValuePair<int, IntPtr>(eventID, eventData));
+            Monitor.PulseAll(s_lock);
+        }
     }
 
     public static bool SelectGetEvent(int* eventID, byte** eventData)
@@ -84,17 +84,21 @@ internal static unsafe class Module1
         lock (s_lock) s_sets.Remove((IntPtr)set);
     }
 
-    /// <summary>Waits for pending platform events up to the timeout; the stand-in has no native sockets to watch.</summary>
+    /// <summary>
+    /// Waits until a platform event is pending (PostEvent) or the timeout (ms) ends and reports the pending events;
+    /// no native sockets are watched, so no descriptor is ever ready (0).
+    /// </summary>
     public static int SelectObjects(int fdMax, void* readSet, void* writeSet, void* exceptSet, int timeout, uint* nrEvents)
     {
-        int waited = 0;
-        while (waited < timeout)
+        lock (s_lock)
         {
-            lock (s_lock) if (s_events.Count > 0) break;
-            Thread.Sleep(10);
-            waited += 10;
+            int end = Environment.TickCount + timeout;
+            for (int left = timeout; s_events.Count == 0 && left > 0; left = end - Environment.TickCount)
+            {
+                Monitor.Wait(s_lock, left);
+            }
+            *nrEvents = (uint)s_events.Count;
         }
-        lock (s_lock) *nrEvents = (uint)s_events.Count;
         return 0;
     }
 
