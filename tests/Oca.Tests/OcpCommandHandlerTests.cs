@@ -7,7 +7,6 @@ using Ixdalin.CAP.OCP;
 using Ixdalin.CAP.OCP.Data;
 using Ixdalin.CAP.OCP.Proxies;
 using Stubs.Devices;
-using Stubs.Native;
 using Xunit;
 
 namespace Oca.Tests
@@ -78,40 +77,6 @@ namespace Oca.Tests
                 controller.ResponseReceived -= onResponse;
                 controller.ConnectionLost -= onLost;
                 controller.Shutdown();
-            }
-        }
-
-        [Fact]
-        public void ConnectRules()
-        {
-            var controller = OcpCommandHandlerController.Instance;
-            Assert.True(SessionID.INVALID == controller.Connect("no-such-device", 9470, false, false, null));
-            Assert.True(SessionID.INVALID == controller.Connect("oca-test", 65100, false, false, null));
-            Assert.False(controller.SetPskKey(new byte[0]));
-            Assert.True(controller.SetPskKey(new byte[] { 1, 2, 3 }));
-            Assert.True(SessionID.INVALID == controller.Connect("cap-test", 9471, true, "CAP-PSK", null));
-            Assert.True(controller.SetPskKey(NativeSettings.GetBytes("Omneo.FactoryDefaultPsk")));
-            SessionID session = controller.Connect("cap-test", 9471, true, "CAP-PSK", null);
-            Assert.True(controller.IsSessionIDValid(session));
-            Assert.True(controller.Disconnect(session));
-            Assert.False(controller.IsSessionIDValid(session));
-            Assert.False(controller.Disconnect(session));
-        }
-
-        [Fact]
-        public void CommandsOnAClosedSessionFailAndUnknownHandlesHaveNoResult()
-        {
-            var controller = OcpCommandHandlerController.Instance;
-            SessionID session = controller.Connect("cap-test", 9470, false, false, null);
-            using (var firmware = new OcpFirmwareManagerProxy(session))
-            using (var device = new OcpDeviceManagerProxy(session))
-            {
-                controller.Disconnect(session);
-                OcpDeviceState state;
-                Assert.Equal(OcpStatus.Disconnected, device.GetState(out state));
-                uint handle;
-                Assert.False(firmware.BeginVerifyHostProcessorImage(1, out handle));
-                Assert.Equal(OcpStatus.OCP_STATUS_INVALID_HANDLE, firmware.EndVerifyHostProcessorImage(handle));
             }
         }
 

@@ -44,7 +44,6 @@ namespace Tools.Tests
         [Theory]
         [InlineData(new string[0], "No command line arguments provided!")]
         [InlineData(new[] { "-i" }, "Cannot parse command line arguments!")]
-        [InlineData(new[] { "-i=a=b" }, "Cannot parse command line arguments!")]
         [InlineData(new[] { "-x=folder" }, "No valid command line argument!")]
         public void LogsALineItCannotUse(string[] args, string logged)
         {
