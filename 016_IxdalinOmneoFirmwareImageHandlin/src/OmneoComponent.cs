@@ -3,7 +3,8 @@ namespace Ixdalin.Omneo.DataTypes
     /// <summary>
     /// Component of an OMNEO device that a firmware image is for; stored as a UInt16 in .capfw files.
     /// No part holds this enum: the members are the names its users call, numbered in order (the
-    /// original values are not known).
+    /// original values are not known); the components the uploaders handle take their OcpComponent
+    /// values, so one value names one component in both enums.
     /// </summary>
     public enum OmneoComponent : ushort
     {
@@ -26,5 +27,10 @@ namespace Ixdalin.Omneo.DataTypes
         BootloaderFw,
         RuntimeFw,
         NoCapFw,
+        HostProcessor = 32,
+        OperatingSystemComponent = 33,
+        ApplicationProcessor = 34,
+        NetworkProcessor = 35,
+        AllDevicesViaHTTP = 36,
     }
 }

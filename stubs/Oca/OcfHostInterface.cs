@@ -48,6 +48,12 @@ namespace Oca.HostInterface.Interfaces
         public abstract void ThreadSleep(int interval);
         public abstract uint TimerTickCount { get; }
 
+        /// <summary>The pre-shared keys the platform keeps for this host; none where it keeps none.</summary>
+        public virtual Dictionary<string, byte[]> LoadPsks() { return new Dictionary<string, byte[]>(); }
+
+        /// <summary>Keeps the host's pre-shared keys on the platform; a platform that keeps none drops them.</summary>
+        public virtual void StorePsks(Dictionary<string, byte[]> psks) { }
+
         public virtual void Dispose()
         {
         }
@@ -84,9 +90,14 @@ namespace Oca.HostInterface.Interfaces
 
         public event EventHandler<LogMessageEventArgs> LogMessage;
 
+        /// <summary>Takes the factory and the keys it keeps.</summary>
         public void Initialize(OcfHostInterfaceFactory factory, int a, int b, int c, int d)
         {
             Factory = factory;
+            lock (m_psks)
+            {
+                foreach (KeyValuePair<string, byte[]> psk in factory.LoadPsks()) m_psks[psk.Key] = psk.Value;
+            }
         }
 
         public void Terminate()
@@ -161,6 +172,7 @@ namespace Oca.HostInterface.Interfaces
                     return false;
                 }
                 m_psks.Add(identity, (byte[])key.Clone());
+                Factory?.StorePsks(m_psks);
                 return true;
             }
         }
@@ -175,7 +187,9 @@ namespace Oca.HostInterface.Interfaces
                 {
                     return false;
                 }
-                return m_psks.Remove(identity);
+                m_psks.Remove(identity);
+                Factory?.StorePsks(m_psks);
+                return true;
             }
         }
 

@@ -67,7 +67,9 @@ namespace FirmwareUploadTool.Tests
             string[] row = m_tool.Ui(() => Rows(amps).First(r => r[0] == "gui-amp-1"));
             Assert.EndsWith("1C44000201", row[2]);
             Assert.Equal("1.00.0000", row[9]);
-            Assert.Contains("discovered", m_tool.Ui(() => WinFormsDriver.Field<ToolStripStatusLabel>(m_tool.Window, "m_menuStripLabel").Text).ToLowerInvariant());
+            Assert.Contains("Step 1 of 6: Initializing user interface...", m_tool.SplashTexts);
+            m_tool.Ui(() => Tabs.SelectedTab = (TabPage)amps.Parent);
+            m_tool.WaitUntil(() => WinFormsDriver.Field<ToolStripStatusLabel>(m_tool.Window, "m_menuStripLabel").Text.StartsWith(Tabs.SelectedTab.Text + ": discovered [2] of [3] devices"));
         }
 
         [Fact]
@@ -89,6 +91,12 @@ namespace FirmwareUploadTool.Tests
                 WinFormsDriver.Field<Button>(select, "m_startBtn").PerformClick();
             });
 
+            m_tool.WaitUntil(() => manager.NumberOfDevicesUploading > 0);
+            m_tool.Post(() => m_tool.Window.Close());
+            Form refused = m_tool.WaitFor(() => Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.GetType().Name == "MessageBoxForm"));
+            Assert.StartsWith("Firmware upload in progress on [1] devices.", m_tool.Ui(() => WinFormsDriver.Field<string>(refused, "msgbox_text")));
+            m_tool.Ui(() => refused.Close());
+
             m_tool.WaitUntil(() => Rows(amps).First(r => r[0] == "gui-amp-2")[10] == "Finished", 120000);
             Assert.True(progressEvents > 0);
             Assert.Equal("2.0.0", DeviceNetwork.Devices.First(d => d.Name == "gui-amp-2").GetVersion((ushort)OcpComponent.HostProcessor).ToString());
@@ -107,12 +115,16 @@ namespace FirmwareUploadTool.Tests
 
             m_tool.Click("availableUploadersToolStripMenuItem");
             AvailableUploadersWindow uploaders = Dialog<AvailableUploadersWindow>(f => WinFormsDriver.Field<ListView>(f, "m_lvUploaders").Items.Count > 0);
-            Assert.Contains(m_tool.Ui(() => WinFormsDriver.Field<ListView>(uploaders, "m_lvUploaders").Items.Cast<ListViewItem>().Select(i => i.Text).ToList()), t => t.Length > 0);
+            Assert.Contains("HostProcessor", m_tool.Ui(() => WinFormsDriver.Field<ListView>(uploaders, "m_lvUploaders").Items.Cast<ListViewItem>().Select(i => i.Text).ToList()));
             m_tool.Ui(() => uploaders.Close());
 
             m_tool.Click("availableFirmwareToolStripMenuItem");
             AvailableFirmwareWindow firmware = Dialog<AvailableFirmwareWindow>(f => WinFormsDriver.Field<ListView>(f, "m_lvFirmware").Items.Count > 0);
-            Assert.Contains("Model201", m_tool.Ui(() => WinFormsDriver.Field<ListView>(firmware, "m_lvFirmware").Items[0].Text));
+            ListView firmwareList = WinFormsDriver.Field<ListView>(firmware, "m_lvFirmware");
+            Assert.Equal(new[] { "Model name", "Component", "Version", "Description", "Size", "File name" }, m_tool.Ui(() => firmwareList.Columns.Cast<ColumnHeader>().Select(c => c.Text).ToArray()));
+            string[] firmwareRow = m_tool.Ui(() => firmwareList.Items[0].SubItems.Cast<ListViewItem.ListViewSubItem>().Select(i => i.Text).ToArray());
+            Assert.Equal(new[] { "Model201", "HostProcessor", "2.0.0" }, firmwareRow.Take(3));
+            Assert.EndsWith(".capfw", firmwareRow[5]);
             m_tool.Ui(() => firmware.Close());
 
             m_tool.Click("failsafedevicesToolStripMenuItem");
@@ -179,6 +191,15 @@ namespace FirmwareUploadTool.Tests
             Assert.True(m_tool.Settings.IncludeImageSubDirs);
             Assert.True(m_tool.Settings.UseSecureConnection);
             Assert.Equal("site-key", m_tool.Settings.SelectedIdentityUI);
+            Assert.Equal(CryptoUtilities.DerivePskFromPassword("secret", OcfHostInterface.MaximumPskLength), OcfHostInterface.Instance.GetPsk("site-key"));
+            UserGuiSettingsAccess restarted = new UserGuiSettingsAccess();
+            restarted.Load();
+            Assert.Equal(Tuple.Create(folder, 3, true, "site-key"), Tuple.Create(restarted.UserImageFolder, restarted.MaxConcurrentUploads, restarted.UseSecureConnection, restarted.SelectedIdentityUI));
+            Assert.Contains("site-key", restarted.Identities);
+            restarted.UseSecureConnection = false;
+            m_tool.Ui(() => new Mainwindow(restarted, new FirmwareUploadFactory(), ToolSession.ToolName, typeof(FirmwareUploadFactory).Assembly,
+                UserSettings.DEFAULT_PSK_ID_EXTERNAL, UserSettings.DEFAULT_PSK_ID_INTERNAL, false, "site-key", null, null));
+            Assert.True(restarted.UseSecureConnection);
 
             m_tool.Click("optionsToolStripMenuItem");
             options = m_tool.Dialog<OptionsWindow>();

@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Text;
@@ -25,6 +26,11 @@ namespace FirmwareUploadTool.Tests
         public const string ToolName = "Firmware Upload Tool";
         private const string FwutKey = @"Software\Ixdalin Security Systems\OMNEO Firmware Upload Tool";
         public readonly string ImageFolder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName;
+        /// <summary>The user's settings file and key file, removed before and after the session, so it starts as a new user's.</summary>
+        private static readonly string[] UserFiles = {
+            Path.Combine(GuiConstants.UserDataFolder, "FirmwareUploadToolSettingsx" + (Environment.Is64BitProcess ? "64" : "86") + ".xml"),
+            Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "FirmwareUploadHIConfig.ini") };
+        public readonly List<string> SplashTexts = new List<string>();
         public UserGuiSettingsAccess Settings;
         public Mainwindow Window;
         private readonly Thread m_ui;
@@ -32,6 +38,7 @@ namespace FirmwareUploadTool.Tests
         public ToolSession()
         {
             string dir = AppDomain.CurrentDomain.BaseDirectory;
+            Array.ForEach(UserFiles, File.Delete);
             using (RegistryKey key = Registry.LocalMachine.CreateSubKey(FwutKey))
             {
                 key.SetValue("PluginPath", Path.Combine(dir, "UploadPlugins"));
@@ -48,6 +55,7 @@ namespace FirmwareUploadTool.Tests
                 Window = new Mainwindow(Settings, new FirmwareUploadFactory(), ToolName, typeof(FirmwareUploadFactory).Assembly,
                     UserSettings.DEFAULT_PSK_ID_EXTERNAL, UserSettings.DEFAULT_PSK_ID_INTERNAL, true, string.Empty, null, null);
                 Window.Shown += (s, e) => shown.Set();
+                Window.ProgressMessageEvent += (s, e) => SplashTexts.Add(e.Message);
                 SplashScreen.RunSplashScreenApplication(ToolName, typeof(FirmwareUploadFactory).Assembly, Window, 0, new string[0]);
             });
             m_ui.SetApartmentState(ApartmentState.STA);
@@ -115,6 +123,7 @@ namespace FirmwareUploadTool.Tests
             DeviceNetwork.Stop();
             Registry.LocalMachine.DeleteSubKeyTree(FwutKey, false);
             Directory.Delete(ImageFolder, true);
+            Array.ForEach(UserFiles, File.Delete);
         }
     }
 }

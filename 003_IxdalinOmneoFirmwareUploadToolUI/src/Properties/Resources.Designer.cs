@@ -48,7 +48,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Upload in progress. Configuration cannot be edited.
+        ///   Looks up a localized string similar to Configuration in progress...
         /// </summary>
         internal static string ConfigurationInProgress {
             get {
@@ -84,7 +84,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Devices discovered, firmware upload in progress....
+        ///   Looks up a localized string similar to Firmware upload in progress on [{0}] devices. Wait until it has finished before closing..
         /// </summary>
         internal static string DevicesUploading {
             get {
@@ -93,7 +93,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to This directory does not exist. Please enter a valid directory.
+        ///   Looks up a localized string similar to The directory {0} does not exist. Please enter a valid directory.
         /// </summary>
         internal static string DirectoryNotExists {
             get {
@@ -102,7 +102,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Discovered [{0}] devices &amp; awaiting user actions....
+        ///   Looks up a localized string similar to {0}: discovered [{1}] of [{2}] devices &amp; awaiting user actions....
         /// </summary>
         internal static string DiscoveredDevices {
             get {
@@ -211,7 +211,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Omneo Firmware &amp; Configuration Assistant v{0}.
+        ///   Looks up a localized string similar to Step {0} of {1}: {2}
         /// </summary>
         internal static string SplashStatusText {
             get {

@@ -3,9 +3,11 @@
 // and native resources, in plain managed code.
 using System;
 using System.Collections.Generic;
+using System.IO;
 using System.Net;
 using System.Reflection;
 using System.Runtime.InteropServices;
+using System.Security.Cryptography;
 using System.Threading;
 
 /// <summary>Native event handler interfaces the factories hand platform events to.</summary>
@@ -138,6 +140,47 @@ namespace Oca.HostInterface.Windows
         {
             Application = null;
             Entropy = null;
+        }
+
+        /// <summary>The key file: the configuration file name, in the user's application data folder unless it is a full path.</summary>
+        private string KeyFile
+        {
+            get { return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), ConfigFileName); }
+        }
+
+        /// <summary>The keys of the key file, which holds them protected for the current user with the factory's entropy.</summary>
+        public override Dictionary<string, byte[]> LoadPsks()
+        {
+            Dictionary<string, byte[]> psks = new Dictionary<string, byte[]>();
+            if (File.Exists(KeyFile))
+            {
+                byte[] data = ProtectedData.Unprotect(File.ReadAllBytes(KeyFile), Entropy, DataProtectionScope.CurrentUser);
+                using (BinaryReader reader = new BinaryReader(new MemoryStream(data)))
+                {
+                    for (int count = reader.ReadInt32(); count > 0; count--)
+                    {
+                        psks.Add(reader.ReadString(), reader.ReadBytes(reader.ReadInt32()));
+                    }
+                }
+            }
+            return psks;
+        }
+
+        /// <summary>Writes the keys to the key file, protected for the current user with the factory's entropy.</summary>
+        public override void StorePsks(Dictionary<string, byte[]> psks)
+        {
+            MemoryStream data = new MemoryStream();
+            using (BinaryWriter writer = new BinaryWriter(data))
+            {
+                writer.Write(psks.Count);
+                foreach (KeyValuePair<string, byte[]> psk in psks)
+                {
+                    writer.Write(psk.Key);
+                    writer.Write(psk.Value.Length);
+                    writer.Write(psk.Value);
+                }
+            }
+            File.WriteAllBytes(KeyFile, ProtectedData.Protect(data.ToArray(), Entropy, DataProtectionScope.CurrentUser));
         }
     }
 

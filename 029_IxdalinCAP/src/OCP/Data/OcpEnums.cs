@@ -64,8 +64,8 @@ namespace Ixdalin.CAP.OCP.Data
 	}
 
 	/// <summary>
-	/// Device component an uploader handles. Members that stand for an OmneoComponent take its value
-	/// (the engine matches them by number); the others take values no OmneoComponent uses.
+	/// Device component an uploader handles. Each member takes the value of the OmneoComponent of the
+	/// same component (the engine matches them by number).
 	/// </summary>
 	public enum OcpComponent : ushort
 	{
