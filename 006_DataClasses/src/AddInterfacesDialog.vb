@@ -73,7 +73,7 @@ Public Class AddInterfacesDialog
             Return m_InitialItemIndex
         End Get
         Set(ByVal value As Integer)
-            ' -1 or a value above the row count selects the first row instead.
+            ' -1 or a value at or above the row count selects the first row instead.
             m_InitialItemIndex = value
         End Set
     End Property
@@ -244,16 +244,19 @@ Public Class AddInterfacesDialog
             Me.lblNoInterfaces.Visible = False
 
             ' Set selected interface
-            If m_InitialItemIndex = -1 OrElse m_InitialItemIndex > Me.niBindingSource.Count Then
+            If m_InitialItemIndex = -1 OrElse m_InitialItemIndex >= Me.niBindingSource.Count Then
 
                 ' There is no usable requested item, so fall back to the first row.
                 Me.niBindingSource.Position = 0
+
+            Else
 
                 ' Clear the grid's default selection first so that only the requested row ends up
                 ' selected.
                 Me.DataGridView1.ClearSelection()
 
                 Me.niBindingSource.Position = m_InitialItemIndex
+                Me.DataGridView1.Rows(m_InitialItemIndex).Selected = True
 
             End If
 
