@@ -6,6 +6,7 @@ Public Class ConfigureInterfacesDialog
 
     Private WithEvents m_NetworkInterfaces As New NetworkInterfaces
     Private m_OriginalCollection As New NetworkInterfaceCollection
+    Private m_OriginalBaudRates As New System.Collections.Generic.List(Of String)
     Private m_DeletedNetworkInterfaces As New NetworkInterfaceCollection
     Private m_DirtyFlag As Boolean = False
 
@@ -170,8 +171,10 @@ Public Class ConfigureInterfacesDialog
         ' Cleared first so that loading the dialog again does not append a second copy of the
         ' snapshot used by Cancel.
         m_OriginalCollection.Clear()
+        m_OriginalBaudRates.Clear()
         For Each nwkIntface As NetworkInterface In NetworkInterfaces.NetworkInterfaceList
             m_OriginalCollection.Add(nwkIntface)
+            m_OriginalBaudRates.Add(CStr(nwkIntface.BaudRate))
         Next
         ' Bound only after the snapshot is taken, so grid edits never reach m_OriginalCollection's
         ' membership.
@@ -202,7 +205,7 @@ Public Class ConfigureInterfacesDialog
     ''' <remarks></remarks>
     Private Sub ConfigureInterfacesDialog_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
         ' Any close other than OK, including the title bar close button, restores the original
-        ' membership and empties the deleted list.
+        ' membership and baud rates and empties the deleted list.
         If Me.DialogResult = DialogResult.OK Then
             ' Listeners hear of a change only on OK, and only when AddInterface or RemoveInterface
             ' set the flag; baud-rate edits alone do not set it.
@@ -211,8 +214,11 @@ Public Class ConfigureInterfacesDialog
             End If
         Else
             NetworkInterfaces.NetworkInterfaceList.Clear()
+            Dim index As Integer = 0
             For Each nwkIntface As NetworkInterface In m_OriginalCollection
                 NetworkInterfaces.NetworkInterfaceList.Add(nwkIntface)
+                nwkIntface.BaudRate = m_OriginalBaudRates(index)
+                index += 1
             Next
             m_DeletedNetworkInterfaces.Clear()
         End If
