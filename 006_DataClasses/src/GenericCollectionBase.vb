@@ -107,8 +107,17 @@ Public Class GenericCollectionBase(Of T)
             Return
         End If
 
-        Me.Clear()
+        Dim remaining As New List(Of T)(Me)
+        Dim restored As New List(Of T)()
         For Each obj As T In m_OriginalCollection
+            If remaining.Remove(obj) Then
+                restored.Add(obj)
+            End If
+        Next
+        restored.AddRange(remaining)
+
+        Me.Clear()
+        For Each obj As T In restored
             Me.Add(obj)
         Next
         ' Emptying the snapshot lets the next sort take a fresh one.
