@@ -129,7 +129,9 @@ Public Class MruList
 			For Index As Integer = 1 To m_NumEntries
                 If My.Computer.Registry.GetValue("HKEY_CURRENT_USER\" & m_RegistryPath, "File" & Index.ToString, vbNullString) IsNot Nothing Then
 
-                    KeyValue = My.Computer.Registry.CurrentUser.OpenSubKey(m_RegistryPath).GetValue("File" & CStr(Index)).ToString
+                    Using Key As Microsoft.Win32.RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey(m_RegistryPath)
+                        KeyValue = Key.GetValue("File" & CStr(Index)).ToString
+                    End Using
 
                     ' Empty values are skipped and take no slot.
                     If KeyValue.Length > 0 Then
@@ -151,7 +153,9 @@ Public Class MruList
                 My.Computer.Registry.CurrentUser.DeleteSubKey(m_RegistryPath)
             End If
             For Index As Integer = 1 To m_FileNames.Count
-                My.Computer.Registry.CurrentUser.CreateSubKey(m_RegistryPath).SetValue("File" & CStr(Index), m_FileNames.Item(Index).ToString, Microsoft.Win32.RegistryValueKind.String)
+                Using Key As Microsoft.Win32.RegistryKey = My.Computer.Registry.CurrentUser.CreateSubKey(m_RegistryPath)
+                    Key.SetValue("File" & CStr(Index), m_FileNames.Item(Index).ToString, Microsoft.Win32.RegistryValueKind.String)
+                End Using
             Next
         Catch e As Exception
             System.Console.WriteLine(e)
@@ -205,7 +209,7 @@ Public Class MruList
 	Private Function GetFileNameIndex(ByVal FileName As String) As Integer
 		' Is the file in the MRU list?
 		For Index As Integer = 1 To m_FileNames.Count
-			If m_FileNames(Index).ToString = FileName Then
+			If String.Equals(m_FileNames(Index).ToString, FileName, StringComparison.OrdinalIgnoreCase) Then
 				Return Index
 			End If
 		Next

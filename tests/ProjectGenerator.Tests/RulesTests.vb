@@ -133,6 +133,9 @@ Public Class RulesTests
         AddHandler again.ItemClicked, Sub(s, e) clicked = e.FileName
         again.MenuItem.DropDownItems(2).PerformClick()
         Assert.Equal("/p/a.dsg", clicked)
+        ' A name already listed in other letter case moves to the top under its new spelling.
+        again.Add("/p/A.dsg")
+        Assert.Equal(New String() {"", "&1 A.dsg", "&2 c.dsg"}, again.MenuItem.DropDownItems.Cast(Of ToolStripItem).Select(Function(i) i.Text).ToArray)
         My.Computer.Registry.CurrentUser.DeleteSubKeyTree("Software\PGTests")
     End Sub
 
