@@ -424,6 +424,7 @@ Public Class NetworkInterface : Implements IComparable
                     End If
                 End If
             End While
+            Reader.Close()
             If PWSCfg.Count > 0 Then
                 ' A second pass is needed because the DCS and PWS names tied to this device
                 ' are only known once the whole file has been read.
