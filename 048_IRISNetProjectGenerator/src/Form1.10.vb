@@ -667,8 +667,8 @@ Partial Public Class Form1
             Next
         End If
 
-        ' Only a failed zip clears this flag, and the flag only decides whether opening IRIS-Net
-        ' is offered.
+        ' Only a failed zip clears this flag. The flag decides the status text and whether opening
+        ' IRIS-Net is offered.
         Dim m_BuildSuccess As Boolean = True
 
         ' Zip file up and move to user's selected location
@@ -699,7 +699,9 @@ Partial Public Class Form1
         ToolStripProgressBar1.Visible = False
 
         ' True when any RCM24 or RCM26 write returned True.
-        If bCheckSettingsResult = True Then
+        If Not m_BuildSuccess Then
+            ToolStripStatusLabel1.Text = "Build failed"
+        ElseIf bCheckSettingsResult = True Then
             ToolStripStatusLabel1.Text = "Build succeeded but the project has speaker settings errors"
         Else
             ToolStripStatusLabel1.Text = "Build succeeded"
@@ -719,8 +721,8 @@ Partial Public Class Form1
         End If
 
         ' Per the message below, IRIS-Net keeps at most 32 layers. The sum adds 1 to the counted
-        ' layers and does not include screen_amount7.
-        If screen_amount + screen_amount4 + screen_amount6 + screen_amount5 + 1 > 32 Then
+        ' layers, including screen_amount7.
+        If screen_amount + screen_amount4 + screen_amount7 + screen_amount6 + screen_amount5 + 1 > 32 Then
             MessageBox.Show("This project has generated more than 32 layers." + Chr(13) + "Some layers will be lost if the project is opened in IRIS-Net." + Chr(13) + Chr(13) + _
                             "Hint: Try increasing the target screen resolution in the 'Build Options' tab and " + Chr(13) + "generate the project again.", _
                             "IRIS-Net Project Generator", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -733,10 +735,9 @@ Partial Public Class Form1
                     Dim PInfo As New ProcessStartInfo
                     ' IRISNet.exe is expected directly inside g_PROGRAMPATH.
                     PInfo.FileName = GlobalVariables.g_PROGRAMPATH.ToString + "\" + "IRISNet.exe"
-                    ' Only the file name is passed, in quotes so names with spaces stay one
-                    ' argument. IRIS-Net resolves it against the working directory set on the next
-                    ' line.
-                    PInfo.Arguments = """" + My.Computer.FileSystem.GetName(save_dialog.FileName) + """"
+                    ' The full path of the saved file is passed, in quotes so names with spaces
+                    ' stay one argument.
+                    PInfo.Arguments = """" + save_dialog.FileName + """"
                     PInfo.WorkingDirectory = GlobalVariables.g_PROJECTSPATH
                     System.Diagnostics.Process.Start(PInfo)
                 Catch ex As Exception
