@@ -38,9 +38,10 @@ Partial Public Class Form1
 
 
         Catch ex As Exception
-            ' The exception is only written to the console. The caller gets no signal that the set
-            ' of images is incomplete.
+            ' The exception is written to the console and passed on, so the caller learns that the
+            ' set of images is incomplete.
             Console.WriteLine(ex)
+            Throw
         End Try
     End Sub
 #End Region
@@ -101,9 +102,10 @@ Partial Public Class Form1
             My.Resources.temperature.Save(folderPath & "/temperature.bmp", System.Drawing.Imaging.ImageFormat.Bmp)
 
         Catch ex As Exception
-            ' A failure here is only logged to the console, so the caller cannot tell which
-            ' controls were written.
+            ' A failure here is logged to the console and passed on, so the caller learns that
+            ' not every control was written.
             Console.WriteLine(ex)
+            Throw
         End Try
     End Sub
 #End Region
