@@ -81,7 +81,6 @@ Partial Public Class Form1
         ' counter is also the number shown in their name and caption.
         For ampLayerCounter = 1 To numAmpLayers
             sw.WriteLine("layer=" & ampLayerCounter.ToString & ",Amplifiers(" & ampLayerCounter.ToString & "),.\Temp\bitmaps\view_greybkgnd.bmp,0xffffff,")
-            sw.WriteLine("layeractive=1,Amplifiers(1),.\Temp\bitmaps\view_greybkgnd.bmp,0x00ffffff")
             ' Textbox for IMPORTANT NOTE
             sw.WriteLine("textbox=178,43,444x17,Textbox_" & g_TextboxCounter.ToString)
             ' Every attribute line uses the same Textbox_N prefix as the textbox= line above, so
