@@ -32,7 +32,7 @@ Partial Public Class Form1
         Dim line As String
         Dim setting As String
 
-        Dim spsfile As StreamReader
+        Dim spsfile As StreamReader = Nothing
         Dim speakerfilepath As String
 
         Dim gkffilename As String
@@ -230,7 +230,7 @@ Partial Public Class Form1
         ' defaults stay in any slot the speaker settings file does not set.
         chnapreset = {"*outputatrim=0", _
                       "*outputapolarity=0", _
-                      "*outputacompressor=1,1/2.0,0 dB,5 ms, 250ms", _
+                      "*outputacompressor=1,1/2.0,0 dB,5 ms,250 ms", _
                       "*outputalimiter=1,0 dB,100 ms", _
                       "*outputaxover=OFF,20 Hz,OFF,20000 Hz", _
                       "*outputadelayex=1,0 ms", _
@@ -244,7 +244,7 @@ Partial Public Class Form1
         ' Channel B uses the same slot order as channel A.
         chnbpreset = {"*outputbtrim=0", _
                       "*outputbpolarity=0", _
-                      "*outputbcompressor=1,1/2.0,0 dB,5 ms, 250ms", _
+                      "*outputbcompressor=1,1/2.0,0 dB,5 ms,250 ms", _
                       "*outputblimiter=1,0 dB,100 ms", _
                       "*outputbxover=OFF,20 Hz,OFF,20000 Hz", _
                       "*outputbdelayex=1,0 ms", _
@@ -285,6 +285,7 @@ Partial Public Class Form1
                 ' When the file is zipped, parsing reads from the reader UnpackspsFile returns
                 ' instead of the one opened above.
                 If zipper.IsZipFile(gkffilepath) Then
+                    spsfile.Close()
                     ' Unpack speaker settings file
                     ' Extract appropriate gkf file here
                     spsfile = UnpackspsFile(gkffilepath, gkffilename, resourcesFilePath)
@@ -403,6 +404,8 @@ Partial Public Class Form1
                 ' the file. Slots filled before the failure keep their new values. Only the flag
                 ' is set here; the message is logged once near the end.
                 agbSPSError = True
+            Finally
+                If spsfile IsNot Nothing Then spsfile.Close()
             End Try
         End If
 
@@ -430,6 +433,7 @@ Partial Public Class Form1
                 speakerfilepath = ""
 
                 If zipper.IsZipFile(gkffilepath) Then
+                    spsfile.Close()
                     ' Unpack speaker settings file
                     ' Extract appropriate gkf file here
                     spsfile = UnpackspsFile(gkffilepath, gkffilename, resourcesFilePath)
@@ -526,6 +530,8 @@ Partial Public Class Form1
                 End While
             Catch ex As Exception
                 agbSPSError = True
+            Finally
+                If spsfile IsNot Nothing Then spsfile.Close()
             End Try
         End If
 
@@ -569,6 +575,7 @@ Partial Public Class Form1
             For readindex = 0 To temppreset.GetUpperBound(0)
                 temppreset(readindex) = datafile.ReadLine
             Next
+            datafile.Close()
         End If
 
         ' Copy data into device array starting after data node declarations...

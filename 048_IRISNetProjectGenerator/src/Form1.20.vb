@@ -106,11 +106,13 @@ Partial Public Class Form1
         Dim lines As New List(Of String)
         Dim speakerline As String = "*" & channel & "speaker=,0"
         If speakersettings <> "Linear" Then
+            Dim spsfile As StreamReader = Nothing
             Try
                 Dim spsfilepath As String = g_SPEAKERSETTINGSROOTPATH & "\" & settingspath & ".sps"
-                Dim spsfile As New StreamReader(spsfilepath)
+                spsfile = New StreamReader(spsfilepath)
                 Dim zipper As New DataClasses.ZipHandler
                 If zipper.IsZipFile(spsfilepath) Then
+                    spsfile.Close()
                     spsfile = UnpackspsFile(spsfilepath, My.Computer.FileSystem.GetName(settingspath) & ".gkf", resourcesFilePath)
                     Dim speakerfilepath As String = GetSpeakerFilePath(spsfilepath)
                     If Not String.IsNullOrEmpty(speakerfilepath) Then speakerline = "*" & channel & "speaker=" & speakerfilepath & ",1"
@@ -129,6 +131,8 @@ Partial Public Class Form1
                 End While
             Catch ex As Exception
                 spsError = True
+            Finally
+                If spsfile IsNot Nothing Then spsfile.Close()
             End Try
         End If
         lines.Add(speakerline)

@@ -228,6 +228,7 @@ Public Class JobTests
                    Dim main = New ZipHandler().UnzipFileToMemory("main.ds", file).ReadToEnd
                    Assert.Contains("RCM24_1*outputatrim=-3", main)
                    Assert.Contains("RCM24_1*outputbxover=HP,80 Hz,OFF,20000 Hz", main)
+                   Assert.Contains("RCM24_1*outputacompressor=1,1/2.0,0 dB,5 ms,250 ms", main)
                    Assert.Contains("RCM26_2*outputbtrim=-3", main)
                    Assert.Contains("RCM26_2*U02:outputatrim=-3", main)
                End Sub)
