@@ -24,7 +24,7 @@ Partial Public Class Form1
                 y = y + 35
                 For i = 0 To g_usergroups.Count - 1
 
-                    If g_usergroups(i).grouptype = "usergroup" Then
+                    If g_usergroups(i).grouptype = "usergroup" AndAlso HasSelectedOutput(g_usergroups(i)) Then
                         x = x + 105
                         ' Cells step 105 wide, and a row wraps once the next cell would reach
                         ' within 24 of the right edge. For example, at width 1024 the limit is
@@ -90,7 +90,7 @@ Partial Public Class Form1
 
                     Next
 
-                    If (y + 35) > (screenResolution.Height - 180) Then
+                    If (y + 70) > (screenResolution.Height - 180) Then
                         grouplayer = grouplayer + 1
                         x = 0
                         y = 98
@@ -104,6 +104,13 @@ Partial Public Class Form1
 
         Return grouplayer
 
+    End Function
+
+    Private Function HasSelectedOutput(ByVal group As Group) As Boolean
+        For Each groupItem As GroupItem In group.groupitems
+            If groupItem.includeoutputa OrElse groupItem.includeoutputb Then Return True
+        Next
+        Return False
     End Function
 
     Private Sub WriteGroups(ByVal sw As StreamWriter, ByVal layer As Integer, ByVal x As Integer, ByVal y As Integer, ByVal screenResolution As System.Drawing.Size)
