@@ -40,7 +40,7 @@ Partial Public Class Form1
         ' path. The root is its parent folder; a drive root has no parent, and Parent is then
         ' Nothing.
         Dim di As New IO.DirectoryInfo(g_SPEAKERSETTINGSPATH)
-        g_SPEAKERSETTINGSROOTPATH = di.Parent.FullName.ToString
+        If di.Parent IsNot Nothing Then g_SPEAKERSETTINGSROOTPATH = di.Parent.FullName.ToString Else g_SPEAKERSETTINGSROOTPATH = di.FullName
         
         If Not String.IsNullOrEmpty(My.Settings.DefaultTemplatePath) Then g_TEMPLATEPATH = My.Settings.DefaultTemplatePath
         
@@ -162,7 +162,7 @@ Partial Public Class Form1
         My.Settings.DefaultDetailedSupervisionPanel = rdoDetailedSupervisionPanel.Checked
         My.Settings.DefaultFullScreen = chkFullScreenMode.Checked
         My.Settings.DefaultEnableMouse = chkEnableMouse.Checked
-        My.Settings.DefaultScreenResolution = cboScreenResolution.SelectedItem.ToString
+        If cboScreenResolution.SelectedItem IsNot Nothing Then My.Settings.DefaultScreenResolution = cboScreenResolution.SelectedItem.ToString
 
         My.Settings.Save()
         DeleteTemp()
