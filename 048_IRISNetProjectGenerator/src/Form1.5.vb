@@ -243,11 +243,16 @@ Partial Public Class Form1
         End With
 
         If dlg.ShowDialog() = DialogResult.OK Then
+            g_MergeRCMDeviceCollection = Nothing
+            g_MergeUsergroups = Nothing
             If Not dlg.FileName = "" Then
 
                 '   Load project file to merge
 
                 OpenMergeProject(dlg.FileName)
+            End If
+            If g_MergeRCMDeviceCollection Is Nothing OrElse g_MergeUsergroups Is Nothing Then
+                Exit Sub
             End If
 
             '   Apply the changes
@@ -401,11 +406,11 @@ Partial Public Class Form1
     Private Function SaveChanges() As Boolean
 
         Dim dr As DialogResult = MessageBox.Show("Do you want to save your changes to " & System.IO.Path.GetFileNameWithoutExtension(g_projectfilename) & "?", "IRIS-Net Project Generator", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)
-        ' Yes saves and No discards, and both let the caller continue. Any other result, such as
-        ' closing the box, returns False to stop it.
+        ' Yes saves and lets the caller continue only if the save completed. No discards and lets
+        ' the caller continue. Any other result, such as closing the box, returns False to stop it.
         If dr = Windows.Forms.DialogResult.Yes Then
             SaveProject()
-            Return True
+            Return g_dirtyflag = False
         ElseIf dr = Windows.Forms.DialogResult.No Then
             Return True
         Else

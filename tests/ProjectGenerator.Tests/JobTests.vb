@@ -57,6 +57,10 @@ Public Class JobTests
                    form.DeleteAmplifiersToolStripMenuItem.PerformClick()
                    Assert.Equal(New String() {"2", "4", "5"}, g_RCMDeviceCollection.Select(Function(d) d.address).ToArray)
                    Assert.Equal(New Integer() {1, 2, 3}, g_RCMDeviceCollection.Select(Function(d) d.devicenumber).ToArray)
+                   ' Yes to the save prompt and then Cancel in Save As keeps the project.
+                   Ui.Answer(Click("Yes"), Click("Cancel"))
+                   form.NewToolStripMenuItem.PerformClick()
+                   Assert.Equal(3, form.DataGridView1.Rows.Count)
                    Ui.Answer(Click("No"))
                    form.NewToolStripMenuItem.PerformClick()
                    Assert.Equal(0, form.DataGridView1.Rows.Count)
