@@ -72,8 +72,8 @@ Partial Public Class Form1
             SaveSnapshot()
             g_dirtyflag = True
             UpdateUI()
-            dlg.Dispose()
         End If
+        dlg.Dispose()
     End Sub
 
     ''' <summary>
