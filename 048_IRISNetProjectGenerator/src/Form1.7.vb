@@ -196,6 +196,11 @@ Partial Public Class Form1
         EnableGroupMenuItems()
     End Sub
 
+    Private Sub TreeView2_BeforeSelect(ByVal sender As System.Object, ByVal e As System.Windows.Forms.TreeViewCancelEventArgs) Handles TreeView2.BeforeSelect
+        ' Arrow keys move the node that the group commands act on, as a click does.
+        If e.Action = TreeViewAction.ByKeyboard Then g_selectedtreenode = e.Node
+    End Sub
+
     Private Function GetSelectedTreenode() As Integer
         If Not TreeView2.SelectedNode Is Nothing Then
             Dim root As TreeNode = TreeView2.SelectedNode
@@ -326,7 +331,7 @@ Partial Public Class Form1
         If e.Button = Windows.Forms.MouseButtons.Left And Not ((Control.ModifierKeys And Keys.Control) = Keys.Control Or (Control.ModifierKeys And Keys.Shift) = Keys.Shift) Then
             ' A plain left click on empty space clears the selection. With Ctrl or Shift held, a
             ' multi-row selection is kept.
-            If hitTest Is DataGridView.HitTestInfo.Nowhere Then
+            If hitTest.Type = DataGridViewHitTestType.None Then
                 DataGridView2_ClearSelection()
             End If
         End If
@@ -513,8 +518,8 @@ Partial Public Class Form1
                             If dev.devicenumber = index Then
                                 If grpitm.includeoutputa = True Then dev.outputasystemblock = 0
                                 If grpitm.includeoutputb = True Then dev.outputbsystemblock = 0
+                                Exit For
                             End If
-                            Exit For
                         Next
                         grp.groupitems.Remove(grpitm)
                         Exit For

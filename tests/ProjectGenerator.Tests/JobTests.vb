@@ -107,6 +107,16 @@ Public Class JobTests
                    Ui.Invoke("DeleteUserGroup")
                    Assert.Equal("Front", g_usergroups.Single.groupname)
                    Assert.Equal(0, g_RCMDeviceCollection(1).outputasystemblock)
+                   ' Taking the second amplifier out of a new block in the groups grid frees it too.
+                   SelectRows(form, 1)
+                   Ui.Answer(Sub(d)
+                                 CType(d, dlgAddSystemBlocks).txtGroupName.Text = "Rear"
+                                 CType(d, dlgAddSystemBlocks).OK_Button.PerformClick()
+                             End Sub)
+                   form.SystemBlockToolStripMenuItem1.PerformClick()
+                   form.DataGridView2.Rows(0).Selected = True
+                   form.DeleteDeviceToolStripButton.PerformClick()
+                   Assert.Equal(0, g_RCMDeviceCollection(1).outputasystemblock)
                End Sub)
     End Sub
 
