@@ -340,10 +340,10 @@ Partial Public Class Form1
         myHitTest = DataGridView1.HitTest(e.X, e.Y)
 
         If e.Button = MouseButtons.Left And ((Control.ModifierKeys And Keys.Control) <> Keys.Control) And ((Control.ModifierKeys And Keys.Shift) <> Keys.Shift) Then
-            ' HitTestInfo.Nowhere is a shared instance, so it is compared by reference. A plain
+            ' A hit on empty grid area has the type None. A plain
             ' left click on empty grid area clears the selection, while Ctrl or Shift clicks keep
             ' it.
-            If myHitTest Is DataGridView.HitTestInfo.Nowhere Then
+            If myHitTest.Type = DataGridViewHitTestType.None Then
                 ClearSelection() ' Clear selection
             End If
         End If
@@ -589,8 +589,9 @@ Partial Public Class Form1
         Dim address As String = txtAddress.Text
         Dim row As DataGridViewRow
 
-        ' Empty input becomes 0, which fails the range check and shows the message.
-        If address = "" Then
+        ' Empty or non-numeric input becomes 0, which fails the range check and shows the message.
+        Dim parsedAddress As Integer
+        If Not Integer.TryParse(address, parsedAddress) Then
             address = "0"
         End If
 
