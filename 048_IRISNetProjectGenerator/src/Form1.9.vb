@@ -357,6 +357,7 @@ Partial Public Class Form1
         ' SelectionChangeCommitted fires only for user changes, not for SelectedItem set in code.
         If (cboBaudRate.SelectedItem.ToString <> tmpBaudRate) Then
             g_baudrate = CStr(cboBaudRate.SelectedItem)
+            tmpBaudRate = cboBaudRate.SelectedItem.ToString
             SaveSelectedObjects()
             SaveSnapshot()
         End If
