@@ -2,6 +2,7 @@ Option Strict On
 Option Explicit On
 
 Imports System.IO
+Imports System.Collections.Generic
 Imports DataClasses
 
 Public Class dlgOptions
@@ -133,15 +134,20 @@ Public Class dlgOptions
                     Exit Sub
                 End If
 
+                Dim settingsDir As New DirectoryInfo(m_SpeakerSettingsPath)
+                ' The settings folder must have a parent. At a drive root, Parent is Nothing and
+                ' the Catch below keeps the dialog open.
+                Dim settingsRoot As String = settingsDir.Parent.FullName.ToString
+                ' A Nothing selection in either list throws here and ends in the Catch.
+                Dim baudRate As String = cboBaudRate.SelectedItem.ToString
+                Dim netInterface As String = cboInterface.SelectedItem.ToString
+
                 '//save the values
                 g_TEMPLATEPATH = m_TemplatePath
                 g_PROGRAMPATH = m_ProgramPath
                 g_PROJECTSPATH = m_ProjectsPath
                 g_SPEAKERSETTINGSPATH = m_SpeakerSettingsPath
-                Dim settingsDir As New DirectoryInfo(g_SPEAKERSETTINGSPATH)
-                ' The settings folder must have a parent. At a drive root, Parent is Nothing and
-                ' the Catch below keeps the dialog open.
-                g_SPEAKERSETTINGSROOTPATH = settingsDir.Parent.FullName.ToString
+                g_SPEAKERSETTINGSROOTPATH = settingsRoot
                 ' This reverses the minus one done on load. Because the spinner minimum is 1, the
                 ' saved g_MaxSnapshots is at least 2.
                 g_MaxSnapshots = CInt(spnSnapshots.Value) + 1
@@ -155,9 +161,8 @@ Public Class dlgOptions
                 g_ampid = g_defaultampid
                 Form1.cboAmpID.SelectedItem = g_ampid
 
-                ' A Nothing selection in either list throws here and ends in the Catch.
-                NetworkInterfaces.DefaultBaudRate = cboBaudRate.SelectedItem.ToString
-                NetworkInterfaces.DefaultNetworkInterface = cboInterface.SelectedItem.ToString
+                NetworkInterfaces.DefaultBaudRate = baudRate
+                NetworkInterfaces.DefaultNetworkInterface = netInterface
 
             Catch ex As Exception
                 MessageBox.Show("One or more options have been left blank. Please give vaild entries for all options.", MSG_CAPTION, _
@@ -199,8 +204,7 @@ Public Class dlgOptions
             subDirs = dir.GetDirectories()
             'For each sub-directory, get a list of files. 
             For Each diSubDir In subDirs
-                spsFiles = diSubDir.GetFiles("*.sps", _
-                System.IO.SearchOption.AllDirectories)
+                spsFiles = GetSpsFiles(diSubDir)
                 'List the names of all files in the specified directory.
                 For Each spsFile In spsFiles
                     ' A three-letter pattern like "*.sps" also matches longer extensions such as
@@ -217,6 +221,18 @@ Public Class dlgOptions
         '//No file found
         Return False
 
+    End Function
+
+    Private Function GetSpsFiles(ByVal dir As DirectoryInfo) As FileInfo()
+        Dim found As New List(Of FileInfo)
+        Try
+            found.AddRange(dir.GetFiles("*.sps"))
+            For Each subDir As DirectoryInfo In dir.GetDirectories()
+                found.AddRange(GetSpsFiles(subDir))
+            Next
+        Catch ex As UnauthorizedAccessException
+        End Try
+        Return found.ToArray
     End Function
 
     Private Sub OK_Button_Click(ByVal sender As System.Object, _
