@@ -369,9 +369,8 @@ namespace DSP
         static public double GetPointForFreq2(int nrofpoints, double freq) {
             double i = Math.Log(freq/20.0)*(nrofpoints-1) / Math.Log((double)(1000.0));
             if (i < 0) return 0.0;
-            // The clamp tests i >= n, not i > n-1, so values between n-1 and n pass through
-            // unclamped.
-            if (i >= nrofpoints) return nrofpoints - 1.0;
+            // Values above n-1 are clamped to n-1.
+            if (i > nrofpoints - 1) return nrofpoints - 1.0;
             return i;
         }
     }

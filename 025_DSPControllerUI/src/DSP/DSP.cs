@@ -473,8 +473,8 @@ public class FA
 
 
     /// <summary>
-    /// Fractional inverse used for placing markers between points. The upper clamp is tested
-    /// against nrofpoints, so values in [nrofpoints-1, nrofpoints) pass through unclamped.
+    /// Fractional inverse used for placing markers between points. Values above nrofpoints-1
+    /// are clamped to nrofpoints-1.
     /// </summary>
     public static double GetPointForFreq2(int nrofpoints, double freq)
         {
@@ -483,7 +483,7 @@ public class FA
         d = Math.Log(freq / 20.0) * (nrofpoints-1) / Math.Log(1000.0);
 
         if (d< 0.0) return(0);
-        if (d >= nrofpoints) return(nrofpoints-1);
+        if (d > nrofpoints-1) return(nrofpoints-1);
 
         return(d);
         }
