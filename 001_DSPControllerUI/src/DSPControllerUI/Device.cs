@@ -252,9 +252,8 @@ namespace DSPControllerUI
         public static void CopyToByteArray<T>(object Source, byte[] Dest) {
             int titan = Marshal.SizeOf(Source);
             IntPtr intPtr = Marshal.AllocHGlobal(titan);
-            // fDeleteOld is true, so StructureToPtr tries to free old contents of freshly
-            // allocated, uninitialised memory.
-            Marshal.StructureToPtr(Source, intPtr, true);
+            // fDeleteOld is false, as freshly allocated memory holds no old contents to free.
+            Marshal.StructureToPtr(Source, intPtr, false);
             Marshal.Copy(intPtr, Dest, 0, titan);
             Marshal.FreeHGlobal(intPtr);
         }
