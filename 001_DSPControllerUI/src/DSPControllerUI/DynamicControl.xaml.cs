@@ -1238,7 +1238,10 @@ namespace DSPControllerUI {
                 e.Handled = true;
                 int ival;
                 if(Int32.TryParse(amplifier.Text, out ival)) {
-                    AmplifierChanged("User (" + ival.ToString() + " dB)");
+                    string userlabel = "User (" + ival.ToString() + " dB)";
+                    if(AmplifierChanged(userlabel) > -1) {
+                        this.comboboxlabel = userlabel;
+                    }
                 }
                 else {
                     this.SetAmplifier(comboboxlabel);
