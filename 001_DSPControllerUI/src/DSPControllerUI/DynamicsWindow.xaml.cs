@@ -323,14 +323,14 @@ namespace DSPControllerUI
 
 
             ref MDYNAMICS target = ref this.globaldevicedata.dynamicsarray[c];
-            // The whole channel entry is overwritten in place, including fields that are not sent
-            // below.
+            // The whole channel entry is overwritten in place.
             target = d;
 
             fnPtrCommand(this.globaldevicedata.hdev, CMD.LIMITER, c, 0, ref globaldevicedata.dynamicsarray[c].limiter);
+            fnPtrCommand(this.globaldevicedata.hdev, CMD.SIDECHAIN_LIMITER, c, 0, ref globaldevicedata.dynamicsarray[c].limitereq);
 
-            // Only the limiter and speaker-protection blocks are pushed to the device. The pasted
-            // limitereq is stored locally but not sent.
+            // The limiter, its sidechain EQ and the speaker-protection block are pushed to the
+            // device.
             fnPtrCommand(this.globaldevicedata.hdev, CMD.SPEAKERPROTECTION, c, 0, ref globaldevicedata.dynamicsarray[c].thermolimiter);
 
             this.dynamicscontrols[c].SetParameter(ref globaldevicedata.dynamicsarray[c]);

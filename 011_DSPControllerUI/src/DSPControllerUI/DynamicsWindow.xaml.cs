@@ -363,13 +363,13 @@ namespace DSPControllerUI
 
             Marshal.FreeHGlobal(ptr2);
 
-            // This replaces the whole channel record, including limitereq. Only the limiter and
-            // thermolimiter are sent to the device below.
+            // This replaces the whole channel record, including limitereq.
             globaldevicedata.dynamicsarray[c] = dyn;
 
-            // Limiter first, then speaker protection. Both sends use the pasted values now stored
-            // in dynamicsarray[c].
+            // Limiter, its sidechain EQ, then speaker protection. All sends use the pasted values
+            // now stored in dynamicsarray[c].
             fnPtrCommand(globaldevicedata.hdev, CMD.LIMITER, c, 0, ref globaldevicedata.dynamicsarray[c].limiter);
+            fnPtrCommand(globaldevicedata.hdev, CMD.SIDECHAIN_LIMITER, c, 0, ref globaldevicedata.dynamicsarray[c].limitereq);
             fnPtrCommand(globaldevicedata.hdev, CMD.SPEAKERPROTECTION, c, 0, ref globaldevicedata.dynamicsarray[c].thermolimiter);
 
             if(c==Channel)

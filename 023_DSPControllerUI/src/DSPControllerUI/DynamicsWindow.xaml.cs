@@ -326,6 +326,7 @@ private void pastedynamics_Click(object sender, RoutedEventArgs e)
     this.globaldevicedata.dynamicsarray[c] = md;
 
     fnPtrCommand(globaldevicedata.hdev, CMD.LIMITER, c, 0, ref globaldevicedata.dynamicsarray[c].limiter);
+    fnPtrCommand(globaldevicedata.hdev, CMD.SIDECHAIN_LIMITER, c, 0, ref globaldevicedata.dynamicsarray[c].limitereq);
     fnPtrCommand(globaldevicedata.hdev, CMD.SPEAKERPROTECTION, c, 0, ref globaldevicedata.dynamicsarray[c].thermolimiter);
 
     if (c == this.channel)

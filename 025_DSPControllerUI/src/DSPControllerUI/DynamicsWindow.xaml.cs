@@ -244,10 +244,10 @@ public partial class DynamicsWindow : UserControl
         x = ((DSP.MDYNAMICS)System.Runtime.InteropServices.Marshal.PtrToStructure(ptr, typeof(DSP.MDYNAMICS)));
         System.Runtime.InteropServices.Marshal.FreeHGlobal(ptr);
 
-        // The pasted block replaces the whole channel record, including fields that are not sent
-        // to the device below.
+        // The pasted block replaces the whole channel record.
         globaldevicedata.dynamicsarray[c] = x;
         fnPtrCommand(globaldevicedata.hdev, CMD.LIMITER, c, 0, ref globaldevicedata.dynamicsarray[c].limiter);
+        fnPtrCommand(globaldevicedata.hdev, CMD.SIDECHAIN_LIMITER, c, 0, ref globaldevicedata.dynamicsarray[c].limitereq);
         fnPtrCommand(globaldevicedata.hdev, CMD.SPEAKERPROTECTION, c, 0, ref globaldevicedata.dynamicsarray[c].thermolimiter);
 
         dynamicscontrols[c].SetParameter(ref globaldevicedata.dynamicsarray[c]);
