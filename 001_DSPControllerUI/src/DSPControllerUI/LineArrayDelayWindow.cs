@@ -28,7 +28,7 @@ namespace DSPControllerUI {
         public LineArrayDelayWindow() {
             InitializeComponent();
             drag.tag = -1;
-            drag.chan = 0;
+            drag.chan = -1;
             delaycontrols[0] = delay1;
             speaker[0] = SpeakerGreen;
             uri[0] = "pack://application:,,,/DSPControllerUI;component/images/speakergreen.png";
@@ -115,6 +115,7 @@ namespace DSPControllerUI {
                         speaker[drag.chan].BitmapEffect = null;
                     }
                 }
+                drag.chan = -1;
             }
         }
         
@@ -188,6 +189,9 @@ namespace DSPControllerUI {
                 delaycontrols[drag.chan].channellabel.Foreground = new System.Windows.Media.SolidColorBrush(System.Windows.Media.Colors.White);
                 speaker[drag.chan].Cursor = System.Windows.Input.Cursors.Hand;
                 UpdateSpeakerPosition(drag.chan);
+                if (!speaker[drag.chan].IsMouseDirectlyOver) {
+                    drag.chan = -1;
+                }
             }
         }
         

@@ -37,7 +37,7 @@ namespace DSPControllerUI
             InitializeComponent();
 
             drag.tag = -1;
-            drag.chan = 0;
+            drag.chan = -1;
             // setup array of controls
             delaycontrols[0] = delay1;
             speaker[0] = SpeakerGreen;
@@ -157,6 +157,7 @@ namespace DSPControllerUI
                         else
                             speaker[drag.chan].BitmapEffect = null;
                     }
+                    drag.chan = -1;
                 }
             }
         }
@@ -264,6 +265,8 @@ namespace DSPControllerUI
                 speaker[drag.chan].Cursor = Cursors.Hand;
 
                 UpdateSpeakerPosition(drag.chan);
+                if (!speaker[drag.chan].IsMouseDirectlyOver)
+                    drag.chan = -1;
             }
         }
 
@@ -312,7 +315,7 @@ namespace DSPControllerUI
 
             UpdateSpeakerPosition(d);
 
-            bodeplot.CalculateFilter00(DATATYPE.MASTERDELAY, drag.chan);
+            bodeplot.CalculateFilter00(DATATYPE.MASTERDELAY, d);
         }
 
         public void SetTempValue(float f)

@@ -47,7 +47,7 @@ namespace DSPControllerUI
             InitializeComponent();
             // A tag of -1 means no drag is active. Channel 0 is the only speaker.
             drag.tag = -1;
-            drag.chan = 0;
+            drag.chan = -1;
             delaycontrols[0] = delay1;
             speaker[0] = SpeakerGreen;
             uri[0] = string.Format("pack://application:,,,/DSPControllerUI;component/images/speakergreen.png");
@@ -152,6 +152,7 @@ namespace DSPControllerUI
                             speaker[drag.chan].BitmapEffect = null;
                         }
                     }                   
+                    drag.chan = -1;
                 }
             }
         }
@@ -207,8 +208,8 @@ namespace DSPControllerUI
             }
             else
             {
-                // drag.chan is set when the pointer passes over a speaker icon, so a press starts
-                // a drag only for the speaker last hovered.
+                // drag.chan is set while the pointer is over a speaker icon, so a press starts a
+                // drag only for the speaker under the pointer.
                 if (drag.chan > -1)
                 {
                     if (e.LeftButton == MouseButtonState.Pressed)
@@ -260,6 +261,10 @@ namespace DSPControllerUI
                 speaker[drag.chan].Cursor = System.Windows.Input.Cursors.Hand;
                 // Snaps the icon to the final stored delay after release.
                 UpdateSpeakerPosition(drag.chan);
+                if (!speaker[drag.chan].IsMouseDirectlyOver)
+                {
+                    drag.chan = -1;
+                }
             }
         }
         private void diagram_IsMouseCapturedChanged(object sender, DependencyPropertyChangedEventArgs e)
