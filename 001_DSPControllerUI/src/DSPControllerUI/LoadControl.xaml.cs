@@ -85,7 +85,8 @@ namespace DSPControllerUI
     }
 
     /// <summary>
-    /// Same filtering as GetFreqFromString but also keeps '-' and has no kHz suffix. Used for the
+    /// Same filtering as GetFreqFromString but also keeps '-', 'E', 'e' and '+' (so exponent text
+    /// parses) and has no kHz suffix. Used for the
     /// ohm thresholds, where " Ohm" ends the scan.
     /// </summary>
     private bool GetGainFromString(ref string s, out float fval)
@@ -94,7 +95,7 @@ namespace DSPControllerUI
       string numbercopy = "";
       foreach (char c in s)
       {
-        if ((c >= '0' && c <= '9') || (c == '.' || c == ',' || c == '-'))
+        if ((c >= '0' && c <= '9') || (c == '.' || c == ',' || c == '-' || c == 'E' || c == 'e' || c == '+'))
         {
           if (c == ',')
             numbercopy += '.';
