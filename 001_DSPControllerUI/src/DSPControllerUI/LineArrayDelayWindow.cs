@@ -50,7 +50,7 @@ namespace DSPControllerUI {
             // handlers do not convert delays or write to the device during setup.
             enable_events = false;
             tempunit.SelectedIndex = tu;
-            delayunit.SelectedIndex = 0;
+            delayunit.SelectedIndex = (globaldevicedata == null) ? 0 : (int)globaldevicedata.linearraydelay[0].unit;
             enable_events = true;
         }
         

@@ -66,7 +66,7 @@ namespace DSPControllerUI
             // data has loaded.
             enable_events = false;
             tempunit.SelectedIndex = tu;
-            delayunit.SelectedIndex = 0;
+            delayunit.SelectedIndex = (globaldevicedata == null) ? 0 : (int)globaldevicedata.masterdelay[0].unit;
             enable_events = true;
         }
 
@@ -392,16 +392,17 @@ namespace DSPControllerUI
         {
             for (int c = 0; c < 1; c++)
             {
-                fnPtrCommand(globaldevicedata.hdev, CMD.MASTERDELAY, c, 0, ref globaldevicedata.masterdelay[c]);
+                if (globaldevicedata.hdev != 0)
+                    fnPtrCommand(globaldevicedata.hdev, CMD.MASTERDELAY, c, 0, ref globaldevicedata.masterdelay[c]);
 
             }
         }
 
         private void WriteDelayTemp()
         {
-            // The display and the delay controls are only refreshed when the device accepts the
-            // new temperature and returns 1.
-            if (fnFloatCommand(globaldevicedata.hdev, CMD.DELAYTEMP, 0, 0, globaldevicedata.delaytemp) == 1)
+            // The display and the delay controls are only refreshed when no device is connected,
+            // or when the device accepts the new temperature and returns 1.
+            if (globaldevicedata.hdev == 0 || fnFloatCommand(globaldevicedata.hdev, CMD.DELAYTEMP, 0, 0, globaldevicedata.delaytemp) == 1)
             {
                 SetTempValue(globaldevicedata.delaytemp);
                 SetAllDelayControls();

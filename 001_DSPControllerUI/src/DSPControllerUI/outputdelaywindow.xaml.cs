@@ -76,7 +76,7 @@ namespace DSPControllerUI
             // delays or write to the device.
             enable_events = false;
             tempunit.SelectedIndex = tu;
-            delayunit.SelectedIndex = 0; // ms
+            delayunit.SelectedIndex = (globaldevicedata == null) ? 0 : (int)globaldevicedata.outputdelay[0].unit;
             enable_events = true;
         }
         private void diagram_SizeChanged(object sender, SizeChangedEventArgs e)
