@@ -98,8 +98,9 @@ namespace DSPControllerUI
                     speakercontrols[ch].speakerfile.Content = globaldevicedata.model[ch];
                 }
             }
-            catch
+            catch (Exception ex)
             {
+                MessageBox.Show(ex.Message, "Load Speaker", MessageBoxButton.OK, MessageBoxImage.Error);
             }
         }
 
