@@ -483,6 +483,8 @@ namespace DSPControllerUI
         {
             MemoryStream ms;
             ms = (MemoryStream)Clipboard.GetData("RCM28PRESETDATA");
+            if (ms == null)
+                return;
 
 
             
@@ -493,7 +495,8 @@ namespace DSPControllerUI
                 PRESET p = new PRESET();
                 int s = Marshal.SizeOf(p);
                 byte[] m = new byte[s];
-                ms.Read(m, 0, s);
+                if (ms.Read(m, 0, s) < s)
+                    return;
                 IntPtr ip = Marshal.AllocHGlobal(s);
                 Marshal.Copy(m, 0, ip, s);
                 // Marshalling the bytes creates new managed arrays for ic, routing and oc, each
@@ -590,18 +593,23 @@ namespace DSPControllerUI
             byte[] m = new byte[s];
             MemoryStream ms = new MemoryStream(s);
             IntPtr ip = Marshal.AllocHGlobal(s);
-            // fDeleteOld is true here, so the runtime frees any substructures in the block before
-            // writing. The block was just allocated by AllocHGlobal and holds no prior content.
-            Marshal.StructureToPtr(p, ip, true);
-            Marshal.Copy(ip, m, 0, s);
-            ms.Write(m, 0, s);
-            // The format name must match the one checked in PastePresetCommandCanExecute and read
-            // in pastepreset_Click, or paste stays disabled or finds no data.
-            Clipboard.SetData("RCM28PRESETDATA", ms);
-          
-            // The bytes have already been copied into the stream, so the unmanaged block can be
-            // freed after the clipboard call.
-            Marshal.FreeHGlobal(ip);
+            try
+            {
+                // fDeleteOld is false here, so the runtime does not free anything in the block
+                // before writing. The block was just allocated by AllocHGlobal and holds no prior content.
+                Marshal.StructureToPtr(p, ip, false);
+                Marshal.Copy(ip, m, 0, s);
+                ms.Write(m, 0, s);
+                // The format name must match the one checked in PastePresetCommandCanExecute and read
+                // in pastepreset_Click, or paste stays disabled or finds no data.
+                Clipboard.SetData("RCM28PRESETDATA", ms);
+            }
+            finally
+            {
+                // The bytes have already been copied into the stream, so the unmanaged block can be
+                // freed after the clipboard call.
+                Marshal.FreeHGlobal(ip);
+            }
         }
 
         private void assign_Click(object sender, RoutedEventArgs e)

@@ -782,10 +782,13 @@ namespace DSPControllerUI
         private void pastepreset_Click(object sender, RoutedEventArgs e)
         {
             MemoryStream ms = (MemoryStream)Clipboard.GetData("RCM28PRESETDATA");
+            if (ms == null)
+                return;
             PRESET pr = new PRESET();
             int size = Marshal.SizeOf(pr);
             byte[] arr = new byte[size];
-            ms.Read(arr, 0, size);
+            if (ms.Read(arr, 0, size) < size)
+                return;
 
             IntPtr ptr = Marshal.AllocHGlobal(size);
             Marshal.Copy(arr, 0, ptr, size);
@@ -926,15 +929,14 @@ namespace DSPControllerUI
             byte[] arr = new byte[size];
             MemoryStream ms = new MemoryStream(size);
             IntPtr ptr = Marshal.AllocHGlobal(size);
-            Marshal.StructureToPtr(pr, ptr, true);
+            Marshal.StructureToPtr(pr, ptr, false);
             Marshal.Copy(ptr, arr, 0, size);
-
-            ms.Write(arr, 0, size);
-            Clipboard.SetData("RCM28PRESETDATA", ms);
-
             // Frees the unmanaged buffer once its bytes have been copied out. The clipboard holds
             // only the managed stream.
             Marshal.FreeHGlobal(ptr);
+
+            ms.Write(arr, 0, size);
+            Clipboard.SetData("RCM28PRESETDATA", ms);
         }
 
         /// <summary>
