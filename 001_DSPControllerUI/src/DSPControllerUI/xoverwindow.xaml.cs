@@ -16,10 +16,10 @@ namespace DSPControllerUI
         static extern Int32 fnPtrCommand(long h, CMD cmd, Int32 c, Int32 idx, ref XOVEREXPARAMETER ptr);
 
         [System.Runtime.InteropServices.DllImport("RCM28DSPUI")]
-        static extern Int32 fnIntCommand(long h, CMD cmd, Int32 c, Int32 idx, float val);
+        static extern Int32 fnIntCommand(long h, CMD cmd, Int32 c, Int32 idx, Int32 val);
 
         [System.Runtime.InteropServices.DllImport("RCM28DSPUI")]
-        static extern Int32 fnFloatCommand(long h, CMD cmd, Int32 c, Int32 idx, Int32 val);
+        static extern Int32 fnFloatCommand(long h, CMD cmd, Int32 c, Int32 idx, float val);
 
         public static RoutedCommand CopyXOverFilterBankCommand = new RoutedCommand("CopyXOverFilterBankCommand", typeof(XOverWindow));
         public static RoutedCommand PasteXOverFilterBankCommand = new RoutedCommand("PasteXOverFilterBankCommand", typeof(XOverWindow));
@@ -199,7 +199,7 @@ namespace DSPControllerUI
             // Trim only changes the combined curves, so the individual filter curves are not
             // recalculated. The FIR header curve is refreshed along with the crossover one.
             globaldevicedata.xoverarray[c].xoverex.trim = xoverargs.trim;
-            fnIntCommand(globaldevicedata.hdev, CMD.TRIM, c, 0, globaldevicedata.xoverarray[c].xoverex.trim);
+            fnFloatCommand(globaldevicedata.hdev, CMD.TRIM, c, 0, globaldevicedata.xoverarray[c].xoverex.trim);
             bodeplot.CalculateFilter0(DATATYPE.MXOVER, c);
             bodeplot.CalculateFilter0(DATATYPE.FIRHEADER, c);
             bodeplot.UpdatePolyLine0(c);
