@@ -44,9 +44,12 @@ namespace RCM28DSPUINET
         public object ConvertBack(object value, Type targetType, object parameter,
             System.Globalization.CultureInfo culture)
         {
-            // Returns the parameter whatever the checked state, so unchecking a button also writes
-            // its parameter back to the source.
-            return parameter;
+            // Returns the parameter only when checked; unchecking a button leaves the source as is.
+            if (value is bool && (bool)value)
+            {
+                return parameter;
+            }
+            return Binding.DoNothing;
         }
     }
 }
