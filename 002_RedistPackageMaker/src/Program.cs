@@ -29,6 +29,8 @@ namespace RedistPackageMaker
                 String thisExe = "RedistPackageMaker." + new AssemblyName(resolveArgs.Name).Name + ".dll";
                 using (var stream = Assembly.GetExecutingAssembly().GetManifestResourceStream(thisExe))
                 {
+                    if (stream == null)
+                        return null;
                     byte[] data = new byte[stream.Length];
                     stream.Read(data, 0, data.Length);
                     return Assembly.Load(data);
