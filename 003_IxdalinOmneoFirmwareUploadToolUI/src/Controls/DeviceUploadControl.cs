@@ -632,6 +632,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
                             foreach (OmneoComponent type in e.Status[macAddress].Keys)
                             {
                                 m_physicalDevices[logicalDeviceId].SetComponentStatus(macAddress, type, e.Status[macAddress][type]);
+                                rc = true;
                             }
                         }
                     }
@@ -687,6 +688,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
                     if (m_physicalDevices.ContainsKey(macAddress))
                     {
                         m_physicalDevices[macAddress].Status = e.Status[macAddress];
+                        rc = true;
                     }
                 }
             }
@@ -884,7 +886,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
                 var selectedItems = new List<ListViewItem>();
 
                 // Check the list of selected itmes for invalid device selections.
-                for (var i = e.StartIndex; i < e.EndIndex; i++)
+                for (var i = e.StartIndex; i <= e.EndIndex; i++)
                 {
                     var selectedItem = lv.Items[i];
                     if (selectedItem.ForeColor == Constants.UnsupportedColor)
