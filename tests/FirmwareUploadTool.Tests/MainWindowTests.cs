@@ -242,6 +242,13 @@ namespace FirmwareUploadTool.Tests
             saved.Load();
             Assert.Equal(m_tool.Ui(() => Tuple.Create(clicked.SortColumn, clicked.Order)), Tuple.Create(saved.ColumnSort, saved.SortOrder));
             Assert.Equal(new Size(950, 700), saved.WindowSize);
+
+            // A click on another column sorts it ascending, as its up arrow shows.
+            m_tool.WaitUntil(() => amps.Devices == 2);
+            m_tool.Ui(() => typeof(ListView).GetMethod("OnColumnClick", BindingFlags.NonPublic | BindingFlags.Instance)
+                .Invoke(clicked, new object[] { new ColumnClickEventArgs(0) }));
+            Assert.Equal("up", m_tool.Ui(() => clicked.Columns[0].ImageKey));
+            Assert.Equal(new[] { "gui-amp-1", "gui-amp-2" }, m_tool.Ui(() => Rows(amps).Select(r => r[0]).ToArray()));
         }
     }
 }

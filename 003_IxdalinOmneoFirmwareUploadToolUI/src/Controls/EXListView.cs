@@ -126,9 +126,12 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
 			set
 			{
 				m_sorter.Order = value;
-				// The base Sorting is kept in step with the sorter so that both report the same
-				// order.
-				Sorting = value;
+				// The base Sorting is kept in step with the sorter when not in virtual mode, where
+				// a native sort is not allowed.
+				if (!VirtualMode)
+				{
+					Sorting = value;
+				}
 			}
 		}
 
@@ -699,9 +702,9 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
 						{
 							compareResult = m_objectCompare.Compare(itemX.SubItems[COLUMN_TYPE].Text, itemY.SubItems[COLUMN_TYPE].Text);
 						}
-						if (m_order == SortOrder.Ascending)
+						if (m_order == SortOrder.Descending)
 						{
-							// The result is negated for Ascending, so the order that List.Sort
+							// The result is negated for Descending, so the order that List.Sort
 							// produces is the reverse of the comparer's natural order.
 							compareResult = -compareResult;
 						}
