@@ -63,6 +63,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
 					bIsValidChar = int.TryParse(e.KeyChar.ToString(), out result);
 				}
 				e.Handled = !bIsValidChar;
+				base.OnKeyPress(e);
 			}
 		}
 
