@@ -87,8 +87,8 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
 					int mousePosition = e.X;
 					// Walks the column edges from left to right. For widths 100 and 150, a click
 					// at x = 120 falls in (100, 250), giving index 1.
-					int topColOne = 0;
-					int topColTwo = Columns[0].Width;
+					int topColOne = m_editedItem.Bounds.Left;
+					int topColTwo = topColOne + Columns[0].Width;
 					for(var index = 0; index < Columns.Count; ++index)
 					{
 						// The bounds are strict, so a click exactly on a column border selects no
@@ -186,9 +186,9 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
 		/// </summary>
 		private void CancelEdit()
 		{
-			m_editBox.Hide();
 			m_selectedSubitemIndex = INVALIDSELECTION;
 			m_editedItem = null;
+			m_editBox.Hide();
 		}
 
 		/// <summary>
