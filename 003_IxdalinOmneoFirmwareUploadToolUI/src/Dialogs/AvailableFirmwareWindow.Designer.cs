@@ -583,7 +583,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Dialogs
                                 }
                             }
 
-                            if (m_order == SortOrder.Ascending)
+                            if (m_order == SortOrder.Descending)
                             {
                                 result = -result;
                             }
