@@ -306,7 +306,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Dialogs
                             {
                                 returnValue = m_objectCompare.Compare(item1.SubItems[1].Text, item2.SubItems[1].Text);
                             }
-                            if (m_order == SortOrder.Ascending)
+                            if (m_order == SortOrder.Descending)
                             {
                                 returnValue = -returnValue;
                             }
