@@ -466,6 +466,11 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                                     {
                                         supported = true;
                                     }
+                                    else if (m_supportedComponents.Contains(OmneoComponent.MainApplication)
+                                             && (componentId == OmneoComponent.Gateware || componentId == OmneoComponent.Bitstream))
+                                    {
+                                        supported = true;
+                                    }
                                     else
                                     {
                                         supported = m_supportedComponents.Contains(componentId);
@@ -483,7 +488,9 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                             // Only the leading device's versions reach column 9 here, and only
                             // when no main application or gateware version exists, so this write
                             // uses the boot loader or first entry.
-                            if (leadingDevice == device)
+                            if (leadingDevice == device
+                                && (string.IsNullOrEmpty(leadingDevice.DeviceRevisionId)
+                                    || (leadingDevice.DeviceRevisionId.StartsWith("OMNEO", StringComparison.Ordinal) && leadingDevice.DeviceRevisionId.Contains(" P"))))
                             {
                                 bool found = false;
                                 if (device.Versions != null)
@@ -908,8 +915,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
             #region properties
 
             /// <summary>
-            /// The setter recolours the row and needs the row to exist, so it must only be set in
-            /// advanced mode.
+            /// The setter recolours the row only when the row exists, which is in advanced mode.
             /// </summary>
             internal bool Supported
             {
@@ -918,6 +924,11 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                 {
                     {
                         m_bSupported = value;
+                        if (m_listViewItem == null)
+                        {
+                            return;
+                        }
+
                         foreach (var subitem in m_listViewItem.SubItems)
                         {
                             ((ListViewItem.ListViewSubItem)subitem).ForeColor = value ? Constants.SupportedColor :
@@ -952,8 +963,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                 } 
             }
             /// <summary>
-            /// Status writes the row and bar without an advanced-mode check, so outside advanced
-            /// mode a status change throws on the null row.
+            /// Status only writes the row and bar in advanced mode, where they exist.
             /// </summary>
             internal FirmwareUploadStatus Status
             {
@@ -964,6 +974,11 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                     if (value != m_uploadStatus)
                     {
                         m_uploadStatus = value;
+                        if (!m_bAdvancedMode)
+                        {
+                            return;
+                        }
+
                         switch (m_uploadStatus)
                         {
                             case FirmwareUploadStatus.Waiting:
