@@ -912,6 +912,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                 this.ResetMenustrip();
             }
 
+            this.m_optionsWindow.Dispose();
             this.m_optionsWindow = null;
         }
 
@@ -966,6 +967,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
             this.m_availableUploadersWindow = new AvailableUploadersWindow(new ReadOnlyCollection<string>(supportedComponents));
 #pragma warning restore CA2000
             this.m_availableUploadersWindow.ShowDialog();
+            this.m_availableUploadersWindow.Dispose();
             this.m_availableUploadersWindow = null;
         }
 
@@ -982,6 +984,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
             this.m_availableFirmwareWindow.AdvancedMode = this.m_useAdvancedMode;
             this.m_availableFirmwareWindow.SetAvailableFirmware(this.m_firmwareUploadManager.GetAvailableFirmware());
             this.m_availableFirmwareWindow.ShowDialog();
+            this.m_availableFirmwareWindow.Dispose();
             this.m_availableFirmwareWindow = null;
         }
 
@@ -1175,6 +1178,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
             // The selection is cleared whether the dialog was confirmed or cancelled.
             uploadControl.UnselectAll();
 
+            this.m_selectFirmwareWindow.Dispose();
             this.m_selectFirmwareWindow = null;
         }
 
