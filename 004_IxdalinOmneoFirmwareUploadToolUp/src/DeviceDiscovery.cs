@@ -421,12 +421,13 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
         {
             // After Teardown the pool is null, so late replies are dropped here, and their
             // services are never kept or disposed by this class.
-            if (m_serviceBrowsePool != null)
+            ManagedThreadPool pool = m_serviceBrowsePool;
+            if (pool != null)
             {
                 // We must execute this task on a separate thread because otherwise ReconfirmService doesn't work.
                 // This is because ReconfirmService works by sending a Resolve request, and if this callback is
                 // invoked by the main mdns responder thread, then the Resolve requests will never complete
-                m_serviceBrowsePool.Execute(new ManagedThreadPool.MethodToInvoke(HandleServiceBrowseReply), new object[] { e }); 
+                pool.Execute(new ManagedThreadPool.MethodToInvoke(HandleServiceBrowseReply), new object[] { e }); 
 
                 // By calling KeepsServiceReference = true we must assume that we will dispose of the service later
                 e.KeepsServiceReference = true;
@@ -469,6 +470,9 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                         // Register the Firmware Uploader browser
                         InitializeBrowser("_ocp-updt._tcp.", domainName, true);
                     }
+
+                    // We're done with the domain service, dispose of it now
+                    e.Service.Dispose();
                 }
                 else
                 {

@@ -512,9 +512,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
 		/// <param name="e">Reply event with service instance and browse result</param>
 		private void OnServiceBrowseReply(object sender, ServiceBrowseReplyEventArgs e)
 		{
-			if (null != m_serviceBrowsePool)
+			ManagedThreadPool pool = m_serviceBrowsePool;
+			if (null != pool)
             {
-                m_serviceBrowsePool.Execute(HandleServiceBrowseReply, new object[] { e });
+                pool.Execute(HandleServiceBrowseReply, new object[] { e });
                 // Setting this flag keeps the service reference alive past this event for the pool
                 // worker. ReportDiscovery disposes it once the reply is handled.
                 e.KeepsServiceReference = true;
@@ -551,6 +552,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                         InitializeBrowser("_ocp._tcp.", domainName, true);
                         InitializeBrowser("_ocp-updt._tcp.", domainName, true);
                     }
+                    brArgs.Service.Dispose();
                 }
                 else
                 {
