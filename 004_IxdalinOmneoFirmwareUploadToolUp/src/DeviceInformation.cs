@@ -685,8 +685,8 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                     if (rc == OcaStatus.OK)
                     {
                         for (int i = 0; i < oNos.Count; i++)
+                        using (var networkProxy = new OcaNetworkProxy(sessionID, oNos[i]))
                         {
-                            var networkProxy = new OcaNetworkProxy(sessionID, oNos[i]);
                             OcaNetworkControlProtocol networkControlProtocol;
                             // The return status is ignored, so a failed call leaves the protocol
                             // at its default value.
@@ -741,6 +741,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                         OcfHostInterface.LogInfo("Failed to get items for {0}:{1} rc={2}", hostName, port, rc);
                     }
                 }
+
+                firmwareManagerProxy.Dispose();
+                networkManagerProxy.Dispose();
+                deviceManagerProxy.Dispose();
             }
 
             return physicalDevice;
