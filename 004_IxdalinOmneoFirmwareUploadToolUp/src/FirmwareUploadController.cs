@@ -308,10 +308,13 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                 m_runDisposeThread = false;
 
                 //Teardown dispose queue
-                if (m_disposeQueue != null)
+                lock (m_activeUploadsLocker)
                 {
-                    m_disposeQueue.Close();
-                    m_disposeQueue = null;
+                    if (m_disposeQueue != null)
+                    {
+                        m_disposeQueue.Close();
+                        m_disposeQueue = null;
+                    }
                 }
 
                 //Teardown dispose thread
@@ -648,10 +651,13 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
             try
             {
                 Monitor.Enter(m_activeUploadsLocker, ref locked);
-                m_activeUploads.Remove(uploader);
-                // Queued for disposal on the dispose thread so the uploader's own thread does not
-                // dispose itself.
-                m_disposeQueue.Enqueue(uploader);
+                if (m_disposeQueue != null)
+                {
+                    m_activeUploads.Remove(uploader);
+                    // Queued for disposal on the dispose thread so the uploader's own thread does not
+                    // dispose itself.
+                    m_disposeQueue.Enqueue(uploader);
+                }
             }
             finally
             {
@@ -751,6 +757,11 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                                         // A temporary instance is made only to read ComponentType
                                         // and MaximumConcurrentUploads, then disposed.
                                         IFirmwareImageUploader uploader = Activator.CreateInstance(type) as IFirmwareImageUploader;
+                                        if (null == uploader)
+                                        {
+                                            OcfHostInterface.LogWarning("Class {0} does not implement the expected uploader interface", new object[] { type.Name });
+                                            continue;
+                                        }
                                         // The first plugin found for a component type wins; later
                                         // ones are logged and ignored, so directory and file order
                                         // decide.
@@ -821,7 +832,11 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                 Uploader uploader = null;
                 try
                 {
-                    uploader = m_uploadQueue.Dequeue();
+                    BlockingQueue<Uploader> uploadQueue = m_uploadQueue;
+                    if (null != uploadQueue)
+                    {
+                        uploader = uploadQueue.Dequeue();
+                    }
                 }
                 catch (InvalidOperationException)
                 {
@@ -832,9 +847,12 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
 
                 if (null != uploader)
                 {
-                    // This list is changed without m_activeUploadsLocker, while NotifyUploaderDone
-                    // and Teardown take the lock to use it.
-                    m_activeUploads.Add(uploader);
+                    // This list is changed under m_activeUploadsLocker, as NotifyUploaderDone
+                    // and Teardown also take the lock to use it.
+                    lock (m_activeUploadsLocker)
+                    {
+                        m_activeUploads.Add(uploader);
+                    }
                     uploader.Start();
                 }
             }

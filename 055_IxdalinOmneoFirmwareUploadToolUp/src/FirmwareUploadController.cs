@@ -309,10 +309,13 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                 }
 
                 this.m_runDisposeThread = false;
-                if (null != this.m_disposeQueue)
+                lock (this.m_activeUploadsLocker)
                 {
-                    this.m_disposeQueue.Close();
-                    this.m_disposeQueue = null;
+                    if (null != this.m_disposeQueue)
+                    {
+                        this.m_disposeQueue.Close();
+                        this.m_disposeQueue = null;
+                    }
                 }
                 if (this.m_disposeThread != null)
                 {
@@ -710,6 +713,11 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                                     try
                                     {
                                         IFirmwareImageUploader uploader = Activator.CreateInstance(t) as IFirmwareImageUploader;
+                                        if (null == uploader)
+                                        {
+                                            OcfHostInterface.LogWarning("Class {0} does not implement the expected uploader interface", new object[] { t.Name });
+                                            continue;
+                                        }
                                         // The first plugin found for a component type is kept;
                                         // later ones are only logged. The result depends on the
                                         // order of directories and files.
@@ -784,7 +792,11 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                 {
                     // If the dequeue ends with null on close, the permit taken above is not given
                     // back.
-                    uploader = this.m_uploadQueue.Dequeue();
+                    BlockingQueue<Uploader> uploadQueue = this.m_uploadQueue;
+                    if (null != uploadQueue)
+                    {
+                        uploader = uploadQueue.Dequeue();
+                    }
                 }
                 catch(InvalidOperationException)
                 {
@@ -793,9 +805,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
 
                 if (uploader != null)
                 {
-                    // m_activeUploads is changed here without m_activeUploadsLocker, unlike in
-                    // NotifyUploaderDone and Teardown.
-                    this.m_activeUploads.Add(uploader);
+                    lock (this.m_activeUploadsLocker)
+                    {
+                        this.m_activeUploads.Add(uploader);
+                    }
                     uploader.Start();
                 }
                 // else timeout / queue was closed
