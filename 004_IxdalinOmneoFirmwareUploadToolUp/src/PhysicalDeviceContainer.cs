@@ -68,6 +68,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
         System.Timers.Timer m_expectedDeviceDiscoveryTimer;
         Dictionary<ulong, PhysicalDevice> m_physicalDevices;
         List<ulong> m_undiscoveredModelIds;
+        List<ulong> m_expectedModelIds = new List<ulong>();
         bool m_bComplete;
         bool m_disposed = false;
         #endregion
@@ -113,6 +114,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                     // Only the lower 32 bits of each model id are used for lookup.
                     uint u32 = (uint)id;
                     m_undiscoveredModelIds.Add(u32);
+                    m_expectedModelIds.Add(u32);
                 }
             }
 
@@ -182,9 +184,12 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
             {
                 ulong removedDeviceModelId = m_physicalDevices[physicalDeviceId].ModelId;
                 m_physicalDevices.Remove(physicalDeviceId);
-                // The model id becomes pending again. The timer is not restarted here, so a stall
+                // An expected model id becomes pending again. The timer is not restarted here, so a stall
                 // after this raises no new event.
-                m_undiscoveredModelIds.Add(removedDeviceModelId);
+                if (m_expectedModelIds.Contains(removedDeviceModelId))
+                {
+                    m_undiscoveredModelIds.Add(removedDeviceModelId);
+                }
             }
 
             m_bComplete = (0 == m_undiscoveredModelIds.Count);

@@ -15,6 +15,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
 
         private Dictionary<UInt64, PhysicalDevice> m_physicalDevices;
         private List<UInt64> m_undiscoveredModelIds;
+        private List<UInt64> m_expectedModelIds = new List<UInt64>();
 
         // This flag is set if all of the expected physical devices have been discovered.
         private bool m_bComplete;
@@ -55,6 +56,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                 foreach (UInt32 devModelId in modelIds)
                 {
                     m_undiscoveredModelIds.Add(devModelId);
+                    m_expectedModelIds.Add(devModelId);
                 }
             }
 
@@ -121,9 +123,12 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
             {
                 UInt64 ModelId = m_physicalDevices[physicalDeviceId].ModelId;
                 m_physicalDevices.Remove(physicalDeviceId);
-                // The model id goes back on the undiscovered list, but the stopped timer is not
+                // An expected model id goes back on the undiscovered list, but the stopped timer is not
                 // restarted and the logical device's partial flag is not updated here.
-                m_undiscoveredModelIds.Add(ModelId);
+                if (m_expectedModelIds.Contains(ModelId))
+                {
+                    m_undiscoveredModelIds.Add(ModelId);
+                }
             }
             // Recomputed even when the id was unknown, so removing an absent device just reports
             // the current state.
