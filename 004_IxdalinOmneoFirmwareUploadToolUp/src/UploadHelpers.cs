@@ -267,10 +267,14 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
         {
             byte[] byteArray = null;
 
-            // The regex accepts only hex digits. An odd length makes Substring throw on the last
-            // digit, since pairs are taken at even indexes.
+            // The regex accepts only hex digits. An odd length gets a leading zero, since pairs
+            // are taken at even indexes.
             if (OnlyHexInString(hexString))
             {
+                if (false == UploadHelpers.IsEven(hexString.Length))
+                {
+                    hexString = "0" + hexString;
+                }
                 byteArray = Enumerable.Range(0, hexString.Length).
                                       Where(x => x % 2 == 0).
                                       Select(x => Convert.ToByte(hexString.Substring(x, 2), 16)).

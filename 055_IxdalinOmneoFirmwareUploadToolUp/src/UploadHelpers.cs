@@ -311,10 +311,14 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
         public static byte[] HexStringToByteArray(string hexString)
         {
             byte[] result = null;
-            // The regex rejects empty and non-hex strings, but it does not check that the length
-            // is even. An odd length makes the last Substring throw.
+            // The regex rejects empty and non-hex strings. An odd length gets a leading zero, since
+            // pairs are taken at even indexes.
             if (OnlyHexInString(hexString))
             {
+                if (!IsEven(hexString.Length))
+                {
+                    hexString = "0" + hexString;
+                }
                 result = Enumerable.Range(0, hexString.Length)
                                   .Where(x => x % 2 == 0)
                                   .Select(x => Convert.ToByte(hexString.Substring(x, 2), 16))
