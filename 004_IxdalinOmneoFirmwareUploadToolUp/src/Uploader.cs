@@ -24,7 +24,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
         private List<OmneoComponent> m_uploadOrder;
 
         /// <summary>
-        /// Uploaders are moved here once processed so that Dispose still reaches them after they
+        /// Uploaders are moved here when taken for processing so that Dispose still reaches them after they
         /// leave the pending lists.
         /// </summary>
         private List<IFirmwareImageUploader> m_finishedUploaders = new List<IFirmwareImageUploader>();
@@ -206,8 +206,9 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
 
                 if (null != uploader)
                 {
+                    m_finishedUploaders.Add(uploader);
                     // wait until we get the go from the controller
-                    while(false == m_controller.CanStart(uploader))
+                    while(m_runWorkerThread && false == m_controller.CanStart(uploader))
                     {
                         Thread.Sleep(START_CHECK_INTERVAL);
                     }
@@ -233,7 +234,6 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                         // same path as a live status.
                         OnUploadStatus(uploader, new UploadEventArgs(uploader.ComponentType, uploader.HostOrIpAddress, uploader.Port, FirmwareUploadStatus.UploadCanceled));
                     }
-                    m_finishedUploaders.Add(uploader);
                 }
                 else
                 {

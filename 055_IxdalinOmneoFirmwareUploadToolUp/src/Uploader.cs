@@ -270,9 +270,12 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
 
                 if (nextUploader != null)
                 {
-                    // This wait ignores m_runWorkerThread, so Stop cannot end it. It keeps polling
-                    // until the controller allows the start, or until Abort is called.
-                    while (!m_controller.CanStart(nextUploader))
+                    // Skipped and stopped uploaders are also kept here, so Dispose still releases
+                    // them.
+                    m_finishedUploaders.Add(nextUploader);
+                    // It keeps polling until the controller allows the start, or until Stop or
+                    // Abort is called.
+                    while (m_runWorkerThread && !m_controller.CanStart(nextUploader))
                     {
                         Thread.Sleep(START_CHECK_INTERVAL);
                     }
@@ -296,10 +299,6 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                     {
                         OnUploadStatus(nextUploader, new UploadEventArgs(nextUploader.ComponentType, nextUploader.HostOrIpAddress, nextUploader.Port, FirmwareUploadStatus.Aborted));
                     }
-
-                    // Skipped and stopped uploaders are also kept here, so Dispose still releases
-                    // them.
-                    m_finishedUploaders.Add(nextUploader);
                 }
                 else
                 {
