@@ -329,8 +329,7 @@ namespace Oca.Ocp1
         protected sealed override void Dispose(
             [MarshalAs(UnmanagedType.U1)]bool bDisposing)
         {
-            // Native memory is released only on the finalizer path; an explicit dispose here does
-            // nothing in this class.
+            // Native memory is released on both the finalizer path and an explicit dispose.
             if (!bDisposing)
             {
                 try
@@ -342,6 +341,17 @@ namespace Oca.Ocp1
                 finally
                 {
                     base.Dispose(false);
+                }
+            }
+            else
+            {
+                try
+                {
+                    ZDeleteOcp1NetworkAddress();
+                }
+                finally
+                {
+                    base.Dispose(true);
                 }
             }
         }
