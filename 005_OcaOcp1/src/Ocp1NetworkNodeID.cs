@@ -283,19 +283,15 @@ namespace Oca.Ocp1
         protected sealed override void Dispose(
             [MarshalAs(UnmanagedType.U1)]bool bDisposing)
         {
-            // Native memory is released only on the finalizer path; an explicit dispose does
-            // nothing here.
-            if (!bDisposing)
+            // Native memory is released on both the explicit dispose and the finalizer paths.
+            try
             {
-                try
-                {
-                    // The base cleanup runs in finally even if the native delete throws.
-                    ZDeleteOcp1NetworkNodeID();
-                }
-                finally
-                {
-                    base.Dispose(false);
-                }
+                // The base cleanup runs in finally even if the native delete throws.
+                ZDeleteOcp1NetworkNodeID();
+            }
+            finally
+            {
+                base.Dispose(bDisposing);
             }
         }
 
