@@ -179,8 +179,8 @@ namespace Oca.Ocp1
             OcaBoolean linkUp = LinkUp;
             OcaUint64 adapterSpeed = AdapterSpeed;
 
-            // DnsServers contributes its collection hash, so equal lists held in different
-            // collection objects may hash differently.
+            // DnsServers contributes a hash of its elements, so equal lists held in different
+            // collection objects hash alike.
             int result = interfaceIndex.GetHashCode()
                 ^ subnetMaskLength.GetHashCode()
                 ^ linkUp.GetHashCode()
@@ -192,10 +192,21 @@ namespace Oca.Ocp1
                 ^ ((OcaNetworkLinkType)LinkType).GetHashCode()
                 ^ Hostname.GetHashCode()
                 ^ DefaultGateway.GetHashCode()
-                ^ DnsServers.GetHashCode()                
+                ^ ZDnsServersHash(DnsServers)
                 ^ DnsDomainName.GetHashCode();
 
             return result;
+        }
+
+        private static int ZDnsServersHash(System.Collections.IEnumerable servers)
+        {
+            int hash = 0;
+            foreach (object server in servers)
+            {
+                hash = unchecked(hash * 31 + server.GetHashCode());
+            }
+
+            return hash;
         }
 
         #endregion Overrides
@@ -316,18 +327,14 @@ namespace Oca.Ocp1
         protected sealed override void Dispose(
             [MarshalAs(UnmanagedType.U1)]bool bDisposing)
         {
-            // Native memory is released only on the finalizer path; an explicit dispose does
-            // nothing in this class.
-            if (!bDisposing)
+            // Native memory is released on both the explicit dispose and the finalizer paths.
+            try
             {
-                try
-                {
-                    ZDeleteOcp1NetworkSystemInterfaceDescriptor();
-                }
-                finally
-                {
-                    base.Dispose(false);
-                }
+                ZDeleteOcp1NetworkSystemInterfaceDescriptor();
+            }
+            finally
+            {
+                base.Dispose(bDisposing);
             }
         }
 
