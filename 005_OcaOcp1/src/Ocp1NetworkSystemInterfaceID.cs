@@ -290,17 +290,14 @@ namespace Oca.Ocp1
         protected sealed override void Dispose(
             [MarshalAs(UnmanagedType.U1)]bool bDisposing)
         {
-            // Native memory is released only on the finalizer path.
-            if (!bDisposing)
+            // Native memory is released on both the dispose and the finalizer paths.
+            try
             {
-                try
-                {
-                    ZDeleteOcp1NetworkSystemInterfaceID();
-                }
-                finally
-                {
-                    base.Dispose(false);
-                }
+                ZDeleteOcp1NetworkSystemInterfaceID();
+            }
+            finally
+            {
+                base.Dispose(bDisposing);
             }
         }
 
