@@ -111,9 +111,10 @@ namespace Oca.Ocp1
     {
       unsafe
       {
-        // The result is returned directly without a GC.KeepAlive on this, unlike the other native
-        // calls here.
-        return (OcaBoolean)NativeMethods.IsSessionIDValid(((global::Ocp1UdpNetwork*)this.@Native), (ushort)sessionID);
+        // The result is held until GC.KeepAlive on this, like the other native calls here.
+        OcaBoolean val = (OcaBoolean)NativeMethods.IsSessionIDValid(((global::Ocp1UdpNetwork*)this.@Native), (ushort)sessionID);
+        GC.KeepAlive((object)this);
+        return val;
       }
     }
 
