@@ -15,8 +15,8 @@ namespace DSPControllerUI
         {
             this.Background = new SolidColorBrush(Colors.Black);
 
-            // The heading sets no Foreground, so it inherits the ToolTip's colour instead of the
-            // detail line's white.
+            // The heading uses the same white Foreground as the detail line.
+            tb1.Foreground = new SolidColorBrush(Colors.White);
             tb1.FontSize = 12;
             tb1.FontWeight = System.Windows.FontWeights.Bold;
             tb1.Text = "Tooltip";

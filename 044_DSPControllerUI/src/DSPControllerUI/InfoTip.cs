@@ -20,13 +20,12 @@ namespace DSPControllerUI
         {
             Background = new SolidColorBrush(Colors.Black);
 
+            tb1.Foreground = new SolidColorBrush(Colors.White);
             tb1.FontSize = 12;
             tb1.FontWeight = FontWeights.Bold;
             tb1.Text = "Tooltip";
             sp.Children.Add(tb1);
 
-            // Only the detail line gets a white foreground; the title keeps the default tooltip
-            // foreground.
             tb2.Foreground = new SolidColorBrush(Colors.White);
             tb2.FontSize = 10;
             tb2.Text = "What do want to know ?";
