@@ -458,6 +458,10 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.NetworkProcessor
             {
                 if (!Disposed)
                 {
+                    OcpCommandHandlerController.Instance.ConnectionLost -= OnOcpConnectionLost;
+                    OcaCommandHandlerController.Instance.ConnectionLost -= OnOcaConnectionLost;
+                    OcpCommandHandlerController.Instance.ResponseReceived -= OnOcpResponseReceived;
+
                     if (null != m_ocpFirmwareManagerProxy)
                     {
                         m_ocpFirmwareManagerProxy.Dispose();
@@ -704,6 +708,8 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.NetworkProcessor
                         {
                             m_ocaDeviceManagerProxy.Dispose();
                             m_ocaDeviceManagerProxy = null;
+                            OcaCommandHandlerController.Instance.Disconnect(m_ocaSessionID);
+                            m_ocaSessionID = OcaSessionID.Invalid;
                         }
                     }
                     else
@@ -841,6 +847,11 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.NetworkProcessor
                         if (ocpStatus == OcpStatus.Ok)
                         {
                             ocpStatus = m_ocpFirmwareManagerProxy.BeginCAPModuleUpdate(TftpServerHelper.ServerEndPoint, m_imageFileName);
+                            if (ocpStatus != OcpStatus.Ok)
+                            {
+                                uint unlockHandle;
+                                m_ocpFirmwareManagerProxy.BeginUnlock(out unlockHandle, IntPtr.Zero);
+                            }
                         }
                         else
                         {
@@ -939,6 +950,10 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.NetworkProcessor
                                                                     (OcaComponent)(int)(ushort)(int)ComponentType,
                                                                     (OcaNetworkAddress)ocpNetworkAddress,
                                                                     image);
+                            if (ocaStatus != OcaStatus.OK)
+                            {
+                                m_ocaFirmwareManagerProxy.Unlock();
+                            }
                         }
                         else
                         {
@@ -1306,6 +1321,7 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.NetworkProcessor
                         if (bExitState)
                         {
                             // SUCC: FirmwareManager.Unlock
+                            OcpCommandHandlerController.Instance.ResponseReceived -= OnOcpResponseReceived;
                             OcpCommandHandlerController.Instance.ResponseReceived += OnOcpResponseReceived;
                             // The start time is stamped before BeginUnlock so that a response
                             // arriving on the receive thread before the call returns is still
@@ -1672,6 +1688,10 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.NetworkProcessor
         private void Finish()
         {
             OcfHostInterface.LogInfo("Finish uploading {0} on {1}:{2}.", (DalrenexComponent)(int)ComponentType, HostOrIpAddress, Port);
+
+            OcpCommandHandlerController.Instance.ConnectionLost -= OnOcpConnectionLost;
+            OcaCommandHandlerController.Instance.ConnectionLost -= OnOcaConnectionLost;
+            OcpCommandHandlerController.Instance.ResponseReceived -= OnOcpResponseReceived;
 
             if (null != m_imageFileName)
             {

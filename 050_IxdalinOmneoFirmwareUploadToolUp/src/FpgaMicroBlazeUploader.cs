@@ -665,6 +665,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                             ocpSetLockStatus =
                                 m_ocpFirmwareManagerProxy.BeginCAPModuleUpdate(TftpServerHelper.ServerEndPoint,
                                                                                m_imageFileName);
+                            if (ocpSetLockStatus != OcpStatus.OK)
+                            {
+                                m_ocpFirmwareManagerProxy.Unlock();
+                            }
                         }
                         else
                         {
@@ -823,6 +827,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                                                                                       (ushort)ComponentType,
                                                                                       ocaNetworkAddress,
                                                                                       ocaTftpFilename);
+                            if (ocaSetLockStatus != OcaStatus.OK)
+                            {
+                                m_ocaFirmwareManagerProxy.Unlock();
+                            }
                         }
                         else
                         {
@@ -1386,6 +1394,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                 if (gotEventAndDeviceOperational)
                 {
                     // Start unlock
+                    OcpCommandHandlerController.Instance.ResponseReceived -= OnOcpResponseReceived;
                     OcpCommandHandlerController.Instance.ResponseReceived += OnOcpResponseReceived;
                     m_startCommandTime = DateTime.Now;
                     var beginRetVal = m_ocpFirmwareManagerProxy.BeginUnlock(out m_ocpCommandHandle, IntPtr.Zero);

@@ -160,6 +160,10 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.NetworkProcessor
 			{
 				if (!Disposed)
 				{
+					OcpCommandHandlerController.Instance.ConnectionLost -= OnOcpConnectionLost;
+					OcaCommandHandlerController.Instance.ConnectionLost -= OnOcaConnectionLost;
+					OcpCommandHandlerController.Instance.ResponseReceived -= OnOcpResponseReceived;
+
 					if (m_ocpFirmwareManagerProxy != null)
 					{
 						m_ocpFirmwareManagerProxy.Dispose();
@@ -593,6 +597,8 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.NetworkProcessor
 							// Failure destroy device proxy
 							m_ocaDeviceManagerProxy.Dispose();
 							m_ocaDeviceManagerProxy = null;
+							OcaCommandHandlerController.Instance.Disconnect(m_ocaSessionID);
+							m_ocaSessionID = OcaSessionID.Invalid;
 						}
 					}
 					else
@@ -711,6 +717,10 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.NetworkProcessor
 					{
 						result = m_ocpFirmwareManagerProxy.BeginCAPModuleUpdate(
 														TftpServerHelper.ServerEndPoint, m_imageFileName);
+						if (OcpStatus.Ok != result)
+						{
+							m_ocpFirmwareManagerProxy.Unlock();
+						}
 					}
 					else
 					{
@@ -778,6 +788,10 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.NetworkProcessor
 					if (OcaStatus.Ok == result)
 					{
 						result = m_ocaFirmwareManagerProxy.BeginPassiveComponentUpdate((OcaComponent)this.ComponentType, tftpSrvAdress, imageFile);
+						if (OcaStatus.Ok != result)
+						{
+							m_ocaFirmwareManagerProxy.Unlock();
+						}
 					}
 					else
 					{
@@ -1077,6 +1091,7 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.NetworkProcessor
 						{
 							// Subscribe before sending so that a fast response is recorded under
 							// its handle.
+							OcpCommandHandlerController.Instance.ResponseReceived -= OnOcpResponseReceived;
 							OcpCommandHandlerController.Instance.ResponseReceived += OnOcpResponseReceived;
 							m_startCommandTime = DateTime.Now;
 							bool result = m_ocpFirmwareManagerProxy.BeginUnlock(out m_ocpCommandHandle, IntPtr.Zero);
@@ -1403,6 +1418,9 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.NetworkProcessor
 		private void Finish()
 		{
 			OcfHostInterface.LogInfo("Finish uploading {0} on {1}:{2}.",(DalrenexComponent)this.ComponentType, this.HostOrIpAddress, this.Port);
+			OcpCommandHandlerController.Instance.ConnectionLost -= OnOcpConnectionLost;
+			OcaCommandHandlerController.Instance.ConnectionLost -= OnOcaConnectionLost;
+			OcpCommandHandlerController.Instance.ResponseReceived -= OnOcpResponseReceived;
 			// The image is unregistered before the server is released, so the shared server never
 			// serves a file for a finished upload.
 			if (m_imageFileName != null)
