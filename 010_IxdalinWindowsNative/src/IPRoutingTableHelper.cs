@@ -125,10 +125,9 @@ namespace Ixdalin.Windows.Native
                 {
                     byte[] testAddressBytes = address.GetAddressBytes();
 
-                    // The test is on localAddress, not on the enumerated address, so if
-                    // localAddress lies in 169.254.255.x the link-local choice is rejected
-                    // whenever at least one local IPv4 address exists, whatever that address is.
-                    if (IsOwnFailsafeRange(localAddress))
+                    // The test is on the enumerated address, so the link-local choice is
+                    // rejected only when some local IPv4 address already lies in 169.254.255.x.
+                    if (IsOwnFailsafeRange(address))
                     {
                         // This is a case where a previous call to GetFreeIPv4PrivateSubnet is followed by another call.
                         c0FreeWindows = false;

@@ -115,7 +115,7 @@ namespace Ixdalin.Windows.Native
                 foreach (var ip in ips)
                 {
                     var ipBytes = ip.GetAddressBytes();
-                    if (IsOwnFailsafeRange(localAddress))
+                    if (IsOwnFailsafeRange(ip))
                     {
                         // address is already in the failsafe range
                         useFailsafeAddress = false;

@@ -12,7 +12,8 @@ namespace FirmwareUploadTool.Tests
     {
         static bool InUse(byte[] first, byte[] candidate)
         {
-            return (first[0] == 10 && candidate[0] == 10)
+            return (first[0] == 169 && IPRoutingTableHelper.IsOwnFailsafeRange(new IPAddress(candidate)))
+                || (first[0] == 10 && candidate[0] == 10)
                 || (first[0] == 172 && candidate[0] == 172 && candidate[1] >= 16 && candidate[1] <= 31)
                 || (first[0] == 192 && candidate[0] == 192 && candidate[1] == 168);
         }
@@ -30,11 +31,9 @@ namespace FirmwareUploadTool.Tests
                 .Where(u => u.Address.AddressFamily == AddressFamily.InterNetwork)
                 .Select(u => u.Address.GetAddressBytes()).ToList();
             Assert.True(found);
-            // A local address already in the failsafe range means a second call: another range is chosen.
-            Assert.False(IPRoutingTableHelper.IsOwnFailsafeRange(first));
             Assert.Equal(42, first.GetAddressBytes()[3]);
             Assert.DoesNotContain(used, u => InUse(first.GetAddressBytes(), u));
-            Assert.Equal(first.GetAddressBytes()[0] == 10 ? "255.0.0.0" : first.GetAddressBytes()[0] == 172 ? "255.240.0.0" : "255.255.0.0", mask.ToString());
+            Assert.Equal(first.GetAddressBytes()[0] == 169 ? "255.255.255.0" : first.GetAddressBytes()[0] == 10 ? "255.0.0.0" : first.GetAddressBytes()[0] == 172 ? "255.240.0.0" : "255.255.0.0", mask.ToString());
         }
 
         [Fact]
