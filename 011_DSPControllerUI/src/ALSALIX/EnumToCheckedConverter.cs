@@ -6,7 +6,7 @@ namespace ALSALIX
 {
     /// <summary>
     /// Binds a radio button to an int value: checked when the value equals the parameter, and
-    /// unchecking passes the parameter back as the new value.
+    /// checking passes the parameter back as the new value.
     /// </summary>
     public class EnumToCheckedConverter : IValueConverter
     {
@@ -22,6 +22,10 @@ namespace ALSALIX
 
         public object ConvertBack(object value, Type targetType, object parameter, CultureInfo culture)
         {
+            if (!(value is bool) || !(bool)value)
+            {
+                return Binding.DoNothing;
+            }
             return parameter;
         }
     }

@@ -20,11 +20,15 @@ public class EnumToCheckedConverter : IValueConverter
 	}
 
     /// <summary>
-    /// Checking a radio button writes the parameter back as the new value. Unchecking also returns
-    /// the parameter.
+    /// Checking a radio button writes the parameter back as the new value. Unchecking writes nothing
+    /// back.
     /// </summary>
     public object ConvertBack(object value, Type targetType, object parameter, System.Globalization.CultureInfo culture)
 	{
+        if (!(value is bool) || !(bool)value)
+        {
+            return Binding.DoNothing;
+        }
         return parameter;
     }
 }
