@@ -106,7 +106,7 @@ namespace ALSALIX
         public void LoadSettings()
         {
             string		path;
-	        StreamReader	rd;
+	        StreamReader	rd = null;
 
 	        path = Path.GetDirectoryName(System.Diagnostics.Process.GetCurrentProcess().MainModule.FileName);
 	        // The path uses a verbatim string, so each "\\" stays as two backslashes; Windows path
@@ -182,13 +182,14 @@ namespace ALSALIX
                         }
                     }
                 }
-                // Close is reached only on success. When a line throws, the reader is left open
-                // until it is finalized.
+                // Close is reached here only on success. When a line throws, the reader is closed
+                // in the catch below.
                 rd.Close();
             }
             catch (Exception)
             {
-
+                if (rd != null)
+                    rd.Close();
             }
         }
 
@@ -240,9 +241,9 @@ namespace ALSALIX
                 sw = new StreamWriter(path);
                 sw.WriteLine("maindialog=" + tabcontrol.SelectedIndex.ToString());
                 sw.WriteLine("dspdialog=" + dspdialog);
-                // Left and Top are doubles. If their text holds a fractional part, Convert.ToInt32
-                // fails on reload and the default position is used.
-                sw.WriteLine("hostrect=" + Left.ToString() + "," + Top.ToString() + "," + ActualWidth.ToString() + "x" + ActualHeight.ToString());
+                // Left and Top are doubles. They are written as whole numbers so that
+                // Convert.ToInt32 can parse them on reload.
+                sw.WriteLine("hostrect=" + ((int)Left).ToString() + "," + ((int)Top).ToString() + "," + ((int)ActualWidth).ToString() + "x" + ((int)ActualHeight).ToString());
                 sw.Close();
             }
             catch
@@ -465,8 +466,10 @@ namespace ALSALIX
                 {
                     System.Windows.Window win = System.Windows.Application.Current.MainWindow;
                     System.Windows.PresentationSource p = PresentationSource.FromVisual(win);
-                    // On this branch the DPI values stay at 96; the matrix m is read but not used.
+                    // On this branch the DPI values are taken from the device transform matrix m.
                     System.Windows.Media.Matrix m = p.CompositionTarget.TransformToDevice;
+                    screenwidth = (int)Math.Round(96 * m.M11);
+                    screenheight = (int)Math.Round(96 * m.M22);
                 }
                 else
                 {
@@ -476,9 +479,9 @@ namespace ALSALIX
                     // DPI.
                     screenwidth = GetDeviceCaps(hdc, 88);   // LOGPIXELSX
                     screenheight = GetDeviceCaps(hdc, 90);  // LOGPIXELSY
-                    // The device context was obtained for the null window, so releasing it with
-                    // hdc as the window handle matches only because both refer to the screen DC.
-                    ReleaseDC(hdc, hdc);
+                    // The device context was obtained for the null window, so it is released with
+                    // the same null window handle.
+                    ReleaseDC(hwnd, hdc);
                 }
                 tt = new System.Windows.Media.TranslateTransform(0.0, 0.0);
                 st = new System.Windows.Media.ScaleTransform(1.0, 1.0);
