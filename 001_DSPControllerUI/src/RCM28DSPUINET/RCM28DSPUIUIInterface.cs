@@ -95,6 +95,10 @@ namespace RCM28DSPUINET
             // So SetHostinfo must succeed before SetWindowSize, SetDialog or any Set...Data call.
             if (hostinfo != 0)
             {
+                if (m_window != null)
+                {
+                    m_window.Close();
+                }
                 m_window = new Main();
                 m_window.globaldevicedata.hdev = hostinfo;
                 m_window.globaldevicedata.objectname = o;
@@ -102,9 +106,9 @@ namespace RCM28DSPUINET
                 m_window.LoadSettings();
                 // Create the helper, and give it the WPF Window to work with
                 WindowInteropHelper helper = new WindowInteropHelper(m_window);
-                // The handle is read before the window is shown and before SetWindowSize assigns
-                // the owner.
-                return helper.Handle;
+                // The native window is created here, before the window is shown and before
+                // SetWindowSize assigns the owner.
+                return helper.EnsureHandle();
             }
             return (IntPtr)0;
         }

@@ -141,6 +141,11 @@ namespace ALSALIX
 
             if (hostinfo != 0)
             {
+                if (m_window != null)
+                {
+                    m_window.Close();
+                }
+
                 m_window = new Main();
 
                 m_window.globaldevicedata.hdev = hostinfo;
@@ -148,12 +153,12 @@ namespace ALSALIX
 
                 m_window.LoadSettings();
 
-                // Reading Handle on the helper forces the native window to be created even though
+                // EnsureHandle on the helper forces the native window to be created even though
                 // it is not shown yet, so the host gets a valid handle to use before
                 // SetWindowSize.
                 WindowInteropHelper wih = new WindowInteropHelper(m_window);
 
-                return wih.Handle;
+                return wih.EnsureHandle();
             }
 
             return IntPtr.Zero;
@@ -223,9 +228,12 @@ namespace ALSALIX
                 case DSPControllerUI.CMD.ARRAYPOLARITY:
                     {
                         m_window.globaldevicedata.arraypolarity[c] = val;
-                        // Unlike the other cases this mini view is not null-checked, so it must
-                        // already exist for channel c.
-                        m_window.signalflowwindow.minilinearraydelay[c].UpdateLeds();
+                        // Like the other cases this mini view is null-checked, since it may not
+                        // exist for channel c.
+                        if (m_window.signalflowwindow.minilinearraydelay[c] != null)
+                        {
+                            m_window.signalflowwindow.minilinearraydelay[c].UpdateLeds();
+                        }
                         m_window.linearraydelaywindow.UpdatePolarity(c);
                     }
                     break;
@@ -259,8 +267,11 @@ namespace ALSALIX
                 case DSPControllerUI.CMD.AMPGAIN:
                     {
                         m_window.dynamicswindow.SetAmpGain(val);
-                        // Not null-checked, so the mini dynamics view for c must exist.
-                        m_window.signalflowwindow.minidynamics[c].SetAmpGain(val);
+                        // Null-checked, since the mini dynamics view for c may not exist.
+                        if (m_window.signalflowwindow.minidynamics[c] != null)
+                        {
+                            m_window.signalflowwindow.minidynamics[c].SetAmpGain(val);
+                        }
                     }
                     break;
                 case DSPControllerUI.CMD.TRIM:
@@ -272,7 +283,10 @@ namespace ALSALIX
                 case DSPControllerUI.CMD.ARRAYTRIM:
                     {
                         m_window.globaldevicedata.arraytrim[c] = val;
-                        m_window.signalflowwindow.minilinearraydelay[c].UpdateLeds();
+                        if (m_window.signalflowwindow.minilinearraydelay[c] != null)
+                        {
+                            m_window.signalflowwindow.minilinearraydelay[c].UpdateLeds();
+                        }
                         m_window.linearraydelaywindow.UpdateTrim(c);
                     }
                     break;

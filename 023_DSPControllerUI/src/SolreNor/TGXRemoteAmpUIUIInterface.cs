@@ -125,6 +125,10 @@ public class TGXRemoteAmpUIUIInterface : ISolreNor
 
 		if(hostinfo!=0)
 		{
+			if(m_window != null)
+			{
+				m_window.Close();
+			}
 			m_window = new Main();
 			m_window.globaldevicedata.hdev = hostinfo;
 			m_window.globaldevicedata.objectname = o;
@@ -132,7 +136,7 @@ public class TGXRemoteAmpUIUIInterface : ISolreNor
 			
 			var windowInteropHelper = new WindowInteropHelper(m_window);
 
-			return windowInteropHelper.Handle;
+			return windowInteropHelper.EnsureHandle();
 			
 		}
 		

@@ -102,13 +102,16 @@ namespace RCM28RemoteAmpsUINET
 			// have no window to use.
 			if (hostinfo != 0L)
 			{
+				if (m_window != null)
+				{
+					m_window.Close();
+				}
 				m_window = new Main();
 				m_window.globaldevicedata.hdev = hostinfo;
 				m_window.globaldevicedata.objectname = o;
 				m_window.LoadSettings();
-				// The window has not been shown yet, so this handle can still be zero until
-				// SetWindowSize shows it.
-				return new WindowInteropHelper(m_window).Handle;
+				// The window has not been shown yet; EnsureHandle creates its native window.
+				return new WindowInteropHelper(m_window).EnsureHandle();
 			}
 			return IntPtr.Zero;
 		}

@@ -75,13 +75,17 @@ namespace GraphicMILANO
         {
             if (hostinfo != 0)
             {
+                if (m_window != null)
+                {
+                    m_window.Close();
+                }
                 m_window = new Main();
                 m_window.globaldevicedata.hdev = hostinfo;
                 m_window.globaldevicedata.objectname = o;
                 m_window.LoadSettings();
-                // The handle may still be zero here, because the window has not yet been shown.
+                // EnsureHandle creates the native window, which has not yet been shown.
                 WindowInteropHelper wih = new WindowInteropHelper(m_window);
-                return wih.Handle;
+                return wih.EnsureHandle();
             }
             return IntPtr.Zero;
         }
