@@ -102,6 +102,8 @@ namespace DspPlugins.Tests
             Assert.Equal(P2K, DSP.FA.GetPointForFreq(N, 2000));
             Assert.Equal(0, DSP.FA.GetPointForFreq(N, 10));
             Assert.Equal(N - 1, DSP.FA.GetPointForFreq(N, 40000));
+            // Just above 20 kHz the fractional point is clamped to the last index too.
+            Assert.Equal(N - 1, DSP.FA.GetPointForFreq2(N, 20200));
         }
     }
 }

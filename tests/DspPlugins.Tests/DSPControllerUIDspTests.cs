@@ -45,5 +45,11 @@ namespace DspPlugins.Tests
             Assert.Equal(0.0, pix.logM[300], 0);
             Assert.True(pix.logM[0] < -40);         // 24 dB/oct a decade below the high-pass corner
         }
+
+        [Fact]
+        public void FractionalPointAboveTheGridIsClampedToTheLastPoint()
+        {
+            Assert.Equal(N - 1, DSP.FA.GetPointForFreq2(N, 20200));
+        }
     }
 }

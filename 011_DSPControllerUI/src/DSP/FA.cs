@@ -620,15 +620,15 @@ namespace DSP
 
         public static double GetPointForFreq2(int nrofpoints, double freq)
         {
-            // Fractional version without rounding; the upper test is f >= nrofpoints, so values
-            // between nrofpoints-1 and nrofpoints pass through unchanged.
+            // Fractional version without rounding; the upper test is f > nrofpoints - 1, so values
+            // above the last point are clamped to nrofpoints-1.
             double f = Math.Log(freq/20)*(nrofpoints - 1)/Math.Log(1000.0);
 
             if (f < 0)
             {
                 return 0;
             }
-            else if (f >= nrofpoints)
+            else if (f > nrofpoints - 1)
             {
                 return nrofpoints - 1;
             }

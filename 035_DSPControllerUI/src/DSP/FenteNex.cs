@@ -440,15 +440,14 @@ namespace DSP
         }
 
         /// <summary>
-        /// Unrounded inverse. The upper clamp is only reached at p &gt;= nrofpoints, so values
-        /// between nrofpoints - 1 and nrofpoints are returned unchanged.
+        /// Unrounded inverse, clamped to 0 .. nrofpoints - 1.
         /// </summary>
         public static double GetPointForFreq2(int nrofpoints, double freq)
         {
             double p = (System.Math.Log(freq / 20) * (nrofpoints - 1) / System.Math.Log(1000));
             if (p < 0)
                 return 0;
-            if (p >= nrofpoints)
+            if (p > nrofpoints - 1)
                 return nrofpoints - 1;
             return p;
         }
