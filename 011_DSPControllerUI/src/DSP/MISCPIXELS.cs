@@ -45,7 +45,7 @@ namespace DSP
                 for (int i = 0; i < points; i++)
                 {
                     logM[i] = 0;
-                    // Reset sets linM to 1 while growth adds 0, so new and reset entries differ.
+                    // Reset sets linM to 1, the same value growth adds, matching 0 dB.
                     linM[i] = 1;
                     degPh[i] = 0;
                     radPh[i] = 0;
@@ -58,7 +58,7 @@ namespace DSP
                 for (int i = count; i < points; i++)
                 {
                     logM.Add(0);
-                    linM.Add(0);
+                    linM.Add(1);
                     degPh.Add(0);
                     radPh.Add(0);
                 }
