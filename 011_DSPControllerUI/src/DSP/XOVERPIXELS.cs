@@ -33,8 +33,8 @@ namespace DSP
                     for (int j = 0; j < points; j++)
                     {
                         logM[i][j] = 0;
-                        // linM is reset to 0 here, not 1, so the multiplication in CalculateFilter
-                        // keeps it at 0.
+                        // linM is reset to 0 here; CalculateFilter sets it directly
+                        // rather than multiplying into it.
                         linM[i][j] = 0;
                         degPh[i][j] = 0;
                         radPh[i][j] = 0;
@@ -75,8 +75,8 @@ namespace DSP
                 d = filter.a1*coeff.sin_omega[k] + coeff.sin_2omega[k];
                 e = d*d;
                 
-                // linM is multiplied with its previous value rather than set, unlike logM below.
-                linM[f][k] = linM[f][k]*Math.Sqrt((g + h)/(i + e));
+                // linM is set directly, like logM below.
+                linM[f][k] = Math.Sqrt((g + h)/(i + e));
                 logM[f][k] = 10*Math.Log10((g + h)/(i + e));
 
                 if (radPh != null)
