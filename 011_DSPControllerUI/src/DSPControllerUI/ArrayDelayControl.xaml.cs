@@ -194,7 +194,7 @@ namespace DSPControllerUI
             RaiseEvent();
             }
             else
-                delayvalue.Text = s; //reset wrong text
+                delay(mdelay.delayvalue); //reset wrong text
         }
 
         private void delayvalue_ValueUp(object sender, RoutedEventArgs e)
@@ -215,7 +215,7 @@ namespace DSPControllerUI
             RaiseEvent();
             }
             else
-                delayvalue.Text = s; //reset wrong text
+                delay(mdelay.delayvalue); //reset wrong text
         }
 
         private void delayvalue_ValueChanged(object sender, RoutedEventArgs e)
@@ -318,7 +318,7 @@ namespace DSPControllerUI
             RaiseEvent();
             }
             else
-                trimctrl.Text = s; //reset wrong text
+                trim(trimvalue); //reset wrong text
         }
 
         private void trimvalue_ValueUp(object sender, RoutedEventArgs e)
@@ -336,7 +336,7 @@ namespace DSPControllerUI
             RaiseEvent();
             }
             else
-                trimctrl.Text = s; //reset wrong text
+                trim(trimvalue); //reset wrong text
         }
 
         private void trimvalue_ValueChanged(object sender, RoutedEventArgs e)
