@@ -59,7 +59,8 @@ namespace DSPControllerUI
     private static void RangePropertyChanged(DependencyObject obj, DependencyPropertyChangedEventArgs e)
     {
         Axis axis = (obj as Axis);
-        axis.CreateGainScale();
+        if (axis.Orientation == System.Windows.Controls.Orientation.Vertical && !axis.Phase)
+            axis.CreateGainScale();
     }
 
     double min, max;
