@@ -998,6 +998,7 @@ phase1 -= freq[i] * 2 * Math.PI * pegel1 % (2 * Math.PI);
 double tempreal = Math.Cos(phase0) * pegel0x + Math.Cos(phase1) * pegel1x;
 double tempimg = Math.Sin(phase0) * pegel0x + Math.Sin(phase1) * pegel1x;
 pixels.linM[i] = Math.Sqrt(tempreal * tempreal + tempimg * tempimg);
+pixels.logM[i] = 20 * Math.Log10(pixels.linM[i]);
 pixels.radPh[i] = Math.Atan2(tempimg, tempreal);
 pixels.degPh[i] = pixels.radPh[i] * 360 / (2 * Math.PI);
 }
@@ -1010,9 +1011,11 @@ if ((((globaldevicedata.routing[c].flags) & 0xC0) == 0x80))
 for (int i = 0; i < pixels.linM.Count; i++)
 {
 pixels.linM[i] = 1;
+pixels.logM[i] = 0;
 pixels.radPh[i] = 0;
 pixels.degPh[i] = 0;
 pixels.linM[i] *= mastereqpixels0[0].linM[i] * graphiceqpixels0[0].linM[i];
+pixels.logM[i] += mastereqpixels0[0].logM[i] + graphiceqpixels0[0].logM[i];
 pixels.radPh[i] += mastereqpixels0[0].radPh[i] + graphiceqpixels0[0].radPh[i];
 pixels.degPh[i] += mastereqpixels0[0].degPh[i] + graphiceqpixels0[0].degPh[i];
 }
@@ -1031,9 +1034,11 @@ else if ((((globaldevicedata.routing[c].flags) & 0xC0) == 0x40))
 for (int i = 0; i < pixels.linM.Count; i++)
 {
 pixels.linM[i] = 1;
+pixels.logM[i] = 0;
 pixels.radPh[i] = 0;
 pixels.degPh[i] = 0;
 pixels.linM[i] *= mastereqpixels0[1].linM[i] * graphiceqpixels0[1].linM[i];
+pixels.logM[i] += mastereqpixels0[1].logM[i] + graphiceqpixels0[1].logM[i];
 pixels.radPh[i] += mastereqpixels0[1].radPh[i] + graphiceqpixels0[1].radPh[i];
 pixels.degPh[i] += mastereqpixels0[1].degPh[i] + graphiceqpixels0[1].degPh[i];
 }
@@ -1056,6 +1061,7 @@ for (int i = 0; i < pixels.linM.Count; i++)
 pixels.linM[i] = 1;
 pixels.radPh[i] = 0;
 pixels.degPh[i] = 0;
+pixels.logM[i] = 0;
 pixels.linM[i] *= arrayeqpixels0[c].linM[i];
 pixels.logM[i] += arrayeqpixels0[c].logM[i];
 pixels.radPh[i] += arrayeqpixels0[c].radPh[i];
@@ -1070,6 +1076,7 @@ for (int i = 0; i < pixels.linM.Count; i++)
 pixels.linM[i] = 1;
 pixels.radPh[i] = 0;
 pixels.degPh[i] = 0;
+pixels.logM[i] = 0;
 pixels.linM[i] *= speakereqpixels0[c].linM[i];
 pixels.logM[i] += speakereqpixels0[c].logM[i];
 pixels.radPh[i] += speakereqpixels0[c].radPh[i];
@@ -1084,6 +1091,7 @@ for (int i = 0; i < pixels.linM.Count; i++)
 pixels.linM[i] = 1;
 pixels.radPh[i] = 0;
 pixels.degPh[i] = 0;
+pixels.logM[i] = 0;
 pixels.linM[i] *= xoverpixels0[c].linM[i];
 pixels.logM[i] += xoverpixels0[c].logM[i];
 pixels.radPh[i] += xoverpixels0[c].radPh[i];
@@ -2160,6 +2168,7 @@ for (int i = 0; i < 31; i++)
 {
 globaldevicedata.graphicseqarray[activechan, i].eq.quality = (float)q;
 globaldevicedata.graphicseqarray[activechan, i].Parameter(coeff.samplerate);
+CalculateFilter(DATATYPE.GRAPHICEQ, activechan, i);
 }
 break;
 default:
@@ -2283,7 +2292,7 @@ if (!bodeplot.IsMouseCaptured)
 if (mouseoverfilterpoint && e.LeftButton == MouseButtonState.Pressed)
 {
 dragpoint.Y = p.Y;
-dragpoint.X = p.Y;
+dragpoint.X = p.X;
 // The value under the point is remembered at the start of a drag, so later moves are applied
 // relative to it rather than accumulated.
 if (GetVerticalValueForPoint(true, p.Y))
@@ -2295,7 +2304,7 @@ this.Cursor = Cursors.Hand;
 else if (mouseoverfilterpoint && e.RightButton == MouseButtonState.Pressed)
 {
 dragpoint.Y = p.Y;
-dragpoint.X = p.Y;
+dragpoint.X = p.X;
 if (GetVerticalValueForPoint(false, p.Y))
 {
 bodeplot.CaptureMouse();

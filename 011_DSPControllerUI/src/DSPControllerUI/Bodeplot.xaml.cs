@@ -1235,13 +1235,15 @@ namespace DSPControllerUI
 
             for (int i = 0; i < pixels.linM.Count; i++)
             {
-                // linM, radPh and degPh are reset here, but logM is not. The later += on logM
-                // therefore builds on whatever value it already held.
+                // linM, logM, radPh and degPh are reset here, so each recalculation starts from
+                // the input-stage values.
                 pixels.linM[i] = 1.0;
+                pixels.logM[i] = 0;
                 pixels.radPh[i] = 0;
                 pixels.degPh[i] = 0;
 
                 pixels.linM[i] *= this.mastereqpixels0[c].linM[i] * this.graphiceqpixels0[c].linM[i] * this.asymmetriceqpixels0[c].linM[i];
+                pixels.logM[i] += this.mastereqpixels0[c].logM[i] + this.graphiceqpixels0[c].logM[i] + this.asymmetriceqpixels0[c].logM[i];
                 pixels.radPh[i] += this.mastereqpixels0[c].radPh[i] + this.graphiceqpixels0[c].radPh[i] + this.asymmetriceqpixels0[c].radPh[i];
                 pixels.degPh[i] += this.mastereqpixels0[c].degPh[i] + this.graphiceqpixels0[c].degPh[i] + this.asymmetriceqpixels0[c].degPh[i];
             }
@@ -1262,6 +1264,7 @@ namespace DSPControllerUI
                 pixels.linM[i] = 1.0;
                 pixels.radPh[i] = 0;
                 pixels.degPh[i] = 0;
+                pixels.logM[i] = 0;
                 pixels.linM[i] *= this.arrayeqpixels0[c].linM[i];
                 pixels.logM[i] += this.arrayeqpixels0[c].logM[i];
                 pixels.radPh[i] += this.arrayeqpixels0[c].radPh[i];
@@ -1277,6 +1280,7 @@ namespace DSPControllerUI
                 pixels.linM[i] = 1.0;
                 pixels.radPh[i] = 0;
                 pixels.degPh[i] = 0;
+                pixels.logM[i] = 0;
                 pixels.linM[i] *= this.speakereqpixels0[c].linM[i];
                 pixels.logM[i] += this.speakereqpixels0[c].logM[i];
                 pixels.radPh[i] += this.speakereqpixels0[c].radPh[i];
@@ -1292,6 +1296,7 @@ namespace DSPControllerUI
                 pixels.linM[i] = 1.0;
                 pixels.radPh[i] = 0;
                 pixels.degPh[i] = 0;
+                pixels.logM[i] = 0;
                 pixels.linM[i] *= this.xoverpixels0[c].linM[i];
                 pixels.logM[i] += this.xoverpixels0[c].logM[i];
                 pixels.radPh[i] += this.xoverpixels0[c].radPh[i];
@@ -2360,6 +2365,7 @@ namespace DSPControllerUI
                     {
                         this.globaldevicedata.graphicseqarray[this.activechan, i].eq.quality = (float)q;
                         this.globaldevicedata.graphicseqarray[this.activechan, i].Parameter((float)this.coeff.samplerate);
+                        this.CalculateFilter(DATATYPE.GRAPHICEQ, this.activechan, i);
                     }
                     break;
                 default:
@@ -2532,7 +2538,7 @@ namespace DSPControllerUI
                 if (this.mouseoverfilterpoint == true && e.LeftButton == MouseButtonState.Pressed)
                 {
                     this.dragpoint.Y = p.Y;
-                    this.dragpoint.X = p.Y;
+                    this.dragpoint.X = p.X;
                     if (GetVerticalValueForPoint(true, p.Y))
                         bodeplot.CaptureMouse();
                     this.Cursor = Cursors.Hand;
@@ -2540,7 +2546,7 @@ namespace DSPControllerUI
                 else if (this.mouseoverfilterpoint == true && e.RightButton == MouseButtonState.Pressed)
                 {
                     this.dragpoint.Y = p.Y;
-                    this.dragpoint.X = p.Y;
+                    this.dragpoint.X = p.X;
                     if (GetVerticalValueForPoint(false, p.Y))
                         bodeplot.CaptureMouse();
                     this.Cursor = Cursors.Hand;
