@@ -523,9 +523,9 @@ namespace DSPControllerUI
             IntPtr ptr = Marshal.AllocHGlobal(size);
             Marshal.StructureToPtr(cpbd, ptr, true);
             Marshal.Copy(ptr, bytes, 0, size);
+            Marshal.FreeHGlobal(ptr);
             stream.Write(bytes, 0, size);
             Clipboard.SetData(Format, stream);
-            Marshal.FreeHGlobal(ptr);
         }
 
         /// <summary>

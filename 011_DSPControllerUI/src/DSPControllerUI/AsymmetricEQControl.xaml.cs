@@ -1033,11 +1033,11 @@ namespace DSPControllerUI
             // into the managed array that feeds the stream.
             Marshal.StructureToPtr(eqp, buf, true);
             Marshal.Copy(buf, byteData, 0, size);
-            ms.Write(byteData, 0, size);
-            // The buffer is freed after the clipboard call, so the clipboard holds its own copy of
-            // the bytes in the stream.
-            Clipboard.SetData(Format, ms);
             Marshal.FreeHGlobal(buf);
+            ms.Write(byteData, 0, size);
+            // The buffer is freed before the clipboard call; the stream holds its own copy of the
+            // bytes.
+            Clipboard.SetData(Format, ms);
         }
 
         /// <summary>

@@ -317,9 +317,9 @@ namespace DSPControllerUI
 			// marshaller to free old contents that were never written there.
 			Marshal.StructureToPtr(b, roh, true);
 			Marshal.Copy(roh, bank, 0, sizebank);
+			Marshal.FreeHGlobal(roh);
 			ms.Write(bank, 0, sizebank);
 			Clipboard.SetData("CHANNELEQFILTERBANK", ms);
-			Marshal.FreeHGlobal(roh);
 		}
 
 		private void Window_IsVisibleChanged(object sender, DependencyPropertyChangedEventArgs e)

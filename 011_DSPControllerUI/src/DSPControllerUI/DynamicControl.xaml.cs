@@ -1023,12 +1023,12 @@ namespace DSPControllerUI
             MemoryStream ms = new MemoryStream(len);
             IntPtr buf = Marshal.AllocHGlobal(len);
             // The structure is marshalled to unmanaged memory and then copied into the stream as a
-            // byte block. The buffer is freed after SetData.
+            // byte block. The buffer is freed before SetData.
             Marshal.StructureToPtr(layout, buf, true);
             Marshal.Copy(buf, managedArray, 0, len);
+            Marshal.FreeHGlobal(buf);
             ms.Write(managedArray, 0, len);
             Clipboard.SetData("MLIMITER", ms);
-            Marshal.FreeHGlobal(buf);
         }
 
         void limtype_SelectionChanged(object sender, SelectionChangedEventArgs e)

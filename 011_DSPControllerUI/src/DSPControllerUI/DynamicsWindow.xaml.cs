@@ -397,6 +397,7 @@ namespace DSPControllerUI
 
             Marshal.StructureToPtr(dyn, ptr2, true);
             Marshal.Copy(ptr2, byarray, 0, size);
+            Marshal.FreeHGlobal(ptr2);
 
             stream.Write(byarray, 0, size);
 
@@ -404,8 +405,6 @@ namespace DSPControllerUI
             // PasteDynamicsCommandCanExecute and read in pastedynamics_Click, or paste will never
             // see the copied data.
             System.Windows.Clipboard.SetData("MDYNAMICS", stream);
-
-            Marshal.FreeHGlobal(ptr2);
         }
     }
 }

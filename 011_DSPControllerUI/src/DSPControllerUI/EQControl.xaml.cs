@@ -886,9 +886,9 @@ namespace DSPControllerUI
 			// pasteeq_Click expects.
 			Marshal.StructureToPtr(eq, ptr, true);
 			Marshal.Copy(ptr, bytes, 0, size);
+			Marshal.FreeHGlobal(ptr);
 			stream.Write(bytes, 0, size);
 			Clipboard.SetData(Format, stream);
-			Marshal.FreeHGlobal(ptr);
 		}
 
 		private void Label_ContextMenuOpening(object sender, ContextMenuEventArgs e)

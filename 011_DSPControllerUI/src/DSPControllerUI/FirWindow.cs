@@ -483,6 +483,7 @@ namespace DSPControllerUI
             // ignoring garbage, which holds only when MFIRPARAMETER has no reference fields.
             Marshal.StructureToPtr(mf, buffer, true);
             Marshal.Copy(buffer, rawData, 0, size);
+            Marshal.FreeHGlobal(buffer);
             // Write raw bytes to the stream
             stream.Write(rawData, 0, size);
 
@@ -491,7 +492,6 @@ namespace DSPControllerUI
             // The clipboard holds the MemoryStream, which PasteFirFilterCommandCanExecute and
             // pastefir_Click look up under the same "FIR" name.
             Clipboard.SetData("FIR", stream);
-            Marshal.FreeHGlobal(buffer); 
         }
 
         private void Window_IsVisibleChanged(object sender, DependencyPropertyChangedEventArgs e)

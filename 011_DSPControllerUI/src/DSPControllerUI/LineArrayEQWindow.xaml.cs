@@ -350,9 +350,9 @@ namespace DSPControllerUI
             Marshal.StructureToPtr(eqfilt, ptr, true);
 
             Marshal.Copy(ptr, b, 0, s);
+            Marshal.FreeHGlobal(ptr);
             ms.Write(b, 0, s);
             Clipboard.SetData("LINEARRAYEQFILTERBANK", ms);
-            Marshal.FreeHGlobal(ptr);
         }
 
         /// <summary>

@@ -321,9 +321,9 @@ namespace DSPControllerUI
             IntPtr ptr = Marshal.AllocHGlobal(size);
             Marshal.StructureToPtr(outputchannel, ptr, true);
             Marshal.Copy(ptr, msbytes, 0, size);
+            Marshal.FreeHGlobal(ptr);
             ms.Write(msbytes, 0, size);
             Clipboard.SetData("OUTPUTCHANNELDATA", ms);
-            Marshal.FreeHGlobal(ptr);
         }
 
         private void pastespeakersetting_Click(object sender, RoutedEventArgs e)
@@ -369,9 +369,9 @@ namespace DSPControllerUI
             IntPtr ptr = Marshal.AllocHGlobal(size);
             Marshal.StructureToPtr(speakersetting, ptr, true);
             Marshal.Copy(ptr, msbytes, 0, size);
+            Marshal.FreeHGlobal(ptr);
             ms.Write(msbytes, 0, size);
             Clipboard.SetData("TGXSPEAKERSETTING", ms);
-            Marshal.FreeHGlobal(ptr);
         }
         #endregion EVENTS
     }

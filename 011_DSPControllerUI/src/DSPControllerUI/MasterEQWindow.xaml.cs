@@ -536,9 +536,9 @@ namespace DSPControllerUI
             // is stored under the same format name that paste checks for.
             Marshal.StructureToPtr(eqset, ptr, true);
             Marshal.Copy(ptr, array, 0, size);
+            Marshal.FreeHGlobal(ptr);
             stream.Write(array, 0, size);
             Clipboard.SetData("MASTEREQFILTERBANK", stream);            
-            Marshal.FreeHGlobal(ptr);
         }  
     }
 

@@ -423,10 +423,10 @@ namespace DSPControllerUI
             IntPtr copy = Marshal.AllocHGlobal(structsize);
             Marshal.StructureToPtr(eqb, copy, true);
             Marshal.Copy(copy, write, 0, structsize);
+            Marshal.FreeHGlobal(copy);
             mstream.Write(write, 0, structsize);
             // Stored under Format so only a control of the same bank type can paste it.
             System.Windows.Clipboard.SetData(Format, mstream);
-            Marshal.FreeHGlobal(copy);
         }
 
         #endregion

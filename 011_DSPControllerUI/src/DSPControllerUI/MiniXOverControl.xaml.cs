@@ -256,9 +256,9 @@ namespace DSPControllerUI
 			// writing.
 			Marshal.StructureToPtr(xov, ptr, true);
 			Marshal.Copy(ptr, bytefield, 0, sizeofxov);
+			Marshal.FreeHGlobal(ptr);
 			memorystrem.Write(bytefield, 0, sizeofxov);
 			Clipboard.SetData("XOVEREX", memorystrem);
-			Marshal.FreeHGlobal(ptr);
 		}
 		#endregion
 

@@ -1113,11 +1113,11 @@ namespace DSPControllerUI
             // at dataptr before writing into freshly allocated memory.
             System.Runtime.InteropServices.Marshal.StructureToPtr(t, dataptr, true);
             System.Runtime.InteropServices.Marshal.Copy(dataptr, buffer, 0, size);
+            System.Runtime.InteropServices.Marshal.FreeHGlobal(dataptr);
             m.Write(buffer, 0, size);
             // The data is stored under the custom format name "XOVEREX", which
             // PasteXOverCommandCanExecute checks for to enable Paste.
             Clipboard.SetData("XOVEREX", m);
-            System.Runtime.InteropServices.Marshal.FreeHGlobal(dataptr);
         }
 
         private void copyxoverfilter_Click(object sender, RoutedEventArgs e)
@@ -1142,11 +1142,11 @@ namespace DSPControllerUI
             IntPtr dataptr = System.Runtime.InteropServices.Marshal.AllocHGlobal(size);
             System.Runtime.InteropServices.Marshal.StructureToPtr(t, dataptr, true);
             System.Runtime.InteropServices.Marshal.Copy(dataptr, buffer, 0, size);
+            System.Runtime.InteropServices.Marshal.FreeHGlobal(dataptr);
             m.Write(buffer, 0, size);
             // Stored under "XOVERFILTER", a separate format from the full block, so a filter copy
             // can only be pasted into a filter title and not over the whole channel.
             Clipboard.SetData("XOVERFILTER", m);
-            System.Runtime.InteropServices.Marshal.FreeHGlobal(dataptr);
         }
     }
 }

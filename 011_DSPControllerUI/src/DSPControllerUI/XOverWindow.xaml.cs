@@ -408,11 +408,11 @@ namespace DSPControllerUI
             // block here is freshly allocated.
             Marshal.StructureToPtr(xoverexparameter, ptr, true);
             Marshal.Copy(ptr, bytes, 0, size);
+            Marshal.FreeHGlobal(ptr);
             ms.Write(bytes, 0, size);
             // The data is stored under the custom format name "XOVEREX", which
             // PasteXOverFilterBankCommandCanExecute checks to enable pasting.
             Clipboard.SetData("XOVEREX", ms);
-            Marshal.FreeHGlobal(ptr);
         }
 
         /// <summary>

@@ -416,11 +416,10 @@ namespace DSPControllerUI
             IntPtr ptr = Marshal.AllocHGlobal(datasize);
             Marshal.StructureToPtr(dly, ptr, true);
             Marshal.Copy(ptr, bytes, 0, datasize);
+            Marshal.FreeHGlobal(ptr);
             ms.Write(bytes, 0, datasize);
 
             Clipboard.SetData(Format, ms);
-
-            Marshal.FreeHGlobal(ptr);
 
         }
         /// <summary>

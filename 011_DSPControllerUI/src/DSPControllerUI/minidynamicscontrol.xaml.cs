@@ -255,10 +255,9 @@ namespace DSPControllerUI
 			IntPtr mptr = Marshal.AllocHGlobal(size);
 			Marshal.StructureToPtr(mdly, mptr, true);
 			Marshal.Copy(mptr, buff, 0, size);
+			Marshal.FreeHGlobal(mptr);
 			ms.Write(buff, 0, size);
 			Clipboard.SetData("MDYNAMICS", ms);
-
-			Marshal.FreeHGlobal(mptr);
 
 		}
 

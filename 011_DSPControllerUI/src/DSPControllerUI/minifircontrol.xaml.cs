@@ -321,9 +321,9 @@ namespace DSPControllerUI
 			// clipboard format.
 			Marshal.StructureToPtr(fp, p, true);
 			Marshal.Copy(p, b, 0, c);
+			Marshal.FreeHGlobal(p);
 			ms.Write(b, 0, c);
 			Clipboard.SetData("TGXFIR", ms);
-			Marshal.FreeHGlobal(p);
 
 		}
 	}
