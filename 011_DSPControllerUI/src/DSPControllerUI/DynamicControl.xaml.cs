@@ -27,7 +27,7 @@ namespace DSPControllerUI
         DSP.MDYNAMICS dynamics;
         DEVICE.BRAND brand;
         bool initialzed;
-        private string comboboxlabel;
+        private string comboboxlabel = "";
 
         public Single threshold;
         public Single gain;
@@ -346,8 +346,8 @@ namespace DSPControllerUI
         }
 
         /// <summary>
-        /// Unlike GetGainFromString, '-' is not accepted, so negative times do not parse. Commas
-        /// are kept as they are.
+        /// Unlike GetGainFromString, '-' is not accepted, so negative times do not parse. A comma
+        /// becomes a dot, as in GetGainFromString.
         /// </summary>
         Boolean GetTimeFromString(ref String s, out Single fval)
         {
@@ -357,7 +357,10 @@ namespace DSPControllerUI
             {
                 if (((ch < '0') || (ch > '9')) && (ch != '.') && (ch != ','))
                     break;
-                sval += ch;
+                if (ch == ',')
+                    sval += '.';
+                else
+                    sval += ch;
             }
 
             return (Single.TryParse(sval, System.Globalization.NumberStyles.Float | System.Globalization.NumberStyles.AllowThousands, CultureInfo.InvariantCulture.NumberFormat, out fval));
@@ -480,7 +483,7 @@ namespace DSPControllerUI
             String dbStr = gain.ToString("F00", CultureInfo.InvariantCulture.NumberFormat) + " dB";
             if (gain == 0.0)
                 dbLabel.Content = "-";
-            if (dbLabel.Content.ToString() != dbStr)
+            else if (dbLabel.Content.ToString() != dbStr)
                 dbLabel.Content = dbStr;
         }
 
@@ -574,6 +577,7 @@ namespace DSPControllerUI
         /// </summary>
         void type(DSP.LIMITERTYPE t)
         {
+            dynamics.limiter.type = t;
             switch ((LIMTYPE)t)
             {
                 case LIMTYPE.USER:
@@ -993,7 +997,7 @@ namespace DSPControllerUI
 
         void pastedynamics_Click(object sender, RoutedEventArgs e)
         {
-            MemoryStream ms = (MemoryStream)Clipboard.GetData("MDYNAMICS2");
+            MemoryStream ms = (MemoryStream)Clipboard.GetData("MLIMITER");
             if (ms == null)
                 return;
             // The clipboard stream is read as the raw marshalled bytes of a DSP.MDYNAMICS of the
