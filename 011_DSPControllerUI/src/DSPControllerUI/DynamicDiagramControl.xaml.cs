@@ -197,9 +197,9 @@ namespace DSPControllerUI
             double x = System.Math.Sqrt(2.0) * System.Math.Pow(10.0, fval / 20.0) * 0.775;
 
             if (x < 0.01f)
-                fval = 0.01f;
+                x = 0.01f;
             else if (x > 1000)
-                fval = 1000;
+                x = 1000;
 
             // Position on the log axis, from 0 at MINVALUE to 1 at MAXVALUE. For example, x = 50
             // gives (1.699 − 0.699) / 2 = 0.5, and a level of about 53.18 reaches 1.
