@@ -811,9 +811,9 @@ namespace DSPControllerUI
         private void eqq1_ValueDown(object sender, RoutedEventArgs e)
         {
             float fval;
-            string str = eqq1.Text;
-            // Q boxes hold plain numbers, so they are parsed with the invariant culture directly;
-            // a comma is read as a group separator here, not as a decimal point.
+            string str = eqq1.Text.Replace(',', '.');
+            // Q boxes hold plain numbers, so they are parsed with the invariant culture once a
+            // comma has become a decimal point.
             if (float.TryParse(str, NumberStyles.AllowLeadingWhite | NumberStyles.AllowTrailingWhite | NumberStyles.AllowLeadingSign | NumberStyles.AllowDecimalPoint | NumberStyles.AllowThousands | NumberStyles.AllowExponent, CultureInfo.InvariantCulture, out fval))
             {
                 fval -= 0.01f;
@@ -831,7 +831,7 @@ namespace DSPControllerUI
         private void eqq1_ValueUp(object sender, RoutedEventArgs e)
         {
             float fval;
-            string str = eqq1.Text;
+            string str = eqq1.Text.Replace(',', '.');
             if (float.TryParse(str, NumberStyles.AllowLeadingWhite | NumberStyles.AllowTrailingWhite | NumberStyles.AllowLeadingSign | NumberStyles.AllowDecimalPoint | NumberStyles.AllowThousands | NumberStyles.AllowExponent, CultureInfo.InvariantCulture, out fval))
             {
                 fval += 0.01f;
@@ -847,7 +847,7 @@ namespace DSPControllerUI
         private void eqq1_ValueChanged(object sender, RoutedEventArgs e)
         {
             float fval;
-            string str = eqq1.Text;
+            string str = eqq1.Text.Replace(',', '.');
             if (float.TryParse(str, NumberStyles.AllowLeadingWhite | NumberStyles.AllowTrailingWhite | NumberStyles.AllowLeadingSign | NumberStyles.AllowDecimalPoint | NumberStyles.AllowThousands | NumberStyles.AllowExponent, CultureInfo.InvariantCulture, out fval))
             {
                 if (fval < 0.4) fval = 0.4f;
@@ -867,7 +867,7 @@ namespace DSPControllerUI
         private void eqq2_ValueDown(object sender, RoutedEventArgs e)
         {
             float fval;
-            string str = eqq2.Text;
+            string str = eqq2.Text.Replace(',', '.');
             if (float.TryParse(str, NumberStyles.AllowLeadingWhite | NumberStyles.AllowTrailingWhite | NumberStyles.AllowLeadingSign | NumberStyles.AllowDecimalPoint | NumberStyles.AllowThousands | NumberStyles.AllowExponent, CultureInfo.InvariantCulture, out fval))
             {
                 fval -= 0.01f;
@@ -883,7 +883,7 @@ namespace DSPControllerUI
         private void eqq2_ValueUp(object sender, RoutedEventArgs e)
         {
             float fval;
-            string str = eqq2.Text;
+            string str = eqq2.Text.Replace(',', '.');
             if (float.TryParse(str, NumberStyles.AllowLeadingWhite | NumberStyles.AllowTrailingWhite | NumberStyles.AllowLeadingSign | NumberStyles.AllowDecimalPoint | NumberStyles.AllowThousands | NumberStyles.AllowExponent, CultureInfo.InvariantCulture, out fval))
             {
                 fval += 0.01f;
@@ -899,7 +899,7 @@ namespace DSPControllerUI
         private void eqq2_ValueChanged(object sender, RoutedEventArgs e)
         {
             float fval;
-            string str = eqq2.Text;
+            string str = eqq2.Text.Replace(',', '.');
             if (float.TryParse(str, NumberStyles.AllowLeadingWhite | NumberStyles.AllowTrailingWhite | NumberStyles.AllowLeadingSign | NumberStyles.AllowDecimalPoint | NumberStyles.AllowThousands | NumberStyles.AllowExponent, CultureInfo.InvariantCulture, out fval))
             {
                 if (fval < 0.4) fval = 0.4f;

@@ -256,6 +256,7 @@ namespace DSPControllerUI
 				else if (eq.slope == SLOPE_TYPES.TWELVE_DB_SLOPE)
 				{
 					qlabel.Visibility = eqq.Visibility = Visibility.Visible;
+					q(eq.quality);
 				}
 			}
 
@@ -384,6 +385,9 @@ namespace DSPControllerUI
 					Grid.SetRow(eqslope, 4);
 					Grid.SetRow(slopelabel, 3);
 
+					Grid.SetRow(eqfreq, 6);
+					Grid.SetRow(eqfreqlabel, 5);
+
 					// A slope of 0 means no slope has been set, so these types start at the first
 					// option.
 					if (eq.slope == 0)
@@ -415,6 +419,8 @@ namespace DSPControllerUI
 						qlabel.Visibility = eqq.Visibility = Visibility.Visible;
 					else
 						qlabel.Visibility = eqq.Visibility = Visibility.Hidden;
+
+					q(eq.quality);
 
 					slopelabel.Visibility = eqslope.Visibility = Visibility.Visible;
 					Grid.SetRow(eqslope, 4);
@@ -607,12 +613,12 @@ namespace DSPControllerUI
 				RaiseEvent();
 			}
 			else
-				freq((int)eq.freq);
+				freq(eq.freq);
 		}
 
 		private void eqfreq_ValueCancelled(object sender, RoutedEventArgs e)
 		{
-			freq((int)eq.freq);
+			freq(eq.freq);
 		}
 
 		private void eqgain_ValueDown(object sender, RoutedEventArgs e)
@@ -688,7 +694,7 @@ namespace DSPControllerUI
 		private void eqq_ValueDown(object sender, RoutedEventArgs e)
 		{
 			float fval;
-			string s = eqq.Text;
+			string s = eqq.Text.Replace(',', '.');
 
 			// Q text has no unit suffix, so it is parsed directly. Steps are 0.01, and the range
 			// is 0.4 to 40 before any type cap in q.
@@ -712,7 +718,7 @@ namespace DSPControllerUI
 		private void eqq_ValueUp(object sender, RoutedEventArgs e)
 		{
 			float fval;
-			string s = eqq.Text;
+			string s = eqq.Text.Replace(',', '.');
 
 			if (float.TryParse(s, NumberStyles.AllowTrailingWhite | NumberStyles.AllowLeadingWhite | NumberStyles.AllowLeadingSign | NumberStyles.AllowDecimalPoint | NumberStyles.AllowThousands | NumberStyles.AllowExponent, CultureInfo.InvariantCulture, out fval))
 			{
@@ -734,7 +740,7 @@ namespace DSPControllerUI
 		private void eqq_ValueChanged(object sender, RoutedEventArgs e)
 		{
 			float fval;
-			string s = eqq.Text;
+			string s = eqq.Text.Replace(',', '.');
 
 			if (float.TryParse(s, NumberStyles.AllowTrailingWhite | NumberStyles.AllowLeadingWhite | NumberStyles.AllowLeadingSign | NumberStyles.AllowDecimalPoint | NumberStyles.AllowThousands | NumberStyles.AllowExponent, CultureInfo.InvariantCulture, out fval))
 			{
@@ -760,6 +766,12 @@ namespace DSPControllerUI
 		{
 			// Index 0 maps to slope value 1. This handler does not check enable_events; RaiseEvent
 			// does, so programmatic changes stay silent.
+			if (eqslope.SelectedIndex < 0)
+			{
+				eqslope.SelectedIndex = (int)eq.slope - 1;
+				return;
+			}
+
 			slope((DSP.SLOPE_TYPES)(eqslope.SelectedIndex + 1));
 
 
