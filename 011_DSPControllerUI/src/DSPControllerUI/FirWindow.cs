@@ -62,16 +62,15 @@ namespace DSPControllerUI
 
         /// <summary>
         /// Copies Marshal.SizeOf(anyType) bytes starting at position into unmanaged memory and
-        /// marshals them back as a boxed anyType. The size check compares against the whole array,
-        /// not the bytes left after position, so Marshal.Copy throws when position + size runs past
-        /// the end.
+        /// marshals them back as a boxed anyType. Returns null when fewer than that many bytes
+        /// remain after position.
         /// </summary>
         public static object RawDeserialize(byte[] rawData, int position, System.Type anyType)
         {
            
 
           int rawsize = Marshal.SizeOf(anyType);
-          if (rawsize > rawData.Length)
+          if (rawsize > rawData.Length - position)
              return null;
                    
           // The buffer is freed only when PtrToStructure returns; an exception from Marshal.Copy
@@ -360,8 +359,8 @@ namespace DSPControllerUI
         }
         /// <summary>
         /// Sends the given parameters to channel chan through CopyPasteFir with copy = 0, then
-        /// copies the returned curves into the bode plot's pixel buffers. The return code is
-        /// ignored, so the buffers are filled even when the native call fails.
+        /// copies the returned curves into the bode plot's pixel buffers. The buffers are filled
+        /// only when the native call succeeds.
         /// </summary>
         public void PasteFir(ref DSP.MFIRPARAMETER firparameter, int chan)
         {
@@ -382,8 +381,7 @@ namespace DSPControllerUI
                 out_linmagni[i] = 1;
             }
 
-            CopyPasteFir(globaldevicedata.hdev, chan, ref firparameter, 0, pointsize, out_logmagni, out_phase, out_linmagni, out_radphase);
-
+            if (CopyPasteFir(globaldevicedata.hdev, chan, ref firparameter, 0, pointsize, out_logmagni, out_phase, out_linmagni, out_radphase) != 0)
             for (int i = 0; i < pointsize; i++)
             {
                 p[chan].logM[i] = out_logmagni[i];
@@ -393,7 +391,8 @@ namespace DSPControllerUI
             }
 
             // update controls 
-            fircontrols[0].SetParameter(ref globaldevicedata.firparameter[chan].header);
+            if (chan == Channel)
+                fircontrols[0].SetParameter(ref globaldevicedata.firparameter[chan].header);
             bodeplot.CalculateFirFilter((int)bodeplot.bodeplot.Width, chan, globaldevicedata.firbypass[chan] != 0);
             // CalculateFirFilter must run before CalculateFilter0 and UpdatePolyLine0, so the
             // combined curve and the polyline are built from the new FIR response.
