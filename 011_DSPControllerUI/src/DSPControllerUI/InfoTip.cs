@@ -18,6 +18,7 @@ namespace DSPControllerUI
         {
             this.Background = new SolidColorBrush(Colors.Black);
 
+            tb1.Foreground = new SolidColorBrush(Colors.White);
             tb1.FontSize = 12;
             tb1.FontWeight = System.Windows.FontWeights.Bold;
             tb1.Text = "Tooltip";
