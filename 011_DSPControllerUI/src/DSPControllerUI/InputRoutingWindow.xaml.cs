@@ -642,7 +642,7 @@ namespace DSPControllerUI
                 }
 
                 labelstr = valuetostring(ref inputsource_data.pilotthresh[srcindex], "dB", -1000.0f, 1000.0f);
-                if (!pilotthresh[i].IsFocused && pilotfreq[i].Text != labelstr)
+                if (!pilotthresh[i].IsFocused && pilotthresh[i].Text != labelstr)
                 {
                     pilotthresh[i].Text = labelstr;
                 }
