@@ -34,7 +34,7 @@ namespace DSPControllerUI
     /// Setting the unit redraws immediately. MaxValue and StepValue take effect only on the next
     /// redraw.
     /// </summary>
-    public DSP.DELAYUNIT SetDelayUnit { get { return delayunit; } set { delayunit = value; CreateXScale(); } }
+    public DSP.DELAYUNIT SetDelayUnit { get { return delayunit; } set { delayunit = value; if (Orientation != System.Windows.Controls.Orientation.Vertical) CreateXScale(); } }
     public double StepValue { get { return Step; } set { Step = value; } }
 
     public static readonly DependencyProperty OrientationProperty;
@@ -62,7 +62,7 @@ namespace DSPControllerUI
         {
             // LOffset keeps a left margin. For example, with Start 0, a width of 418 and Stop
             // 1000, a value of 200 gives 400 * 0.2 + 18 = 98.
-            double x = (this.ActualWidth - LOffset) * freq / (Stop - Start) + LOffset;
+            double x = (this.ActualWidth - LOffset) * (freq - Start) / (Stop - Start) + LOffset;
             Label l = new Label();
             l.Foreground = System.Windows.Media.Brushes.White;
             l.HorizontalAlignment = System.Windows.HorizontalAlignment.Right;
