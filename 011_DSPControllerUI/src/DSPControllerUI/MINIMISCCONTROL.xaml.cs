@@ -87,8 +87,9 @@ namespace DSPControllerUI
             mr.type = MDATATYPE.TYPE_STRING;
             mr.idc = 0;
             mr.pszKeyword = "Ch" + (Channel + 1).ToString() + ".Description";
-            // Allocates 64 bytes of unmanaged memory for the request's string buffer.
-            mr.lParam = Marshal.AllocHGlobal(64);
+            // Allocates 64 bytes of unmanaged memory for the request's string buffer on the first
+            // load and reuses it on later loads.
+            if (mr.lParam == IntPtr.Zero) mr.lParam = Marshal.AllocHGlobal(64);
             chnr.Content = Caption;
         }
         private void UserControl_IsVisibleChanged(object sender, DependencyPropertyChangedEventArgs e)
