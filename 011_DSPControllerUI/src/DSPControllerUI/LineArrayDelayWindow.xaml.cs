@@ -141,7 +141,7 @@ namespace DSPControllerUI
 		private bool convertEntryToDelayUnit(ref DELAYUNIT unit)
 		{
 			// convert ComboBox entry to DELAYUNIT
-			string s = delayunit.SelectedItem.ToString();
+			string s = delayunit.SelectedItem == null ? "" : delayunit.SelectedItem.ToString();
 
 			switch (s) {
 				case "ms":

@@ -120,8 +120,8 @@ namespace DSPControllerUI
 
         private bool convertEntryToDelayUnit(ref DSP.DELAYUNIT unit)
         {
-            // Throws if nothing is selected, because SelectedItem is then null.
-            string s = delayunit.SelectedItem.ToString();
+            // Returns false if nothing is selected, because SelectedItem is then null.
+            string s = delayunit.SelectedItem == null ? "" : delayunit.SelectedItem.ToString();
             switch (s)
             {
                 case "ms":
