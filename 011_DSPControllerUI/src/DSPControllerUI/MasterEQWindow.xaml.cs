@@ -508,6 +508,7 @@ namespace DSPControllerUI
                 fnPtrCommand(globaldevicedata.hdev, CMD.ASYMMETRICEQ, c, i, ref globaldevicedata.asymmetriceqarray[c, i].eq);
             }
   
+            bodeplot.CalculateFilter0(DATATYPE.ASYMMETRICEQ, c);
             bodeplot.CalculateFilter0(DATATYPE.MASTEREQ, c);
             bodeplot.CalculateFilter00(DATATYPE.MASTEREQ, c);
             bodeplot.UpdatePolyLine0(c);
@@ -518,16 +519,20 @@ namespace DSPControllerUI
             MenuItem mi = sender as MenuItem;            
             int c = int.Parse(mi.Tag.ToString());
 
-            // The bank is always filled with all 10 filters of channel c.
-            DSP.EQBANK eqset = new DSP.EQBANK();
-            eqset.eqs = new DSP.EQPARAMETER[10];
+            // The bank is always filled with all 10 filters of channel c, plus its 2 asymmetric
+            // filters.
+            DSP.EQSETTING eqset = new DSP.EQSETTING();
+            eqset.eqbank.eqs = new DSP.EQPARAMETER[10];
+            eqset.asymmetriceqs = new DSP.ASYMMETRICEQPARAMETER[2];
 
-            // Size is the marshalled layout of EQBANK, which fixes the number of bytes placed on
+            // Size is the marshalled layout of EQSETTING, which fixes the number of bytes placed on
             // the clipboard.
             Int32 size = Marshal.SizeOf(eqset);
-            eqset.nrofeq = 10;
+            eqset.eqbank.nrofeq = 10;
             for (int i = 0; i < 10; i++)
-                eqset.eqs[i] = globaldevicedata.mastereqarray[c, i].eq;
+                eqset.eqbank.eqs[i] = globaldevicedata.mastereqarray[c, i].eq;
+            for (int i = 0; i < 2; i++)
+                eqset.asymmetriceqs[i] = globaldevicedata.asymmetriceqarray[c, i].eq;
 
             byte[] array = new byte[size];
             MemoryStream stream = new MemoryStream(size);            
