@@ -365,6 +365,10 @@ namespace DSPControllerUI
                 {
                     asymmetriceqarray[Channel, i].Parameter(coeff.samplerate, ref eqb.asymmetriceqs[i]);
                     fnPtrCommand(globaldevicedata.hdev, CMD.ASYMMETRICEQ, Channel, i, ref globaldevicedata.asymmetriceqarray[Channel, i].eq);
+                    asymmetriceqpixels[i].CalculateFilter(ref coeff, ref globaldevicedata.asymmetriceqarray[Channel, i].filter1);
+                    asymmetriceqpixels[i].AddFilter(ref coeff, ref globaldevicedata.asymmetriceqarray[Channel, i].filter2);
+                    asymmetriceqpixels[i].AddFilter(ref coeff, ref globaldevicedata.asymmetriceqarray[Channel, i].filter3);
+                    asymmetriceqpixels[i].AddFilter(ref coeff, ref globaldevicedata.asymmetriceqarray[Channel, i].filter4);
                 }
             UpdatePolyLine(diagram.ActualWidth, diagram.ActualHeight);
             UpdateLeds();
