@@ -126,9 +126,9 @@ namespace DSPControllerUI
 			// unit is 4 pixels.
 			double yscale = h / 50;
 			Point yval = new Point();
-			// Width is rounded to the nearest pixel, so it must not exceed the point count set
-			// from the truncated width or the indexer runs past the end.
-			int nrofpoints = (int)(w + 0.5);
+			// Width is truncated to whole pixels, so it matches the point count set from the
+			// truncated width and the indexer stays within the end.
+			int nrofpoints = (int)w;
 			for (int x = 0; x < nrofpoints; x++)
 			{
 				yval.X = x;
