@@ -177,6 +177,9 @@ namespace DSPControllerUI
 
         private bool convertEntryToDelayUnit(ref DSP.DELAYUNIT unit)
         {
+            if (delayunit.SelectedItem == null)
+                return false;
+
             string s = delayunit.SelectedItem.ToString();
 
             switch (s)
