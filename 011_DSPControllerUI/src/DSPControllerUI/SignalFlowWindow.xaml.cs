@@ -787,9 +787,9 @@ namespace DSPControllerUI
             IntPtr pBuff = Marshal.AllocHGlobal(s);
             Marshal.StructureToPtr(pr, pBuff, true);
             Marshal.Copy(pBuff, buffer, 0, s);
+            Marshal.FreeHGlobal(pBuff);
             o.Write(buffer, 0, s);
             Clipboard.SetData("TGXPRESETDATA", o);
-            Marshal.FreeHGlobal(pBuff);
         }
 
         private void assign_Click(object sender, RoutedEventArgs e)
