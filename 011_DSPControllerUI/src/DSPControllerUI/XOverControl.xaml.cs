@@ -1062,10 +1062,10 @@ namespace DSPControllerUI
             // the wrong meaning.
             t = (DSP.XOVEREXPARAMETER)System.Runtime.InteropServices.Marshal.PtrToStructure(dataptr, typeof(DSP.XOVEREXPARAMETER));
             System.Runtime.InteropServices.Marshal.FreeHGlobal(dataptr);
-            // Calls parameter directly rather than SetParameter, so enable_events stays on and the
-            // control handlers fire while the pasted values are applied; RaiseEvent then reports
-            // the whole pasted set at once.
-            parameter(ref t);
+            // Applies the pasted values through SetParameter, so enable_events is off and the
+            // control handlers stay quiet while they are applied; RaiseEvent then reports the
+            // whole pasted set at once.
+            SetParameter(ref t);
             RaiseEvent();
         }
 
