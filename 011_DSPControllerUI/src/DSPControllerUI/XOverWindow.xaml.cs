@@ -373,12 +373,15 @@ namespace DSPControllerUI
             // Parameter derives the filter data from the pasted values at the current sample rate,
             // so the device receives settings consistent with the running rate.
             globaldevicedata.xoverarray[c].Parameter((float)this.bodeplot.GetSampleRate(), ref globaldevicedata.xoverarray[c].xoverex);
-            fnPtrCommand(globaldevicedata.hdev, CMD.XOVEREX, Channel, 0, ref globaldevicedata.xoverarray[c].xoverex);
+            fnPtrCommand(globaldevicedata.hdev, CMD.XOVEREX, c, 0, ref globaldevicedata.xoverarray[c].xoverex);
             globaldevicedata.xoverarray[c].Parameter((float)this.bodeplot.GetSampleRate(), ref globaldevicedata.xoverarray[c].xoverex);
 
             // Only one XOverControl exists, so the visible control is refreshed with the pasted
-            // values whichever channel was targeted.
-            xovercontrols[0].SetParameter(ref globaldevicedata.xoverarray[c].xoverex);
+            // values only when the targeted channel is the displayed one.
+            if (c == this.Channel)
+            {
+                xovercontrols[0].SetParameter(ref globaldevicedata.xoverarray[c].xoverex);
+            }
 
             // Both filter points (0 high pass, 1 low pass) are recalculated, then the combined
             // curves, then the drawn line, in the same order as elsewhere in this class.
