@@ -336,6 +336,7 @@ namespace DSPControllerUI
             enable_events = false;
             delay(dly.delayvalue);
             SetUnit(dly.unit);
+            enable_events = false;
             bypass(dly.bypass);
             enable_events = true;
         }
@@ -357,8 +358,8 @@ namespace DSPControllerUI
             if (u == DSP.DELAYUNIT.SEC) step_ = 0.001f;
             else step_ = 0.1f;
             unit(u);
-            // Re-enabling here also re-enables events inside SetParameter before bypass is
-            // applied; the flag is simply true again afterwards.
+            // Re-enabling here also re-enables events inside SetParameter, which turns them off
+            // again before bypass is applied.
             enable_events = true;
         }
 
