@@ -646,7 +646,7 @@ namespace DSPControllerUI
             }
             else if(loadrange.max > loadrange.min)
             {
-                double range = loadokbkgnd.Margin.Left;
+                double range = loadokbkgnd.ActualWidth;
                 double dxp = range * ((load - loadrange.min) / (loadrange.max - loadrange.min));
                 frame.Left = loadokbkgnd.Margin.Left+dxp-2;
                 frame.Right = (90.0 - frame.Left) - 4;
