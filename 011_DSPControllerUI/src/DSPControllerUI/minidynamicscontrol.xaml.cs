@@ -83,6 +83,7 @@ namespace DSPControllerUI
 			int h = (int)(diagram.ActualHeight+0.5);
 
 			InitializePolyline(w, h);
+			UpdatePolyLine(w, h);
 			
 		}
 		/// <summary>
