@@ -101,7 +101,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool
 
                 try
                 {
-                    fs = new FileStream(fileName, FileMode.Open);
+                    fs = new FileStream(fileName, FileMode.Open, FileAccess.Read);
                     XmlSerializer ser = new XmlSerializer(typeof(CommandLineOptions));
                     // XmlSerializer reports malformed XML or a wrong root element as
                     // InvalidOperationException, which is caught below.
