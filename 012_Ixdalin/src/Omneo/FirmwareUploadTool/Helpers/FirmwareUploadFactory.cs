@@ -191,6 +191,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Helpers
             // On the UI-thread path the event is already set, so this returns at once; on the
             // marshalled path it blocks until the UI thread has finished.
             semaphore.WaitOne();
+            semaphore.Dispose();
         }
     }
 }
