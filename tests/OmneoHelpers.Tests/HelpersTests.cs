@@ -59,6 +59,43 @@ namespace OmneoHelpers.Tests
         }
 
         [Fact]
+        public void AnswersNewClientsOnceTheLeasesOfAFullRangeExpire()
+        {
+            Settings.Default.BootpReplyAddress = "127.0.0.1";
+            int serverPort;
+            using (UdpClient probe = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0)))
+            {
+                serverPort = ((IPEndPoint)probe.Client.LocalEndPoint).Port;
+            }
+
+            try
+            {
+                using (UdpClient client = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0)))
+                using (BootpServer server = new BootpServer(1, IPAddress.Parse("169.254.1.1"), serverPort, ((IPEndPoint)client.Client.LocalEndPoint).Port))
+                {
+                    server.Initialize();
+                    client.Client.ReceiveTimeout = 5000;
+                    // 254 devices take every address of the range, then their leases run out
+                    for (int i = 1; i <= 255; i++)
+                    {
+                        if (i == 255)
+                        {
+                            Thread.Sleep(2500);
+                        }
+                        byte[] bytes = new BootpRequestMessage(BootpMessage.HardwareType.Ethernet, i, 0, PhysicalAddress.Parse("001C44000" + i.ToString("X3")), 0, 3, null).GetMarshalledData();
+                        client.Send(bytes, bytes.Length, new IPEndPoint(IPAddress.Loopback, serverPort));
+                        IPEndPoint from = null;
+                        Assert.Equal(i, BootpMessage.Create(client.Receive(ref from)).TransactionId);
+                    }
+                }
+            }
+            finally
+            {
+                Settings.Default.BootpReplyAddress = string.Empty;
+            }
+        }
+
+        [Fact]
         public void WritesLogFile()
         {
             string dir = Path.Combine(Path.GetTempPath(), "log-" + Guid.NewGuid().ToString("N"));

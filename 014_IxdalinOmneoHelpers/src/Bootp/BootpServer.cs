@@ -126,6 +126,7 @@ namespace Ixdalin.Omneo.Helpers.Bootp
             {
                 m_notificationQueue = new BlockingQueue<BootpRequestEventArgs>();
             }
+            m_done = false;
 
             IPEndPoint localEndPoint = new IPEndPoint(m_ipAddress, m_serverPort);
             m_server = new UdpClient(localEndPoint);
@@ -192,12 +193,13 @@ namespace Ixdalin.Omneo.Helpers.Bootp
                 try
                 {
                     IPEndPoint remoteEndPoint = null;
+                    UdpClient server = m_server;
 
-                    if (m_server != null)
+                    if (server != null)
                     {
                         // Blocks until a datagram arrives, the timeout elapses, or the socket is
                         // closed; the last two throw SocketException.
-                        BootpMessage msg = BootpMessage.Create(m_server.Receive(ref remoteEndPoint));
+                        BootpMessage msg = BootpMessage.Create(server.Receive(ref remoteEndPoint));
 
                         if (msg != null)
                         {
@@ -301,7 +303,7 @@ namespace Ixdalin.Omneo.Helpers.Bootp
                                             {
                                                 // Replies are broadcast because the client has no
                                                 // address yet.
-                                                m_server.Send(data, data.Length, IPAddress.Broadcast.ToString(), m_clientPort);
+                                                server.Send(data, data.Length, IPAddress.Broadcast.ToString(), m_clientPort);
                                             }
                                         }
 
@@ -328,6 +330,10 @@ namespace Ixdalin.Omneo.Helpers.Bootp
                     }
                 }
                 catch (SocketException)
+                {
+                    OcfHostInterface.LogInfo("Socket connection closed", null);
+                }
+                catch (ObjectDisposedException)
                 {
                     OcfHostInterface.LogInfo("Socket connection closed", null);
                 }
@@ -496,12 +502,12 @@ namespace Ixdalin.Omneo.Helpers.Bootp
 
             byte[] addrBytes = new byte[m_baseClientAddress.Length];
             // Stopping one offset before the start lets the scan cover the whole range once; a
-            // start of 0 is mapped to the maximum instead.
+            // start of 0 is mapped to the last offset instead.
             Int32 startOffset = m_currentClientAddressOffset - 1;
 
             if (startOffset < 0)
             {
-                startOffset = m_maximumClientAddressOffset;
+                startOffset = m_maximumClientAddressOffset - 1;
             }
 
             while ((freeAddress == null) && (m_currentClientAddressOffset < m_maximumClientAddressOffset) && (m_currentClientAddressOffset != startOffset))
@@ -526,7 +532,7 @@ namespace Ixdalin.Omneo.Helpers.Bootp
                 // just given out.
                 ++m_currentClientAddressOffset;
 
-                if (m_currentClientAddressOffset > m_maximumClientAddressOffset)
+                if (m_currentClientAddressOffset >= m_maximumClientAddressOffset)
                 {
                     m_currentClientAddressOffset = 0;
                 }

@@ -131,6 +131,7 @@ namespace Ixdalin.Omneo.Helpers.Bootp
             {
                 this.m_notificationQueue = new BlockingQueue<BootpRequestEventArgs>();
             }
+            this.m_done = false;
 
             // A set BootpReplyAddress (an address of this machine) takes the place of the broadcast
             // address for replies and of the server address for listening.
@@ -212,10 +213,11 @@ namespace Ixdalin.Omneo.Helpers.Bootp
                 try
                 {
                     IPEndPoint ep = null;
+                    UdpClient server = this.m_server;
 
-                    if (this.m_server != null)
+                    if (server != null)
                     {
-                        Byte[] receiveBytes = this.m_server.Receive(ref ep);
+                        Byte[] receiveBytes = server.Receive(ref ep);
 
                         BootpMessage bootpMessage = BootpMessage.Create(receiveBytes);
 
@@ -337,7 +339,7 @@ namespace Ixdalin.Omneo.Helpers.Bootp
 
                                         if (this.m_server != null)
                                         {
-                                            this.m_server.Send(sendBytes, sendBytes.Length, this.m_replyAddress.ToString(), this.m_clientPort);
+                                            server.Send(sendBytes, sendBytes.Length, this.m_replyAddress.ToString(), this.m_clientPort);
                                         }
                                     }
 
@@ -363,6 +365,10 @@ namespace Ixdalin.Omneo.Helpers.Bootp
                     }
                 }
                 catch (SocketException)
+                {
+                    OcfHostInterface.LogInfo("Socket connection closed");
+                }
+                catch (ObjectDisposedException)
                 {
                     OcfHostInterface.LogInfo("Socket connection closed");
                 }
@@ -549,7 +555,7 @@ namespace Ixdalin.Omneo.Helpers.Bootp
             // See if we wrapped around
             if (stopOffset < 0)
             {
-                stopOffset = this.m_maximumClientAddressOffset;
+                stopOffset = this.m_maximumClientAddressOffset - 1;
             }
 
             // Find a free address
@@ -582,7 +588,7 @@ namespace Ixdalin.Omneo.Helpers.Bootp
                 this.m_currentClientAddressOffset++;
 
                 // Check for wraparound
-                if (this.m_currentClientAddressOffset > this.m_maximumClientAddressOffset)
+                if (this.m_currentClientAddressOffset >= this.m_maximumClientAddressOffset)
                 {
                     this.m_currentClientAddressOffset = 0;
                 }
