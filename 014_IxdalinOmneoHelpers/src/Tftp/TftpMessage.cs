@@ -233,6 +233,7 @@ namespace Ixdalin.Omneo.Helpers.Tftp
                 {
                     // If this exception is raised then we don't have a fully formed message.
                     OcfHostInterface.LogError("Incomplete message received");
+                    retval = null;
                 }
                 finally
                 {

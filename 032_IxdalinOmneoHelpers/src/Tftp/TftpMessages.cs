@@ -132,6 +132,7 @@ namespace Ixdalin.Omneo.Helpers.Tftp
                 catch (EndOfStreamException)
                 {
                     OcfHostInterface.LogError("Incomplete message received");
+                    msg = null;
                 }
             }
 
