@@ -72,9 +72,8 @@ namespace Ixdalin.Omneo.Helpers.Tftp
                 // First call the base class.
                 base.Unmarshal(reader);
 
-                // As written, this condition is false for any position inside the stream, so no
-                // options are read.
-                while (reader.BaseStream.Length < reader.BaseStream.Position)
+                // Read name/value option pairs until the end of the stream.
+                while (reader.BaseStream.Position < reader.BaseStream.Length)
                 {
                     string optionName = reader.ReadString();
                     string optionValue = reader.ReadString();
