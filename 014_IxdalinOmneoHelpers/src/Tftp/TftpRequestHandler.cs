@@ -237,7 +237,18 @@ namespace Ixdalin.Omneo.Helpers.Tftp
                                     // A short send means the option acknowledgement did not go
                                     // out, so the transfer falls back to 512-byte blocks without
                                     // options.
-                                    if (oackData.Length == m_connection.SendTo(oackData, endpoint))
+                                    bool oackSent = false;
+                                    try
+                                    {
+                                        oackSent = oackData.Length == m_connection.SendTo(oackData, endpoint);
+                                    }
+                                    catch (SocketException socketException)
+                                    {
+                                        OcfHostInterface.LogWarning("TftpRequestHandler option ack SocketException {0} while communicating with {1}: {2}",
+                                                                    socketException.ErrorCode, endpoint, socketException);
+                                    }
+
+                                    if (oackSent)
                                     {
                                         onBlockNr = 0;
                                         sentSuccess = true;
@@ -271,7 +282,7 @@ namespace Ixdalin.Omneo.Helpers.Tftp
                                             bytesReceived = m_connection.ReceiveFrom(buffer, ref recvEndpoint);
                                         }
 
-                                        if (bytesReceived > 0)
+                                        if (bytesReceived > 0 && request.EndPoint.Equals(recvEndpoint))
                                         {
                                             // Copy data from buffer
                                             byte[] bindata = new byte[bytesReceived];
@@ -386,8 +397,8 @@ namespace Ixdalin.Omneo.Helpers.Tftp
                                     catch (SocketException socketException)
                                     {
                                         // 10060 is the Winsock code for a receive timeout; any
-                                        // other socket error aborts the transfer without raising
-                                        // SessionFinished.
+                                        // other socket error aborts the transfer and raises
+                                        // SessionFinished with UnknownFailure.
                                         if (socketException.ErrorCode == SOCKETEXCEPTIONTIMEOUTERRORCODE)
                                         {
                                             OcfHostInterface.LogInfo("Ack receive timeout; retries left={0} (Endpoint {1}, file {2})", nrRetries, endpoint, request.FileName);
@@ -408,6 +419,13 @@ namespace Ixdalin.Omneo.Helpers.Tftp
                                         {
                                             OcfHostInterface.LogWarning("TftpRequestHandler Receive SocketException {0} while communicating with {1}: {2}",
                                                                   socketException.ErrorCode, endpoint, socketException);
+                                            if (this.SessionFinished != null)
+                                            {
+                                                this.SessionFinished(this, new TftpFinishedEventArgs(endpoint.Address.ToString(),
+                                                                                                     endpoint.Port,
+                                                                                                     request.FileName,
+                                                                                                     TftpFinishedEventArgs.TftpFinishedState.UnknownFailure));
+                                            }
                                             bsendMore = false;
                                         }
                                     }
