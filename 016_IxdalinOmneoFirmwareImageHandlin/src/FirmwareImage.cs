@@ -233,7 +233,7 @@ namespace Ixdalin.Omneo.FirmwareImageHandling
                     if (null == s_crcTableCache)
                     {
                         // Init the cache
-                        s_crcTableCache = new uint[256];
+                        uint[] table = new uint[256];
 
                         // Fill the cache
                         for (int i = 0; i < 256; ++i)
@@ -258,11 +258,12 @@ namespace Ixdalin.Omneo.FirmwareImageHandling
                                 }
                             }
 
-                            // Written while holding the lock, after the earlier null check. Other
-                            // threads may see the array reference before every entry is filled,
-                            // because it is assigned before the loop runs.
-                            s_crcTableCache[i] = remainder;
+                            // Written while holding the lock, after the earlier null check. The
+                            // table is only published once every entry is filled.
+                            table[i] = remainder;
                         }
+
+                        s_crcTableCache = table;
                     }
                 }
             }            
