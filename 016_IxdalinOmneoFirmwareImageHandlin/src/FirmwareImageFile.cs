@@ -189,6 +189,7 @@ namespace Ixdalin.Omneo.FirmwareImageHandling
                 {
                     headers.Add(image[irun].Header);
                 }
+                image.Dispose();
             }
 
             return headers.ToArray();
@@ -264,7 +265,16 @@ namespace Ixdalin.Omneo.FirmwareImageHandling
             if (null != reader)
             {
                 // Read the entire file. Everything should be in memory
-                Read(ref reader, bHeadersOnly, fileToLoad, bAllowLegacy);
+                try
+                {
+                    Read(ref reader, bHeadersOnly, fileToLoad, bAllowLegacy);
+                }
+                catch
+                {
+                    m_fileStream.Close();
+                    m_fileStream = null;
+                    throw;
+                }
             }
             else
             {
