@@ -288,7 +288,7 @@ namespace Ixdalin.Omneo.FirmwareImageHandling
                 {
                     if (s_crcTableCache == null)
                     {
-                        s_crcTableCache = new UInt32[256];
+                        UInt32[] table = new UInt32[256];
                         // Each entry holds the CRC of one byte value shifted through eight rounds
                         // of the reflected polynomial. This lets the main loop handle a whole byte
                         // per step instead of one bit.
@@ -306,8 +306,9 @@ namespace Ixdalin.Omneo.FirmwareImageHandling
                                     crc >>= 1;
                                 }
                             }
-                            s_crcTableCache[i] = crc;
+                            table[i] = crc;
                         }
+                        s_crcTableCache = table;
                     }
                 }
             }
@@ -484,6 +485,10 @@ namespace Ixdalin.Omneo.FirmwareImageHandling
                         // The output file is created only once a matching component is found. If
                         // none matches, no file is touched and false is returned. Only the first
                         // image for the component is exported.
+                        if (m_fileStream != null)
+                        {
+                            m_fileStream.Close();
+                        }
                         m_fileStream = File.Create(m_fileName);
                         writer = new BinaryWriter(m_fileStream, Encoding.UTF8);
                         // Only the raw image bytes are written, with no header or CRC.
@@ -546,6 +551,10 @@ namespace Ixdalin.Omneo.FirmwareImageHandling
             {
                 // File.Create truncates any existing file before writing, so a failure part way
                 // through leaves a partial file on disk.
+                if (m_fileStream != null)
+                {
+                    m_fileStream.Close();
+                }
                 m_fileStream = File.Create(m_fileName);
                 writer = new BinaryWriter(m_fileStream, Encoding.UTF8);
                 Write(ref writer);
@@ -631,8 +640,8 @@ namespace Ixdalin.Omneo.FirmwareImageHandling
             try
             {
                 // The constructor opens the file, but Load disposes nothing. The stream stays in
-                // m_fileStream until the returned object is disposed, and a failed load leaves it
-                // to the finalizer.
+                // m_fileStream until the returned object is disposed, and a failed load closes it
+                // in the constructor.
                 file = new FirmwareImageFile(fileName, bHeadersOnly);
             }
             catch (UnauthorizedAccessException)
@@ -701,6 +710,7 @@ namespace Ixdalin.Omneo.FirmwareImageHandling
                 {
                     list.Add(file[i].Header);
                 }
+                file.Dispose();
             }
             return list.ToArray();
         }
@@ -743,7 +753,16 @@ namespace Ixdalin.Omneo.FirmwareImageHandling
             m_fileStream = File.OpenRead(m_fileName);
             BinaryReader reader = new BinaryReader(m_fileStream, Encoding.UTF8);
 
-            Read(ref reader, bHeadersOnly);
+            try
+            {
+                Read(ref reader, bHeadersOnly);
+            }
+            catch
+            {
+                m_fileStream.Close();
+                m_fileStream = null;
+                throw;
+            }
         }
 
         private void Read(ref BinaryReader reader, bool bHeadersOnly)
@@ -816,12 +835,11 @@ namespace Ixdalin.Omneo.FirmwareImageHandling
             writer.Write(-1);
             writer.Write(CURRENT_VERSION);
 
-            // BinaryWriter.Write(string) throws on null, so saving a loaded version 1 or 2 file,
-            // whose model version and description stay null, ends up in the ArgumentException
-            // handler in Save.
-            writer.Write(m_modelName);
-            writer.Write(m_modelVersion);
-            writer.Write(m_modelDescription);
+            // BinaryWriter.Write(string) throws on null, so model fields left null by loading a
+            // version 1 or 2 file are written as empty strings.
+            writer.Write(m_modelName ?? string.Empty);
+            writer.Write(m_modelVersion ?? string.Empty);
+            writer.Write(m_modelDescription ?? string.Empty);
             writer.Write(m_leadingModelId);
             // The count is cast to UInt16 to match Read, so an upload order longer than 65535
             // entries would be cut short on disk.
