@@ -201,6 +201,7 @@ namespace Oca.Ocp1
                         (global::Ocp1Network*)Native,
                         (ushort)sessionID
                         );
+                System.GC.KeepAlive(this);
 
                 return __native_result__;
             }
