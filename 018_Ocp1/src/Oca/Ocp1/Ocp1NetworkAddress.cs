@@ -248,6 +248,17 @@ namespace Oca.Ocp1
                     base.Dispose(false);
                 }
             }
+            else
+            {
+                try
+                {
+                    OcaONetworkAddressRelease_Wrapper();
+                }
+                finally
+                {
+                    base.Dispose(true);
+                }
+            }
         }
     }
 }
