@@ -206,6 +206,18 @@ namespace Oca.Ocp1
                     base.Dispose(false);
                 }
             }
+            else
+            {
+                try
+                {
+                    OcaONetworkNodeIDRelease_Wrapper();
+                }
+                finally
+                {
+                    // Base class's disposal method is called last
+                    base.Dispose(true);
+                }
+            }
         }
     }
 }
