@@ -265,6 +265,18 @@ namespace Oca.Ocp1
                     base.Dispose(false);
                 }
             }
+            else
+            {
+                try
+                {
+                    OcaONetworkSystemInterfaceIDRelease_Wrapper();
+                }
+                finally
+                {
+                    // Base class's disposal method is called last
+                    base.Dispose(true);
+                }
+            }
         }
     }
 }
