@@ -1100,12 +1100,12 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                     {
                         string path = Path.GetFullPath(registryPath);
                         // The user path is skipped if it equals a stored path, ignoring case. When
-                        // IncludeSubFolders is on, it is also skipped if either path begins with
+                        // IncludeSubFolders is on, it is also skipped if either path lies inside
                         // the other. For example, with stored "C:\FW" and user "C:\FW\Dev", the
                         // user path is added only while IncludeSubFolders is false.
                         if (path.Equals(userPath, StringComparison.OrdinalIgnoreCase) ||
-                            (userPath.StartsWith(path, StringComparison.OrdinalIgnoreCase) && IncludeSubFolders) ||
-                            (path.StartsWith(userPath, StringComparison.OrdinalIgnoreCase) && IncludeSubFolders))
+                            (IsSubFolderOf(userPath, path) && IncludeSubFolders) ||
+                            (IsSubFolderOf(path, userPath) && IncludeSubFolders))
                         {
                             bIsPath = false;
                             break;
@@ -1120,6 +1120,12 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                 }
                 return new ReadOnlyCollection<string>(firmwarePaths);
             }
+        }
+
+        private static bool IsSubFolderOf(string path, string parent)
+        {
+            string prefix = parent.EndsWith(Path.DirectorySeparatorChar.ToString()) ? parent : parent + Path.DirectorySeparatorChar;
+            return path.StartsWith(prefix, StringComparison.OrdinalIgnoreCase);
         }
 
         /// <summary>
@@ -1262,6 +1268,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                                     }
                                 }
                             }
+                            failsafeKey.Close();
                         }
                     }
                     else if(FIRMWARE_PATHS == subKey)
@@ -1282,6 +1289,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                                     }
                                 }
                             }
+                            firmwareKey.Close();
                         }
                     }
                     else if (PLUGIN_PATHS == subKey)
@@ -1304,6 +1312,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                                     }
                                 }
                             }
+                            firmwareKey.Close();
                         }
                     }
                 }
@@ -1311,10 +1320,13 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                 //  Allow for old plugin path
                 if(!string.IsNullOrEmpty(pluginPath))
                 {
-                    // The legacy plugin path is appended after all subkey entries, with no
-                    // duplicate check of its own. The filter above is what keeps it from appearing
-                    // twice.
-                    m_pluginPaths.Add(pluginPath);
+                    // The legacy plugin path is appended after all subkey entries, unless it is
+                    // already listed. The filter above keeps subkey entries from listing it a
+                    // second time.
+                    if (!m_pluginPaths.Contains(pluginPath, StringComparer.OrdinalIgnoreCase))
+                    {
+                        m_pluginPaths.Add(pluginPath);
+                    }
                 }
             }
         }
@@ -1411,14 +1423,23 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
             Microsoft.Win32.RegistryKey regKey = null;
             try
             {
-                // The key under LocalMachine is opened for writing. If the key does not exist, or
-                // opening it is denied with a caught exception, the result is null, and every
-                // later read and write becomes a no-op.
+                // The key under LocalMachine is opened for writing. If that is denied, it is
+                // opened read-only, so settings can still be read and writes are ignored. If the
+                // key does not exist, or no open succeeds, the result is null, and every later
+                // read and write becomes a no-op.
                 regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(FWUT_BASE_KEY, true);
             }
             catch (ArgumentNullException) { }
             catch (ObjectDisposedException) { }
             catch (System.Security.SecurityException) { }
+            if (regKey == null)
+            {
+                try
+                {
+                    regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(FWUT_BASE_KEY, false);
+                }
+                catch (System.Security.SecurityException) { }
+            }
             return regKey;
         }
 
