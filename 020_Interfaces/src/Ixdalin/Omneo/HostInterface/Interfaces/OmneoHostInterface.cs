@@ -89,6 +89,8 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
         /// </summary>
         private static OmneoHostInterface m_singleton = null;
 
+        private static readonly object m_singletonLock = new object();
+
         private Thread m_runThread;
 
         private bool m_bRunning;
@@ -99,15 +101,17 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
         /// <returns>Singleton instance</returns>
         public static OmneoHostInterface Instance
         {
-            // Creation is not locked, so two threads calling at the same time could each build an
-            // instance.
+            // Creation is locked, so two threads calling at the same time share one instance.
             get
             {
-                if (null == m_singleton)
+                lock (m_singletonLock)
                 {
-                    m_singleton = new OmneoHostInterface();
+                    if (null == m_singleton)
+                    {
+                        m_singleton = new OmneoHostInterface();
+                    }
+                    return m_singleton;
                 }
-                return m_singleton;
             }
         }
 

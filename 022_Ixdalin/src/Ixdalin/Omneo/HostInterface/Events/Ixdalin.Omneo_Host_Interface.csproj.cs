@@ -621,13 +621,16 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
         {
             get
             {
-                // Lazy creation with no lock. Two threads that both see null may each build an
-                // instance, and the last write wins.
-                if (null == s_singleton)
+                // Lazy creation under a lock, so two threads calling at the same time share one
+                // instance.
+                lock (s_singletonLock)
                 {
-                    s_singleton = new OmneoHostInterface();
+                    if (null == s_singleton)
+                    {
+                        s_singleton = new OmneoHostInterface();
+                    }
+                    return s_singleton;
                 }
-                return s_singleton;
             }
         }
 
@@ -729,6 +732,8 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
         }
 
         private static OmneoHostInterface s_singleton = null;
+
+        private static readonly object s_singletonLock = new object();
 
         internal OmneoHostInterfaceFactory Factory
         {
