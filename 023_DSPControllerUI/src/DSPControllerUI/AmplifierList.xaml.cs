@@ -301,10 +301,11 @@ namespace DSPControllerUI
             MacAddressEventArgs eventargs = e as MacAddressEventArgs;
             if (eventargs != null)
             {
-                // The new address goes into the slot after the current row count, which holds only
-                // while rows fill slots 0..n-1 without gaps; a 257th entry would index past the
-                // 256-slot table.
-                var id = listview.Items.Count;
+                // The new address goes into the first empty slot; when all 256 slots are in use
+                // the address is not added.
+                var id = 0;
+                while (id < 256 && !emptyMacAddress(ref data_.globalcheck.mac[id])) id++;
+                if (id >= 256) return;
                 data_.visible = true;
                 data_.globalcheck.mac[id] = eventargs.macaddress;
                 // A freshly added amplifier starts with its mask bit set, so it shows red until
