@@ -84,9 +84,9 @@ namespace DSPControllerUI
 
 				Children.Add(control);
 
-				// For example, with height 100, ScaleMin -25 and ScaleMax 25, t = 20 gives 100 -
-				// 45*2 - 10 = 0.
-				double v = ActualHeight - (t - scalemin) * (ActualHeight / (scalemax - scalemin)) - control.Height / 2;
+				// For example, with height 100, ScaleMin -25 and ScaleMax 25, t = 20 gives 45*2 - 10
+				// = 80 from the bottom.
+				double v = (t - scalemin) * (ActualHeight / (scalemax - scalemin)) - control.Height / 2;
 
 				control.Content = t.ToString(CultureInfo.InvariantCulture) + " dB";
 				Canvas.SetRight(control, 5);

@@ -51,9 +51,7 @@ namespace DSPControllerUI
         l.Height = 20;
         l.FontSize = 8;
         this.Children.Add(l);
-        // Unlike Axis, this measures from the top, so ScaleMin is drawn at the top. For example,
-        // with a height of 100, ScaleMin -30 and ScaleMax 0, -30 dB gives 100 - 0 - 10 = 90.
-        double bottom = this.ActualHeight - (a - scalemin) * (this.ActualHeight / (scalemax - scalemin)) - l.Height / 2;
+        double bottom = (a - scalemin) * (this.ActualHeight / (scalemax - scalemin)) - l.Height / 2;
         l.Content = a.ToString(System.Globalization.CultureInfo.InvariantCulture) + " dB";
         SetRight(l, 5);
         SetBottom(l, bottom);

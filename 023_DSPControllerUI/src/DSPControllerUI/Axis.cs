@@ -81,7 +81,8 @@ namespace DSPControllerUI
         private static void RangePropertyChanged(DependencyObject obj, DependencyPropertyChangedEventArgs e)
         {
             var element = obj as Axis;
-            element.CreateGainScale();
+            if (element.Orientation == System.Windows.Controls.Orientation.Vertical && !element.Phase)
+                element.CreateGainScale();
         }
 
         //
@@ -404,7 +405,7 @@ namespace DSPControllerUI
                 l.FontSize = 8;
                 this.Children.Add(l);
                 //scale value to height
-                var transpos = this.ActualHeight - (i - scalemin) * (this.ActualHeight / (scalemax - scalemin)) - l.Height / 2;
+                var transpos = (i - scalemin) * (this.ActualHeight / (scalemax - scalemin)) - l.Height / 2;
                 l.Content = i.ToString(CultureInfo.InvariantCulture) + " dB";
                 Canvas.SetRight(l, 5);
                 Canvas.SetBottom(l, transpos);
