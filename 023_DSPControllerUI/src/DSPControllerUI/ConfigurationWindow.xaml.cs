@@ -454,6 +454,7 @@ namespace DSPControllerUI
         private void output_PreviewKeyDown(object sender, KeyEventArgs e)
         {
             int idx = int.Parse((sender as TextBox).Tag.ToString());
+            if (this.globaldevicedata.devicesetting.oc == null) return;
 
             if ((e.Key == Key.Return) || (e.Key == Key.Tab))
             {
@@ -707,9 +708,8 @@ namespace DSPControllerUI
         {
             QuasaRel.UpDownControl upctrl = sender as QuasaRel.UpDownControl;
             int channel = int.Parse(upctrl.Tag.ToString());
-            // Reformats the control array entry for the Tag channel, so for Tag 0 it writes
-            // ampgain1ctrl even when the sender was ampgainctrl.
-            ampgainctrls[channel].Text = globaldevicedata.devicesetting.amp_gain[channel].ToString("F0", CultureInfo.InvariantCulture) + " dB";
+            // Reformats the sending control from the gain stored for its Tag channel.
+            upctrl.Text = globaldevicedata.devicesetting.amp_gain[channel].ToString("F0", CultureInfo.InvariantCulture) + " dB";
         }
 
         private void CheckWindowPosition(Window w)
