@@ -95,7 +95,7 @@ namespace DSPControllerUI
             // The structure size comes from the marshalled layout, not from the managed size; if
             // the array is shorter, null is returned instead of a partial read.
             int rawsize = Marshal.SizeOf(anyType);
-            if (rawsize > rawData.Length)
+            if (rawsize > rawData.Length - position)
             {
                 return null;
             }
@@ -310,7 +310,7 @@ namespace DSPControllerUI
 
             try
             {
-                if (GetFirPoints(globaldevicedata.hdev, Channel, ref globaldevicedata.firparameter[Channel], points, lm, degph, linm, radph) != 0)
+                if (GetFirPoints(globaldevicedata.hdev, chan, ref globaldevicedata.firparameter[chan], points, lm, degph, linm, radph) != 0)
                 {
                     for (int i = 0; i < points; i++)
                     {
@@ -360,6 +360,7 @@ namespace DSPControllerUI
             // The value 0 selects the paste direction of CopyPasteFir; the parameter block read
             // from the clipboard is applied to channel chan.
             CopyPasteFir(globaldevicedata.hdev, chan, ref firparameter, 0, points, lm, degph, linm, radph);
+            globaldevicedata.firparameter[chan] = firparameter;
 
             for (int i = 0; i < points; i++)
             {
@@ -369,8 +370,8 @@ namespace DSPControllerUI
                 p[chan].radPh[i] = radph[i];
             }
 
-            // The control is refreshed from the stored parameters of chan, not from the pasted
-            // block, so it shows what the native call left in globaldevicedata.
+            // The pasted block, as returned by the native call, is stored for chan, and the
+            // control is refreshed from the stored parameters of chan.
             fircontrols[0].SetParameter(ref globaldevicedata.firparameter[chan].header);
             bodeplot.CalculateFirFilter((int)(bodeplot.bodeplot.Width), chan, !(globaldevicedata.firbypass[chan] == 0));
             bodeplot.CalculateFilter0(DATATYPE.FIRHEADER, chan);
