@@ -278,13 +278,13 @@ namespace DSPControllerUI
 
         /// <summary>
         /// The device learns whether the panel is shown; only when it becomes visible is data_,
-        /// which the call may fill through the ref, pushed into the controls. This reads
-        /// globaldevicedata without a null check, unlike the other handlers.
+        /// which the call may fill through the ref, pushed into the controls. Like the other
+        /// handlers, this checks globaldevicedata for null first.
         /// </summary>
         private void Window_IsVisibleChanged(object sender, DependencyPropertyChangedEventArgs e)
         {
             data_.visible = (bool)(e.NewValue);
-            if (globaldevicedata.hdev != 0L)
+            if (globaldevicedata != null && globaldevicedata.hdev != 0L)
             {
                 fnPtrCommand(globaldevicedata.hdev, CMD.GPIO_DATA, 0, 0, ref data_);
             }
@@ -460,6 +460,7 @@ namespace DSPControllerUI
                 txjobdata[i].id = data.txjob[i].id;
                 txjobdata[i].job.fnct = (TX_JOB_FUNCTION)data.txjob[i].job.fnct;
                 txjobdata[i].job.ms = data.txjob[i].job.ms;
+                txjobdata[i].job.inverse = data.txjob[i].job.inverse;
                 ConvertToJob(txjobdata[i].job.prm, data.txjob[i].job.prm);
             }
             txjobs.SetData(txjobdata);
