@@ -830,7 +830,7 @@ namespace DSPControllerUI
                 }
 
                 dummy = valuetostring2(ref inputsource_data.pilotthresh[i], "dB", -1000f, 1000f);
-                if (!pilotthresh[c].IsFocused && pilotfreq[c].Text != dummy)
+                if (!pilotthresh[c].IsFocused && pilotthresh[c].Text != dummy)
                 {
                     pilotthresh[c].Text = dummy;
                 }
