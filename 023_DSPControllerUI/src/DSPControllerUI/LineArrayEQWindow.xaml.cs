@@ -43,7 +43,7 @@ namespace DSPControllerUI {
                 if(outp[i] != null) {
                     for(int j = 0; j < 5; j++) {
                         // update eq control
-                        eqfilterbank.eqcontrols[j].SetParameter(ref globaldevicedata.linearrayeqarray[i, j].eq);
+                        if(i == channel) eqfilterbank.eqcontrols[j].SetParameter(ref globaldevicedata.linearrayeqarray[i, j].eq);
                         // update bode plot
                         bodeplot.CalculateFilter(DATATYPE.LINEARRAYEQ, i, j);
                     }
