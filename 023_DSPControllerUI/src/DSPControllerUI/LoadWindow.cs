@@ -144,14 +144,15 @@ namespace DSPControllerUI
 
             // Each curve is first shown according to the stored ui flags. SetSweepResult then
             // rebuilds its points.
-            for (int i = 0; i < 8; ++i)
+            for (int i = 0; globaldevicedata != null && i < 8; ++i)
             {
                 polyline[i].Visibility = globaldevicedata.ui.showmeas[i] ? Visibility.Visible : Visibility.Hidden;
                 refpolyline[i].Visibility = globaldevicedata.ui.showref[i] ? Visibility.Visible : Visibility.Hidden;
                 tolpolyline[i].Visibility = globaldevicedata.ui.showref[i] ? Visibility.Visible : Visibility.Hidden;
                 SetSweepResult(i);
             }
-            SetOnline();
+            if (globaldevicedata != null)
+                SetOnline();
 
             // After the initial build only channel 0's curves stay visible. enable_events is set
             // last so that setting SelectedIndex above does not run range_SelectionChanged during
