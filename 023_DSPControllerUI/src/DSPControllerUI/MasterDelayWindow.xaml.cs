@@ -58,7 +58,7 @@ namespace DSPControllerUI
 
             // -1 in tag marks that no drag has started.
             drag.tag = -1;
-            drag.chan = 0;
+            drag.chan = -1;
 
             delaycontrols[0] = delay1;
 
@@ -353,6 +353,7 @@ namespace DSPControllerUI
                         else
                             speaker[drag.chan].BitmapEffect = null;
                     }
+                    drag.chan = -1;
                 }
             }
         }
@@ -457,6 +458,8 @@ namespace DSPControllerUI
                 delaycontrols[0].channellabel.Foreground = new SolidColorBrush(Colors.White);
                 speaker[drag.chan].Cursor = Cursors.Hand;
                 UpdateSpeakerPosition(drag.chan);
+                if (!speaker[drag.chan].IsMouseOver)
+                    drag.chan = -1;
             }
         }
 
@@ -494,7 +497,7 @@ namespace DSPControllerUI
             delaycontrols[0].SetDelay(globaldevicedata.masterdelay[ipos].delayvalue);
             delaycontrols[0].SetBypass(globaldevicedata.masterdelay[ipos].bypass);
             UpdateSpeakerPosition(ipos);
-            bodeplot.CalculateFilter00(DATATYPE.MASTERDELAY, drag.chan);
+            bodeplot.CalculateFilter00(DATATYPE.MASTERDELAY, ipos);
         }
 
         public void SetTempValue(float f)

@@ -50,7 +50,7 @@ namespace DSPControllerUI
             InitializeComponent();
 
             drag.tag = -1;
-            drag.chan = 0;
+            drag.chan = -1;
 
             delaycontrols[0] = delay1;
 
@@ -343,6 +343,7 @@ namespace DSPControllerUI
                             this.speaker[drag.chan].BitmapEffect = null;
                         }
                     }
+                    drag.chan = -1;
                 }
             }
         }
@@ -476,6 +477,8 @@ namespace DSPControllerUI
                 delaycontrols[0].channellabel.Foreground = new SolidColorBrush(Colors.White);
                 speaker[drag.chan].Cursor = Cursors.Hand;
                 UpdateSpeakerPosition(drag.chan);
+                if (!speaker[drag.chan].IsMouseOver)
+                    drag.chan = -1;
             }
         }
 
