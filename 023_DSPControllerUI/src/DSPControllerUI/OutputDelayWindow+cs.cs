@@ -48,7 +48,7 @@ namespace DSPControllerUI
             // A tag of -1 means no speaker is under the mouse. MouseMove only starts a drag when
             // chan is above -1.
             drag.tag = -1;
-            drag.chan = 0;
+            drag.chan = -1;
             delaycontrols[0] = delay1;
 
             speaker[0] = SpeakerGreen;
@@ -270,7 +270,7 @@ namespace DSPControllerUI
                 }
 
                 SolidColorBrush brush = new SolidColorBrush(c);
-                // drag.chan records the last hovered speaker. MouseMove uses it to decide which
+                // drag.chan records the hovered speaker. MouseMove uses it to decide which
                 // output a drag changes.
                 drag.chan = tag;
 
@@ -289,6 +289,7 @@ namespace DSPControllerUI
                         if (speaker[drag.chan].BitmapEffect == null) RemoveEffect();
                         else speaker[drag.chan].BitmapEffect = null;
                     }
+                    drag.chan = -1;
                 }
             }
         }
@@ -400,6 +401,8 @@ namespace DSPControllerUI
 
                 speaker[drag.chan].Cursor = Cursors.Hand;
                 UpdateSpeakerPosition(drag.chan);
+                if (!speaker[drag.chan].IsMouseOver)
+                    drag.chan = -1;
             }
         }
 
