@@ -58,6 +58,8 @@ namespace DSPControllerUI
             }
             else
             {
+                lockorunlock.IsEnabled = true;
+                setpassword.IsEnabled = true;
                 // Bit 21 set means presets are writable, so the button offers to lock; clear
                 // offers to unlock.
                 if (bit21)
@@ -88,6 +90,7 @@ namespace DSPControllerUI
             Timer.Tick += new EventHandler(worker);
             Timer.Interval = new TimeSpan(0, 0, 1);
             Timer.Start();
+            Closed += (s, e) => Timer.Stop();
         }
 
         private void lockorunlock_Click(object sender, RoutedEventArgs e)
