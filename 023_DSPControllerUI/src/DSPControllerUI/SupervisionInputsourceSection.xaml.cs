@@ -48,7 +48,7 @@ namespace DSPControllerUI
 
             if (tag >= 200 && tag < 300)        // enable
             {
-                int no = tag % 1000;
+                int no = tag - 200;
                 BIT.setonebit(ref data_.stateflags.src[groupid].src, no, c.IsChecked == true ? true : false);   
             }
             fnPtrCommand(globaldevicedata.hdev, CMD.STATEFLAGS_DATA, 0, 0, ref data_);
