@@ -412,9 +412,12 @@ namespace DSPControllerUI
             globaldevicedata.xoverarray[output].Parameter(bodeplot.GetSampleRate(), ref globaldevicedata.xoverarray[output].xoverex);
             fnPtrCommand(globaldevicedata.hdev, CMD.XOVEREX, output, 0, ref globaldevicedata.xoverarray[output].xoverex);
             globaldevicedata.xoverarray[output].Parameter(bodeplot.GetSampleRate(), ref globaldevicedata.xoverarray[output].xoverex);
-            // The single editor is loaded with the pasted values even when the target is not the
+            // The single editor is only loaded with the pasted values when the target is the
             // selected output.
-            xovercontrols[0].SetParameter( ref globaldevicedata.xoverarray[output].xoverex);
+            if (output == Channel)
+            {
+                xovercontrols[0].SetParameter( ref globaldevicedata.xoverarray[output].xoverex);
+            }
             bodeplot.CalculateFilter(DATATYPE.MXOVER, output, 0);
             bodeplot.CalculateFilter(DATATYPE.MXOVER, output, 1);
             bodeplot.CalculateFilter0(DATATYPE.MXOVER, output);
@@ -438,9 +441,9 @@ namespace DSPControllerUI
             IntPtr ptr = Marshal.AllocHGlobal(size);
             Marshal.StructureToPtr(xoe, ptr, true);
             Marshal.Copy(ptr, filt, 0, size);
+            Marshal.FreeHGlobal(ptr);
             ms.Write(filt, 0, size);
             Clipboard.SetData("XOVEREX", ms);
-            Marshal.FreeHGlobal(ptr);
         }
 
         /// <summary>
