@@ -69,12 +69,22 @@ namespace DSPControllerUI
         void RaiseMacAddressEvent()
         {
             MacAddressEventArgs args = new MacAddressEventArgs(MacAddressEvent);
-            args.macaddress.b[0] = Convert.ToByte(byte1.Text, 16);
-            args.macaddress.b[1] = Convert.ToByte(byte2.Text, 16);
-            args.macaddress.b[2] = Convert.ToByte(byte3.Text, 16);
-            args.macaddress.b[3] = Convert.ToByte(byte4.Text, 16);
-            args.macaddress.b[4] = Convert.ToByte(byte5.Text, 16);
-            args.macaddress.b[5] = Convert.ToByte(byte6.Text, 16);
+            try
+            {
+                args.macaddress.b[0] = Convert.ToByte(byte1.Text, 16);
+                args.macaddress.b[1] = Convert.ToByte(byte2.Text, 16);
+                args.macaddress.b[2] = Convert.ToByte(byte3.Text, 16);
+                args.macaddress.b[3] = Convert.ToByte(byte4.Text, 16);
+                args.macaddress.b[4] = Convert.ToByte(byte5.Text, 16);
+                args.macaddress.b[5] = Convert.ToByte(byte6.Text, 16);
+            }
+            catch (Exception ex)
+            {
+                if (!(ex is FormatException || ex is OverflowException || ex is ArgumentException))
+                    throw;
+                MessageBox.Show(this, "Invalid MAC address. Each byte must be a hexadecimal value from 00 to FF.");
+                return;
+            }
             RaiseEvent(args);       // fire the event
         }
 
