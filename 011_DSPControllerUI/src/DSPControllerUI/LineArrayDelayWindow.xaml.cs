@@ -187,11 +187,11 @@ namespace DSPControllerUI
 		public void SetDelayOptions()
 		{
 			// Events are suppressed while the combo boxes are set up, so that selecting the
-			// default unit does not convert or resend delays.
+			// stored unit does not convert or resend delays.
 			enable_events = false;
 
 			tempunit.SelectedIndex = tu;
-			this.selectEntry(DELAYUNIT.MS);
+			this.selectEntry(globaldevicedata.linearraydelay[0].unit);
 
 			enable_events = true;
 		}

@@ -162,7 +162,7 @@ namespace DSPControllerUI
             // handlers do not convert or resend delays during initialisation.
             enable_events = false;
             tempunit.SelectedIndex = tu;
-            selectEntry(DSP.DELAYUNIT.MS);
+            selectEntry((DSP.DELAYUNIT)globaldevicedata.masterdelay[0].unit);
             enable_events = true;
         }
 

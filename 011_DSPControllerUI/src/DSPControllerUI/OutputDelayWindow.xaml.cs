@@ -238,9 +238,7 @@ namespace DSPControllerUI
             enable_events = false;
 
             tempunit.SelectedIndex = tu;
-            // Always starts in ms, regardless of the unit stored in the channel data;
-            // SetAllDelayControls later selects the stored unit.
-            selectEntry(DSP.DELAYUNIT.MS);
+            selectEntry(globaldevicedata.outputdelay[0].unit);
 
             enable_events = true;
         }

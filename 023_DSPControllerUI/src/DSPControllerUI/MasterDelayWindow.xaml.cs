@@ -233,12 +233,11 @@ namespace DSPControllerUI
         public void SetDelayOptions()
         {
             // Turns off the unit handlers while the combos are set in code. Otherwise selecting
-            // "ms" here would convert and resend all eight delays.
+            // the unit here would convert and resend all eight delays.
             enable_events = false;
 
             tempunit.SelectedIndex = tu;
-            // The unit combo always starts at ms here, whatever unit the stored delays use.
-            selectEntry(DSP.DELAYUNIT.MS);
+            selectEntry(globaldevicedata.masterdelay[0].unit);
                        
             enable_events = true;
         }

@@ -200,7 +200,7 @@ namespace DSPControllerUI
             enable_events = false;
             tempunit.SelectedIndex = tu;
 
-            selectEntry(DSP.DELAYUNIT.MS);
+            selectEntry(globaldevicedata.outputdelay[0].unit);
             enable_events = true;
         }
 

@@ -244,7 +244,7 @@ namespace DSPControllerUI
             enable_events = false;
 
             tempunit.SelectedIndex = tu;
-            selectEntry(DSP.DELAYUNIT.MS);
+            selectEntry(globaldevicedata.linearraydelay[0].unit);
 
             enable_events = true;
         }
