@@ -88,9 +88,10 @@ namespace DSPControllerUI
             mr.type = MDATATYPE.TYPE_STRING;
             mr.idc = 0;
             mr.pszKeyword = "Ch" + (Channel + 1).ToString() + ".Description";
-            // The 64-byte unmanaged buffer is allocated on every Loaded event, and this control
-            // never frees it.
-            mr.lParam = Marshal.AllocHGlobal(64);
+            // The 64-byte unmanaged buffer is allocated on the first Loaded event and reused
+            // afterwards; this control never frees it.
+            if (mr.lParam == IntPtr.Zero)
+                mr.lParam = Marshal.AllocHGlobal(64);
             chnr.Content = Caption;
         }
 
@@ -484,7 +485,7 @@ namespace DSPControllerUI
                 // again and that value is resent.
                 SetLevel(level_);
 
-                if (globaldevicedata.hdev != null)
+                if (globaldevicedata.hdev != 0)
                     fnFloatCommand(globaldevicedata.hdev, CMD.LEVEL, Channel, 0, level_);
 
                 e.Handled = true;
@@ -494,7 +495,7 @@ namespace DSPControllerUI
                 {
                     SetLevel(level_);
 
-                    if (globaldevicedata.hdev != null)
+                    if (globaldevicedata.hdev != 0)
                         fnFloatCommand(globaldevicedata.hdev, CMD.LEVEL, Channel, 0, level_);
 
                     e.Handled = true;
@@ -522,7 +523,7 @@ namespace DSPControllerUI
 
                         SetLevel(level_);
 
-                        if (globaldevicedata.hdev != null)
+                        if (globaldevicedata.hdev != 0)
                             fnFloatCommand(globaldevicedata.hdev, CMD.LEVEL, Channel, 0, level_);
 
                         e.Handled = true;
@@ -548,7 +549,7 @@ namespace DSPControllerUI
 
                             SetLevel(level_);
 
-                            if (globaldevicedata.hdev != null)
+                            if (globaldevicedata.hdev != 0)
                                 fnFloatCommand(globaldevicedata.hdev, CMD.LEVEL, Channel, 0, level_);
 
                             e.Handled = true;
@@ -560,7 +561,7 @@ namespace DSPControllerUI
             // Leaving the box discards any uncommitted text and resends the stored level.
             SetLevel(level_);
 
-            if (globaldevicedata.hdev != null)
+            if (globaldevicedata.hdev != 0)
                 fnFloatCommand(globaldevicedata.hdev, CMD.LEVEL, Channel, 0, level_);
         }
     }
