@@ -312,7 +312,7 @@ namespace DSPControllerUI
                 // it.
                 savepreset.IsEnabled=true;
             }
-            else if(globaldevicedata.devicesetting.loadedpreset<21)
+            else if(globaldevicedata.devicesetting.loadedpreset>=20 && globaldevicedata.devicesetting.loadedpreset<21)
             {
                 loadedpreset.Content="F"+(globaldevicedata.devicesetting.loadedpreset-20+1).ToString("D2");
                 savepreset.IsEnabled=false;
