@@ -138,7 +138,10 @@ namespace DSPControllerUI
                     }
                 }
             }
-            catch { }
+            catch (Exception ex)
+            {
+                MessageBox.Show(ex.Message, "Load Speaker", MessageBoxButton.OK, MessageBoxImage.Error);
+            }
         }
 
         private void speaker_ClearSpeaker(object sender, RoutedEventArgs e)
