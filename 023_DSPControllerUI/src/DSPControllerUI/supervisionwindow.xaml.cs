@@ -90,8 +90,8 @@ namespace DSPControllerUI
 
         /// <summary>
         /// Reads a frequency typed as "440 Hz" or "2k". Digits are collected, spaces are skipped,
-        /// and 'k' or 'K' ends the scan and multiplies by 1000. The first '.' or ',' is passed over
-        /// without being copied, and any other character ends the scan, so unit text is ignored. An
+        /// and 'k' or 'K' ends the scan and multiplies by 1000. The first '.' or ',' is copied as
+        /// the decimal point, and any other character ends the scan, so unit text is ignored. An
         /// empty digit string makes TryParse fail and returns false.
         /// </summary>
         private bool GetFreqFromString(ref string s, out int ival)
@@ -113,6 +113,7 @@ namespace DSPControllerUI
                     if (dec == 0)
                     {
                         dec = 1;
+                        ss += '.';
                         continue;
                     };
                 };
