@@ -190,9 +190,10 @@ namespace SolreNor
 		    path = path + "\\Temp\\" + globaldevicedata.objectname + ".ds";
 
 		    // Load setting from remote entity
+		    System.IO.StreamReader sr = null;
 		    try
 		    {
-		        System.IO.StreamReader sr = new System.IO.StreamReader(path);
+		        sr = new System.IO.StreamReader(path);
 
 		        // Unknown keywords are skipped. Any read or parse error ends the loop and keeps
 		        // whatever was read up to that line, because the outer catch swallows it.
@@ -295,6 +296,11 @@ namespace SolreNor
 		    }
 		    catch (Exception)
 		    {
+		    }
+		    finally
+		    {
+		        if (sr != null)
+		            sr.Close();
 		    }
 		    // "debug" file present - hidden functions are viewed
 		    string path2 = System.IO.Path.GetDirectoryName(Process.GetCurrentProcess().MainModule.FileName);
@@ -729,13 +735,15 @@ namespace SolreNor
                 int dpiX = 96;
                 int dpiY = 96;
 
-                // On this branch dpiX and dpiY stay at 96, so the original size is taken at 1:1.
+                // On this branch dpiX and dpiY come from the window's device transform.
                 if (null != System.Windows.Application.Current)
                 {
                     System.Windows.Window window = System.Windows.Application.Current.MainWindow;
                     System.Windows.PresentationSource presentationSource = System.Windows.PresentationSource.FromVisual(window);
                     CompositionTarget compositionTarget = presentationSource.CompositionTarget;
                     Matrix m = compositionTarget.TransformToDevice;
+                    dpiX = (int)(96 * m.M11);
+                    dpiY = (int)(96 * m.M22);
                 }
                 else
                 {
