@@ -190,9 +190,12 @@ public class TGXRemoteAmpUIUIInterface : ISolreNor
 			break;
 		case DSPControllerUI.CMD.ARRAYPOLARITY:
 			m_window.globaldevicedata.arraypolarity[c] = val;
-			// Unlike the other cases, minilinearraydelay[c] is not null-checked here, so it must
-			// already exist.
-			m_window.signalflowwindow.minilinearraydelay[c].UpdateLeds();
+			// As in the other cases, minilinearraydelay[c] is null-checked here, since it may not
+			// exist yet.
+			if(m_window.signalflowwindow.minilinearraydelay[c] != null)
+			{
+				m_window.signalflowwindow.minilinearraydelay[c].UpdateLeds();
+			}
 			m_window.linearraydelaywindow.UpdatePolarity(c);
 			break;
 
@@ -232,8 +235,11 @@ public class TGXRemoteAmpUIUIInterface : ISolreNor
 
 		case DSPControllerUI.CMD.ARRAYTRIM:
 			m_window.globaldevicedata.arraytrim[c] = val;
-			// minilinearraydelay[c] must already exist here, because there is no null check.
-			m_window.signalflowwindow.minilinearraydelay[c].UpdateLeds();
+			// minilinearraydelay[c] may not exist yet, so it is null-checked.
+			if(m_window.signalflowwindow.minilinearraydelay[c] != null)
+			{
+				m_window.signalflowwindow.minilinearraydelay[c].UpdateLeds();
+			}
 			m_window.linearraydelaywindow.UpdateTrim(c);
 			break;
 
