@@ -10,11 +10,11 @@ namespace DspPlugins.Tests
     public class SolreNorTests
     {
         [Fact]
-        public void JobChannelMaskStartsAllOnAndItsBitfieldFollowsTheCheckboxesOnceOneChanges()
+        public void JobChannelMaskStartsAllOnAndItsBitfieldFollowsTheCheckboxes()
         {
             var prm = new Gpio.JOB_PRM();
             Assert.True(prm.channelMask.All(c => c.BinaryFlag));
-            Assert.Null(prm.channelMaskAsBitfield);
+            Assert.Equal(Enumerable.Repeat(true, 8), prm.channelMaskAsBitfield);
 
             string changed = null;
             prm.PropertyChanged += (s, e) => changed = e.PropertyName;

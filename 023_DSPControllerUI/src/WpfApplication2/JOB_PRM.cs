@@ -103,12 +103,13 @@ namespace WpfApplication2
             stflagbits_.chnflags = new byte[4];
             // Eight channels, matching the SizeConst of channelMaskAsBitfield.
             channelMask = CheckBoxBoolean.Create(8);
+            channelMaskAsBitfield = channelMask.Select(x => x.BinaryFlag).ToArray();
             foreach (var ch in channelMask)
                 ch.PropertyChanged +=
                     (s, e) =>
                     {
                         // The bitfield is rebuilt from the list on every checkbox change, so it
-                        // only exists after the first change; before that it stays null.
+                        // always mirrors the current checkbox states.
                         channelMaskAsBitfield = channelMask.Select(x => x.BinaryFlag).ToArray();
                         // forward notify to job 
                         NotifyAnyChanged(s, e.PropertyName);
