@@ -273,6 +273,7 @@ namespace WpfApplication2
         public NumericalTextBox()
         {
             PreviewTextInput += TextBox1_PreviewTextInput;
+            DataObject.AddPastingHandler(this, TextBoxPasting);
         }
 
         public int MinValue { get; set; }
