@@ -77,6 +77,7 @@ namespace Ixdalin.Omneo.Gui
 		/// </summary>
 		protected override void OnSizeChanged( EventArgs e )
 		{
+			base.OnSizeChanged( e );
 			UpdateStyles();
 		}
 

@@ -87,7 +87,7 @@ namespace Ixdalin.Omneo.Gui
 		/// </summary>
 		protected override void OnSizeChanged( EventArgs e )
 		{
-			// The base handler is not called here; only the styles are reapplied.
+			base.OnSizeChanged( e );
 			UpdateStyles();
 		}
 
