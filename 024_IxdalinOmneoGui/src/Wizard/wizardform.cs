@@ -48,6 +48,10 @@ namespace Ixdalin.Omneo.Gui.Wizard
 		/// </summary>
 		private void OnNextButtonClick( object sender, EventArgs e )
 		{
+			if ( null == m_wizard )
+			{
+				return;
+			}
 			// A null NextControl means the wizard is done, and Success picks the result.
 			IWizardControl next = m_wizard.NextControl;
 			if ( null != next )
@@ -78,6 +82,10 @@ namespace Ixdalin.Omneo.Gui.Wizard
 		/// </summary>
 		private void OnBackButtonClick( object sender, EventArgs e )
 		{
+			if ( null == m_wizard )
+			{
+				return;
+			}
 			IWizardControl prev = m_wizard.PreviousControl;
 
 			if ( null != prev )
