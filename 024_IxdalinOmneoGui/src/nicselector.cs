@@ -249,6 +249,8 @@ namespace Ixdalin.Omneo.Gui
 					isIPv6NIC = dlg.UseIPv6;
 					unicastAddresses = ( dlg.UseIPv6 ? ipv6NetworkInterfaces : ipv4NetworkInterfaces )[ selectedIndex ].GetIPProperties().UnicastAddresses;
 				}
+				dlg.Dispose();
+				semaphore.Dispose();
 			}
 			// Single NIC - select it without displaying a dialog
 			else if ( listIPv4 && ( 0 < ipv4Interfaces.Count ) )
@@ -261,6 +263,7 @@ namespace Ixdalin.Omneo.Gui
 					selectedIndex = i;
 				}
 				dnsSuffix = ipv4Interfaces[ selectedIndex ].DNSSuffix;
+				selectedIndexName = ipv4Interfaces[ selectedIndex ].InterfaceName;
 				isIPv6NIC = false;
 				unicastAddresses = ipv4NetworkInterfaces[ selectedIndex ].GetIPProperties().UnicastAddresses;
 			}
@@ -272,6 +275,7 @@ namespace Ixdalin.Omneo.Gui
 					selectedIndex = i;
 				}
 				dnsSuffix = ipv6Interfaces[ selectedIndex ].DNSSuffix;
+				selectedIndexName = ipv6Interfaces[ selectedIndex ].InterfaceName;
 				isIPv6NIC = true;
 				unicastAddresses = ipv6NetworkInterfaces[ selectedIndex ].GetIPProperties().UnicastAddresses;
 			}

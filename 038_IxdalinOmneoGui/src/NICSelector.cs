@@ -284,6 +284,8 @@ namespace Ixdalin.Omneo.Gui
 					// the family the name and suffix were read from.
 					unicastAddresses = ( isIPv6NIC ? ipv6NICs : ipv4NICs )[selectedIndex].GetIPProperties().UnicastAddresses;
 				}
+				dialog.Dispose();
+				semaphore.Dispose();
 			}
 			else if ( listIPv4 && ipv4Adapters.Count > 0 )
 			{
@@ -291,9 +293,9 @@ namespace Ixdalin.Omneo.Gui
 				foreach ( int index in ipv4Adapters.Keys )
 					selectedIndex = index;
 				// Reaching here means each requested family has at most one adapter, so the loop
-				// leaves selectedIndex on the single key. selectedIndexName keeps the caller's
-				// value.
+				// leaves selectedIndex on the single key.
 				dnsSuffix = ipv4Adapters[selectedIndex].DNSSuffix;
+				selectedIndexName = ipv4Adapters[selectedIndex].InterfaceName;
 				isIPv6NIC = false;
 				unicastAddresses = ipv4NICs[selectedIndex].GetIPProperties().UnicastAddresses;
 			}
@@ -304,6 +306,7 @@ namespace Ixdalin.Omneo.Gui
 					selectedIndex = index;
 				// Used only when IPv4 was not requested or had no adapter.
 				dnsSuffix = ipv6Adapters[selectedIndex].DNSSuffix;
+				selectedIndexName = ipv6Adapters[selectedIndex].InterfaceName;
 				isIPv6NIC = true;
 				unicastAddresses = ipv6NICs[selectedIndex].GetIPProperties().UnicastAddresses;
 			}
