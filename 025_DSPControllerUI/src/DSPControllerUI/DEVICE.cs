@@ -447,15 +447,15 @@ namespace DSPControllerUI
             }
 
         /// <summary>
-        /// Writes Source's marshalled bytes into Dest at idx. StructureToPtr with fDeleteOld = true
-        /// frees the contents of the fresh block, which are unset before the copy.
+        /// Writes Source's marshalled bytes into Dest at idx. StructureToPtr with fDeleteOld = false
+        /// leaves the unset contents of the fresh block alone before the copy.
         /// </summary>
         public static void CopyToByteArray<T>(Object Source, byte[] Dest, int idx=0)
             {
        
             int sizeType = Marshal.SizeOf(Source);
             IntPtr src = Marshal.AllocHGlobal(sizeType);
-            Marshal.StructureToPtr(Source, src, true);
+            Marshal.StructureToPtr(Source, src, false);
 
             Marshal.Copy(src, Dest, idx, sizeType);
             Marshal.FreeHGlobal(src);
