@@ -271,7 +271,7 @@ namespace DSPControllerUI
                 float filter_pos;
                 float limit = 0.0F, lim2;
                 float LogAtmp = hitolloadvalue[c][i - istart];
-                for (float pos = (float)(i - filtercoif); pos < i + filtercoif; pos += (float)filtercoif / ntableresolution)
+                for (float pos = (float)(i - istart - filtercoif); pos < i - istart + filtercoif; pos += (float)filtercoif / ntableresolution)
                 {
                     // Window positions outside the data still advance k, so the sine entry stays
                     // tied to the offset within the window.
@@ -315,7 +315,7 @@ namespace DSPControllerUI
                 float filter_neg;
                 float limit = 0.0F, lim2;
                 float LogAtmp = lotolloadvalue[c][i - istart];
-                for (float pos = (float)(i - filtercoif); pos < i + filtercoif; pos += (float)filtercoif / ntableresolution)
+                for (float pos = (float)(i - istart - filtercoif); pos < i - istart + filtercoif; pos += (float)filtercoif / ntableresolution)
                 {
                     if (pos < 0.0F || pos >= (float)n)
                     {
