@@ -49,9 +49,10 @@ namespace DSPControllerUI
                 update = true;
             }
 
-            // Once bit 20 is clear or the device is offline, this branch disables lock/unlock, and
-            // nothing in this method re-enables it. It only sets the label, so the button stays
-            // disabled for the rest of the dialog's life.
+            // Lock/unlock is enabled first; once bit 20 is clear or the device is offline, this
+            // branch disables it again. Otherwise only the label is set.
+            lockorunlock.IsEnabled = true;
+            setpassword.IsEnabled = true;
             if (!bit20 || online==0) { 
              
                 lockorunlock.IsEnabled = false;
@@ -98,6 +99,7 @@ namespace DSPControllerUI
             Timer.Tick += new EventHandler(worker);
             Timer.Interval = new TimeSpan(0, 0, 1);
             Timer.Start();
+            Closed += (s, e) => Timer.Stop();
         }
 
 
