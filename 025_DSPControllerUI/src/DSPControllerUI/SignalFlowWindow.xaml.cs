@@ -291,10 +291,10 @@ namespace DSPControllerUI
         public void SetStateFlags()
         {
 
-            // The XOR is true only when the bit and the current enabled state differ, so IsEnabled
-            // is written only on a change.
-            if (BIT.getonebit(ref globaldevicedata.supermeter_reading.device.stateflag,
-                    (byte)STFLAG.STFLG_AMP_DV_OWNER_ID) ^ storetopreset.IsEnabled)
+            // The XOR is true only when the wanted state and the current enabled state differ, so
+            // IsEnabled is written only on a change.
+            if ((BIT.getonebit(ref globaldevicedata.supermeter_reading.device.stateflag,
+                    (byte)STFLAG.STFLG_AMP_DV_OWNER_ID) || globaldevicedata.supervision.online == 0) ^ storetopreset.IsEnabled)
             {
 
                 storetopreset.IsEnabled =
