@@ -88,9 +88,8 @@ namespace DSPControllerUI
         }
         /// <summary>
         /// Parses a level or temperature. Digits, '.', ',', '+' and '-' are collected and spaces
-        /// are skipped, so "-12 dBu" gives -12. Commas are passed through unchanged, and under the
-        /// invariant culture with AllowThousands they are read as group separators rather than as a
-        /// decimal point.
+        /// are skipped, so "-12 dBu" gives -12. Commas are collected as '.', so they are read as a
+        /// decimal point, as in the frequency box.
         /// </summary>
         bool GetFloatFromString(ref string s, out float fval)
         {
@@ -103,7 +102,7 @@ namespace DSPControllerUI
               c = ch;
               if (c >= '0' && c <= '9' || c == '.' || c == ',' || c == '-' || c == '+')
               {
-                 sf += c;
+                 sf += c == ',' ? '.' : c;
               }
               else if (c != ' ')
               {
