@@ -454,7 +454,7 @@ namespace DSPControllerUI
                 {
                     // Changing the condition keeps the debounce bits and zeroes the parameter
                     // bytes, because each condition has its own parameter layout.
-                    w.globaldevicedata.gpocfg[idx].time10_fcnt6_inv_sync = (w.globaldevicedata.gpocfg[idx].time10_fcnt6_inv_sync & 0x3ff) | ((value & 0x3f) << 10);
+                    w.globaldevicedata.gpocfg[idx].time10_fcnt6_inv_sync = (w.globaldevicedata.gpocfg[idx].time10_fcnt6_inv_sync & ~(0x3f << 10)) | ((value & 0x3f) << 10);
                     for (int i = 0; i < w.globaldevicedata.gpocfg[idx].prm.Length; i++)
                         w.globaldevicedata.gpocfg[idx].prm[i] = 0;
                     NotifyPropertyChanged("Condition");
@@ -524,7 +524,7 @@ namespace DSPControllerUI
                         // The dB value must fit an sbyte, -128 to 127. Out-of-range or non-integer
                         // text leaves prm unchanged.
                         if (sbyte.TryParse(value, out vu.db))
-                            DEVICE.CopyToByteArray<sbyte>(vu, w.globaldevicedata.gpocfg[idx].prm);
+                            DEVICE.CopyToByteArray<GPOPRM_VU>(vu, w.globaldevicedata.gpocfg[idx].prm);
                     }
                     else if (ConditionIdx == 8)
                     {
@@ -648,7 +648,7 @@ namespace DSPControllerUI
                 }
                 set
                 {
-                    w.globaldevicedata.txjobs[idx].time10_fcnt6_inv = (w.globaldevicedata.txjobs[idx].time10_fcnt6_inv & 0x3ff) | ((value & 0x3f) << 10);
+                    w.globaldevicedata.txjobs[idx].time10_fcnt6_inv = (w.globaldevicedata.txjobs[idx].time10_fcnt6_inv & ~(0x3f << 10)) | ((value & 0x3f) << 10);
                     for(int i=0;i<w.globaldevicedata.txjobs[idx].prm.Length;i++)
                         w.globaldevicedata.txjobs[idx].prm[i] = 0;
                     NotifyPropertyChanged("Condition");
@@ -706,19 +706,19 @@ namespace DSPControllerUI
                 {
                     if (ConditionIdx == 2)
                     {
-                        float f = (float)DEVICE.CopyFromByteArray<float>(w.globaldevicedata.txjobs[idx].prm);
+                        GPIOPRM_PRM gpi = DEVICE.CopyFromByteArray<GPIOPRM_PRM>(w.globaldevicedata.txjobs[idx].prm);
+                        float f = 0f;
                         if (float.TryParse(value, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out f))
                         {
-                            DEVICE.CopyToByteArray<float>(f, w.globaldevicedata.txjobs[idx].prm);
+                            DEVICE.CopyToByteArray<float>(f, gpi.value);
+                            DEVICE.CopyToByteArray<GPIOPRM_PRM>(gpi, w.globaldevicedata.txjobs[idx].prm);
                         }
                     }
                     else if (ConditionIdx == 4)
                     {
-                        float f = (float)DEVICE.CopyFromByteArray<float>(w.globaldevicedata.txjobs[idx].prm);
-                        if (float.TryParse(value, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out f))
-                        {
-                            DEVICE.CopyToByteArray<float>(f, w.globaldevicedata.txjobs[idx].prm);
-                        }
+                        GPOPRM_VU vu = DEVICE.CopyFromByteArray<GPOPRM_VU>(w.globaldevicedata.txjobs[idx].prm);
+                        if (sbyte.TryParse(value, out vu.db))
+                            DEVICE.CopyToByteArray<GPOPRM_VU>(vu, w.globaldevicedata.txjobs[idx].prm);
                     }
                     else if (ConditionIdx == 8)
                     {
@@ -1541,6 +1541,11 @@ namespace DSPControllerUI
             else if (tb.DataContext.GetType() == typeof(RXJob))
             {
                 RXJob gpi = (RXJob)(tb.DataContext);
+                gpi.NotifyPropertyChanged("DebounceTime");
+            }
+            else if (tb.DataContext.GetType() == typeof(GPOCFG))
+            {
+                GPOCFG gpi = (GPOCFG)(tb.DataContext);
                 gpi.NotifyPropertyChanged("DebounceTime");
             }
             else if (tb.DataContext.GetType() == typeof(TXJob))
