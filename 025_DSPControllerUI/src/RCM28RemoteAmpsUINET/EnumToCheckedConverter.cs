@@ -21,9 +21,12 @@ namespace RCM28RemoteAmpsUINET
 
 		public object ConvertBack(object value, Type targetType, object parameter, CultureInfo culture)
 		{
-			// Returns the parameter whatever value comes in, so unchecking a button also writes
-			// that button's value back.
-			return parameter;
+			// Returns the parameter only when the button becomes checked; unchecking writes nothing back.
+			if (value is bool && (bool)value)
+			{
+				return parameter;
+			}
+			return Binding.DoNothing;
 		}
 	}
 }
