@@ -255,6 +255,8 @@ namespace RCM28RemoteAmpsUINET.InPlaceControls
                 ival--;
                 if (ival < 20)
                     ival = 20;
+                else if (ival > 20000)
+                    ival = 20000;
                 startfreq(axis, ival);
                 return;
             }
@@ -316,6 +318,8 @@ namespace RCM28RemoteAmpsUINET.InPlaceControls
                 ival--;
                 if (ival < 20)
                     ival = 20;
+                else if (ival > 20000)
+                    ival = 20000;
                 stopfreq(axis, ival);
                 return;
             }
