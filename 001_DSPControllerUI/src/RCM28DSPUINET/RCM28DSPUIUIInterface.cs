@@ -318,8 +318,10 @@ namespace RCM28DSPUINET
                 case DSPControllerUI.CMD.SIDECHAIN_LIMITER:
                     DSP.MLIMITEREQ p = ((DSP.MLIMITEREQ)Marshal.PtrToStructure(ptr, typeof(DSP.MLIMITEREQ)));
                     // Only the EQ part of the side chain limiter record is kept; the other fields
-                    // of p are dropped and no view is refreshed.
+                    // of p are dropped.
                     m_window.globaldevicedata.dynamicsarray[c].limitereq.eq = p.eq;
+                    m_window.dynamicswindow.SetDynamics(c);
+                    m_window.signalflowwindow.minidynamics[c].SetDynamics();
                     break;
                 case DSPControllerUI.CMD.CLOSE:
                     break;

@@ -618,6 +618,12 @@ namespace ALSALIX
                         // Only the eq part of the side-chain limiter is kept; the rest of the
                         // marshalled structure is dropped.
                         m_window.globaldevicedata.dynamicsarray[c].limitereq.eq = p.eq;
+                        m_window.dynamicswindow.SetDynamics(c);
+
+                        if (m_window.signalflowwindow.minidynamics[c] != null)
+                        {
+                            m_window.signalflowwindow.minidynamics[c].SetDynamics();
+                        }
                     }
                     break;
             }

@@ -640,6 +640,11 @@ public class TGXRemoteAmpUIUIInterface : ISolreNor
 			// Only the eq part of the side-chain limiter is kept. The other fields of the copied
 			// struct are discarded.
 			m_window.globaldevicedata.dynamicsarray[c].limitereq.eq = limeq.eq;
+			m_window.dynamicswindow.SetDynamics(c);
+			if(m_window.signalflowwindow.minidynamics[c] != null)
+			{
+				m_window.signalflowwindow.minidynamics[c].SetDynamics();
+			}
 			break;
 		}
 		return 0;

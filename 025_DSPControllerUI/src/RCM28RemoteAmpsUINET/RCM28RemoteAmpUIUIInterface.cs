@@ -461,6 +461,8 @@ namespace RCM28RemoteAmpsUINET
 				// marshalled structure is discarded.
 				m_window.globaldevicedata.dynamicsarray[c].limitereq.eq = limiterEq.eq;
 				m_window.configurationwindow.SetBreakIn();
+				m_window.dynamicswindow.SetDynamics(c);
+				m_window.signalflowwindow.minidynamics[c].SetDynamics();
 				break;
 			}
 			// These commands are accepted through this entry point but change nothing and only
