@@ -880,6 +880,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.HostProcessor
                     if (SessionID.INVALID != m_ocpSessionID)
                     {
                         OcfHostInterface.LogInfo("Reconnected to {0}:{1} (session = {2})", HostOrIpAddress, Port, m_ocpSessionID);
+                        if (null != m_ocpFirmwareManagerProxy)
+                        {
+                            m_ocpFirmwareManagerProxy.Dispose();
+                        }
                         m_ocpFirmwareManagerProxy = new OcpFirmwareManagerProxy(m_ocpSessionID, false);
                         m_uploadState = UploadState.SendingData;
                     }
@@ -1018,9 +1022,9 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.HostProcessor
                         }
                     }
                 }
-                // This is skipped when a failure was flagged in this same step, so the Resetting
+                // This is skipped when a failure or a retry was flagged in this same step, so the
                 // state set above is not overwritten.
-                if (!m_bFailed)
+                if (!m_bFailed && (UploadState.SendingData == m_uploadState))
                 {
                     DateTime actTime = DateTime.Now;
                     if (OcpCommandHandlerController.Instance.IsSessionIDValid(m_ocpSessionID))
@@ -1314,6 +1318,22 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.HostProcessor
                 OcpCommandHandlerController.Instance.Disconnect(m_ocpSessionID);
                 OcfHostInterface.LogInfo("Disonnected from device on {0}:{1} (session = {2})", HostOrIpAddress, Port, m_ocpSessionID);
                 m_ocpSessionID = SessionID.INVALID;
+            }
+
+            if (null != m_ocaFirmwareManagerProxy)
+            {
+                m_ocaFirmwareManagerProxy.Dispose();
+                m_ocaFirmwareManagerProxy = null;
+            }
+            if (null != m_ocaDeviceManagerProxy)
+            {
+                m_ocaDeviceManagerProxy.Dispose();
+                m_ocaDeviceManagerProxy = null;
+            }
+            if (OcaSessionID.Invalid != m_ocaSessionID)
+            {
+                OcaCommandHandlerController.Instance.Disconnect(m_ocaSessionID);
+                m_ocaSessionID = OcaSessionID.Invalid;
             }
 
             if (FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPDT.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase) ||

@@ -903,6 +903,10 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.HostProcessor
                         OcfHostInterface.LogInfo("Reconnected to {0}:{1} (session = {2})", HostOrIpAddress, Port, sessionID);
                         // Only the firmware proxy is recreated. The device manager proxy is not
                         // needed for sending and verifying data.
+                        if (null != m_ocpFirmwareManagerProxy)
+                        {
+                            m_ocpFirmwareManagerProxy.Dispose();
+                        }
                         m_ocpFirmwareManagerProxy = new OcpFirmwareManagerProxy(sessionID);
                         m_uploadState = UploadState.SendingData;
                     }
@@ -1016,8 +1020,9 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.HostProcessor
                     }
                 }
                 // This runs in the same step as the send, and then on each later step, until the
-                // response arrives, the session drops or 30 s pass.
-                if (false == m_bFailed)
+                // response arrives, the session drops or 30 s pass. It is skipped when a retry was
+                // flagged in this same step.
+                if (false == m_bFailed && UploadState.SendingData == m_uploadState)
                 {
                     DateTime now = DateTime.Now;
                     if (OcpCommandHandlerController.Instance.IsSessionIDValid(m_ocpSessionID) &&
@@ -1244,6 +1249,21 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.HostProcessor
                 OcpCommandHandlerController.Instance.Disconnect(m_ocpSessionID);
                 OcfHostInterface.LogInfo("Disonnected from device on {0}:{1} (session = {2})", HostOrIpAddress, Port, m_ocpSessionID);
                 m_ocpSessionID = SessionID.INVALID;
+            }
+            if (null != m_ocaFirmwareManagerProxy)
+            {
+                m_ocaFirmwareManagerProxy.Dispose();
+                m_ocaFirmwareManagerProxy = null;
+            }
+            if (null != m_ocaDeviceManagerProxy)
+            {
+                m_ocaDeviceManagerProxy.Dispose();
+                m_ocaDeviceManagerProxy = null;
+            }
+            if (OcaSessionID.Invalid != m_ocaSessionID)
+            {
+                OcaCommandHandlerController.Instance.Disconnect(m_ocaSessionID);
+                m_ocaSessionID = OcaSessionID.Invalid;
             }
             if (FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPDT.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase) ||
                 FirmwareUploadManagerHelpers.REG_TYPE_OCP.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase))
