@@ -721,6 +721,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.ApplicationProcessor
                     if (SessionID.INVALID != sessionID)
                     {
                         OcfHostInterface.LogInfo("Reconnected to {0}:{1} (session = {2})", HostOrIpAddress, Port, sessionID);
+                        if (null != m_ocpFirmwareManagerProxy)
+                        {
+                            m_ocpFirmwareManagerProxy.Dispose();
+                        }
                         m_ocpFirmwareManagerProxy = new OcpFirmwareManagerProxy(sessionID, false);
                         m_uploadState = UploadState.SendingData;
                     }
@@ -830,7 +834,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.ApplicationProcessor
                     }
                 }
 
-                if (!m_bFailed)
+                if (!m_bFailed && UploadState.SendingData == m_uploadState)
                 {
                     DateTime dateTimeNow = DateTime.Now;
                     if (OcpCommandHandlerController.Instance.IsSessionIDValid(m_ocpSessionID) && (dateTimeNow - m_startCommandTime).TotalMilliseconds <= ADD_DATA_TIME_OUT)
@@ -1034,6 +1038,24 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.ApplicationProcessor
                 OcpCommandHandlerController.Instance.Disconnect(m_ocpSessionID);
                 OcfHostInterface.LogInfo("Disconnected from device on {0}:{1} (session = {2})", HostOrIpAddress, Port, m_ocpSessionID);
                 m_ocpSessionID = SessionID.INVALID;
+            }
+
+            if (null != m_ocaFirmwareManagerProxy)
+            {
+                m_ocaFirmwareManagerProxy.Dispose();
+                m_ocaFirmwareManagerProxy = null;
+            }
+
+            if (null != m_ocaDeviceManagerProxy)
+            {
+                m_ocaDeviceManagerProxy.Dispose();
+                m_ocaDeviceManagerProxy = null;
+            }
+
+            if (OcaSessionID.Invalid != m_ocaSessionID)
+            {
+                OcaCommandHandlerController.Instance.Disconnect(m_ocaSessionID);
+                m_ocaSessionID = OcaSessionID.Invalid;
             }
 
             if (FirmwareUploadManagerHelpers.REG_TYPE_OCP_UPDT.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase) || FirmwareUploadManagerHelpers.REG_TYPE_OCP.Equals(m_registrationType, StringComparison.OrdinalIgnoreCase))
