@@ -276,7 +276,7 @@ namespace DSPControllerUI
                     }
                 }
             }
-            else if (drag.chan > -1 && e.LeftButton == MouseButtonState.Pressed)
+            else if (drag.chan > -1 && speaker[drag.chan].IsMouseDirectlyOver && e.LeftButton == MouseButtonState.Pressed)
             {
                 diagram.Cursor = Cursors.Hand;
                 drag.X = mousepos.X;

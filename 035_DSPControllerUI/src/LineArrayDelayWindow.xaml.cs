@@ -250,7 +250,7 @@ namespace DSPControllerUI
 
                 }
             }
-            else if (drag.chan > -1)
+            else if (drag.chan > -1 && speaker[drag.chan].IsMouseDirectlyOver)
             {
                 if (e.LeftButton == MouseButtonState.Pressed)
                 {

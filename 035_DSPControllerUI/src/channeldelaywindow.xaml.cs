@@ -192,7 +192,7 @@ namespace DSPControllerUI
                         }
                     }
                 }
-                else if ((this.drag.chan > -1) && (e.LeftButton == MouseButtonState.Pressed))
+                else if ((this.drag.chan > -1) && this.speaker[this.drag.chan].IsMouseDirectlyOver && (e.LeftButton == MouseButtonState.Pressed))
                 {
                     this.diagram.Cursor = System.Windows.Input.Cursors.Hand;
                     this.drag.X = currentmouseposition.X;

@@ -302,7 +302,7 @@ namespace DSPControllerUI
 			}
 			else {
 				// need to check that we are on speaker image
-				if (drag.chan > -1) {
+				if (drag.chan > -1 && speaker[drag.chan].IsMouseDirectlyOver) {
 					if (e.LeftButton == MouseButtonState.Pressed) {
 						diagram.Cursor = Cursors.Hand;
 						// The press position and the starting delay are captured once, before

@@ -320,10 +320,10 @@ namespace DSPControllerUI
             }
             else
             {
-                // The first move with the left button pressed starts the drag. It records the
-                // start X and delay so later moves add an offset to a fixed base instead of
-                // accumulating rounding.
-                if ((drag.chan > -1) && (e.LeftButton == System.Windows.Input.MouseButtonState.Pressed))
+                // The first move over a speaker with the left button pressed starts the drag. It
+                // records the start X and delay so later moves add an offset to a fixed base
+                // instead of accumulating rounding.
+                if ((drag.chan > -1) && speaker[drag.chan].IsMouseDirectlyOver && (e.LeftButton == System.Windows.Input.MouseButtonState.Pressed))
                 {
                     diagram.Cursor = Cursors.Hand;
                     drag.X = pos.X;

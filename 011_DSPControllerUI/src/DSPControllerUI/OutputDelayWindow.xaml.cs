@@ -431,14 +431,13 @@ namespace DSPControllerUI
                     }
                 }
             }
-            else if (drag.chan > -1)
+            else if (drag.chan > -1 && speaker[drag.chan].IsMouseDirectlyOver)
             {
                 if (e.LeftButton == MouseButtonState.Pressed)
                 {
                     diagram.Cursor = Cursors.Hand;
-                    // Capture starts on the first move with the button held, not on button down;
-                    // drag.chan was set by the hover handler, so a drag always moves the channel
-                    // last hovered.
+                    // Capture starts on the first move with the button held over the speaker
+                    // that the hover handler put in drag.chan, not on button down.
                     drag.X = cursor.X;
                     // The value is captured once at drag start; later moves add the total offset
                     // from drag.X to it rather than accumulating small steps, so rounding does not
