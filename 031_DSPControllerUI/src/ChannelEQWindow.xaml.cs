@@ -39,8 +39,8 @@ namespace DSPControllerUI
         public void Init()
         {
             // Every channel's curves are built at start-up, not just the visible one. The bank
-            // controls are loaded for each channel in turn, leaving the last channel's values on
-            // screen until a channel is chosen.
+            // controls are loaded for each channel in turn, then reloaded from the current
+            // channel so the screen matches Channel.
             for (int ch = 0; ch < 6; ch++)
             {
                 for (int i = 0; i < 6; i++)
@@ -50,6 +50,10 @@ namespace DSPControllerUI
                 }
                 bodeplot.CalculateFilter0(DATATYPE.CHANNELEQ, ch);
                 bodeplot.CalculateFilter00(DATATYPE.CHANNELEQ, ch);
+            }
+            for (int i = 0; i < 6; i++)
+            {
+                eqfilterbank.eqcontrols[i].SetParameter(ref globaldevicedata.channeleqarray[Channel, i].eq);
             }
         }
 
