@@ -117,7 +117,7 @@ namespace DSPControllerUI
                     for (int i = 0; i < 5; i++)
                     {
                         // GPI n is read from bit 7-(n-1), so GPI 1 is bit 7 and GPI 5 is bit 3.
-                        gpileds[i].IsChecked = BIT.getonebit(ref globaldevicedata.configuration.gpi, 7 - i);
+                        gpileds[i].IsChecked = !(BIT.getonebit(ref globaldevicedata.configuration.gpi, 7 - i));
                         gpilabel[i].Content = GetPresetFromIndex(globaldevicedata.configuration.gpiconfig[i]);
                     }
 
@@ -614,6 +614,7 @@ namespace DSPControllerUI
             if (dcmsmask6.IsChecked == true)
                 sData += '6';
 
+            sData += '\0';
             Marshal.Copy(enc.GetBytes(sData), 0, globaldevicedata.mr.lParam, sData.Length);
             DeviceInterface.DeviceMessage(globaldevicedata.hdev, REQUESTTYPE.FUNCTION, DATATYPE.MASTEREQ, 0, 0, ref globaldevicedata.mr);
 
