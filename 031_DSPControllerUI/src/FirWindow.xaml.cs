@@ -257,7 +257,7 @@ namespace DSPControllerUI
 
             try
             {
-                if (GetFirPoints(globaldevicedata.hdev, Channel, ref globaldevicedata.firparameter[Channel].firheader, count, pl, pp, ql, qq) != 0)
+                if (GetFirPoints(globaldevicedata.hdev, chan, ref globaldevicedata.firparameter[chan].firheader, count, pl, pp, ql, qq) != 0)
                 {
                     for (int m = 0; m < count; m++)
                     {
