@@ -261,6 +261,18 @@ namespace DSPControllerUI
                     return DSP.FILTERTYPES.CONSTANT_Q;
             }
         }
+        private static byte GetFilterByte(DSP.FILTERTYPES t)
+        {
+            switch (t)
+            {
+                case DSP.FILTERTYPES.PEQ:
+                    return (byte)FT.S;
+                case DSP.FILTERTYPES.PROPORTIONAL_Q:
+                    return (byte)FT.P;
+                default:
+                    return (byte)FT.C;
+            }
+        }
         public void SelectType(byte ft)
         {
             enable_events = false;
@@ -603,6 +615,16 @@ namespace DSPControllerUI
             bodeplot.CalculateFilter0(DATATYPE.GRAPHICEQ, c);
             bodeplot.CalculateFilter00(DATATYPE.GRAPHICEQ, c); 
             bodeplot.UpdatePolyLine0(c);
+            if (g.nrofeq > 0)
+            {
+                globaldevicedata.graphiceq[c].quality = g.eqs[0].quality;
+                globaldevicedata.graphiceq[c].filter = GetFilterByte(g.eqs[0].type);
+                if (Channel == c)
+                {
+                    SetQuality(globaldevicedata.graphiceq[c].quality);
+                    SelectType(globaldevicedata.graphiceq[c].filter);
+                }
+            }
             // The whole target bank is written to the device in a single message.
             DeviceInterface.DeviceMessage(globaldevicedata.hdev, REQUESTTYPE.WRITE, DATATYPE.GRAPHICEQ, c, 0, ref globaldevicedata.graphiceq[c]);
         }
@@ -696,9 +718,9 @@ namespace DSPControllerUI
             if (enable_events)
             {
                 if (e.Delta > 0)
-                    globaldevicedata.graphiceq[Channel].v[eq] = (globaldevicedata.graphicseqarray[Channel, eq].eq.gain += 1.0f);
+                    globaldevicedata.graphiceq[Channel].v[eq] = (globaldevicedata.graphicseqarray[Channel, eq].eq.gain = (float)Math.Min(globaldevicedata.graphicseqarray[Channel, eq].eq.gain + 1.0f, sl.Maximum));
                 else
-                    globaldevicedata.graphiceq[Channel].v[eq] = (globaldevicedata.graphicseqarray[Channel, eq].eq.gain -= 1.0f);
+                    globaldevicedata.graphiceq[Channel].v[eq] = (globaldevicedata.graphicseqarray[Channel, eq].eq.gain = (float)Math.Max(globaldevicedata.graphicseqarray[Channel, eq].eq.gain - 1.0f, sl.Minimum));
                 globaldevicedata.graphicseqarray[Channel, eq].Parameter(bodeplot.GetSampleRate());
                 bodeplot.CalculateFilter(DATATYPE.GRAPHICEQ, Channel, eq);
                 bodeplot.CalculateFilter0(DATATYPE.GRAPHICEQ, Channel);

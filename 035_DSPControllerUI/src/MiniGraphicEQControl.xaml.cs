@@ -264,6 +264,11 @@ namespace DSPControllerUI
             // The band count from the clipboard is capped at 31 so it cannot run past the
             // per-channel band arrays.
             if (eqb.nrofeq > 31) eqb.nrofeq = 31;
+            if (eqb.nrofeq > 0)
+            {
+                globaldevicedata.graphiceq[Channel].quality = eqb.eqs[0].quality;
+                globaldevicedata.graphiceq[Channel].filter = (byte)(eqb.eqs[0].type == FILTERTYPES.PEQ ? FT.S : eqb.eqs[0].type == FILTERTYPES.PROPORTIONAL_Q ? FT.P : FT.C);
+            }
             for (int i = 0; i < eqb.nrofeq; i++)
             {
                 globaldevicedata.graphicseqarray[Channel, i].Parameter(coeff.samplerate, ref eqb.eqs[i]);

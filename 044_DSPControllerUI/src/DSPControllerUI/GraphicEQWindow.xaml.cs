@@ -637,6 +637,16 @@ namespace DSPControllerUI
             {
                 eqbank.nrofeq = 31;
             }
+            if (eqbank.nrofeq > 0)
+            {
+                globaldevicedata.graphiceq[tag].quality = eqbank.eqs[0].quality;
+                globaldevicedata.graphiceq[tag].filter = (byte)(eqbank.eqs[0].type == FILTERTYPES.PEQ ? FT.S : eqbank.eqs[0].type == FILTERTYPES.PROPORTIONAL_Q ? FT.P : FT.C);
+                if (Channel == tag)
+                {
+                    SetQuality(globaldevicedata.graphiceq[tag].quality);
+                    SelectType(globaldevicedata.graphiceq[tag].filter);
+                }
+            }
 
             for (int i = 0; i < eqbank.nrofeq; i++)
             {
@@ -749,11 +759,11 @@ namespace DSPControllerUI
             {
                 if (e.Delta > 0)
                 {
-                    globaldevicedata.graphiceq[Channel].v[tag] = (globaldevicedata.graphicseqarray[Channel, tag].eq.gain+=1);
+                    globaldevicedata.graphiceq[Channel].v[tag] = (globaldevicedata.graphicseqarray[Channel, tag].eq.gain = (float)Math.Min(globaldevicedata.graphicseqarray[Channel, tag].eq.gain + 1, slider.Maximum));
                 }
                 else
                 {
-                    globaldevicedata.graphiceq[Channel].v[tag] = (globaldevicedata.graphicseqarray[Channel, tag].eq.gain -= 1);
+                    globaldevicedata.graphiceq[Channel].v[tag] = (globaldevicedata.graphicseqarray[Channel, tag].eq.gain = (float)Math.Max(globaldevicedata.graphicseqarray[Channel, tag].eq.gain - 1, slider.Minimum));
                 }
                 globaldevicedata.graphicseqarray[Channel, tag].Parameter(bodeplot.GetSampleRate());
                 bodeplot.CalculateFilter(DATATYPE.GRAPHICEQ, Channel, tag);
