@@ -46,13 +46,13 @@ namespace DSPControllerUI
         /// </summary>
         public void Init()
         {
-            // All six outputs are loaded, but the single bank of five controls ends holding output
-            // 5's values until a channel is selected.
+            // All six outputs are loaded, and the single bank of five controls holds the active
+            // channel's values.
             for (int j = 0; j < 6; j++)
             {
                 for (int i = 0; i < 5;i++ )
                 {
-                    eqfilterbank.eqcontrols[i].SetParameter(ref globaldevicedata.linearrayeqarray[j, i].eq);
+                    if (j == Channel) eqfilterbank.eqcontrols[i].SetParameter(ref globaldevicedata.linearrayeqarray[j, i].eq);
                     bodeplot.CalculateFilter(DATATYPE.LINEARRAYEQ, j, i);
                 }
                 bodeplot.CalculateFilter0(DATATYPE.LINEARRAYEQ, j);
