@@ -186,7 +186,7 @@ namespace DSPControllerUI
 
             fullfilename = fullfilename + "\\\\Temp\\\\" + this.globaldevicedata.objectname + ".ds";
             try {
-                System.IO.StreamReader file = new System.IO.StreamReader(fullfilename);
+                using (System.IO.StreamReader file = new System.IO.StreamReader(fullfilename)) {
                 do {
                     DSLine.CLine l = new DSLine.CLine(file.ReadLine());
 
@@ -230,6 +230,7 @@ namespace DSPControllerUI
                     }
                 } while (!file.EndOfStream);
                 file.Close();
+                }
             } catch (System.Exception) {
             }
         }
@@ -493,7 +494,7 @@ namespace DSPControllerUI
             // every 500 ms. The dynamics gain-reduction update and the compare sync after it run
             // on every call.
             int tc = Environment.TickCount & Int32.MaxValue;
-            if (tc - iInterval_500ms > 500) {
+            if (((tc - iInterval_500ms) & Int32.MaxValue) > 500) {
                 iInterval_500ms = tc;
 
 
@@ -1037,8 +1038,8 @@ namespace DSPControllerUI
                 // hostrect format must stay "l,t,wxh".
                 file.WriteLine("maindialog=" + this.tabcontrol.SelectedIndex.ToString());
                 file.WriteLine("dspdialog=" + this.dspdialog);
-                file.WriteLine("hostrect=" + this.Left.ToString() + "," + this.Top.ToString() + "," +
-                    this.ActualWidth.ToString() + "x" + this.ActualHeight.ToString());
+                file.WriteLine("hostrect=" + ((int)this.Left).ToString() + "," + ((int)this.Top).ToString() + "," +
+                    ((int)this.ActualWidth).ToString() + "x" + ((int)this.ActualHeight).ToString());
                 file.Close();
             } catch {
             }
@@ -1140,12 +1141,14 @@ namespace DSPControllerUI
                     var mw = System.Windows.Application.Current.MainWindow;
                     var presentationsource = PresentationSource.FromVisual(mw);
                     Matrix m = presentationsource.CompositionTarget.TransformToDevice;
+                    dpix = (int)(96 * m.M11);
+                    dpiy = (int)(96 * m.M22);
                 } else {
                     var zerohandleref = new HandleRef(null, IntPtr.Zero);
                     var screenDC = new HandleRef(null, GetDC(zerohandleref));
                     dpix = GetDeviceCaps(screenDC, 88 /*LOGPIXELSX*/);
                     dpiy = GetDeviceCaps(screenDC, 90 /*LOGPIXELSY*/);
-                    ReleaseDC(screenDC, screenDC);
+                    ReleaseDC(zerohandleref, screenDC);
                 }
 
 
@@ -1176,12 +1179,12 @@ namespace DSPControllerUI
             try {
                 // The scale is the current client size over the original. For example, a client
                 // width of 1652 against 826 gives 2.0.
-                double scaleWidth = (double)(rcHost.Right) / (double)(this.rcOrg.Right);
-                double scaleHeight = (double)(rcHost.Bottom) / (double)(this.rcOrg.Bottom);
-
                 if (st == null) {
                     SetupScaling();
                 }
+                double scaleWidth = (double)(rcHost.Right) / (double)(this.rcOrg.Right);
+                double scaleHeight = (double)(rcHost.Bottom) / (double)(this.rcOrg.Bottom);
+
                 st.ScaleX = scaleWidth;
                 st.ScaleY = scaleHeight;
                 // The plot is positioned by its margin, which the scale does not move. The

@@ -332,7 +332,8 @@ for (int index = 0; index < entries; index++)
             filename += @"\\Temp\\" + globaldevicedata.objectname + ".ds";
             try
             {
-                StreamReader sw = new StreamReader(filename);
+                using (StreamReader sw = new StreamReader(filename))
+                {
                 do
                 {
                     DSLine.CLine l = new DSLine.CLine(sw.ReadLine());
@@ -384,6 +385,7 @@ for (int index = 0; index < entries; index++)
 
 
                 sw.Close();
+                }
             }
             catch(Exception )
             { }
@@ -504,7 +506,7 @@ for (int index = 0; index < entries; index++)
 
             // Everything inside this block runs at most about twice a second, however often
             // OnTimer is called. The limiter gain reduction update below runs on every call.
-            if ((tmp - iInterval_500ms) > 500)
+            if (((tmp - iInterval_500ms) & 0x7fffffff) > 500)
             {
                 iInterval_500ms = tmp;
 
@@ -959,7 +961,7 @@ for (int index = 0; index < entries; index++)
                 sw.WriteLine("maindialog=" + tabcontrol.SelectedIndex);
                 sw.WriteLine("dspdialog=" + dspdialog);
                 // Width and height are joined with 'x', matching the split in LoadSettings.
-                sw.WriteLine("hostrect=" + Left + "," + Top + "," + ActualWidth + "x" + ActualHeight);
+                sw.WriteLine("hostrect=" + (int)Left + "," + (int)Top + "," + (int)ActualWidth + "x" + (int)ActualHeight);
                 sw.Close();
             }
             catch
@@ -1051,6 +1053,8 @@ for (int index = 0; index < entries; index++)
                     Window mainwindow = Application.Current.MainWindow;
                     PresentationSource source = PresentationSource.FromVisual(mainwindow);
                     Matrix matrix = source.CompositionTarget.TransformToDevice;
+                    dpiX = (int)(96 * matrix.M11);
+                    dpiY = (int)(96 * matrix.M22);
                 }
                 else
                 {
@@ -1058,7 +1062,7 @@ for (int index = 0; index < entries; index++)
                     HandleRef hdc = new HandleRef(null, GetDC(hwnd));
                     dpiX = GetDeviceCaps(hdc, 88);
                     dpiY = GetDeviceCaps(hdc, 90);
-                    ReleaseDC(hdc, hdc);
+                    ReleaseDC(hwnd, hdc);
                 }
                 tt = new TranslateTransform(0.0, 0.0);
                 st = new ScaleTransform(1.0, 1.0);

@@ -450,8 +450,10 @@ namespace RCM28DSPUINET
                 {
                     System.Windows.Window win = System.Windows.Application.Current.MainWindow;
                     System.Windows.PresentationSource p = PresentationSource.FromVisual(win);
-                    // On this branch the DPI values stay at 96; the matrix m is read but not used.
+                    // On this branch the DPI values are taken from the device transform matrix m.
                     System.Windows.Media.Matrix m = p.CompositionTarget.TransformToDevice;
+                    screenwidth = (int)Math.Round(96 * m.M11);
+                    screenheight = (int)Math.Round(96 * m.M22);
                 }
                 else
                 {
@@ -461,9 +463,9 @@ namespace RCM28DSPUINET
                     // DPI.
                     screenwidth = GetDeviceCaps(hdc, 88);   // LOGPIXELSX
                     screenheight = GetDeviceCaps(hdc, 90);  // LOGPIXELSY
-                    // The device context was obtained for the null window, so releasing it with
-                    // hdc as the window handle matches only because both refer to the screen DC.
-                    ReleaseDC(hdc, hdc);
+                    // The device context was obtained for the null window, so it is released with
+                    // the same null window handle.
+                    ReleaseDC(hwnd, hdc);
                 }
                 tt = new System.Windows.Media.TranslateTransform(0.0, 0.0);
                 st = new System.Windows.Media.ScaleTransform(1.0, 1.0);

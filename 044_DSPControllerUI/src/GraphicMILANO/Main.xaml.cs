@@ -257,12 +257,13 @@ namespace GraphicMILANO
                 int dpiX = 96;
                 int dpiY = 96;
 
-                // In this branch the DPI stays at 96, because toDevice is never read.
                 if (System.Windows.Application.Current != null)
                 {
                     Window window = System.Windows.Application.Current.MainWindow;
                     PresentationSource presentationSource = System.Windows.PresentationSource.FromVisual(window);
                     Matrix toDevice = presentationSource.CompositionTarget.TransformToDevice;
+                    dpiX = (int)Math.Round(96 * toDevice.M11);
+                    dpiY = (int)Math.Round(96 * toDevice.M22);
                 }
                 else
                 {
@@ -270,7 +271,7 @@ namespace GraphicMILANO
                     HandleRef hWndDC = new HandleRef(null, GetDC(hWnd));
                     dpiX = GetDeviceCaps(hWndDC, 88/*LOGPIXELSX*/);
                     dpiY = GetDeviceCaps(hWndDC, 90/*LOGPIXELSY*/);
-                    ReleaseDC(hWndDC, hWndDC);
+                    ReleaseDC(hWnd, hWndDC);
                 }
 
                 tt = new TranslateTransform(0.0, 0.0);
