@@ -367,7 +367,10 @@ namespace DSPControllerUI
                 v.ival = Marshal.ReadInt32(globaldevicedata.mr.lParam);
                 globaldevicedata.delaytemp = v.fval;
                 temp(v.fval);
+                bool events = enable_events;
+                enable_events = false;
                 SetAllDelays();
+                enable_events = events;
             }
             if (fingerprint != lParam)
             {

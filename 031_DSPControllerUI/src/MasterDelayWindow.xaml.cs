@@ -25,7 +25,7 @@ namespace DSPControllerUI
         {
             this.InitializeComponent();
             drag.tag = -1;
-            drag.chan = 0;
+            drag.chan = -1;
             delaycontrols[0] = delay1;
             delaycontrols[1] = delay2;
             uri[0] = "pack://application:,,,/DSPControllerUI;component/images/speakergreen.png";
@@ -150,6 +150,7 @@ namespace DSPControllerUI
                         else
                             speaker[drag.chan].BitmapEffect = null;
                     }
+                    drag.chan = -1;
                 }
             }
         }
@@ -256,6 +257,8 @@ namespace DSPControllerUI
                 speaker[drag.chan].Cursor = Cursors.Hand;
 
                 UpdateSpeakerPosition(drag.chan);
+                if (!speaker[drag.chan].IsMouseDirectlyOver)
+                    drag.chan = -1;
             }
         }
         private void diagram_MouseLeftButtonUp(object sender, MouseButtonEventArgs e)
@@ -320,7 +323,10 @@ namespace DSPControllerUI
                 u.ival = System.Runtime.InteropServices.Marshal.ReadInt32(globaldevicedata.mr.lParam);
                 globaldevicedata.delaytemp = u.fval;
                 temp(u.fval);
+                bool events = enable_events;
+                enable_events = false;
                 SetAllDelays();
+                enable_events = events;
             }
 
             // lParam acts as a change marker; the full refresh below runs only when it differs
