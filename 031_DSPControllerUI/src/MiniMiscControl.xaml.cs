@@ -67,7 +67,8 @@ namespace DSPControllerUI
 			mr.pszKeyword = "Ch" + (Channel + 1).ToString() + ".Description"; 
 			// The buffer holds 64 bytes, so the encoded text plus its terminator must fit in 64
 			// bytes when written.
-			mr.lParam = Marshal.AllocHGlobal(64);
+			if (mr.lParam == IntPtr.Zero)
+				mr.lParam = Marshal.AllocHGlobal(64);
 			chnr.Content = (Channel + 1).ToString();
 		}
 		private void UserControl_IsVisibleChanged(object sender, DependencyPropertyChangedEventArgs e)
@@ -89,16 +90,19 @@ namespace DSPControllerUI
 			{
 				e.Handled = true;
 				mr.request = REQUESTTYPE.WRITE;
-				// The appended '\0' terminates the native string; the copy length is the character
-				// count, which matches the byte count only for single-byte encodings.
+				// The appended '\0' terminates the native string; the copy length is the encoded
+				// byte count, capped at the 64-byte buffer.
 				string s = descriptionlabel.Text + '\0';
-				Marshal.Copy(DEVICE.enc.GetBytes(s), 0, mr.lParam, s.Length);
+				byte[] bytes = DEVICE.enc.GetBytes(s);
+				if (bytes.Length > 64) bytes[63] = 0;
+				Marshal.Copy(bytes, 0, mr.lParam, Math.Min(bytes.Length, 64));
 				flag = DeviceInterface.DeviceMessage(globaldevicedata.hdev, REQUESTTYPE.FUNCTION, DATATYPE.MASTEREQ, 0, 0, ref mr);
 				// On success the label shows what the device returned in the buffer, which may
 				// differ from the typed text.
 				if (flag == 1)
 				{
 					string title = Marshal.PtrToStringAnsi(mr.lParam);
+					description = title;
 					descriptionlabel.Text = title;
 				}
 			}
@@ -382,9 +386,9 @@ namespace DSPControllerUI
 			MemoryStream m = new MemoryStream(size);
 			IntPtr ptr = Marshal.AllocHGlobal(size);
 
-			// The unmanaged block is newly allocated and uninitialised, so passing true lets
-			// StructureToPtr free contents that are not there.
-			Marshal.StructureToPtr(o, ptr, true);
+			// The unmanaged block is newly allocated and uninitialised, so passing false keeps
+			// StructureToPtr from freeing contents that are not there.
+			Marshal.StructureToPtr(o, ptr, false);
 			Marshal.Copy(ptr, bytes, 0, size);
 			m.Write(bytes, 0, size);
 			// The data is stored as a MemoryStream under a custom format name, and

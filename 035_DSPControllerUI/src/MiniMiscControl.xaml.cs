@@ -57,7 +57,8 @@ namespace DSPControllerUI {
             mr.pszKeyword = "Ch" + (Channel + 1).ToString() + ".Description";
             // This 64-byte native buffer carries the description text to and from DeviceMessage
             // through mr.lParam.
-            mr.lParam = Marshal.AllocHGlobal(64);
+            if (mr.lParam == IntPtr.Zero)
+                mr.lParam = Marshal.AllocHGlobal(64);
 
         }
 
@@ -75,13 +76,16 @@ namespace DSPControllerUI {
                 mr.request = REQUESTTYPE.WRITE;
                 // The trailing "\0" ends the string for the native reader of mr.lParam.
                 string s = descriptionlabel.Text + "\0";
-                Marshal.Copy(DEVICE.enc.GetBytes(s), 0, mr.lParam, s.Length);
+                byte[] bytes = DEVICE.enc.GetBytes(s);
+                if (bytes.Length > 64) bytes[63] = 0;
+                Marshal.Copy(bytes, 0, mr.lParam, Math.Min(bytes.Length, 64));
 
 
                 // The TextBox is only replaced with the text read back from the buffer when the
                 // call returns 1. Otherwise it keeps what was typed.
                 if (DeviceInterface.DeviceMessage(globaldevicedata.hdev, REQUESTTYPE.FUNCTION, DATATYPE.MASTEREQ, 0, 0, ref mr) == 1) {
                     String data = Marshal.PtrToStringAnsi(mr.lParam);
+                    description = data;
                     descriptionlabel.Text = data;
                 }
             }
@@ -353,7 +357,7 @@ namespace DSPControllerUI {
 
             IntPtr i = Marshal.AllocHGlobal(structsize);
 
-            Marshal.StructureToPtr(oc, i, true);
+            Marshal.StructureToPtr(oc, i, false);
             Marshal.Copy(i, rawdatas, 0, structsize);
             m.Write(rawdatas, 0, structsize);
 
