@@ -812,8 +812,7 @@ namespace DSPControllerUI
             l.ShowInTaskbar = false;
             l.Title = "Set Initial Preset ...";
             l.Preset = new LoadPresetSelection.DelegateFunction(InitialPreset);
-            l.f.IsChecked = true;
-            l.SetButtons(0);
+            l.SetButtons(l.f.IsChecked == true ? 0 : 1);
             Point p = Mouse.GetPosition(l.Owner);
             l.Left = p.X + l.Owner.Left + 50;
             l.Top = p.Y + l.Owner.Top + 50;
@@ -979,6 +978,8 @@ namespace DSPControllerUI
             // enable_events is true here, so a changed index runs configuration_SelectionChanged
             // with its confirmation prompt.
             configuration.SelectedIndex = pr.config;
+            if (configuration.SelectedIndex != pr.config)
+                return;
             globaldevicedata.mr.request = REQUESTTYPE.WRITE;
             globaldevicedata.mr.type = (int)MDATATYPE.TYPE_INT;
             globaldevicedata.mr.idc = configid;
