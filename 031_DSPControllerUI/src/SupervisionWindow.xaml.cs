@@ -62,8 +62,8 @@ namespace DSPControllerUI
                 }
                 else if (((c == '.') || (c == ',')) && (decimal_point_index == -1))
                 {
-                    // Only the first '.' or ',' is accepted. The character itself is not copied
-                    // into strval.
+                    // Only the first '.' or ',' is accepted. It is copied into strval as '.'.
+                    strval += '.';
                     decimal_point_index = 1;
                 }
 
