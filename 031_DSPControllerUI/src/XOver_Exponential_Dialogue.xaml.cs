@@ -236,7 +236,7 @@ namespace DSPControllerUI
             {
                 // A press with no capture yet starts a drag: record the start point and value,
                 // then capture so moves outside the icon still arrive.
-                if (drag.chan > -1)
+                if (drag.chan > -1 && speaker[drag.chan].IsMouseOver)
                 {
                     if (e.LeftButton == MouseButtonState.Pressed)
                     {
