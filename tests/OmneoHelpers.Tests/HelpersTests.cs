@@ -96,6 +96,13 @@ namespace OmneoHelpers.Tests
         }
 
         [Fact]
+        public void RefusesBootRequestCutShort()
+        {
+            byte[] bytes = new BootpRequestMessage(BootpMessage.HardwareType.Ethernet, 1234, 0, PhysicalAddress.Parse("001C44000001"), 0, 3, null).GetMarshalledData();
+            Assert.Null(BootpMessage.Create(bytes.Take(100).ToArray()));
+        }
+
+        [Fact]
         public void WritesLogFile()
         {
             string dir = Path.Combine(Path.GetTempPath(), "log-" + Guid.NewGuid().ToString("N"));

@@ -354,10 +354,12 @@ namespace Ixdalin.Omneo.Helpers.Bootp
 				catch ( EndOfStreamException )
 				{
                     OcfHostInterface.LogError("Incomplete message received");
+					message = null;
 				}
 				catch ( InvalidDataException )
 				{
                     OcfHostInterface.LogError("Invalid message received");
+					message = null;
 				}
 			}
 			return message;
