@@ -298,7 +298,7 @@ namespace Ixdalin.Omneo.Helpers.Bootp
 		{
 		}
 
-		public BootpHostNameOption(string hostName) : base(OptionId.HostName, (byte) hostName.Length)
+		public BootpHostNameOption(string hostName) : base(OptionId.HostName, (byte) (hostName == null ? 0 : hostName.Length))
 		{
 			if ( String.IsNullOrEmpty(hostName) )
 			{
