@@ -93,6 +93,10 @@ namespace Ixdalin.Omneo.Helpers
             {
                 textWriter = null;
             }
+            catch (UnauthorizedAccessException)
+            {
+                textWriter = null;
+            }
 
             return textWriter;
         }

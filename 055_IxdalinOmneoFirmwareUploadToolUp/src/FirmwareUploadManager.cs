@@ -232,11 +232,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
             // file only if a logger already exists.
             if (createNewLogFile)
             {
-                // log and trace to file
-                if (!Directory.Exists(m_logLocation))
-                {
-                    Directory.CreateDirectory(m_logLocation);
-                }
+                // log and trace to file (the file logger makes the folder itself)
 
                 m_fileLogger = new FileLogger(m_logLocation, OCA_LOG_PREFIX);
 
