@@ -257,7 +257,7 @@ namespace Ixdalin.Omneo.Helpers
                 }
 
                 // check if valid class and class in between the range
-                if (valid && start[0] <= 169 && start[1] < 254 && end[0] >= 169 && end[1] > 254)
+                if (valid && start < new Ip4Address(169, 254, 0, 0) && end > new Ip4Address(169, 254, 255, 255))
                 {
                     valid = false;
                 }
