@@ -218,29 +218,13 @@ namespace Ixdalin.Omneo.Helpers
 				}
 				
 				bool lockTaken = false;
+				Thread[] workers = null;
 				try
 				{
 					Monitor.Enter(m_locker, ref lockTaken);
 					
-					// Lock the worker threads and shutdown
-					for (int i = 0; i < m_workerThreads.Count; i++)
-					{
-						if (m_workerThreads[i] != null)
-						{
-							if (m_joinTimeout != 0)
-							{
-								// With a timeout, a worker still running after it is left running;
-								// it is only removed from the list.
-								m_workerThreads[i].Join(m_joinTimeout);
-							}
-							else
-							{
-								m_workerThreads[i].Join();
-							}
-
-							m_workerThreads[i] = null;
-						}
-					}
+					// Take the worker threads under the lock, then join them outside it
+					workers = m_workerThreads.ToArray();
 					m_workerThreads.Clear();
 				}
 				finally
@@ -248,6 +232,25 @@ namespace Ixdalin.Omneo.Helpers
 					if (lockTaken) 
 					{
 						Monitor.Exit(m_locker);
+					}
+				}
+
+				for (int i = 0; i < workers.Length; i++)
+				{
+					if (workers[i] != null)
+					{
+						if (m_joinTimeout != 0)
+						{
+							// With a timeout, a worker still running after it is left running;
+							// it is only removed from the list.
+							workers[i].Join(m_joinTimeout);
+						}
+						else
+						{
+							workers[i].Join();
+						}
+
+						workers[i] = null;
 					}
 				}
 			}
@@ -288,7 +291,7 @@ namespace Ixdalin.Omneo.Helpers
                     e = null;
                 }
 
-				// If the message is dropped here the slot taken above is not released.
+				// If the message is dropped here the slot taken above is released again.
 				if ((null != e) && !m_bClosed && !m_bPreparingForClose)
 				{
 					// We dequeue a method and now we want to execute it on its own thread.
@@ -316,6 +319,10 @@ namespace Ixdalin.Omneo.Helpers
 					n.Start(e);
 					
 				}
+				else
+				{
+					m_methodsSemaphore.Release();
+				}
         	}
         }
         
@@ -324,9 +331,15 @@ namespace Ixdalin.Omneo.Helpers
             if (!m_bClosed)
             {
                 MethodMessage msg = argument as MethodMessage;
-                // An exception from the method ends this thread before the slot is released and
-                // before removal from the list.
-                msg.Method(msg.Arguments);
+                // An exception from the method is contained here so the slot is still released and
+                // the thread still removed from the list.
+                try
+                {
+                    msg.Method(msg.Arguments);
+                }
+                catch (Exception)
+                {
+                }
 
                 // After close the list belongs to Terminate, so workers leave it alone.
                 if (!m_bClosed)

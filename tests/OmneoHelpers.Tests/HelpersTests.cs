@@ -103,6 +103,18 @@ namespace OmneoHelpers.Tests
         }
 
         [Fact]
+        public void RunsQueuedWorkAfterAMethodFails()
+        {
+            using (ManagedThreadPool pool = new ManagedThreadPool(1))
+            {
+                ManualResetEventSlim ran = new ManualResetEventSlim();
+                pool.Execute(args => { throw new InvalidOperationException("device lost"); });
+                pool.Execute(args => ran.Set());
+                Assert.True(ran.Wait(5000));
+            }
+        }
+
+        [Fact]
         public void WritesLogFile()
         {
             string dir = Path.Combine(Path.GetTempPath(), "log-" + Guid.NewGuid().ToString("N"));
