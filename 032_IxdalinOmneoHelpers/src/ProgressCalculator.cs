@@ -158,8 +158,8 @@ namespace Ixdalin.Omneo.Helpers
                 throw new ArgumentOutOfRangeException("currentValue", "Parameter currentValue should be less than or equal to parameter endValue");
             }
 
-            // An endValue of 0 with currentValue 0 gives NaN; e.g. 21 of 200 gives 10.5.
-            return currentValue * 100 / endValue;
+            // An endValue of 0 with currentValue 0 is complete (100); e.g. 21 of 200 gives 10.5.
+            return endValue == 0.0 ? 100.0 : currentValue * 100 / endValue;
         }
 
         /// <summary>
