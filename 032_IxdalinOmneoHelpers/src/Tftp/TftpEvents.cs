@@ -59,9 +59,9 @@ namespace Ixdalin.Omneo.Helpers.Tftp
 
         public override int GetHashCode()
         {
-            // This mixes in the object's own default hash, so objects that are equal will usually
-            // get different hashes. A null host or file name throws here.
-            return base.GetHashCode() ^ m_host.GetHashCode() ^ m_port ^ m_fileName.GetHashCode();
+            // This combines the host, port and file name that Equals compares, so equal objects
+            // get equal hashes. A null host or file name throws here.
+            return m_host.GetHashCode() ^ m_port ^ m_fileName.GetHashCode();
         }
     }
 
