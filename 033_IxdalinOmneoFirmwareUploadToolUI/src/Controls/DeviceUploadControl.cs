@@ -407,14 +407,14 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
 
                 if (m_selectedPhysicalDevices.Contains(physDeviceID))
                 {
-                    m_physicalDevices.Remove(physDeviceID);
+                    m_selectedPhysicalDevices.Remove(physDeviceID);
                 }
             }
 
             // collapsed-mode device-to-item-index map
             if (m_selectedLogicalDevices.Contains(e.DiscoveredDevice.LogicalDeviceId))
             {
-                m_logicalDeviceIds.Remove(e.DiscoveredDevice.LogicalDeviceId);
+                m_selectedLogicalDevices.Remove(e.DiscoveredDevice.LogicalDeviceId);
             }
 
             // remove from the logical partially discovered map.
@@ -792,8 +792,8 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
 
                 // find all unsupported versions that may be listview subitems of an event that is selected...
                 List<ListViewItem> itemList = new List<ListViewItem>();
-                // StartIndex is included and EndIndex is excluded in this scan.
-                for (int i = e.StartIndex; i < e.EndIndex; ++i)
+                // StartIndex and EndIndex are both included in this scan.
+                for (int i = e.StartIndex; i <= e.EndIndex; ++i)
                 {
                     ListViewItem item = lView.Items[i];
                     if (item.ForeColor == Constants.UnsupportedColor)
