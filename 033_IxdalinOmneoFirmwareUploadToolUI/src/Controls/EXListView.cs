@@ -208,8 +208,12 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
             int xPos = e.Bounds.X + 2;
             if (0 == e.ColumnIndex)
             {
-                e.Graphics.DrawString(e.SubItem.Text, e.SubItem.Font, new SolidBrush(e.SubItem.ForeColor),
-                    new RectangleF(xPos, yPos, e.Bounds.Width, e.Bounds.Height), new StringFormat(StringFormatFlags.NoWrap));
+                using (SolidBrush textBrush = new SolidBrush(e.SubItem.ForeColor))
+                using (StringFormat textFormat = new StringFormat(StringFormatFlags.NoWrap))
+                {
+                    e.Graphics.DrawString(e.SubItem.Text, e.SubItem.Font, textBrush,
+                        new RectangleF(xPos, yPos, e.Bounds.Width, e.Bounds.Height), textFormat);
+                }
             }
             else
             {
@@ -218,7 +222,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
                 EXListViewSubItem subItem = e.SubItem as EXListViewSubItem;
                 if (null != subItem)
                 {
-                    e.Graphics.DrawString(e.SubItem.Text, e.SubItem.Font, new SolidBrush(e.SubItem.ForeColor), xPos, yPos);
+                    using (SolidBrush textBrush = new SolidBrush(e.SubItem.ForeColor))
+                    {
+                        e.Graphics.DrawString(e.SubItem.Text, e.SubItem.Font, textBrush, xPos, yPos);
+                    }
                 }
                 else
                 {
@@ -383,7 +390,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
                             result = m_objectCompare.Compare(lviX.SubItems[MATERIALNUMBERINDEX].Text, lviY.SubItems[MATERIALNUMBERINDEX].Text);
                         }
 
-                        result = (SortOrder.Ascending == m_order) ? -result : result;
+                        result = (SortOrder.Descending == m_order) ? -result : result;
                     }
                 }
                 return result;
