@@ -124,6 +124,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
 						m_editBox.SelectAll();
 						m_editBox.Focus();
 					}
+					else
+					{
+						m_editedItem = null;
+					}
 				}
 			}
 			// The base handler runs after the edit box has been placed, so normal selection still

@@ -88,6 +88,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
                     m_editBox.SelectAll();
                     m_editBox.Focus();
                 }
+                else
+                {
+                    m_editedItem = null;
+                }
             }
             base.OnMouseDown(e);
         }
@@ -130,9 +134,9 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
         /// </summary>
         private void CancelEdit()
         {
-            m_editBox.Hide();
             m_selectedSubitemIndex = INVALIDSELECTION;
             m_editedItem = null;
+            m_editBox.Hide();
         }
 
         /// <summary>
