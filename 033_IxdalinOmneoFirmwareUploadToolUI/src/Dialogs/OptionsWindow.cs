@@ -151,18 +151,19 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Dialogs
         /// </summary>
         private void OnChangeImageFolderClicked(object sender, EventArgs e)
         {
-            FolderBrowserDialog browserDialog = new FolderBrowserDialog();
-
-            // Starts browsing at the current folder; an empty box leaves the dialog's default
-            // start location.
-            if (!string.IsNullOrEmpty(m_tbImageFolder.Text))
+            using (FolderBrowserDialog browserDialog = new FolderBrowserDialog())
             {
-                browserDialog.SelectedPath = m_tbImageFolder.Text;
-            }
+                // Starts browsing at the current folder; an empty box leaves the dialog's default
+                // start location.
+                if (!string.IsNullOrEmpty(m_tbImageFolder.Text))
+                {
+                    browserDialog.SelectedPath = m_tbImageFolder.Text;
+                }
 
-            if (DialogResult.OK == browserDialog.ShowDialog())
-            {
-                m_tbImageFolder.Text = browserDialog.SelectedPath;
+                if (DialogResult.OK == browserDialog.ShowDialog())
+                {
+                    m_tbImageFolder.Text = browserDialog.SelectedPath;
+                }
             }
         }
 
@@ -327,6 +328,8 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Dialogs
                 // This resets the selection to the first identity.
                 Identities = new ReadOnlyCollection<string>(idList);
             }
+
+            manager.Dispose();
         }
 
         /// <summary>
