@@ -781,6 +781,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                 ResetMenustrip();
             }
 
+            m_optionsWindow.Dispose();
             m_optionsWindow = null;
         }
         #endregion
@@ -877,6 +878,8 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                 m_userSettings.ColumnsVisible = m_columnsVisible;
                 m_userSettings.Store();
             }
+
+            selectColumnsWindow.Dispose();
         }
         #endregion
 
@@ -979,6 +982,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
             }
 
             uploadControl.UnselectAll();
+            m_selectFirmwareWindow.Dispose();
             m_selectFirmwareWindow = null;
         }
 
