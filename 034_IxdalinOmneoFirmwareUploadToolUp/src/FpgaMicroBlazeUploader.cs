@@ -205,8 +205,15 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
             }
             if (m_ocaDeviceManagerEventHandler != null)
             {
+              OcaBlock.RootBlock.RemoveObject(m_ocaDeviceManagerEventHandler.ObjectNumber);
               m_ocaDeviceManagerEventHandler.StateChanged -= OnOcaDeviceManagerStateChanged;
               m_ocaDeviceManagerEventHandler.Dispose();
+            }
+            if (SessionID.INVALID != m_ocpSessionID)
+            {
+              OcpCommandHandlerController.Instance.Disconnect(m_ocpSessionID);
+              OcfHostInterface.LogInfo("Disconnected from {0}:{1} (session = {2})", HostOrIpAddress, Port, m_ocpSessionID);
+              m_ocpSessionID = SessionID.INVALID;
             }
             if (OcaSessionID.Invalid != m_ocaSessionID)
             {
@@ -401,6 +408,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
               OcfHostInterface.LogInfo("Device {0} detected a port change from port {1} to port {2}", HostOrIpAddress, Port, udpServerPort);
               Port = udpServerPort;
             }
+            bSuccess = false;
+          }
+          else
+          {
             bSuccess = false;
           }
         }
@@ -986,6 +997,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
             {
               // The response handler is attached before the command is sent, so a fast response
               // cannot be missed.
+              OcpCommandHandlerController.Instance.ResponseReceived -= OnOcpResponseReceived;
               OcpCommandHandlerController.Instance.ResponseReceived += OnOcpResponseReceived;
               m_startCommandTime = DateTime.Now;
               // If BeginUnlock fails, event trust is withdrawn, so the next attempt waits for a
@@ -1278,6 +1290,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
         TftpServerHelper.SessionProgress -= OnSessionProgress;
         TftpServerHelper.StopUsingServer();
       }
+      OcpCommandHandlerController.Instance.ResponseReceived -= OnOcpResponseReceived;
       if (m_ocpDeviceManagerProxy != null)
       {
         m_ocpDeviceManagerProxy.StateChanged -= OnOcpDeviceStateChanged;

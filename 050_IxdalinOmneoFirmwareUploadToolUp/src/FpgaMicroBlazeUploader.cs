@@ -308,6 +308,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
 
                         if (m_ocaDeviceManagerEventHandler != null)
                         {
+                            OcaBlock.RootBlock.RemoveObject(m_ocaDeviceManagerEventHandler.ObjectNumber);
                             m_ocaDeviceManagerEventHandler.StateChanged -= OnOcaDeviceManagerStateChanged;
 
                             m_ocaDeviceManagerEventHandler.Dispose();
@@ -548,6 +549,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                                 Port = foundPort;
                             }
 
+                            proceed = false;
+                        }
+                        else
+                        {
                             proceed = false;
                         }
                     }
