@@ -105,7 +105,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                         }
                         catch (ArgumentOutOfRangeException aoor)
                         {
-                            if (s_server.LocalEndPoint != null)
+                            if (s_server?.LocalEndPoint != null)
                             {
                                 OcfHostInterface.LogError("Failed to start TFTP server on {0}:{1} ({2})", localIPAddress, s_server.LocalEndPoint.Port, aoor.Message);
                             }
@@ -116,13 +116,13 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
 
                             // Each failure path tears down and clears the server, leaving the
                             // count at zero. The next StartUsingServer then creates a new server.
-                            s_server.Teardown();
+                            s_server?.Teardown();
                             s_server = null;
                             successfullyStarted = false;
                         }
                         catch (ArgumentNullException ane)
                         {
-                            if (s_server.LocalEndPoint != null)
+                            if (s_server?.LocalEndPoint != null)
                             {
                                 OcfHostInterface.LogError("Failed to start TFTP server on {0}:{1} ({2})", localIPAddress, s_server.LocalEndPoint.Port, ane.Message);
                             }
@@ -131,7 +131,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                                 OcfHostInterface.LogError("Failed to start TFTP server on {0} ({1})", localIPAddress, ane.Message);
                             }
 
-                            s_server.Teardown();
+                            s_server?.Teardown();
                             s_server = null;
                             successfullyStarted = false;
                         }
@@ -140,13 +140,13 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                             // The socket failure is logged with its error code but no port, since
                             // the bind may not have produced an endpoint.
                             OcfHostInterface.LogError("Failed to start TFTP server on {0} (socket error {1}, message {2})", localIPAddress, se.SocketErrorCode, se.Message);
-                            s_server.Teardown();
+                            s_server?.Teardown();
                             s_server = null;
                             successfullyStarted = false;
                         }
                         catch (OutOfMemoryException oome)
                         {
-                            if (s_server.LocalEndPoint != null)
+                            if (s_server?.LocalEndPoint != null)
                             {
                                 OcfHostInterface.LogError("Failed to start TFTP server on {0}:{1} ({2})", localIPAddress, s_server.LocalEndPoint.Port, oome.Message);
                             }
@@ -155,13 +155,13 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                                 OcfHostInterface.LogError("Failed to start TFTP server on {0} ({1})", localIPAddress, oome.Message);
                             }
 
-                            s_server.Teardown();
+                            s_server?.Teardown();
                             s_server = null;
                             successfullyStarted = false;
                         }
                         catch (NullReferenceException nre)
                         {
-                            if (s_server.LocalEndPoint != null)
+                            if (s_server?.LocalEndPoint != null)
                             {
                                 OcfHostInterface.LogError("Failed to start TFTP server on {0}:{1} ({2})", localIPAddress, s_server.LocalEndPoint.Port, nre.Message);
                             }
@@ -170,7 +170,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                                 OcfHostInterface.LogError("Failed to start TFTP server on {0} ({1})", localIPAddress, nre.Message);
                             }
 
-                            s_server.Teardown();
+                            s_server?.Teardown();
                             s_server = null;
                             successfullyStarted = false;
                         }
