@@ -62,7 +62,8 @@ namespace DSPControllerUI
 			DependencyPropertyChangedEventArgs e)
 		{
 			Axis scale = obj as Axis;
-			scale.CreateGainScale();
+			if (scale.Orientation == Orientation.Vertical && !scale.Phase)
+				scale.CreateGainScale();
 		}
 
 		/// <summary>
