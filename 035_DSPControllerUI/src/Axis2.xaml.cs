@@ -70,8 +70,9 @@ namespace DSPControllerUI
 			// Nr counts the labels including both ends and must be at least 2. For example, Min
 			// -20, Max 20 and Nr 5 give a step of 10.
 			double range = (max - min) / (nr - 1);
-			for (double t = min; t <= max; t += range)
+			for (int i = 0; i < nr; i++)
 			{
+				double t = min + i * range;
 				Label control = new Label();
 
 				control.Foreground = Brushes.White;

@@ -37,11 +37,11 @@ namespace DSPControllerUI
     {
       this.Children.Clear();
 
-      // Nr must be 2 or more. With 0 the step is negative and the loop never ends; with 1 it
-      // divides by zero.
+      // Nr must be 2 or more; with 0 no label is drawn, with 1 it divides by zero.
       double range = (max - min) / (nr - 1);
-      for (double a = min; a <= max; a += range)
+      for (int n = 0; n < nr; n++)
       {
+        double a = min + n * range;
         Label l = new Label();
         l.Foreground = System.Windows.Media.Brushes.White;
         l.HorizontalAlignment = System.Windows.HorizontalAlignment.Right;

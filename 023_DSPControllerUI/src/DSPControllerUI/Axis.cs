@@ -392,8 +392,9 @@ namespace DSPControllerUI
 
             //create x-axis labels
             double step = ((max - min) / (nr - 1));
-            for (double i = min; i <= max; i = i + step)
+            for (int n = 0; n < nr; n++)
             {
+                double i = min + n * step;
                 Label l = new Label();
                 l.Foreground = Brushes.White;
                 l.HorizontalAlignment = System.Windows.HorizontalAlignment.Right;
