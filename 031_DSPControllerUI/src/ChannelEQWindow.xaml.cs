@@ -359,11 +359,11 @@ namespace DSPControllerUI
             // buffer is freshly allocated here.
             System.Runtime.InteropServices.Marshal.StructureToPtr(eqbank, unmanagedmem, true);
             System.Runtime.InteropServices.Marshal.Copy(unmanagedmem, databuffer, 0, structsize);
+            System.Runtime.InteropServices.Marshal.FreeHGlobal(unmanagedmem);
             ms.Write(databuffer, 0, structsize);
             // The clipboard gets a MemoryStream under the custom "CHANNELEQFILTERBANK" format,
             // which is what PasteEQFilterBankCommandCanExecute checks for to enable Paste.
             Clipboard.SetData("CHANNELEQFILTERBANK", ms);
-            System.Runtime.InteropServices.Marshal.FreeHGlobal(unmanagedmem);
         }
 
         private void Window_IsVisibleChanged(object sender, DependencyPropertyChangedEventArgs e)

@@ -352,11 +352,17 @@ namespace DSPControllerUI
             var eqbank = new MemoryStream(sizeOfEQBANK);
 
             IntPtr V = Marshal.AllocHGlobal(sizeOfEQBANK);
-            Marshal.StructureToPtr(eqb, V, true);
-            Marshal.Copy(V, buf, 0, sizeOfEQBANK);
-            eqbank.Write(buf, 0, sizeOfEQBANK);
-            Clipboard.SetData("CHANNELEQFILTERBANK", eqbank);
-            Marshal.FreeHGlobal(V);
+            try
+            {
+                Marshal.StructureToPtr(eqb, V, true);
+                Marshal.Copy(V, buf, 0, sizeOfEQBANK);
+                eqbank.Write(buf, 0, sizeOfEQBANK);
+                Clipboard.SetData("CHANNELEQFILTERBANK", eqbank);
+            }
+            finally
+            {
+                Marshal.FreeHGlobal(V);
+            }
 
         }
 
