@@ -166,7 +166,7 @@ namespace DSPControllerUI.Custom_Dialogs
             {
                 c = ch;
                 if ((c >= '0' && c <= '9') || c == '.' || c == ',' || c == '-')
-                    numberstring += c;
+                    numberstring += (c == ',') ? '.' : c;
                 else
                     break;
             }
@@ -479,6 +479,7 @@ namespace DSPControllerUI.Custom_Dialogs
 
         private void bypass_Unchecked(object sender, RoutedEventArgs e)
         {
+            RaiseEvent();
         }
 
 
