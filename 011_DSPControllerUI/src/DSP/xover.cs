@@ -129,7 +129,7 @@ namespace DSP
 					FA.Through(ref filter4);
 					break;
 				case XOVERTYPE.BESSEL_TWELVE_DB:
-					FA.Hipass12dB(samplerate, ref filter1, 1.3617, 0.681, xover.freq);
+					FA.Hipass12dB(samplerate, ref filter1, 1.3617, 0.618, xover.freq);
 					FA.Through(ref filter2);
 					FA.Through(ref filter3);
 					FA.Through(ref filter4);
@@ -347,7 +347,7 @@ namespace DSP
 				FA.Through(ref filter4);
 				break;
 			case XOVERTYPE.BESSEL_TWELVE_DB:
-				FA.Lopass12dB(samplerate, ref filter1, 1.3617, 0.681, xover.freq);
+				FA.Lopass12dB(samplerate, ref filter1, 1.3617, 0.618, xover.freq);
 				FA.Through(ref filter2);
 				FA.Through(ref filter3);
 				FA.Through(ref filter4);

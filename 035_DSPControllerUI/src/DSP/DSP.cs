@@ -96,7 +96,7 @@ namespace DSP {
 			case XOVERTYPE.BESSEL_TWELVE_DB:	//'BS 12dB' :	
 				// Bessel types use a second factor other than 1.0 together with their own 1/Q.
 				// Each stage of a cascade has its own pair of values.
-				FA.Hipass12dB(samplerate, ref filter1, 1.3617, 0.681, xover.freq);
+				FA.Hipass12dB(samplerate, ref filter1, 1.3617, 0.618, xover.freq);
 				FA.Through(ref filter2);
 				break;
 			case XOVERTYPE.BUTTERWORTH_TWELVE_DB:	//'PB 12dB' :	
@@ -197,7 +197,7 @@ namespace DSP {
 				break;
 
 			case XOVERTYPE.BESSEL_TWELVE_DB:	//'BS 12dB' :	
-				FA.Lopass12dB(samplerate, ref filter1, 1.3617, 0.681, xover.freq);
+				FA.Lopass12dB(samplerate, ref filter1, 1.3617, 0.618, xover.freq);
 				FA.Through(ref filter2);
 				break;
 
