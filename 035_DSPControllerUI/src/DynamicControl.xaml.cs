@@ -548,10 +548,12 @@ public partial class DynamicControl : System.Windows.Controls.UserControl {
 		string s = amptreshvalue.Text;
 		if(GetGainFromString(ref s,out val)) {
 			val--;
-			if(val<0)
-				val = 0;
-			// Inverse of the Vpk display: dBu = 20 * log10(V / (sqrt(2) * 0.775)). A value clamped
-			// to 0 gives log10(0), which is negative infinity.
+			if(val<=0) {
+				tresh(limiter.threshold);
+				return;
+			}
+			// Inverse of the Vpk display: dBu = 20 * log10(V / (sqrt(2) * 0.775)). A value of 0 or
+			// less has no logarithm, so the current threshold is kept.
 			double val2 =  20 * Math.Log10(val/(Math.Sqrt(2d) * 0.775));
 			tresh((float)val2);
 			RaiseEvent();
@@ -564,8 +566,10 @@ public partial class DynamicControl : System.Windows.Controls.UserControl {
 		string s = amptreshvalue.Text;
 		if(GetGainFromString(ref s,out val)) {
 			val ++;
-			if(val<0)
-				val = 0;
+			if(val<=0) {
+				tresh(limiter.threshold);
+				return;
+			}
 			double val2 =  20 * Math.Log10(val/(Math.Sqrt(2d) * 0.775));
 			tresh((float)val2);
 			RaiseEvent();
@@ -577,8 +581,10 @@ public partial class DynamicControl : System.Windows.Controls.UserControl {
 		float val;
 		string s = amptreshvalue.Text;
 		if(GetGainFromString(ref s,out val)) {
-			if(val<0)
-				val = 0;
+			if(val<=0) {
+				tresh(limiter.threshold);
+				return;
+			}
 			double val2 =  20 * Math.Log10(val/(Math.Sqrt(2d) * 0.775));
 			tresh((float)val2);
 			RaiseEvent();
