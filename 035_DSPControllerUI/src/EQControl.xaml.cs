@@ -97,10 +97,10 @@ namespace DSPControllerUI
             // slope() read eq.type to decide on Q clamping and visibility.
             enable_events = false;
             type(eq.type);
+            slope(eq.slope);
             q(eq.quality);
             gain(eq.gain);
             freq(eq.freq);
-            slope(eq.slope);
             bypass(eq.bypass);
             enable_events = true;
         }
@@ -174,7 +174,7 @@ namespace DSPControllerUI
                         eqslope.Items[0] = "first";
                         eqslope.Items[1] = "second";
                         gainlabel.Visibility = eqgain.Visibility = Visibility.Hidden;
-                        eqslope.Visibility = Visibility.Visible;
+                        slopelabel.Visibility = eqslope.Visibility = Visibility.Visible;
                         // Order and slope share the gain rows 3 and 4 here, because gain is hidden
                         // for this type.
                         Grid.SetRow(eqslope, 4);
@@ -436,12 +436,12 @@ namespace DSPControllerUI
                 RaiseEvent();
             }
             else
-                freq((Int32)eq.freq);
+                freq(eq.freq);
         }
 
         private void eqfreq_ValueCancelled(object sender, RoutedEventArgs e)
         {
-            freq((Int32)eq.freq);
+            freq(eq.freq);
         }
 
         private void eqgain_ValueDown(object sender, RoutedEventArgs e)

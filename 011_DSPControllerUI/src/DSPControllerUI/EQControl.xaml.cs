@@ -192,10 +192,10 @@ namespace DSPControllerUI
 			enable_events = false;
 
 			type(eq.type);
+			slope(eq.slope);
 			q(eq.quality);
 			gain(eq.gain);
 			freq(eq.freq);
-			slope(eq.slope);
 			bypass(eq.bypass);
 
 			enable_events = true;
