@@ -409,10 +409,10 @@ namespace DSPControllerUI
 				{
 					ival = 20000;
 				}
-				// Typed input is accepted only if it keeps hp below the stored lp. Otherwise the
-				// display is rewritten from the stored value, so the text never shows an
-				// unaccepted frequency.
-				if(ival < firheader.flp)
+				// Unless the type value is 1, typed input is accepted only if it keeps hp below the
+				// stored lp. Otherwise the display is rewritten from the stored value, so the text
+				// never shows an unaccepted frequency.
+				if(firheader.type == 1 || ival < firheader.flp)
 				{
 					hpfreq(ival);
 					RaiseEvent();
@@ -444,9 +444,9 @@ namespace DSPControllerUI
 				{
 					ival = 20000;
 				}
-				// Typed input is accepted only if it keeps lp above the stored hp. Otherwise the
-				// display reverts to the stored value.
-				if(ival > firheader.fhp)
+				// Unless the type value is 0, typed input is accepted only if it keeps lp above the
+				// stored hp. Otherwise the display reverts to the stored value.
+				if(firheader.type == 0 || ival > firheader.fhp)
 				{
 					lpfreq(ival);
 					RaiseEvent();
@@ -467,38 +467,42 @@ namespace DSPControllerUI
 		// exported nonevent functions for parameter setting
 		public void SetParameter (ref FIRHEADER fh)
 		{
+			bool was_enabled = enable_events;
 			enable_events = false;
 
 			parameter(ref fh);
 
-			enable_events = true;
+			enable_events = was_enabled;
 		}
 
 		public void SetBypass (bool b)
 		{
+			bool was_enabled = enable_events;
 			enable_events = false;
 
 			firbypass.IsChecked = b;
 
-			enable_events = true;
+			enable_events = was_enabled;
 		}
 
 		public void SetLpFreq (float fval)
 		{
+			bool was_enabled = enable_events;
 			enable_events = false;
 
 			lpfreq(fval);
 
-			enable_events = true;
+			enable_events = was_enabled;
 		}
 
 		public void SetHpFreq (float fval)
 		{
+			bool was_enabled = enable_events;
 			enable_events = false;
 
 			hpfreq(fval);
 
-			enable_events = true;
+			enable_events = was_enabled;
 		}
 
 		private void parameter (ref FIRHEADER fh)
@@ -691,11 +695,12 @@ namespace DSPControllerUI
 		// mute and trim control
 		public void SetMute (bool b)
 		{
+			bool was_enabled = enable_events;
 			enable_events = false;
 
 			mute(b);
 
-			enable_events = true;
+			enable_events = was_enabled;
 		}
 
 		void mute (bool m)
@@ -727,11 +732,12 @@ namespace DSPControllerUI
 
 		public void SetTrim (float l)
 		{
+			bool was_enabled = enable_events;
 			enable_events = false;
 
 			trim(l);
 
-			enable_events = true;
+			enable_events = was_enabled;
 		}
 
 		/// <summary>
@@ -808,7 +814,10 @@ namespace DSPControllerUI
             if (e.Key == Key.Space)
 			{
 				// The space key resets the trim to 0.
+				bool was_enabled = enable_events;
+				enable_events = false;
 				trim(0);
+				enable_events = was_enabled;
 
 				if(enable_events)
 				{
@@ -825,6 +834,7 @@ namespace DSPControllerUI
 			{
 				// Each wheel notch moves the trim by exactly 1.0 whatever the Delta size. trim
 				// then clamps the result into -30..6.
+				enable_events = false;
 				if(e.Delta > 0)
 				{
 					trimfader.Value += 1.0;
@@ -834,6 +844,7 @@ namespace DSPControllerUI
 					trimfader.Value -= 1.0;
 				}
 				trim((float)trimfader.Value);
+				enable_events = true;
 
 				if(enable_events)
 				{
