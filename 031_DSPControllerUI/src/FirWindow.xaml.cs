@@ -148,6 +148,8 @@ namespace DSPControllerUI
                     // The curve is calculated at one point per pixel of the plot width.
                     bodeplot.CalculateFirFilter((int)bodeplot.bodeplot.Width, Channel, 
                         globaldevicedata.firbypass[Channel] == 0 ? false : true);
+                    bodeplot.CalculateFilter0(DATATYPE.FIRHEADER, Channel);
+                    bodeplot.UpdatePolyLine0(Channel);
                     break;
                 default:
                     break;

@@ -150,6 +150,8 @@ namespace DSPControllerUI
                         fircontrols[Channel].SetParameter(ref globaldevicedata.firparameter[Channel].firheader);
                     }
                     bodeplot.CalculateFirFilter((int)bodeplot.bodeplot.Width, Channel, (globaldevicedata.firbypass[Channel] == 0) ? false : true);
+                    bodeplot.CalculateFilter0(DATATYPE.FIRHEADER, Channel);
+                    bodeplot.UpdatePolyLine0(Channel);
                     break;
             }
             return 0;
