@@ -90,7 +90,7 @@ namespace DSPControllerUI
                 return 0;
             }
             fingerprint = lParam;
-            for (int c = 0; c < 1; c++)
+            for (int c = this.Channel; c <= this.Channel; c++)
             {
                 for (int f = 0; f < 5; f++)
                 {
