@@ -97,8 +97,9 @@ namespace DSPControllerUI
                 // The buffer is cleared so that no title carries over from the previous slot.
                 Buffer.s = "";
                 btn[i].Content = fu +((pg * COUNT) + 1 + i).ToString("D2");
-                // The title changes only when the read returns 1. On any other result, or with no
-                // device, the label keeps what the last page showed.
+                // The title is shown only when the read returns 1. On any other result, or with no
+                // device, the label stays empty.
+                label[i].Content = "";
                 if ((globaldevicedata!=null) && (DeviceInterface.DeviceMessage(globaldevicedata.hdev, REQUESTTYPE.READ, PARAMETER.PRESETTITLE, start, (pg * COUNT) + i, ref Buffer) == 1))
                     label[i].Content = Buffer.s;
             }

@@ -115,7 +115,8 @@ namespace DSPControllerUI
                 // Button text is one-based and the device slot is zero-based. Factory page 2
                 // (pg=1), row 4 (i=3) shows "F14" and reads slot 13.
                 btn[i].Content = prefix + (pg * COUNT + 1 + i).ToString("D2");
-                // On a failed read the label keeps whatever it showed before.
+                // On a failed read the label stays empty.
+                label[i].Content = "";
                 if (DeviceInterface.DeviceMessage(globaldevicedata.hdev, REQUESTTYPE.READ, PARAMETER.PRESETTITLE, mode, pg * COUNT + i, ref Buffer) == 1)
                     label[i].Content = Buffer.s;				
             }
