@@ -78,6 +78,7 @@ namespace DSPControllerUI
             // Clipboard data is stored as a MemoryStream of the struct's raw marshaled bytes; the
             // cast throws if another format was stored under this name.
             MemoryStream ms = (MemoryStream)Clipboard.GetData("MDYNAMICS");
+            if (ms == null) return;
             MDYNAMICS dyn = new MDYNAMICS();
             int size = Marshal.SizeOf(dyn);
             byte[] buffer = new byte[size];

@@ -1116,6 +1116,7 @@ namespace DSPControllerUI {
             // The payload is the marshalled bytes of DSP.MDYNAMICS. Exactly Marshal.SizeOf bytes
             // are read, so the layout must match on both sides.
             MemoryStream stream = (MemoryStream)Clipboard.GetData("MDYNAMICS2");
+            if (stream == null) return;
             DSP.MDYNAMICS data = new DSP.MDYNAMICS();
 
             int mysize = Marshal.SizeOf(data);
