@@ -77,17 +77,17 @@ namespace DSPControllerUI
                   {
                      eqarray = globaldevicedata.mastereqarray;
                      datatype = DATATYPE.MASTEREQ;
-                     // The master bank lights the six numbered labels; the channel and line-array
-                     // banks show only the "P" label.
-                     for (int n = 0; n < eqlabel.Length; n++)
-                        eqlabel[n].Visibility = Visibility.Visible;
+                     // The master bank shows only the "P" label; the channel bank lights the six
+                     // numbered labels.
+                     peq.Visibility = Visibility.Visible;
                   }
                   break;
                case "CHANNELEQFILTERBANK":
                   {
                      eqarray = globaldevicedata.channeleqarray;
                      datatype = DATATYPE.CHANNELEQ;
-                     peq.Visibility = Visibility.Visible;
+                     for (int n = 0; n < eqlabel.Length; n++)
+                        eqlabel[n].Visibility = Visibility.Visible;
                   }
                   break;
                case "LINEARRAYEQFILTERBANK":
@@ -134,9 +134,9 @@ namespace DSPControllerUI
          // 2 pixels.
          double unity=h/50;
          System.Windows.Point pnt = new System.Windows.Point();
-         // Rounds the width to the nearest pixel; this must not exceed the point count set by
-         // InitializePolyLine, which truncates instead.
-         for (int n = (int)(w + 0.5), k = 0; k < n; k++)
+         // Truncates the width like InitializePolyLine, so it never exceeds the point count set
+         // there.
+         for (int n = (int)w, k = 0; k < n; k++)
          {
             pnt.X = k;
             pnt.Y = 0;
@@ -191,7 +191,7 @@ namespace DSPControllerUI
       }
       public int OnTimer(int wParam, int lParam)
       {
-         if (globaldevicedata == null)
+         if (globaldevicedata == null || eqarray == null)
             return 0;
          // lParam 0 means recalculate from the cached settings without reading the device; it is
          // used after resizes and when becoming visible.
