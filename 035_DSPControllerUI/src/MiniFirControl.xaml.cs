@@ -219,8 +219,9 @@ namespace DSPControllerUI
             {
 
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                System.Diagnostics.Trace.TraceError("GetFirPoints failed for channel {0}: {1}", Channel, ex);
             }
             logsum = null;
             degphase = null;

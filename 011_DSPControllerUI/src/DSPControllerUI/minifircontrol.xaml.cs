@@ -158,8 +158,9 @@ namespace DSPControllerUI
 			catch(System.DllNotFoundException)
 			{
 			}
-			catch(System.Exception)
+			catch(System.Exception ex)
 			{
+				System.Diagnostics.Trace.TraceError("GetFirPoints failed for channel {0}: {1}", this.Channel, ex);
 			}
 			x = null;
 			ph = null;
