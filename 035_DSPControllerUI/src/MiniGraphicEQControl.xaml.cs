@@ -183,9 +183,9 @@ namespace DSPControllerUI
             // Curves from all bands are added and scaled so that 50 units span the canvas height,
             // e.g. two bands at 5 units each on a 100-pixel-high canvas put that column at Y = 20.
             double heightfactor = h / 50.0;
-            // Rounds the same way as InitializePolyLine so the loop stays within the existing
-            // point count.
-            int wi = (int)(w + 0.5);
+            // Truncates the width the same way as the size handler so the loop stays within the
+            // existing point count.
+            int wi = (int)w;
 
             Point p = new Point();
             for (int i = 0; i < wi; i++)
