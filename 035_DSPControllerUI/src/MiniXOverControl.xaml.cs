@@ -116,11 +116,8 @@ namespace DSPControllerUI
 				}
 			}
 
-			// pixels is created once with the first width; later resizes do not replace it.
-			if (pixels == null)
-			{
-				pixels = new DSP.XOVERPIXELS(w);
-			}
+			// pixels is created with the current width so its rows match the point count.
+			pixels = new DSP.XOVERPIXELS(w);
 		}
 
 		/// <summary>
@@ -131,9 +128,8 @@ namespace DSPControllerUI
 		{
 			double scale = h / 50;
 			Point p = new Point();
-			// Rounding w can reach psingle.Points.Count only because InitializePolyLine used the
-			// truncated width; keep both consistent.
-			int iw = (int)(w + 0.5);
+			// Truncating w matches the width InitializePolyLine used; keep both consistent.
+			int iw = (int)w;
 			for (int x = 0; x < iw; x++)
 			{
 				p.X = x;
