@@ -85,12 +85,12 @@ namespace DSPControllerUI
         public static void ChangeCaption(DependencyObject source,
             DependencyPropertyChangedEventArgs e)
         {
-            (source as SpeakerControl).UpdateCaption(e.NewValue.ToString());
+            (source as SpeakerControl).UpdateCaption(e.NewValue as string);
         }
 
         private void UpdateCaption(string caption)
         {
-            Caption = caption;
+            SetCurrentValue(CaptionProperty, caption);
             channellabel.Content = Caption;
         }
         
@@ -138,8 +138,8 @@ namespace DSPControllerUI
         {
             DependencyObject tmp = Parent;
 
-            do tmp = LogicalTreeHelper.GetParent(tmp); 
-            while (tmp.GetType().BaseType != typeof(Window));
+            while (tmp.GetType().BaseType != typeof(Window))
+                tmp = LogicalTreeHelper.GetParent(tmp);
 
             return tmp as Window;
         }
@@ -159,21 +159,23 @@ namespace DSPControllerUI
             // The native call writes into this buffer, so its capacity of 1024 characters limits
             // the returned file name length.
             StringBuilder sb = new StringBuilder(1024);
+            bool picked = false;
             // If the native library cannot be loaded or called, the user sees a message box
             // instead of an unhandled exception.
             try
             {
                 
-                if (0 != a_SpeakerDlg((new WindowInteropHelper(GetTopParent())).Handle, true, sb))
-                {
-                    SpeakerParameterEventArgs newEventArgs = new SpeakerParameterEventArgs(SpeakerControl.LoadSpeakerEvent);
-                    newEventArgs.speakerfile = sb.ToString();
-                    RaiseEvent(newEventArgs);
-                }
+                picked = 0 != a_SpeakerDlg((new WindowInteropHelper(GetTopParent())).Handle, true, sb);
             }
             catch
             {
                 MessageBox.Show("Can not load Speakerfile dialog!", "Error");
+            }
+            if (picked)
+            {
+                SpeakerParameterEventArgs newEventArgs = new SpeakerParameterEventArgs(SpeakerControl.LoadSpeakerEvent);
+                newEventArgs.speakerfile = sb.ToString();
+                RaiseEvent(newEventArgs);
             }
         }
 
