@@ -972,9 +972,9 @@ namespace DSPControllerUI
             // use the same struct layout.
             xov = (DSP.XOVEREXPARAMETER)Marshal.PtrToStructure(p, typeof(DSP.XOVEREXPARAMETER));
             Marshal.FreeHGlobal(p);
-            // Loads the pasted values through parameter() with enable_events left as it is, so the
+            // Loads the pasted values through SetParameter(), with enable_events turned off, so the
             // single RaiseEvent below reports the whole pasted set once.
-            parameter(ref xov);
+            SetParameter(ref xov);
             RaiseEvent();
         }
 
