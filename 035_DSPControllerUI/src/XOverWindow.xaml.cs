@@ -338,9 +338,9 @@ namespace DSPControllerUI
             {
                 globaldevicedata.xoverarray[iline].Parameter(bodeplot.GetSampleRate(), ref(globaldevicedata.xoverarray[iline].xoverex));
             }
-		    // The bank is written to row iline of the device data, but the control refreshed here
-		    // is the one for the active Channel.
-		    xovercontrols[Channel].SetParameter(ref(globaldevicedata.xoverarray[iline].xoverex));
+		    // The bank is written to row iline of the device data, and the control refreshed here
+		    // is the one for that same bank.
+		    xovercontrols[iline].SetParameter(ref(globaldevicedata.xoverarray[iline].xoverex));
 
 		    bodeplot.CalculateFilter(DATATYPE.MXOVER, iline, 0);
 		    bodeplot.CalculateFilter(DATATYPE.MXOVER, iline, 1);
