@@ -289,6 +289,8 @@ namespace DSPControllerUI
                                 ni.ni = NOFIFYINFO.HIGHLIGHT;
                                 ni.filterpoint = activechan;
                                 ni.b = (bool)e.NewValue;
+
+                                SendNotify();
                                 }
                         else
                                 {
@@ -427,6 +429,7 @@ namespace DSPControllerUI
                         // just notify
                         ni.ni = NOFIFYINFO.HIGHLIGHT;
                         ni.b = false;
+                        SendNotify();
                         }
                 #endregion
                 }

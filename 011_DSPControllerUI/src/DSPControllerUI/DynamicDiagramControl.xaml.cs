@@ -269,6 +269,7 @@ namespace DSPControllerUI
                 ni.ni = NOFIFYINFO.HIGHLIGHT;
                 ni.filterpoint = activechan;
                 ni.b = (bool)e.NewValue;
+                SendNotify();
             }
             else
             {
@@ -401,6 +402,7 @@ namespace DSPControllerUI
 
             ni.ni = NOFIFYINFO.HIGHLIGHT;
             ni.b = false;
+            SendNotify();
         }
 
     }
