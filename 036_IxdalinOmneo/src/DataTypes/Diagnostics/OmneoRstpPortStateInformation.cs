@@ -133,9 +133,9 @@ namespace Ixdalin.Omneo.DataTypes.Diagnostics {
 
             bool result = false;
 
-            if (null != lhs) {
+            if (null != (object)lhs) {
 
-                if (null != rhs) {
+                if (null != (object)rhs) {
 
                     // The comparison is done by the native layer, and both wrappers are kept alive
                     // below until it returns.
@@ -145,7 +145,7 @@ namespace Ixdalin.Omneo.DataTypes.Diagnostics {
             else {
 
                 // Two nulls are equal. A null and a non-null are never equal.
-                result = (null == rhs);
+                result = (null == (object)rhs);
             }
 
             GC.KeepAlive(lhs);
