@@ -120,9 +120,9 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery {
 
             bool result = false;
 
-            if (null != lhs) {
+            if (null != (object) lhs) {
 
-                if (null != rhs) {
+                if (null != (object) rhs) {
 
                     result = Module1.oej(lhs.Native, rhs.Native);
                 }
@@ -130,7 +130,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery {
             else {
 
                 // Null equals only null.
-                result = (null == rhs);
+                result = (null == (object) rhs);
             }
 
             GC.KeepAlive(lhs);
