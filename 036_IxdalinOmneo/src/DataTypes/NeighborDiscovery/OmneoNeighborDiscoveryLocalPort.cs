@@ -165,9 +165,9 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery {
 
             bool result = false;
 
-            if (null != lhs) {
+            if (null != (object) lhs) {
 
-                if (null != rhs) {
+                if (null != (object) rhs) {
 
                     result = Module1.oek(lhs.Native, rhs.Native);
                 }
@@ -175,7 +175,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery {
             else {
 
                 // Null equals only null.
-                result = (null == rhs);
+                result = (null == (object) rhs);
             }
 
             GC.KeepAlive(lhs);
