@@ -77,7 +77,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery {
 
             OmneoNeighborDiscoveryPortId rhs = obj as OmneoNeighborDiscoveryPortId;
 
-            result = (null != rhs);
+            result = !ReferenceEquals(null, rhs);
 
             if (result) {
 
@@ -118,9 +118,9 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery {
 
             bool result = false;
 
-            if (null != lhs) {
+            if (!ReferenceEquals(null, lhs)) {
 
-                if (null != rhs) {
+                if (!ReferenceEquals(null, rhs)) {
 
                     result = Module1.oel(lhs.Native, rhs.Native);
                 }
@@ -128,7 +128,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery {
             else {
 
                 // Null equals only null.
-                result = (null == rhs);
+                result = ReferenceEquals(null, rhs);
             }
 
             GC.KeepAlive(lhs);
