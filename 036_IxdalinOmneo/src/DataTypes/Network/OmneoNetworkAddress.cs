@@ -210,9 +210,7 @@ namespace Ixdalin.Omneo.DataTypes.Network
         [HandleProcessCorruptedStateExceptions]
         protected sealed override void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
         {
-          // Native memory is released here only on the finalizer path; a managed dispose leaves it
-          // to the base class.
-          if (false == disposing)
+          // Native memory is released here on both the managed dispose and the finalizer path.
           {
             try
             {

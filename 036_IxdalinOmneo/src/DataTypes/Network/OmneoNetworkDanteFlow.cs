@@ -167,20 +167,19 @@ namespace Ixdalin.Omneo.DataTypes.Network
 		[global::System.Runtime.ExceptionServices.HandleProcessCorruptedStateExceptions]
 		protected override sealed void Dispose( bool disposing )
 		{
-			// Native memory is deleted only on the finalizer path. Disposing with true runs
-			// neither the delete nor the base Dispose in this override.
-			if( false == disposing )
+			// Native memory is deleted on both the Dispose and the finalizer path.
 			{
 				try
 				{
 					// non-managed cleanup
 					global::Ixdalin.Omneo.DataTypes.Network.NativeHelper_OmneoNetworkDanteFlow.OmneoNetworkDanteFlow_Delete( m_native );
+					m_native	= null;
 				}
 				finally
 				{
 					// Runs in finally so the base cleanup happens even if the native delete
 					// throws.
-					base.Dispose( false );
+					base.Dispose( disposing );
 				}
 			}
 		}

@@ -208,13 +208,13 @@ namespace Ixdalin.Omneo.DataTypes.Network {
         /// </summary>
         [System.Runtime.ExceptionServices.HandleProcessCorruptedStateExceptions()]
         protected sealed override void Dispose([System.Runtime.InteropServices.MarshalAsAttribute(System.Runtime.InteropServices.UnmanagedType.U1)] bool disposing) {
-            // Only the finalizer path (disposing false) frees native memory here; the finally
+            // Both the Dispose and the finalizer path free native memory here; the finally
             // makes base cleanup run even if the release throws.
-            if (!disposing) {
+            {
                 try {
                     this.ReleaseNative();
                 } finally {
-                    base.Dispose(false);
+                    base.Dispose(disposing);
                 }
             }
         }
