@@ -161,19 +161,18 @@ namespace Ixdalin.Omneo.DataTypes.Network
 		[global::System.Runtime.ExceptionServices.HandleProcessCorruptedStateExceptions]
 		protected override sealed void Dispose( bool disposing )
 		{
-			// Native memory is deleted only on the finalizer path; disposing with true does
-			// nothing in this override.
-			if( false == disposing )
+			// Native memory is deleted on both the Dispose path and the finalizer path.
 			{
 				try
 				{
 					// non-managed cleanup
 					global::Ixdalin.Omneo.DataTypes.Network.NativeHelper_OmneoNetworkDanteLocalFlow.OmneoNetworkDanteLocalFlow_Delete( m_native );
+					m_native	= null;
 				}
 				finally
 				{
 					// Runs in finally so base cleanup happens even if the native delete throws.
-					base.Dispose( false );
+					base.Dispose( disposing );
 				}
 			}
 		}

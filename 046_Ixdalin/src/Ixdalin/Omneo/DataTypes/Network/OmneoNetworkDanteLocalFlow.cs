@@ -159,11 +159,11 @@ namespace Ixdalin.Omneo.DataTypes.Network {
         }
         [System.Runtime.ExceptionServices.HandleProcessCorruptedStateExceptions()]
         protected sealed override void Dispose([System.Runtime.InteropServices.MarshalAsAttribute(System.Runtime.InteropServices.UnmanagedType.U1)] bool disposing) {
-            if (!disposing) {
+            {
                 try {
                     this.ReleaseNative();
                 } finally {
-                    base.Dispose(false);
+                    base.Dispose(disposing);
                 }
             }
         }
