@@ -146,14 +146,14 @@ namespace Ixdalin.Omneo.DataTypes {
         public static unsafe bool operator ==(OmneoCrc lhs, OmneoCrc rhs) {
             bool result = false;
 
-            if (null != lhs) {
-                if (null != rhs) {
+            if (null != (object)lhs) {
+                if (null != (object)rhs) {
                     result = Module1.nzt(lhs.m_native, rhs.m_native);
                 }
             }
             else {
                 // Null equals only null.
-                result = (null == rhs);
+                result = (null == (object)rhs);
             }
 
             GC.KeepAlive(lhs);
