@@ -23,6 +23,8 @@ namespace Ixdalin.Omneo.Diagnostics
         /// </summary>
         private static OmneoDiagnostics s_singleton;
 
+        private static readonly object s_singletonLock = new object();
+
         static OmneoDiagnostics()
         {
           s_singleton = null;
@@ -34,17 +36,20 @@ namespace Ixdalin.Omneo.Diagnostics
         }
 
         /// <summary>
-        /// Lazy creation has no lock; concurrent first access can create more than one instance.
+        /// Lazy creation is guarded by a lock so that only one instance is created.
         /// </summary>
         public static OmneoDiagnostics Instance
         {
             get
             {
-                if ( null == s_singleton ) // Singleton not exist yet
+                lock ( s_singletonLock )
                 {
-                    s_singleton = new OmneoDiagnostics();
+                    if ( null == s_singleton ) // Singleton not exist yet
+                    {
+                        s_singleton = new OmneoDiagnostics();
+                    }
+                    return s_singleton;
                 }
-                return s_singleton;
             }
         }
 
