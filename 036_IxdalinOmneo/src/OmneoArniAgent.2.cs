@@ -6,6 +6,7 @@ namespace Ixdalin.Omneo
     public partial class OmneoArniAgent
     {
         private static OmneoArniAgent s_singleton;
+        private static readonly object s_singletonLock = new object();
 
         private bool m_bDisposed;
 

@@ -39,9 +39,12 @@ namespace Ixdalin.Omneo
         {
             get
             {
-                if (null == s_singleton)
-                    s_singleton = new OmneoArniAgent();
-                return s_singleton;
+                lock (s_singletonLock)
+                {
+                    if (null == s_singleton)
+                        s_singleton = new OmneoArniAgent();
+                    return s_singleton;
+                }
             }
         }
         [HandleProcessCorruptedStateExceptions]

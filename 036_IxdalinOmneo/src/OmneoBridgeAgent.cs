@@ -24,6 +24,7 @@ namespace Ixdalin.Omneo
         /// builds a new wrapper.
         /// </summary>
         private static OmneoBridgeAgent s_singleton;
+        private static readonly object s_singletonLock = new object();
 
         static OmneoBridgeAgent()
         {
@@ -54,18 +55,21 @@ namespace Ixdalin.Omneo
         }
 
         /// <summary>
-        /// Creation is not locked, so two threads reading Instance for the first time at once can
-        /// each construct a wrapper.
+        /// Creation is locked, so two threads reading Instance for the first time at once share
+        /// one wrapper.
         /// </summary>
         public static OmneoBridgeAgent Instance
         {
             get
             {
-                if( null == s_singleton ) // Singleton not exist yet
+                lock( s_singletonLock )
                 {
-                    s_singleton = new OmneoBridgeAgent();
+                    if( null == s_singleton ) // Singleton not exist yet
+                    {
+                        s_singleton = new OmneoBridgeAgent();
+                    }
+                    return s_singleton;
                 }
-                return s_singleton;
             }
         }
 
