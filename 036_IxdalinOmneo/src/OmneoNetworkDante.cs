@@ -43,9 +43,11 @@ namespace Ixdalin.Omneo
 
         public unsafe Oca.Occ.DataTypes.Framework.OcaStatus DeleteDirectFlow(OcaUint16 flowId)
         {
-          // Unlike the other calls, this one has no KeepAlive, so the wrapper is not pinned for
+          // Like the other calls, this one uses KeepAlive, so the wrapper stays alive for
           // the length of the native call.
-          return (Oca.Occ.DataTypes.Framework.OcaStatus)Module1.OmneoNetworkDanteDeleteDirectFlow((global::OmneoNetworkDante*)Native, (ushort)flowId);
+          var returnValue = Module1.OmneoNetworkDanteDeleteDirectFlow((global::OmneoNetworkDante*)Native, (ushort)flowId);
+          GC.KeepAlive(this); // Keep the object alive until the native function exits
+          return (Oca.Occ.DataTypes.Framework.OcaStatus)returnValue;
         }
         public unsafe Oca.Occ.DataTypes.Framework.OcaStatus SetTxLatency(Oca.Occ.DataTypes.Worker.OcaTimeInterval txLatency)
         {
