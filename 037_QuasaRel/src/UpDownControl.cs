@@ -55,16 +55,18 @@ namespace QuasaRel
             // TargetType,x:Key and BasedOn, then FrameworkElement.DefaultStyleProperty will
             // overridden the inherited DefaultStyleKey and lookup will fail.
             DefaultStyleKeyProperty.OverrideMetadata(typeof(UpDownControl), new FrameworkPropertyMetadata((typeof(UpDownControl))));
-            // Registered on TextBox, not just UpDownControl, so every TextBox in the process
-            // selects all its text when it gets mouse capture.
-            EventManager.RegisterClassHandler(typeof(TextBox), UIElement.GotMouseCaptureEvent, new RoutedEventHandler(TextBox_GotFocus));
+            // Registered on UpDownControl, so each UpDownControl selects all its text when it
+            // gets mouse capture.
+            EventManager.RegisterClassHandler(typeof(UpDownControl), UIElement.GotMouseCaptureEvent, new RoutedEventHandler(TextBox_GotFocus));
         }
         public override void OnApplyTemplate()
         {
             base.OnApplyTemplate();
 
-            // Hooked in OnApplyTemplate, so a template that is applied again adds a second
-            // subscription and events fire twice.
+            // Hooked in OnApplyTemplate; any earlier subscription is removed first so a
+            // template that is applied again does not make events fire twice.
+            this.PreviewKeyDown -= new KeyEventHandler(tb_previewkeydown);
+            this.PreviewMouseWheel -= new MouseWheelEventHandler(MouseWheelHandler);
             this.PreviewKeyDown += new KeyEventHandler(tb_previewkeydown);
             this.PreviewMouseWheel += new MouseWheelEventHandler(MouseWheelHandler);
             // The template must provide PART_IncreaseButton and PART_DecreaseButton as
