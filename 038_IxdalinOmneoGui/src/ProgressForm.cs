@@ -164,8 +164,10 @@ namespace Ixdalin.Omneo.Gui
 			if( disposing )
 			{
 				// Dispose blocks until the user function returns.
+				// Messages keep being handled meanwhile, so the worker's Invoke calls can complete.
 				if (m_thWorker!=null)
-					m_thWorker.Join();
+					while (!m_thWorker.Join(50))
+						Application.DoEvents();
 
 				if(components != null)
 				{
