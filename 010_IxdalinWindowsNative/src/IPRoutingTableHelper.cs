@@ -16,7 +16,7 @@ namespace Ixdalin.Windows.Native
         AdapterDoesNotExist = 55,
         InvalidParameter = 87,
         IPAddressAlreadyPresentInNetwork = 1221,
-        NoAdministratorRights = 1609,
+        NoAdministratorRights = 740,
         ObjectAlreadyExists = 5010,
         NotSupportedByOS = 8584
     }

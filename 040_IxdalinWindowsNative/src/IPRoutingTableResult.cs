@@ -45,7 +45,7 @@ namespace Ixdalin.Windows.Native
         /// <remarks>
         /// The caller should ensure that it has administrator rights.
         /// </remarks>
-        NoAdministratorRights = 0x649,
+        NoAdministratorRights = 0x2E4,
 
         /// <summary>
         /// ERROR_ALREADY_EXISTS, The object already exists.
