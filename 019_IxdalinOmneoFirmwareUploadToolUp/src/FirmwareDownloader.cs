@@ -1096,19 +1096,23 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                     // forms of one folder match. Path.GetFullPath throws on malformed paths, and
                     // that exception is not caught in this getter.
                     string userPath = Path.GetFullPath(m_userFirmwarePath);
-                    foreach (var registryPath in firmwarePaths)
+                    foreach (var registryPath in m_firmwarePaths)
                     {
                         string path = Path.GetFullPath(registryPath);
                         // The user path is skipped if it equals a stored path, ignoring case. When
-                        // IncludeSubFolders is on, it is also skipped if either path lies inside
-                        // the other. For example, with stored "C:\FW" and user "C:\FW\Dev", the
-                        // user path is added only while IncludeSubFolders is false.
+                        // IncludeSubFolders is on, it is also skipped if it lies inside a stored
+                        // path. For example, with stored "C:\FW" and user "C:\FW\Dev", the user
+                        // path is added only while IncludeSubFolders is false.
                         if (path.Equals(userPath, StringComparison.OrdinalIgnoreCase) ||
-                            (IsSubFolderOf(userPath, path) && IncludeSubFolders) ||
-                            (IsSubFolderOf(path, userPath) && IncludeSubFolders))
+                            (IsSubFolderOf(userPath, path) && IncludeSubFolders))
                         {
                             bIsPath = false;
                             break;
+                        }
+                        // A stored path inside the user path is covered by the user path.
+                        if (IsSubFolderOf(path, userPath) && IncludeSubFolders)
+                        {
+                            firmwarePaths.Remove(registryPath);
                         }
                     }
                     if (bIsPath)

@@ -51,7 +51,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                // caught here.
                string fullUserPath = Path.GetFullPath( m_userFirmwarePath );
 
-               foreach( string path in firmwarePaths )
+               foreach( string path in m_firmwarePaths )
                {
                   string fullPath = Path.GetFullPath( path );
 
@@ -62,9 +62,9 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                      break;
                   }
 
-                  // This is a plain prefix test with no separator check, so a folder whose name
-                  // only starts with the same text is also seen as covered.
-                  if( fullUserPath.StartsWith( fullPath, StringComparison.OrdinalIgnoreCase ) && IncludeSubFolders )
+                  // The prefix test ends with a separator, so a folder whose name only starts with
+                  // the same text is not seen as covered.
+                  if( fullUserPath.StartsWith( fullPath.TrimEnd( Path.DirectorySeparatorChar ) + Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase ) && IncludeSubFolders )
                   {
                      // If the user path is a sub-path of a default path -and- sub-folders are included
                      // then we already have the user path in the list.
@@ -73,13 +73,12 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                   }
 
                   // When the user folder is an ancestor of a default path and subfolders are on,
-                  // the user folder is left out and only the default path stays in the list.
-                  if( fullPath.StartsWith( fullUserPath, StringComparison.OrdinalIgnoreCase ) && IncludeSubFolders )
+                  // the default path is dropped and the user folder is searched in its place.
+                  if( fullPath.StartsWith( fullUserPath.TrimEnd( Path.DirectorySeparatorChar ) + Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase ) && IncludeSubFolders )
                   {
                      // If the user path is the parent path of a default path -and- sub-folders are included then
-                     // the user path is not added.
-                     bUseUserPath = false;
-                     break;
+                     // the default path is covered by the user path.
+                     firmwarePaths.Remove( path );
                   }
                }
 
@@ -203,7 +202,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                {
                   case FAILSAFE_PATHS:
                      {
-                        RegistryKey subKey = m_baseRegistryKey.OpenSubKey( FAILSAFE_PATHS );
+                        using( RegistryKey subKey = m_baseRegistryKey.OpenSubKey( FAILSAFE_PATHS ) )
 
                         if( subKey != null )
                         {
@@ -224,7 +223,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
 
                   case FIRMWARE_PATHS:
                      {
-                        RegistryKey subKey = m_baseRegistryKey.OpenSubKey( FIRMWARE_PATHS );
+                        using( RegistryKey subKey = m_baseRegistryKey.OpenSubKey( FIRMWARE_PATHS ) )
 
                         if( subKey != null )
                         {
@@ -245,7 +244,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
 
                   case PLUGIN_PATHS:
                      {
-                        RegistryKey subKey = m_baseRegistryKey.OpenSubKey( PLUGIN_PATHS );
+                        using( RegistryKey subKey = m_baseRegistryKey.OpenSubKey( PLUGIN_PATHS ) )
 
                         if( subKey != null )
                         {
@@ -426,6 +425,13 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
          }
          catch( System.Security.SecurityException )
          {
+            try
+            {
+               registryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey( FWUT_BASE_KEY, false );
+            }
+            catch( System.Security.SecurityException )
+            {
+            }
          }
 
          return registryKey;
