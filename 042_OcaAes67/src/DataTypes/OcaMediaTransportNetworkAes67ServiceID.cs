@@ -165,9 +165,7 @@ namespace Oca.Aes67.DataTypes {
         [HandleProcessCorruptedStateExceptions]
         protected sealed override void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
         {
-            // Only the finalizer path releases native memory here. Dispose with disposing set to
-            // true does nothing in this override.
-            if(!disposing)
+            // Both the explicit dispose path and the finalizer path release native memory here.
             {
                 try
                 {
@@ -175,7 +173,7 @@ namespace Oca.Aes67.DataTypes {
                 } 
                 finally
                 {
-                    base.Dispose(false);
+                    base.Dispose(disposing);
                 }
             }
         }
