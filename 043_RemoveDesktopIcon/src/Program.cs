@@ -32,8 +32,8 @@ namespace RemoveDesktopIcon
             catch (Exception ex)
             {
                 string commonDesktop = Environment.GetFolderPath(Environment.SpecialFolder.CommonDesktopDirectory);
-                // The error text has no trailing newline, so the next entry runs onto it.
-                string errorMessage = string.Format("Cannot remove file {0}." + Environment.NewLine + "{1}", Path.Combine(commonDesktop, iconName), ex.Message);
+                // The error text ends with a newline, so the next entry starts on its own line.
+                string errorMessage = string.Format("Cannot remove file {0}." + Environment.NewLine + "{1}" + Environment.NewLine, Path.Combine(commonDesktop, iconName), ex.Message);
                 File.AppendAllText(tempLogFile, errorMessage);
             }
         }
