@@ -118,16 +118,16 @@ namespace DSPControllerUI
         }
 
         /// <summary>
-        /// Stores the FILTERTYPES value mapped from the combo index, updates the combo without
+        /// Stores the combo index, updates the combo without
         /// raising device traffic, and re-parameterises all 31 bands of channel c.
         /// </summary>
         public void SetFilterType(int c, int val)
         {
-            globaldevicedata.graphiceq[c].filter = (byte)GetFilterType((byte)val);
+            globaldevicedata.graphiceq[c].filter = (byte)val;
             SelectType((byte)val);
             for (int i = 0; i < 31; i++)
             {
-                globaldevicedata.graphicseqarray[c, i].eq.type = (FILTERTYPES)globaldevicedata.graphiceq[c].filter;
+                globaldevicedata.graphicseqarray[c, i].eq.type = GetFilterType(globaldevicedata.graphiceq[c].filter);
                 FilterUpdated(c, i);
             }
         }
