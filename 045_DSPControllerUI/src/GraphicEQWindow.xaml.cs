@@ -796,14 +796,14 @@ namespace DSPControllerUI
 
             if (enable_events)
             {
-                // Each wheel notch moves the gain by exactly 1 dB, whatever the size of e.Delta.
+                // Each wheel notch moves the gain by 1 dB, whatever the size of e.Delta, within the slider's range.
                 if (e.Delta > 0)
                 {
-                    globaldevicedata.graphiceq[Channel].v[eq] = globaldevicedata.graphicseqarray[Channel, eq].eq.gain = globaldevicedata.graphicseqarray[Channel, eq].eq.gain + 1;
+                    globaldevicedata.graphiceq[Channel].v[eq] = globaldevicedata.graphicseqarray[Channel, eq].eq.gain = (float)Math.Min(s.Maximum, globaldevicedata.graphicseqarray[Channel, eq].eq.gain + 1);
                 }
                 else
                 {
-                    globaldevicedata.graphiceq[Channel].v[eq] = globaldevicedata.graphicseqarray[Channel, eq].eq.gain = globaldevicedata.graphicseqarray[Channel, eq].eq.gain - 1;
+                    globaldevicedata.graphiceq[Channel].v[eq] = globaldevicedata.graphicseqarray[Channel, eq].eq.gain = (float)Math.Max(s.Minimum, globaldevicedata.graphicseqarray[Channel, eq].eq.gain - 1);
                 }
                 // Show the level
                 globaldevicedata.graphicseqarray[Channel, eq].Parameter(bodeplot.GetSampleRate());
