@@ -84,8 +84,8 @@ namespace Ixdalin.Omneo.DataTypes.Network
 				NrSlots.GetHashCode() ^
 				SourceOrSink.GetHashCode() ^
 				Encoding.GetHashCode() ^
-				DestinationAddresses.GetHashCode() ^
-				NrMediaPortsPerSlot.GetHashCode() ^
+				System.Linq.Enumerable.Aggregate( DestinationAddresses, 17, ( hash, item ) => unchecked( hash * 31 + item.GetHashCode() ) ) ^
+				System.Linq.Enumerable.Aggregate( NrMediaPortsPerSlot, 17, ( hash, item ) => unchecked( hash * 31 + item.GetHashCode() ) ) ^
 				SecurityParameters.GetHashCode() ^
 				base.GetHashCode()
 				);

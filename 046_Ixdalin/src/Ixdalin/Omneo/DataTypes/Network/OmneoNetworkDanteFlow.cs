@@ -149,10 +149,10 @@ namespace Ixdalin.Omneo.DataTypes.Network {
             Oca.Occ.DataTypes.OcaUint16 nrSlots = this.NrSlots;
             // Boxes each enum to System.Enum so its hash comes from the underlying value.
             int hash = ((System.Enum)(this.SourceOrSink)).GetHashCode() ^ ((System.Enum)(this.Encoding)).GetHashCode();
-            // The collection getters build a new object on each call, so their hash is that of the
-            // new instance.
-            hash = this.DestinationAddresses.GetHashCode() ^ hash;
-            hash = this.NrMediaPortsPerSlot.GetHashCode() ^ hash;
+            // The collection getters build a new object on each call, so their hash is taken from
+            // their elements.
+            hash = ElementsHash(this.DestinationAddresses) ^ hash;
+            hash = ElementsHash(this.NrMediaPortsPerSlot) ^ hash;
             hash = this.SecurityParameters.GetHashCode() ^ hash;
             hash = base.GetHashCode() ^ hash;
             hash = nrSlots.GetHashCode() ^ hash;
@@ -160,6 +160,14 @@ namespace Ixdalin.Omneo.DataTypes.Network {
             hash = latency.GetHashCode() ^ hash;
             hash = sampleRate.GetHashCode() ^ hash;
             return framesPerPacket.GetHashCode() ^ hash;
+        }
+        
+        private static int ElementsHash<T>(System.Collections.Generic.IEnumerable<T> items) {
+            int hash = 17;
+            foreach (T item in items) {
+                hash = unchecked((hash * 31) + ((item == null) ? 0 : item.GetHashCode()));
+            }
+            return hash;
         }
         
         /// <summary>
