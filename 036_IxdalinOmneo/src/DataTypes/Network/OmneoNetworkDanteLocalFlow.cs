@@ -88,9 +88,9 @@ namespace Ixdalin.Omneo.DataTypes.Network
 			// destinations, latency, frames per packet and direction.
 			return (
 				Encoding.GetHashCode() ^
-				SourceMediaPorts.GetHashCode() ^
+				System.Linq.Enumerable.Aggregate( SourceMediaPorts, 17, ( hash, item ) => unchecked( hash * 31 + item.GetHashCode() ) ) ^
 				SampleRate.GetHashCode() ^
-				NrMediaPortsPerSlot.GetHashCode() ^
+				System.Linq.Enumerable.Aggregate( NrMediaPortsPerSlot, 17, ( hash, item ) => unchecked( hash * 31 + item.GetHashCode() ) ) ^
 				SecurityParameters.GetHashCode() ^
 				Secure.GetHashCode() ^
 				NrSlots.GetHashCode() ^

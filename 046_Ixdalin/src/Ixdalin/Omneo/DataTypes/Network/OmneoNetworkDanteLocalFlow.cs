@@ -117,13 +117,21 @@ namespace Ixdalin.Omneo.DataTypes.Network {
             Oca.Occ.DataTypes.OcaBoolean secure = this.Secure;
             Oca.Occ.DataTypes.OcaUint16 nrSlots = this.NrSlots;
             // Boxing to System.Enum hashes the enum by value.
-            int hash = ((System.Enum)(this.Encoding)).GetHashCode() ^ this.SourceMediaPorts.GetHashCode();
-            hash = this.NrMediaPortsPerSlot.GetHashCode() ^ hash;
+            int hash = ((System.Enum)(this.Encoding)).GetHashCode() ^ ListHash(this.SourceMediaPorts);
+            hash = ListHash(this.NrMediaPortsPerSlot) ^ hash;
             hash = this.SecurityParameters.GetHashCode() ^ hash;
             hash = base.GetHashCode() ^ hash;
             hash = nrSlots.GetHashCode() ^ hash;
             hash = secure.GetHashCode() ^ hash;
             return sampleRate.GetHashCode() ^ hash;
+        }
+        
+        private static int ListHash<T>(System.Collections.Generic.IEnumerable<T> items) {
+            int h = 0;
+            foreach (T item in items) {
+                h = unchecked(h * 31 + System.Collections.Generic.EqualityComparer<T>.Default.GetHashCode(item));
+            }
+            return h;
         }
         
         /// <summary>
