@@ -44,6 +44,8 @@ namespace Ixdalin
 						}
 					}
 					m_native = result;
+					GC.KeepAlive(ipAddress);
+					GC.KeepAlive(subdomain);
 				}
 				
 				public unsafe OmneoDnsSubdomain(Oca.Occ.DataTypes.OcaString ipAddress, Oca.Occ.DataTypes.OcaString subdomain)
