@@ -178,6 +178,13 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
         {
           if (disposing)
           {
+            OcpCommandHandlerController.Instance.ConnectionLost -= OnOcpConnectionLost;
+            ((OcaCommandHandler)OcaCommandHandlerController.Instance).ConnectionLost -= OnOcaConnectionLost;
+            if (m_firmwareUploadManager != null)
+            {
+              m_firmwareUploadManager.FailsafeDeviceDiscovered -= OnFailsafeDeviceDiscovered;
+              m_firmwareUploadManager.DeviceDiscovered -= OnDeviceDiscovered;
+            }
             if (m_ocpDeviceManagerProxy != null)
             {
               m_ocpDeviceManagerProxy.StateChanged -= OnOcpDeviceStateChanged;
@@ -268,9 +275,8 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
         switch (m_uploadState)
         {
           case UploadState.Idle:
-            // Connection-lost and discovery handlers are attached once here and detached only in
-            // the Finished branch. Every path therefore has to end in Finished for the handlers to
-            // be released.
+            // Connection-lost and discovery handlers are attached once here and detached in the
+            // Finished branch, or in Dispose if the upload is stopped before Finished.
             OcpCommandHandlerController.Instance.ConnectionLost += OnOcpConnectionLost;
             ((OcaCommandHandler)OcaCommandHandlerController.Instance).ConnectionLost += OnOcaConnectionLost;
             if (m_firmwareUploadManager != null)

@@ -96,6 +96,18 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.DeviceReset
 					m_ocaDeviceManagerProxy = null;
 				}
 
+				((OcaCommandHandler)OcaCommandHandlerController.Instance).ConnectionLost -= OnOcaConnectionLost;
+				if (null != m_firmwareUploadManager)
+				{
+					m_firmwareUploadManager.DeviceDiscovered -= OnDeviceDiscovered;
+				}
+
+				if (OcaSessionID.Invalid != m_ocaSessionID)
+				{
+					OcaCommandHandlerController.Instance.Disconnect(m_ocaSessionID);
+					m_ocaSessionID = OcaSessionID.Invalid;
+				}
+
 				m_bDisposed = true;
 			}
 		}
@@ -304,8 +316,8 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.DeviceReset
 				bool result = true;
 				switch (m_uploadState)
 				{
-					// Subscriptions are made once, on the first step. They are removed only in the
-					// Finished step, so a run stopped before Finished stays subscribed.
+					// Subscriptions are made once, on the first step. They are removed in the
+					// Finished step, or on Dispose if a run is stopped before Finished.
 					case UploadState.Idle:
 						{
 							// register Ocf connection lost

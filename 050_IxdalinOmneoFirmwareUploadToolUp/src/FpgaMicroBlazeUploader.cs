@@ -274,6 +274,15 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                 {
                     if (disposing)
                     {
+                        OcpCommandHandlerController.Instance.ConnectionLost -= OnOcpConnectionLost;
+                        OcaCommandHandlerController.Instance.ConnectionLost -= OnOcaConnectionLost;
+
+                        if (m_firmwareUploadManager != null)
+                        {
+                            m_firmwareUploadManager.FailsafeDeviceDiscovered -= OnFailsafeDeviceDiscovered;
+                            m_firmwareUploadManager.DeviceDiscovered -= OnDeviceDiscovered;
+                        }
+
                         if (m_ocpDeviceManagerProxy != null)
                         {
                             m_ocpDeviceManagerProxy.StateChanged -= OnOcpDeviceStateChanged;
@@ -354,7 +363,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
         /// <summary>
         /// Runs one step of the upload and returns false only after Finish has run in the Finished
         /// state. Connection-lost and discovery handlers are attached on the Idle step and detached
-        /// only in Finished. A caller that stops calling early leaves them attached.
+        /// in Finished, or in Dispose when a caller stops calling early.
         /// </summary>
         public bool ExecuteUploadStep()
         {
