@@ -498,6 +498,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.OperatingSystemComponent
         /// </summary>
         public OperatingSystemComponentUploader()
         {
+            m_ocaSessionID = OcaSessionID.Invalid;
         }
 
         /// <summary>
@@ -1165,6 +1166,28 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.OperatingSystemComponent
         /// </summary>
         private void Finish()
         {
+            if (m_omneoFirmwareManagerProxy != null)
+            {
+                m_omneoFirmwareManagerProxy.ResponseReceived -= OnOcaResponseReceived;
+                m_omneoFirmwareManagerProxy.Dispose();
+                m_omneoFirmwareManagerProxy = null;
+            }
+
+            if (m_ocaDeviceManagerProxy != null)
+            {
+                m_ocaDeviceManagerProxy.Dispose();
+                m_ocaDeviceManagerProxy = null;
+            }
+
+            if (m_ocaSessionID != OcaSessionID.Invalid)
+            {
+                OcaCommandHandlerController.Instance.Disconnect(m_ocaSessionID);
+
+                OcfHostInterface.LogInfo("Disconnected from {0}:{1} (session = {2})", HostOrIpAddress, Port, m_ocaSessionID);
+
+                m_ocaSessionID = OcaSessionID.Invalid;
+            }
+
             if (m_bFailed)
             {
                 NotifyUploadStatus(FirmwareUploadStatus.Failed);
@@ -1243,7 +1266,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.OperatingSystemComponent
                             packageNameFromStore.Append(versionPart);
                             storeNameAndVersion = storeNameAndVersion.Remove(0, versionPart.Length + 1);
                         }
-                        packageName = storeNameAndVersion.Substring(0, storeNameAndVersion.IndexOf('-'));
+                        packageName = storeNameAndVersion.Substring(0, Math.Max(0, storeNameAndVersion.IndexOf('-')));
                         packageName = packageNameFromStore.ToString();
                         break;
                     }
@@ -1571,7 +1594,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.OperatingSystemComponent
                         {
                             compResult = -1;
                         }
-                        else
+                        else if (printfelementNew.Count > 0)
                         {
                             compResult = 1;
                         }

@@ -149,6 +149,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.OperatingSystemComponent
             m_startWaitUpdatingTime = DateTime.MinValue;
             m_startAddImageDataCommandTime = DateTime.MinValue;
             m_startEndUploadTime = DateTime.MinValue;
+            m_ocaSessionID = OcaSessionID.Invalid;
         }
 
         /* IFirmwareImageUploader */
@@ -554,7 +555,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.OperatingSystemComponent
                         string version = GetPackageVersion(packageType);
 
                         // This proxy is created here and reused by Start, SendData, VerifyData and
-                        // End. Only End and Dispose release it.
+                        // End. End, Finish and Dispose release it.
                         m_omneoFirmwareManagerProxy = new OmneoFirmwareManagerProxy(sessionId);
 
                         OcfHostInterface.LogInfo("Retrieving installed {0} package version on {1}:{2}", packageType, HostOrIpAddress, Port);
@@ -956,6 +957,26 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.OperatingSystemComponent
 
         private void Finish()
         {
+            if (null != m_omneoFirmwareManagerProxy)
+            {
+                m_omneoFirmwareManagerProxy.ResponseReceived -= OnOcaResponseReceived;
+                m_omneoFirmwareManagerProxy.Dispose();
+                m_omneoFirmwareManagerProxy = null;
+            }
+
+            if (null != m_ocaDeviceManagerProxy)
+            {
+                m_ocaDeviceManagerProxy.Dispose();
+                m_ocaDeviceManagerProxy = null;
+            }
+
+            if (OcaSessionID.Invalid != m_ocaSessionID)
+            {
+                OcaCommandHandlerController.Instance.Disconnect(m_ocaSessionID);
+                OcfHostInterface.LogInfo("Disconnected from {0}:{1} (session = {2})", HostOrIpAddress, Port, m_ocaSessionID);
+                m_ocaSessionID = OcaSessionID.Invalid;
+            }
+
             if (m_bFailed)
             {
                 NotifyUploadStatus(FirmwareUploadStatus.UploadFailed);
@@ -1036,7 +1057,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.OperatingSystemComponent
                     combinedPackageNameAndVersion = combinedPackageNameAndVersion.Remove(0, namePart.Length+1);
                 }
                 
-                packageName = combinedPackageNameAndVersion.Substring(0, combinedPackageNameAndVersion.IndexOf('-'));
+                packageName = combinedPackageNameAndVersion.Substring(0, Math.Max(0, combinedPackageNameAndVersion.IndexOf('-')));
                 packageName = nameBuilder.ToString();
             }
             else
@@ -1318,15 +1339,15 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.OperatingSystemComponent
 
 
                         // When all shared sections are equal, extra sections on the installed side
-                        // give -1. Every other case gives 1, including when both lists run out at
-                        // the same time.
+                        // give -1 and extra sections on the new side give 1. When both lists run
+                        // out at the same time the result stays 0.
                         if (comparision == 0)
                         {
                             if (installedVersionSections.Count > 0)
                             {
                                 comparision = -1;
                             }
-                            else
+                            else if (newVersionSections.Count > 0)
                             {
                                 comparision = 1;
                             }

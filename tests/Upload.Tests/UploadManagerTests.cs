@@ -90,11 +90,11 @@ namespace Upload.Tests
         }
 
         /// <summary>An RPM package as the OS component uploader expects it: lead, then "name-version-release" at offset 10.</summary>
-        internal static Tuple<OcpComponent, byte[]> OsPackage()
+        internal static Tuple<OcpComponent, byte[]> OsPackage(string nameAndVersion = "ownos-2.1.0-1")
         {
             byte[] data = new byte[200];
             new byte[] { 0xED, 0xAB, 0xEE, 0xDB, 3, 0 }.CopyTo(data, 0);
-            Encoding.ASCII.GetBytes("ownos-2.1.0-1").CopyTo(data, 10);
+            Encoding.ASCII.GetBytes(nameAndVersion).CopyTo(data, 10);
             return Tuple.Create(OcpComponent.OperatingSystemComponent, data);
         }
 
@@ -147,6 +147,17 @@ namespace Upload.Tests
             }
             Assert.True(m_progressEvents > 0);
             Assert.Contains(Latest(m_info, d => d.DeviceName == "oca-dev-1" && d.Versions.Any(v => v.Major == 2)).Versions, v => v.Component == OcaComponentOf(OcpComponent.OCP_COMPONENT_FPGA));
+        }
+
+        [Fact]
+        public void ChecksAnOsPackageNamedWithoutARelease()
+        {
+            m_manager.Initialize(m_settings, false);
+            string file = Capfw(m_settings.ImageFolder, 101, OsPackage("ownos-2.1.0"));
+
+            m_manager.ScheduleUpload(new ReadOnlyCollection<ulong>(new[] { Discovered("oca-dev-1").LogicalDeviceId }), file);
+
+            Latest(m_componentStatus, s => s.Item1 == (OmneoComponent)OcpComponent.OperatingSystemComponent && s.Item2 == FirmwareUploadStatus.Finished);
         }
 
         [Fact]
