@@ -228,6 +228,18 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
               OcfHostInterface.LogInfo("Disconnected from {0}:{1} (session = {2})", HostOrIpAddress, Port, m_ocaSessionID);
               m_ocaSessionID = OcaSessionID.Invalid;
             }
+            if (m_imageFileName != null)
+            {
+              TftpServerHelper.RemoveData(m_imageFileName);
+              m_imageFileName = null;
+            }
+            if (m_bTftpServerInUse == true)
+            {
+              TftpServerHelper.SessionFinished -= OnSessionFinished;
+              TftpServerHelper.SessionProgress -= OnSessionProgress;
+              TftpServerHelper.StopUsingServer();
+              m_bTftpServerInUse = false;
+            }
           }
           m_ocpDeviceManagerProxy = null;
           m_ocpFirmwareManagerProxy = null;
@@ -1289,12 +1301,14 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
         // serving this device's image.
         TftpServerHelper.RemoveData(m_imageFileName);
         OcfHostInterface.LogInfo("Removed file '{0}' from TFTP server", m_imageFileName);
+        m_imageFileName = null;
       }
       if (m_bTftpServerInUse == true)
       {
         TftpServerHelper.SessionFinished -= OnSessionFinished;
         TftpServerHelper.SessionProgress -= OnSessionProgress;
         TftpServerHelper.StopUsingServer();
+        m_bTftpServerInUse = false;
       }
       OcpCommandHandlerController.Instance.ResponseReceived -= OnOcpResponseReceived;
       if (m_ocpDeviceManagerProxy != null)

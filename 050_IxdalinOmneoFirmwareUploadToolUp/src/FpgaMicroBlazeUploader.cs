@@ -330,6 +330,28 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                                                      m_ocaSessionID);
                             m_ocaSessionID = OcaSessionID.Invalid;
                         }
+
+                        if (SessionID.INVALID != m_ocpSessionID)
+                        {
+                            OcpCommandHandlerController.Instance.Disconnect(m_ocpSessionID);
+                            OcfHostInterface.LogInfo("Disconnected from {0}:{1} (session = {2})", HostOrIpAddress, Port,
+                                                     m_ocpSessionID);
+                            m_ocpSessionID = SessionID.INVALID;
+                        }
+
+                        if (m_imageFileName != null)
+                        {
+                            TftpServerHelper.RemoveData(m_imageFileName);
+                            m_imageFileName = null;
+                        }
+
+                        if (m_bTftpServerInUse)
+                        {
+                            TftpServerHelper.SessionFinished -= OnSessionFinished;
+                            TftpServerHelper.SessionProgress -= OnSessionProgress;
+                            TftpServerHelper.StopUsingServer();
+                            m_bTftpServerInUse = false;
+                        }
                     }
 
                     m_ocpDeviceManagerProxy = null;
@@ -1401,6 +1423,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
 
                     OcfHostInterface.LogError("Timeout on waiting for unlock response {0} for {1}:{2}",
                                               (OmneoComponent) (ushort) ComponentType, HostOrIpAddress, Port);
+                    OcpCommandHandlerController.Instance.ResponseReceived -= OnOcpResponseReceived;
                     m_startCommandTime = DateTime.MinValue;
                     return;
                 }
@@ -1417,6 +1440,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                     // attempt.
                     if (!beginRetVal)
                     {
+                        OcpCommandHandlerController.Instance.ResponseReceived -= OnOcpResponseReceived;
                         m_startCommandTime = DateTime.MinValue;
                         OcfHostInterface.LogWarning(
                             "ACTIVE: Unable to unlock OcpFirmwareManager with session {0} on {1}:{2} device state now {3}",
@@ -1742,6 +1766,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
             {
                 TftpServerHelper.RemoveData(m_imageFileName);
                 OcfHostInterface.LogInfo("Removed file '{0}' from TFTP server", m_imageFileName);
+                m_imageFileName = null;
             }
 
             if (m_bTftpServerInUse)
@@ -1749,7 +1774,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                 TftpServerHelper.SessionFinished -= OnSessionFinished;
                 TftpServerHelper.SessionProgress -= OnSessionProgress;
                 TftpServerHelper.StopUsingServer();
+                m_bTftpServerInUse = false;
             }
+
+            OcpCommandHandlerController.Instance.ResponseReceived -= OnOcpResponseReceived;
 
             if (m_ocpDeviceManagerProxy != null)
             {
