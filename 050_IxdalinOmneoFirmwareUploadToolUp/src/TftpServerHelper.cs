@@ -157,7 +157,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                                 localIPAddress, ex.SocketErrorCode, ex.Message);
 
                             // Something bad happened...teardown the server for clean up
-                            m_server.Teardown();
+                            if (null != m_server)
+                            {
+                                m_server.Teardown();
+                            }
                             m_server = null;
                             returnValue = false;
                         }
