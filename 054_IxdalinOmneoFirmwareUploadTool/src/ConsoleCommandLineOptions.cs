@@ -36,8 +36,8 @@ namespace Ixdalin.Omneo.FirmwareUploadTool
         }
 
         /// <summary>
-        /// Replaces the whole mapping. A firmware file path repeated across entries makes Add
-        /// throw, because the path is the dictionary key.
+        /// Replaces the whole mapping. A firmware file path repeated across entries has their
+        /// device lists merged, each name once, because the path is the dictionary key.
         /// </summary>
         public void SetCapFWFileToDeviceName(IReadOnlyList<KeyValuePair<string, List<string>>> capFWFileToDeviceNames)
         {
@@ -48,7 +48,20 @@ namespace Ixdalin.Omneo.FirmwareUploadTool
             m_capFWToDevices.Clear();
             foreach (KeyValuePair<string, List<string>> kvp in capFWFileToDeviceNames)
             {
-                m_capFWToDevices.Add(kvp.Key, kvp.Value);
+                if (m_capFWToDevices.ContainsKey(kvp.Key))
+                {
+                    foreach (string device in kvp.Value)
+                    {
+                        if (!m_capFWToDevices[kvp.Key].Contains(device))
+                        {
+                            m_capFWToDevices[kvp.Key].Add(device);
+                        }
+                    }
+                }
+                else
+                {
+                    m_capFWToDevices.Add(kvp.Key, kvp.Value);
+                }
             }
         }
         public uint InterfaceIndex

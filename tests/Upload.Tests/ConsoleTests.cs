@@ -70,6 +70,14 @@ namespace Upload.Tests
         }
 
         [Fact]
+        public void TakesOneFileGivenForTwoIndices()
+        {
+            string file = File(102);
+            ConsoleCommandLineOptions options = ConsoleCommandLineOptions.Parse(new[] { "/f0", file, "/d0", "ocp-dev-1", "/f1", file, "/d1", "ocp-dev-1,oca-dev-1" });
+            Assert.Equal(new[] { "ocp-dev-1", "oca-dev-1" }, options.CapFWFileToDeviceNames[file]);
+        }
+
+        [Fact]
         public void RefusesABadCommandLine()
         {
             string file = File(102);
