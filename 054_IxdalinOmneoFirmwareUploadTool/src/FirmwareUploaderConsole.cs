@@ -209,7 +209,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool
                         }
 
                         // Success is measured against discovered devices. Once discovery has
-                        // completed, that equals the number of requested names.
+                        // completed, they cover every requested name.
                         if (nGoodOnes == m_deviceList.Count)
                         {
                             Console.WriteLine("Overall result: SUCCESS - all devices updated successfully");
@@ -278,11 +278,12 @@ namespace Ixdalin.Omneo.FirmwareUploadTool
                 // target early.
                 if (m_allDevices.Contains(deviceName) && !m_deviceList.ContainsKey(e.DiscoveredDevice.LogicalDeviceId))
                 {
+                    bool bNewName = !m_deviceList.ContainsValue(deviceName);
                     m_deviceList.Add(e.DiscoveredDevice.LogicalDeviceId, deviceName);
                     m_devUploadStatus.Add(e.DiscoveredDevice.LogicalDeviceId, FirmwareUploadStatus.Idle);
-                    // Signals once the last name arrives. Equal counts need each distinct name to
-                    // come from exactly one logical device.
-                    if (m_allDevices.Count == m_deviceList.Count)
+                    // Signals once the last name arrives. Only the first logical device reporting
+                    // a name can complete the set, so the event is set once.
+                    if (bNewName && m_allDevices.TrueForAll(name => m_deviceList.ContainsValue(name)))
                     {
                         Console.WriteLine("All devices have been discovered");
                         m_ResetEvent.Set();
