@@ -393,7 +393,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
 
                                         // Maps every endpoint already in the new logical device to
                                         // its id. Endpoints added to an existing logical device
-                                        // later (else branch) are not added to this map here.
+                                        // later are mapped in the else branch.
                                         foreach (ulong usedPhysicalDeviceId in m_logicalDevicesById[logicalDeviceId].PhysicalDevices.Keys)
                                         {
                                             bool bLocked2 = false;
@@ -413,6 +413,20 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                                     }
                                     else
                                     {
+                                        bool bLocked2 = false;
+                                        try
+                                        {
+                                            System.Threading.Monitor.Enter(m_physicalToLogicalIdLocker, ref bLocked2);
+                                            if (!m_physicalToLogicalId.ContainsKey(physicalDevice.PhysicalDeviceId))
+                                            {
+                                                m_physicalToLogicalId.Add(physicalDevice.PhysicalDeviceId, logicalDeviceId);
+                                            }
+                                        }
+                                        finally
+                                        {
+                                            if (bLocked2) { System.Threading.Monitor.Exit(m_physicalToLogicalIdLocker); }
+                                        }
+
                                         if (!m_logicalDevicesById[logicalDeviceId].PhysicalDevices
                                                         .ContainsKey(physicalDevice.PhysicalDeviceId))
                                         {

@@ -294,6 +294,14 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                                     }
                                     else
                                     {
+                                        lock (m_physicalToLogicalIdLocker)
+                                        {
+                                            if (false == m_physicalToLogicalId.ContainsKey(physicalDevice.PhysicalDeviceId))
+                                            {
+                                                m_physicalToLogicalId.Add(physicalDevice.PhysicalDeviceId, logicalDeviceId);
+                                            }
+                                        }
+
                                         // Update logical device with physical device
                                         if (!m_logicalDevicesById[logicalDeviceId].PhysicalDevices.ContainsKey(physicalDevice.PhysicalDeviceId))
                                         {
