@@ -428,6 +428,12 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                 m_failsafeDetectionThread = null;
             }
 
+            if (null != m_failsafeUpdater && m_bFailsafeInitialized)
+            {
+                m_failsafeUpdater.Shutdown();
+                m_bFailsafeInitialized = false;
+            }
+
             if (null != m_deviceStatus)
             {
                 m_deviceStatus.LogicalDeviceUploadStatus -= OnLogicalDeviceUploadStatus;
@@ -1317,6 +1323,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                                                 {
                                                     cnt += Directory.GetFiles(path, "*.img", SearchOption.AllDirectories).Length;
                                                 }
+                                                catch (DirectoryNotFoundException)
+                                                {
+
+                                                }
                                                 catch (UnauthorizedAccessException)
                                                 {
 
@@ -1489,6 +1499,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                                 if (!registerAgain)
                                 {
                                     m_failafeBrowseState = FailsafeBrowserState.InitialBrowse;
+                                    stopWatch = DateTime.Now;
                                 }
 
                                 // Every 120 s in StandBy, the other controllers' services are
@@ -1585,9 +1596,11 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                 }
                 else if (m_failsafeFoundServices.ContainsKey(e.Service.Name))
                 {
-                    // The removed entry is taken out of the map without being disposed here.
+                    // The removed entry is taken out of the map and disposed here.
+                    Ocp1Service removedService = m_failsafeFoundServices[e.Service.Name];
                     m_failsafeFoundServices.Remove(e.Service.Name);
                     LogTrace("Device {0}:{1} doesn't offer service {2} anymore on interface {3}", e.Service.FullName, e.Service.Port, e.Service.RegistrationType, e.Service.InterfaceIndex);
+                    removedService.Dispose();
                 }
             }
         }
@@ -1618,9 +1631,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
 
                     if (null != item)
                     {
+                        FirmwareImageFile firmwareImageFile = null;
                         try
                         {
-                            FirmwareImageFile firmwareImageFile = FirmwareImageFile.Load(item.SelectedFirmware);
+                            firmwareImageFile = FirmwareImageFile.Load(item.SelectedFirmware);
                             if (null != firmwareImageFile)
                             {
                                 List<Collection<FirmwareImageData>> schedules = new List<Collection<FirmwareImageData>>();
@@ -1812,6 +1826,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                                 }
 
                                 firmwareImageFile.Dispose();
+                                firmwareImageFile = null;
                             }
                             else
                             {
@@ -1823,6 +1838,13 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
 #pragma warning restore CA1031
                         {
                             LogError("Exception in scheduling upload {0} {1} {2}", exception.Message, exception.Source, exception.StackTrace);
+                        }
+                        finally
+                        {
+                            if (null != firmwareImageFile)
+                            {
+                                firmwareImageFile.Dispose();
+                            }
                         }
                     }
                 }
