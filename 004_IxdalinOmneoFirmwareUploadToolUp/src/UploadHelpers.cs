@@ -31,9 +31,9 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
             if (size >= UploadHelpers.GIGABYTE)
             {
                 // Adding half a unit before the integer division rounds to the nearest unit
-                // instead of truncating. With int arithmetic this sum can overflow for sizes near
-                // int.MaxValue.
-                sizeString = string.Format(CultureInfo.InvariantCulture, "{0} {1}", (size + UploadHelpers.GIGABYTE / 2) / UploadHelpers.GIGABYTE, "GB");
+                // instead of truncating. The sum is taken in long, as it can exceed int for sizes
+                // near int.MaxValue.
+                sizeString = string.Format(CultureInfo.InvariantCulture, "{0} {1}", ((long)size + UploadHelpers.GIGABYTE / 2) / UploadHelpers.GIGABYTE, "GB");
             }
             else if (size >= UploadHelpers.MEGABYTE)
             {

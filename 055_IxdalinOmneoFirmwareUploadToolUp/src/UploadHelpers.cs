@@ -25,9 +25,9 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
 
             if (size >= GIGABYTE)
             {
-                // Adding half a gigabyte can overflow int for sizes near int.MaxValue, since
-                // GIGABYTE is 1073741824 and int.MaxValue is 2147483647.
-                result = string.Format(CultureInfo.InvariantCulture, "{0} GB", (size + (GIGABYTE / 2)) / GIGABYTE);
+                // The addition is done in long because adding half a gigabyte can exceed int for
+                // sizes near int.MaxValue, since GIGABYTE is 1073741824 and int.MaxValue is 2147483647.
+                result = string.Format(CultureInfo.InvariantCulture, "{0} GB", ((long)size + (GIGABYTE / 2)) / GIGABYTE);
             }
             else if (size >= MEGABYTE)        
             {
@@ -64,9 +64,9 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                 {
                     if (string.Compare(stringParts[1], "GB", StringComparison.OrdinalIgnoreCase) == 0)
                     {
-                        // The multiplication is unchecked by default, so values of 2 GB or more
-                        // wrap around instead of failing.
-                        result = intValue * GIGABYTE;
+                        // The multiplication is done in long, and values that do not fit in an int,
+                        // such as 2 GB or more, are held at the int limits so they still sort in order.
+                        result = (int)Math.Max(Math.Min((long)intValue * GIGABYTE, int.MaxValue), int.MinValue);
                     }
                     else if (string.Compare(stringParts[1], "MB", StringComparison.OrdinalIgnoreCase) == 0)
                     {
