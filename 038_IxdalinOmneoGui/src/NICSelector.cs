@@ -269,7 +269,7 @@ namespace Ixdalin.Omneo.Gui
 				{
 					// This is the interface index from the combo box value, not the row position.
 					selectedIndex = dialog.SelectedIndex;
-					if ( listIPv4 )
+					if ( listIPv4 && !dialog.UseIPv6 )
 					{
 						dnsSuffix = ipv4Adapters[selectedIndex].DNSSuffix;
 						selectedIndexName = ipv4Adapters[selectedIndex].InterfaceName;
@@ -280,8 +280,7 @@ namespace Ixdalin.Omneo.Gui
 						selectedIndexName = ipv6Adapters[selectedIndex].InterfaceName;
 					}
 					isIPv6NIC = dialog.UseIPv6;
-					// Addresses come from the family chosen in the dialog, which can differ from
-					// the family the name and suffix were read from.
+					// Addresses come from the family chosen in the dialog, as the name and suffix do.
 					unicastAddresses = ( isIPv6NIC ? ipv6NICs : ipv4NICs )[selectedIndex].GetIPProperties().UnicastAddresses;
 				}
 				dialog.Dispose();
