@@ -969,7 +969,7 @@ private void IncludeInputValues0(ref PIXELS pixels, int c)
 float pegel0 = Delay.DelayInSec(globaldevicedata.masterdelay[0].delayvalue, globaldevicedata.masterdelay[0].unit, globaldevicedata.delaytemp);
 float pegel1 = Delay.DelayInSec(globaldevicedata.masterdelay[1].delayvalue, globaldevicedata.masterdelay[1].unit, globaldevicedata.delaytemp);
 // Bits 0xC0 of the routing flags select the inputs. 0xC0 means both masters, 0x80 master 0 only,
-// and 0x40 master 1 only. With neither bit set, pixels is left untouched.
+// and 0x40 master 1 only. With neither bit set, pixels is reset to unity gain and zero phase.
 if ((((globaldevicedata.routing[c].flags) & 0xC0) == 0xC0))
 {
 // both mastereqs
@@ -1049,6 +1049,16 @@ for (int i = 0; i < pixels.linM.Count; i++)
 pixels.degPh[i] -= freq[i] * 360 * pegel1 % 360;
 pixels.radPh[i] -= freq[i] * 2 * Math.PI * pegel1 % (2 * Math.PI);
 }
+}
+}
+else
+{
+for (int i = 0; i < pixels.linM.Count; i++)
+{
+pixels.linM[i] = 1;
+pixels.logM[i] = 0;
+pixels.radPh[i] = 0;
+pixels.degPh[i] = 0;
 }
 }
 }
