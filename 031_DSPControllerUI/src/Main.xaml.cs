@@ -28,6 +28,7 @@ namespace DSPControllerUI
 
         // The error code for any function when a buffer is too small.
         private const int ERROR_INSUFFICIENT_BUFFER = 122;
+        private const int ERROR_NO_DATA = 232;
 
         /// <summary>
         /// The field order and sizes must match the native MIB_IPNETROW layout, or PtrToStructure
@@ -308,6 +309,9 @@ namespace DSPControllerUI
             int len = 0;
 
             int i = GetIpNetTable(IntPtr.Zero, ref len, false);
+            if (i == ERROR_NO_DATA) {
+                return "";
+            }
             if (i != ERROR_INSUFFICIENT_BUFFER) {
                 // Error!
                 throw new Win32Exception(i);
@@ -554,10 +558,10 @@ namespace DSPControllerUI
                     }
                     // The speaker reads above always run. The stage reads below are skipped only
                     // when the caller's fingerprint (lParam) equals the last one, the signal-flow
-                    // view was not open last time, and no speaker change is pending. This early
-                    // return also skips the gain-reduction and compare updates at the end.
+                    // view was not open last time, and no speaker change is pending; the visible page
+                    // still gets its tick.
                     if ((globaldevicedata.fingerprint == lParam) && !signalflow_window_was_open && !this.speakerwindow.speakerchanged) {
-                        return 0;
+                        goto pagetick;
                     }
                     // The fingerprint is stored only once a full read is going to happen, so a
                     // skipped pass leaves it unchanged.
@@ -726,6 +730,7 @@ namespace DSPControllerUI
                     }
 
 
+                    pagetick:
                     if (this.dynamicswindow.IsVisible) {
                         this.dynamicswindow.OnTimer(wParam, lParam);
                     } else if (this.xoverwindow.IsVisible) {
@@ -1116,7 +1121,7 @@ namespace DSPControllerUI
 
                         rd.Source = new Uri(this.currenttheme, UriKind.Absolute);
                         this.Resources.MergedDictionaries.Add(rd);
-                        continue;
+                        break;
                     }
                     break;
                 }

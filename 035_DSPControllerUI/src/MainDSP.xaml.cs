@@ -40,6 +40,7 @@ namespace DSPControllerUI
         /// </summary>
         const int MAXLEN_PHYSADDR = 8;
         const int ERROR_INSUFFICIENT_BUFFER = 122;
+        const int ERROR_NO_DATA = 232;
 
         /// <summary>
         /// The field order and sizes must match the native neighbour-table row, because rows are
@@ -214,6 +215,11 @@ for (int index = 0; index < entries; index++)
             int bytesNeeded = 0;
 
             int result = GetIpNetTable(IntPtr.Zero, ref bytesNeeded, false);
+
+            if (result == ERROR_NO_DATA)
+            {
+                return "";
+            }
 
             if (result != ERROR_INSUFFICIENT_BUFFER)
             {
@@ -586,7 +592,7 @@ for (int index = 0; index < entries; index++)
                         {
                             if (!speakerwindow.speakerchanged)
                             {
-                                return 0;
+                                goto pagetick;
                             }
                         }
                     }
@@ -733,6 +739,7 @@ for (int index = 0; index < entries; index++)
 
                     // Only the first visible page in this order receives the tick. The pages share
                     // one area, so at most one is expected to be visible.
+                    pagetick:
                     if (dynamicswindow.IsVisible)
                     {
                         dynamicswindow.OnTimer(wParam, lParam);
@@ -1021,7 +1028,7 @@ for (int index = 0; index < entries; index++)
                         resources.Source = new Uri(currenttheme, UriKind.Absolute);
                         Resources.MergedDictionaries.Add(resources);
 
-                        continue;
+                        break;
                     }
                     break;
                 }
