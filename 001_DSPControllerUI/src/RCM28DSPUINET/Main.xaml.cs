@@ -226,9 +226,9 @@ namespace RCM28DSPUINET
                 sw = new StreamWriter(path);
                 sw.WriteLine("maindialog=" + tabcontrol.SelectedIndex.ToString());
                 sw.WriteLine("dspdialog=" + dspdialog);
-                // Left and Top are doubles. If their text holds a fractional part, Convert.ToInt32
-                // fails on reload and the default position is used.
-                sw.WriteLine("hostrect=" + Left.ToString() + "," + Top.ToString() + "," + ActualWidth.ToString() + "x" + ActualHeight.ToString());
+                // Left and Top are doubles; they are written as integers so that Convert.ToInt32
+                // reads them back on reload.
+                sw.WriteLine("hostrect=" + ((int)Left).ToString() + "," + ((int)Top).ToString() + "," + ((int)ActualWidth).ToString() + "x" + ((int)ActualHeight).ToString());
                 sw.Close();
             }
             catch

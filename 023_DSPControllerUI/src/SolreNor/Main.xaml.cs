@@ -465,8 +465,8 @@ namespace SolreNor
 				sw.WriteLine("dspdialog=" + dspdialog);	// tabname (default tabname)
 				// Width and height are joined with 'x' so LoadSettings can split on both ',' and
 				// 'x'.
-				sw.WriteLine("hostrect=" + Left.ToString() + "," + Top.ToString() + "," + 
-					this.ActualWidth.ToString() + "x" + this.ActualHeight.ToString());
+				sw.WriteLine("hostrect=" + ((int)Left).ToString() + "," + ((int)Top).ToString() + "," + 
+					((int)this.ActualWidth).ToString() + "x" + ((int)this.ActualHeight).ToString());
                 sw.WriteLine("showref=" + globaldevicedata.ui.showref[0].ToString()+ ","+ globaldevicedata.ui.showref[1].ToString ());	// display toggle (used for Input dialog)
                 sw.WriteLine("showmeas=" + globaldevicedata.ui.showmeas[0].ToString() + "," + globaldevicedata.ui.showmeas[1].ToString());	// display toggle (used for Input dialog)
 				sw.WriteLine("range=" +  globaldevicedata.ui.range);				// PPM/dB (used for Input dialog)

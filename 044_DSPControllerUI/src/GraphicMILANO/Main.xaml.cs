@@ -211,7 +211,7 @@ namespace GraphicMILANO
                 StreamWriter sw = new StreamWriter(directory);
                 sw.WriteLine("dspdialog=" + dspdialog);
                 // left,top,width x height = left,top,dialogwidth x dialogheight
-                sw.WriteLine("hostrect=" + Left.ToString() + "," + Top.ToString() + "," + ActualWidth.ToString() + "x" + ActualHeight.ToString());
+                sw.WriteLine("hostrect=" + ((int)Left).ToString() + "," + ((int)Top).ToString() + "," + ((int)ActualWidth).ToString() + "x" + ((int)ActualHeight).ToString());
                 sw.WriteLine("showref=" + globaldevicedata.ui.showref[0].ToString() + "," + globaldevicedata.ui.showref[1].ToString());
                 sw.WriteLine("showmeas=" + globaldevicedata.ui.showmeas[0].ToString() + "," + globaldevicedata.ui.showmeas[1].ToString());
                 sw.WriteLine("range=" + globaldevicedata.ui.range);
