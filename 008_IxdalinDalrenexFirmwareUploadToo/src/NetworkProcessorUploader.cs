@@ -737,9 +737,8 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.NetworkProcessor
                 {
                     m_connectRetry++;
 
-                    // Format item {0} appears twice, so the retry delay is logged where the
-                    // attempt number would be expected.
-                    OcfHostInterface.LogError("Wait {0}ms for next connect attempt {0} on {1}:{2}", CONNECT_RETRY_DELAY, HostOrIpAddress, Port);
+                    // The delay and the attempt number are both logged.
+                    OcfHostInterface.LogError("Wait {0}ms for next connect attempt {1} on {2}:{3}", CONNECT_RETRY_DELAY, m_connectRetry, HostOrIpAddress, Port);
                     Thread.Sleep(CONNECT_RETRY_DELAY);
                 }
                 else

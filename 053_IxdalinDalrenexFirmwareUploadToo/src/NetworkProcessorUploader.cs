@@ -627,9 +627,8 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.NetworkProcessor
 				if (m_connectRetry < MAX_RETRIES_CONNECT)
 				{
 					m_connectRetry++;
-					// The same argument index {0} is used twice, so the attempt number printed is
-					// the delay value.
-					OcfHostInterface.LogError("Wait {0}ms for next connect attempt {0} on {1}:{2}", CONNECT_RETRY_DELAY, this.HostOrIpAddress, this.Port);
+					// The delay and the attempt number are both printed.
+					OcfHostInterface.LogError("Wait {0}ms for next connect attempt {1} on {2}:{3}", CONNECT_RETRY_DELAY, m_connectRetry, this.HostOrIpAddress, this.Port);
 					Thread.Sleep(CONNECT_RETRY_DELAY);
 				}
 				else
