@@ -587,12 +587,13 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                                     bRegistrationChanged = true;
                                 }
                                 // Every stored registration with the same device-specific part as
-                                // this reply is a sibling on the same device. Siblings whose type
-                                // differs from the reply's, or all siblings after a type change,
-                                // are asked to reconfirm so that stale records expire.
+                                // this reply is a sibling on the same device; a reply without one
+                                // has only its own entry. Siblings whose type differs from the
+                                // reply's, or all siblings after a type change, are asked to
+                                // reconfirm so that stale records expire.
                                 foreach (var registration in m_registrations[brArgs.Service.DomainName])
                                 {
-                                    if (currentRegistration.DeviceSpecific.Equals(registration.Value.DeviceSpecific))
+                                    if (string.IsNullOrEmpty(currentRegistration.DeviceSpecific) ? registration.Key == brArgs.Service.Name : currentRegistration.DeviceSpecific.Equals(registration.Value.DeviceSpecific))
                                     {
                                         if (bRegistrationChanged || registration.Value.RegistrationType != brArgs.Service.RegistrationType)
                                         {
