@@ -910,21 +910,11 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                         {
                             // Listeners are invoked on this thread, in the order the events were
                             // queued, so a slow handler holds back all later events.
-                            if (null != UploadStatus)
-                            {
-                                // ReSharper disable once PossibleNullReferenceException
-                                // as it is not null
-                                UploadStatus.Invoke(this, guiUploadEventArgs);
-                            }
+                            UploadStatus?.Invoke(this, guiUploadEventArgs);
                         }
                         else if (null != guiProgressEventArgs)
                         {
-                            if (null != UploadProgress)
-                            {
-                                // ReSharper disable once PossibleNullReferenceException
-                                // as it is not null
-                                UploadProgress.Invoke(this, guiProgressEventArgs);
-                            }
+                            UploadProgress?.Invoke(this, guiProgressEventArgs);
                         }
                         else
                         {

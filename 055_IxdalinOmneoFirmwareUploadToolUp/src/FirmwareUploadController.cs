@@ -862,19 +862,13 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                         
                         if (uploadEvent != null)
                         {
-                            // The handler is read twice, so a subscriber removed between the check
-                            // and the call can cause a NullReferenceException.
-                            if (this.UploadStatus != null)
-                            {
-                                this.UploadStatus(this, uploadEvent);
-                            }
+                            // The handler is read once, so a subscriber removed meanwhile
+                            // leaves no null delegate to call.
+                            this.UploadStatus?.Invoke(this, uploadEvent);
                         }
                         else if (progressEvent != null)
                         {
-                            if (this.UploadProgress != null)
-                            {
-                                this.UploadProgress(this, progressEvent);
-                            }
+                            this.UploadProgress?.Invoke(this, progressEvent);
                         }
                         else
                         {
