@@ -1124,32 +1124,9 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.OperatingSystemComponent
                     }
                 }
 
+                // Finish releases the handler, both proxies and the session.
                 if (m_bFailed || bResponseReceived)
                 {
-                    m_omneoFirmwareManagerProxy.ResponseReceived -= OnOcaResponseReceived;
-
-                    // Free device manager proxy
-                    if (m_omneoFirmwareManagerProxy != null)
-                    {
-                        m_omneoFirmwareManagerProxy.Dispose();
-                        m_omneoFirmwareManagerProxy = null;
-                    }
-
-                    if (m_ocaDeviceManagerProxy != null)
-                    {
-                        m_ocaDeviceManagerProxy.Dispose();
-                        m_ocaDeviceManagerProxy = null;
-                    }
-
-                    if (m_ocaSessionID != OcaSessionID.Invalid)
-                    {
-                        OcaCommandHandlerController.Instance.Disconnect(m_ocaSessionID);
-
-                        OcfHostInterface.LogInfo("Disconnected from {0}:{1} (session = {2})", HostOrIpAddress, Port, m_ocaSessionID);
-
-                        m_ocaSessionID = OcaSessionID.Invalid;
-                    }
-
                     m_uploadState = UploadState.Finished;
                 }
             }

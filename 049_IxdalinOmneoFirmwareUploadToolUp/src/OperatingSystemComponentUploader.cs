@@ -555,7 +555,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.OperatingSystemComponent
                         string version = GetPackageVersion(packageType);
 
                         // This proxy is created here and reused by Start, SendData, VerifyData and
-                        // End. End, Finish and Dispose release it.
+                        // End. Finish and Dispose release it.
                         m_omneoFirmwareManagerProxy = new OmneoFirmwareManagerProxy(sessionId);
 
                         OcfHostInterface.LogInfo("Retrieving installed {0} package version on {1}:{2}", packageType, HostOrIpAddress, Port);
@@ -917,32 +917,9 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.OperatingSystemComponent
                     }
                 }
 
-                // Cleanup order: detach the handler, dispose both proxies, then disconnect the
-                // session. The session ID is set to Invalid so a later Dispose does not act on a
-                // closed session.
+                // Finish releases the handler, both proxies and the session.
                 if (m_bFailed || bResponseReceived)
                 {
-                    m_omneoFirmwareManagerProxy.ResponseReceived -= OnOcaResponseReceived;
-
-                    if (null != m_omneoFirmwareManagerProxy)
-                    {
-                        m_omneoFirmwareManagerProxy.Dispose();
-                        m_omneoFirmwareManagerProxy = null;
-                    }
-
-                    if (null != m_ocaDeviceManagerProxy)
-                    {
-                        m_ocaDeviceManagerProxy.Dispose();
-                        m_ocaDeviceManagerProxy = null;
-                    }
-
-                    if (OcaSessionID.Invalid != m_ocaSessionID)
-                    {
-                        OcaCommandHandlerController.Instance.Disconnect(m_ocaSessionID);
-                        OcfHostInterface.LogInfo("Disconnected from {0}:{1} (session = {2})", HostOrIpAddress, Port, m_ocaSessionID);
-                        m_ocaSessionID = OcaSessionID.Invalid;
-                    }
-
                     m_uploadState = UploadState.Finished;
                 }
             }
