@@ -26,8 +26,8 @@ namespace RedistPackageMaker
             {
                 // For Ionic.Zip this asks for the resource named
                 // "RedistPackageMaker.Ionic.Zip.dll".
-                String thisExe = "RedistPackageMaker." + new AssemblyName(resolveArgs.Name).Name + ".dll";
-                using (var stream = Assembly.GetExecutingAssembly().GetManifestResourceStream(thisExe))
+                String resourceName = "RedistPackageMaker." + new AssemblyName(resolveArgs.Name).Name + ".dll";
+                using (var stream = Assembly.GetExecutingAssembly().GetManifestResourceStream(resourceName))
                 {
                     if (stream == null)
                         return null;

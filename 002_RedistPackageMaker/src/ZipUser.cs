@@ -22,23 +22,23 @@ namespace RedistPackageMaker
             using (ZipFile zip = ZipFile.Read(stream))
             {
                 // store a set of directory paths so I can do delete empty folders afterwards
-                HashSet<string> du = new HashSet<string>();
-                foreach (ZipEntry z in zip)
+                HashSet<string> parentFolders = new HashSet<string>();
+                foreach (ZipEntry entry in zip)
                 {
                     // install
                     if (key.Equals("-i"))
                     {
                         // Any existing file at the target path is replaced without prompting.
-                        z.Extract(value, ExtractExistingFileAction.OverwriteSilently);
+                        entry.Extract(value, ExtractExistingFileAction.OverwriteSilently);
                     }
                     // uninstall
                     else
                     {
                         // construct absolute paths relative to the given install location for deletion
-                        string absolutePath = Path.Combine(value, z.FileName);
+                        string absolutePath = Path.Combine(value, entry.FileName);
                         // Only each entry's immediate parent folder is collected, so a folder left
                         // empty only after its subfolders are removed stays.
-                        du.Add(Path.GetDirectoryName(absolutePath));
+                        parentFolders.Add(Path.GetDirectoryName(absolutePath));
                         if (File.Exists(absolutePath))
                         {
                             File.Delete(absolutePath);
@@ -47,12 +47,12 @@ namespace RedistPackageMaker
                 }
 
                 // delete empty directories
-                foreach (string d in du)
+                foreach (string folder in parentFolders)
                 {
                     // A folder still holding files not from the archive is kept.
-                    if (Directory.Exists(d) && !Directory.EnumerateFileSystemEntries(d).Any())
+                    if (Directory.Exists(folder) && !Directory.EnumerateFileSystemEntries(folder).Any())
                     {
-                        Directory.Delete(d);
+                        Directory.Delete(folder);
                     }
                 }
             }
