@@ -14,10 +14,9 @@ namespace RedistPackageMaker
     {
         public static void doZipOperation(String key, String value)
         {
-            Assembly assembly = Assembly.GetExecutingAssembly();
             // The resource name is the default namespace plus the file name, so it must match how
             // the archive is embedded.
-            Stream stream = assembly.GetManifestResourceStream("RedistPackageMaker.redist.zip");
+            Stream stream = Assembly.GetExecutingAssembly().GetManifestResourceStream("RedistPackageMaker.redist.zip");
 
             using (ZipFile zip = ZipFile.Read(stream))
             {

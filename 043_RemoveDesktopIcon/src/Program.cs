@@ -25,16 +25,13 @@ namespace RemoveDesktopIcon
                 // logs "Removing file" as success.
                 File.Delete(Path.Combine(commonDesktop, iconName));
 
-                string message = string.Format("Removing file {0}." + Environment.NewLine, Path.Combine(commonDesktop, iconName));
-
-                File.AppendAllText(tempLogFile, message);
+                File.AppendAllText(tempLogFile, string.Format("Removing file {0}." + Environment.NewLine, Path.Combine(commonDesktop, iconName)));
             }
             catch (Exception ex)
             {
                 string commonDesktop = Environment.GetFolderPath(Environment.SpecialFolder.CommonDesktopDirectory);
                 // The error text ends with a newline, so the next entry starts on its own line.
-                string errorMessage = string.Format("Cannot remove file {0}." + Environment.NewLine + "{1}" + Environment.NewLine, Path.Combine(commonDesktop, iconName), ex.Message);
-                File.AppendAllText(tempLogFile, errorMessage);
+                File.AppendAllText(tempLogFile, string.Format("Cannot remove file {0}." + Environment.NewLine + "{1}" + Environment.NewLine, Path.Combine(commonDesktop, iconName), ex.Message));
             }
         }
     }
