@@ -174,7 +174,7 @@ Public Class ConfigureInterfacesDialog
         m_OriginalBaudRates.Clear()
         For Each nwkIntface As NetworkInterface In NetworkInterfaces.NetworkInterfaceList
             m_OriginalCollection.Add(nwkIntface)
-            m_OriginalBaudRates.Add(CStr(nwkIntface.BaudRate))
+            m_OriginalBaudRates.Add(nwkIntface.BaudRate)
         Next
         ' Bound only after the snapshot is taken, so grid edits never reach m_OriginalCollection's
         ' membership.

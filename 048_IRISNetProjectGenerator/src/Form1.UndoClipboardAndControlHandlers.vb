@@ -460,7 +460,7 @@ Partial Public Class Form1
                 If ((txtAmpname.Text <> "*NOT EQUAL*") And
                     (txtAmpname.Text <> tmpAmpname)) Then
                     g_ftanc = False
-                    UpdateDataGridView(3, CStr(txtAmpname.Text), "")
+                    UpdateDataGridView(3, txtAmpname.Text, "")
                 End If
             Case 27 'escape
                 e.Handled = True
@@ -477,7 +477,7 @@ Partial Public Class Form1
     Private Sub txtAmpname_Leave(ByVal sender As Object, ByVal e As EventArgs) Handles txtAmpname.Leave
         ' Leave commits after any typed key, without comparing with tmpAmpname.
         If g_ftanc = True Then
-            UpdateDataGridView(3, CStr(txtAmpname.Text), "")
+            UpdateDataGridView(3, txtAmpname.Text, "")
             g_ftanc = False
         End If
     End Sub
@@ -497,7 +497,7 @@ Partial Public Class Form1
                 If ((txtInputaname.Text <> "*NOT EQUAL*") And
                     (txtInputaname.Text <> tmpInputaname)) Then
                     g_ftianc = False
-                    UpdateDataGridView(4, CStr(txtInputaname.Text), "")
+                    UpdateDataGridView(4, txtInputaname.Text, "")
                 End If
             Case 27 'escape
                 e.Handled = True
@@ -512,7 +512,7 @@ Partial Public Class Form1
 
     Private Sub txtInputaname_Leave(ByVal sender As Object, ByVal e As EventArgs) Handles txtInputaname.Leave
         If g_ftianc = True Then
-            UpdateDataGridView(4, CStr(txtInputaname.Text), "")
+            UpdateDataGridView(4, txtInputaname.Text, "")
             g_ftianc = False
         End If
     End Sub
@@ -532,7 +532,7 @@ Partial Public Class Form1
                 If ((txtInputbname.Text <> "*NOT EQUAL*") And
                     (txtInputbname.Text <> tmpInputbname)) Then
                     g_ftibnc = False
-                    UpdateDataGridView(8, CStr(txtInputbname.Text), "")
+                    UpdateDataGridView(8, txtInputbname.Text, "")
                 End If
             Case 27 'escape
                 e.Handled = True
@@ -547,7 +547,7 @@ Partial Public Class Form1
     'we get control when we lose focus of this textbox
     Private Sub txtInputbname_Leave(ByVal sender As Object, ByVal e As EventArgs) Handles txtInputbname.Leave
         If g_ftibnc = True Then
-            UpdateDataGridView(8, CStr(txtInputbname.Text), "")
+            UpdateDataGridView(8, txtInputbname.Text, "")
             g_ftibnc = False
         End If
     End Sub
@@ -565,7 +565,7 @@ Partial Public Class Form1
                 e.Handled = True
                 If ((txtOutputaname.Text <> "*NOT EQUAL*") And (txtOutputaname.Text <> tmpOutputaname)) Then
                     g_ftoanc = False
-                    UpdateDataGridView(6, CStr(txtOutputaname.Text), "")
+                    UpdateDataGridView(6, txtOutputaname.Text, "")
                 End If
             Case 27 'escape
                 e.Handled = True
@@ -579,7 +579,7 @@ Partial Public Class Form1
     End Sub
     Private Sub txtOutputaname_Leave(ByVal sender As Object, ByVal e As EventArgs) Handles txtOutputaname.Leave
         If g_ftoanc = True Then
-            UpdateDataGridView(6, CStr(txtOutputaname.Text), "")
+            UpdateDataGridView(6, txtOutputaname.Text, "")
             g_ftoanc = False
         End If
     End Sub
@@ -598,7 +598,7 @@ Partial Public Class Form1
                 e.Handled = True
                 If ((txtOutputbname.Text <> "*NOT EQUAL*") And (txtOutputbname.Text <> tmpOutputbname)) Then
                     g_ftobnc = False
-                    UpdateDataGridView(10, CStr(txtOutputbname.Text), "")
+                    UpdateDataGridView(10, txtOutputbname.Text, "")
                 End If
             Case 27 'escape
                 e.Handled = True
@@ -613,7 +613,7 @@ Partial Public Class Form1
     'we get control when we lose focus of this textbox
     Private Sub txtOutputbname_Leave(ByVal sender As Object, ByVal e As EventArgs) Handles txtOutputbname.Leave
         If g_ftobnc = True Then
-            UpdateDataGridView(10, CStr(txtOutputbname.Text), "")
+            UpdateDataGridView(10, txtOutputbname.Text, "")
             g_ftobnc = False
         End If
     End Sub
