@@ -215,26 +215,26 @@ Partial Public Class Form1
                 If DataGridView1.Rows.Contains(row) Then
                     ' Column 7 is the speaker preset switch. It writes to channel A and/or B
                     ' depending on chkChA and chkChB, and it never touches column 11 directly.
-                    If columnIndex <> 7 Then ' Not a speaker settings switch event
+                    If columnIndex <> dgvColumns.outputaspeakersettings Then ' Not a speaker settings switch event
                         row.Cells(columnIndex).Value = text
-                    ElseIf columnIndex = 7 And chkLabeloutputs.Checked Then
+                    ElseIf columnIndex = dgvColumns.outputaspeakersettings And chkLabeloutputs.Checked Then
                         If chkChA.Checked Then
-                            row.Cells(6).Value = text
-                            row.Cells(7).Value = text
+                            row.Cells(dgvColumns.outputaname).Value = text
+                            row.Cells(dgvColumns.outputaspeakersettings).Value = text
                             txtOutputaname.Text = text
                         End If
 
                         If chkChB.Checked Then
-                            row.Cells(10).Value = text
-                            row.Cells(11).Value = text
+                            row.Cells(dgvColumns.outputbname).Value = text
+                            row.Cells(dgvColumns.outputbspeakersettings).Value = text
                             txtOutputbname.Text = text
                         End If
                     Else
                         If chkChA.Checked Then
-                            row.Cells(7).Value = text
+                            row.Cells(dgvColumns.outputaspeakersettings).Value = text
                         End If
                         If chkChB.Checked Then
-                            row.Cells(11).Value = text
+                            row.Cells(dgvColumns.outputbspeakersettings).Value = text
                         End If
                     End If
                     For Each RCM As RCMDevice In GlobalVariables.g_RCMDeviceCollection
@@ -242,9 +242,9 @@ Partial Public Class Form1
                         ' match is updated.
                         If RCM.devicenumber = CInt(DataGridView1.SelectedRows(rowIndex).Cells(0).Value) Then
                             Select Case columnIndex
-                                Case 1 ' Address
+                                Case dgvColumns.address ' Address
                                     RCM.address = text
-                                Case 2  'Amp type
+                                Case dgvColumns.ampid  'Amp type
                                     RCM.ampid = text
                                     RCM.devicetype = GetDeviceType(RCM.ampid)
 
@@ -261,18 +261,18 @@ Partial Public Class Form1
                                             Next
                                         Next
                                     End If
-                                Case 3  'Amplifier name
+                                Case dgvColumns.name  'Amplifier name
                                     RCM.name = text
-                                Case 4 'Input A name
+                                Case dgvColumns.inputaname 'Input A name
                                     RCM.inputaname = text
 
-                                Case 5  'Output A Route
+                                Case dgvColumns.outputaroute  'Output A Route
                                     RCM.outputaroute = text
-                                Case 6  'Output A Name
+                                Case dgvColumns.outputaname  'Output A Name
                                     RCM.outputaname = text
                                 ' Channel B presets are written here too, because the switch
                                 ' always arrives as column 7.
-                                Case 7 'Output A Speaker Settings
+                                Case dgvColumns.outputaspeakersettings 'Output A Speaker Settings
                                     If chkChA.Checked Then
                                         RCM.outputaspeakersettings = text
                                         RCM.outputaspeakersettingspath = presetPath
@@ -289,14 +289,14 @@ Partial Public Class Form1
                                         End If
                                     End If
 
-                                Case 8  'Input B name
+                                Case dgvColumns.inputbname  'Input B name
                                     RCM.inputbname = text
-                                Case 9  'outputbroute
+                                Case dgvColumns.outputbroute  'outputbroute
                                     RCM.outputbroute = text
-                                Case 10 'Output B Name
+                                Case dgvColumns.outputbname 'Output B Name
                                     RCM.outputbname = text
-                                Case 11 'Output B Speaker Settings
-                                Case 12 'Interface
+                                Case dgvColumns.outputbspeakersettings 'Output B Speaker Settings
+                                Case dgvColumns.net 'Interface
                                     RCM.networkinterface = NetworkInterfaceList.GetNetworkInterface(text)
 
                             End Select

@@ -331,14 +331,14 @@ Partial Public Class Form1
         ' Unexpanded folders still hold their placeholder, so only true leaves reach
         ' UpdateDataGridView.
         If e.Node.GetNodeCount(True) = 0 Then
-            UpdateDataGridView(7, e.Node.Text, e.Node.FullPath.ToString)
+            UpdateDataGridView(dgvColumns.outputaspeakersettings, e.Node.Text, e.Node.FullPath.ToString)
         End If
     End Sub
 
 #End Region
 #Region "frmview_interface"
     Private Sub cboInterface_DropDownClosed(ByVal sender As Object, ByVal e As System.EventArgs) Handles cboInterface.DropDownClosed
-        UpdateDataGridView(12, CStr(cboInterface.SelectedItem), "")
+        UpdateDataGridView(dgvColumns.net, CStr(cboInterface.SelectedItem), "")
     End Sub
 
     Private Sub cboInterface_GotFocus(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cboInterface.GotFocus
@@ -371,7 +371,7 @@ Partial Public Class Form1
 
     Private Sub cboAmpID_SelectionChangeCommitted(ByVal sender As Object, ByVal e As System.EventArgs) Handles cboAmpID.SelectionChangeCommitted
         If (cboAmpID.SelectedItem.ToString <> tmpAmpID) Then
-            UpdateDataGridView(2, CStr(cboAmpID.SelectedItem), "")
+            UpdateDataGridView(dgvColumns.ampid, CStr(cboAmpID.SelectedItem), "")
             ' tmpAmpID follows the committed value, so a second change while the box keeps focus
             ' is compared against the new ID.
             tmpAmpID = cboAmpID.SelectedItem.ToString
@@ -411,7 +411,7 @@ Partial Public Class Form1
                     If ValidateAddress() Then
                         ' g_ftaddc is cleared before DataGridView1.Select(), since the Leave
                         ' handler commits again while it is set.
-                        UpdateDataGridView(1, txtAddress.Text, "")
+                        UpdateDataGridView(dgvColumns.address, txtAddress.Text, "")
                         g_ftaddc = False
                         DataGridView1.Select()
                     End If
@@ -433,7 +433,7 @@ Partial Public Class Form1
         If g_ftaddc = True Then
             ' If validation fails, g_ftaddc stays set and the next Leave tries again.
             If ValidateAddress() = True Then
-                UpdateDataGridView(1, txtAddress.Text, "")
+                UpdateDataGridView(dgvColumns.address, txtAddress.Text, "")
                 g_ftaddc = False
             End If
         End If
@@ -460,7 +460,7 @@ Partial Public Class Form1
                 If ((txtAmpname.Text <> "*NOT EQUAL*") And
                     (txtAmpname.Text <> tmpAmpname)) Then
                     g_ftanc = False
-                    UpdateDataGridView(3, txtAmpname.Text, "")
+                    UpdateDataGridView(dgvColumns.name, txtAmpname.Text, "")
                 End If
             Case 27 'escape
                 e.Handled = True
@@ -477,7 +477,7 @@ Partial Public Class Form1
     Private Sub txtAmpname_Leave(ByVal sender As Object, ByVal e As EventArgs) Handles txtAmpname.Leave
         ' Leave commits after any typed key, without comparing with tmpAmpname.
         If g_ftanc = True Then
-            UpdateDataGridView(3, txtAmpname.Text, "")
+            UpdateDataGridView(dgvColumns.name, txtAmpname.Text, "")
             g_ftanc = False
         End If
     End Sub
@@ -497,7 +497,7 @@ Partial Public Class Form1
                 If ((txtInputaname.Text <> "*NOT EQUAL*") And
                     (txtInputaname.Text <> tmpInputaname)) Then
                     g_ftianc = False
-                    UpdateDataGridView(4, txtInputaname.Text, "")
+                    UpdateDataGridView(dgvColumns.inputaname, txtInputaname.Text, "")
                 End If
             Case 27 'escape
                 e.Handled = True
@@ -512,7 +512,7 @@ Partial Public Class Form1
 
     Private Sub txtInputaname_Leave(ByVal sender As Object, ByVal e As EventArgs) Handles txtInputaname.Leave
         If g_ftianc = True Then
-            UpdateDataGridView(4, txtInputaname.Text, "")
+            UpdateDataGridView(dgvColumns.inputaname, txtInputaname.Text, "")
             g_ftianc = False
         End If
     End Sub
@@ -532,7 +532,7 @@ Partial Public Class Form1
                 If ((txtInputbname.Text <> "*NOT EQUAL*") And
                     (txtInputbname.Text <> tmpInputbname)) Then
                     g_ftibnc = False
-                    UpdateDataGridView(8, txtInputbname.Text, "")
+                    UpdateDataGridView(dgvColumns.inputbname, txtInputbname.Text, "")
                 End If
             Case 27 'escape
                 e.Handled = True
@@ -547,7 +547,7 @@ Partial Public Class Form1
     'we get control when we lose focus of this textbox
     Private Sub txtInputbname_Leave(ByVal sender As Object, ByVal e As EventArgs) Handles txtInputbname.Leave
         If g_ftibnc = True Then
-            UpdateDataGridView(8, txtInputbname.Text, "")
+            UpdateDataGridView(dgvColumns.inputbname, txtInputbname.Text, "")
             g_ftibnc = False
         End If
     End Sub
@@ -565,7 +565,7 @@ Partial Public Class Form1
                 e.Handled = True
                 If ((txtOutputaname.Text <> "*NOT EQUAL*") And (txtOutputaname.Text <> tmpOutputaname)) Then
                     g_ftoanc = False
-                    UpdateDataGridView(6, txtOutputaname.Text, "")
+                    UpdateDataGridView(dgvColumns.outputaname, txtOutputaname.Text, "")
                 End If
             Case 27 'escape
                 e.Handled = True
@@ -579,7 +579,7 @@ Partial Public Class Form1
     End Sub
     Private Sub txtOutputaname_Leave(ByVal sender As Object, ByVal e As EventArgs) Handles txtOutputaname.Leave
         If g_ftoanc = True Then
-            UpdateDataGridView(6, txtOutputaname.Text, "")
+            UpdateDataGridView(dgvColumns.outputaname, txtOutputaname.Text, "")
             g_ftoanc = False
         End If
     End Sub
@@ -598,7 +598,7 @@ Partial Public Class Form1
                 e.Handled = True
                 If ((txtOutputbname.Text <> "*NOT EQUAL*") And (txtOutputbname.Text <> tmpOutputbname)) Then
                     g_ftobnc = False
-                    UpdateDataGridView(10, txtOutputbname.Text, "")
+                    UpdateDataGridView(dgvColumns.outputbname, txtOutputbname.Text, "")
                 End If
             Case 27 'escape
                 e.Handled = True
@@ -613,29 +613,29 @@ Partial Public Class Form1
     'we get control when we lose focus of this textbox
     Private Sub txtOutputbname_Leave(ByVal sender As Object, ByVal e As EventArgs) Handles txtOutputbname.Leave
         If g_ftobnc = True Then
-            UpdateDataGridView(10, txtOutputbname.Text, "")
+            UpdateDataGridView(dgvColumns.outputbname, txtOutputbname.Text, "")
             g_ftobnc = False
         End If
     End Sub
 
     Private Sub rdoAina_Click(ByVal sender As Object, ByVal e As EventArgs) Handles rdoAina.Click
-        If rdoAina.Checked = True Then UpdateDataGridView(5, rdoAina.Text, "")
+        If rdoAina.Checked = True Then UpdateDataGridView(dgvColumns.outputaroute, rdoAina.Text, "")
     End Sub
     Private Sub rdoAinb_Click(ByVal sender As Object, ByVal e As EventArgs) Handles rdoAinb.Click
-        If rdoAinb.Checked = True Then UpdateDataGridView(5, rdoAinb.Text, "")
+        If rdoAinb.Checked = True Then UpdateDataGridView(dgvColumns.outputaroute, rdoAinb.Text, "")
     End Sub
     Private Sub rdoAinab_Click(ByVal sender As Object, ByVal e As EventArgs) Handles rdoAinab.Click
-        If rdoAinab.Checked = True Then UpdateDataGridView(5, rdoAinab.Text, "")
+        If rdoAinab.Checked = True Then UpdateDataGridView(dgvColumns.outputaroute, rdoAinab.Text, "")
     End Sub
 
     Private Sub rdoBina_Click(ByVal sender As Object, ByVal e As EventArgs) Handles rdoBina.Click
-        If rdoBina.Checked = True Then UpdateDataGridView(9, rdoBina.Text, "")
+        If rdoBina.Checked = True Then UpdateDataGridView(dgvColumns.outputbroute, rdoBina.Text, "")
     End Sub
     Private Sub rdoBinb_Click(ByVal sender As Object, ByVal e As EventArgs) Handles rdoBinb.Click
-        If rdoBinb.Checked = True Then UpdateDataGridView(9, rdoBinb.Text, "")
+        If rdoBinb.Checked = True Then UpdateDataGridView(dgvColumns.outputbroute, rdoBinb.Text, "")
     End Sub
     Private Sub rdoBinab_Click(ByVal sender As Object, ByVal e As EventArgs) Handles rdoBinab.Click
-        If rdoBinab.Checked = True Then UpdateDataGridView(9, rdoBinab.Text, "")
+        If rdoBinab.Checked = True Then UpdateDataGridView(dgvColumns.outputbroute, rdoBinab.Text, "")
     End Sub
 #End Region
 #Region "Frmview_project"
