@@ -30,11 +30,11 @@ Partial Public Class Form1
                         ' within 24 of the right edge. For example, at width 1024 the limit is
                         ' 1000, so cells start at 0, 105 … 840, and then x = 945 wraps, giving
                         ' nine per row.
-                        If (x + 105 >= screenResolution.Width - 24) Then
+                        If (x + 105 >= screenResolution.Width - SCREENWIDTHMARGIN) Then
                             ' A new layer starts when a row after the next would pass 180 above
                             ' the bottom edge. For example, at height 768 the limit is 588. The
                             ' new layer restarts at y = 98, not 0.
-                            If (y + 70) > (screenResolution.Height - 180) Then
+                            If (y + 70) > (screenResolution.Height - SCREENHEIGHTMARGIN) Then
                                 grouplayer = grouplayer + 1
                                 x = 0
                                 y = 98
@@ -49,7 +49,7 @@ Partial Public Class Form1
         End If
 
         ' Do device groups now
-        If (y + 35) > (screenResolution.Height - 180) Then
+        If (y + 35) > (screenResolution.Height - SCREENHEIGHTMARGIN) Then
             grouplayer = grouplayer + 1
             x = 0
             y = 98
@@ -64,8 +64,8 @@ Partial Public Class Form1
                 ' Only blocks with channels are counted, matching the skip in WriteGroups.
                 If g_speakergroups(j).groupitems.Count > 0 Then
                     x = x + 105
-                    If (x + 105 >= screenResolution.Width - 24) Then
-                        If (y + 70) > (screenResolution.Height - 180) Then
+                    If (x + 105 >= screenResolution.Width - SCREENWIDTHMARGIN) Then
+                        If (y + 70) > (screenResolution.Height - SCREENHEIGHTMARGIN) Then
                             grouplayer = grouplayer + 1
                             x = 0
                             y = 98
@@ -77,8 +77,8 @@ Partial Public Class Form1
 
                     For k = 0 To g_speakergroups(j).groupitems.Count - 1
                         x = x + 105
-                        If (x + 105 >= screenResolution.Width - 24) Then
-                            If (y + 70) > (screenResolution.Height - 180) Then
+                        If (x + 105 >= screenResolution.Width - SCREENWIDTHMARGIN) Then
+                            If (y + 70) > (screenResolution.Height - SCREENHEIGHTMARGIN) Then
                                 grouplayer = grouplayer + 1
                                 x = 0
                                 y = 98
@@ -90,7 +90,7 @@ Partial Public Class Form1
 
                     Next
 
-                    If (y + 70) > (screenResolution.Height - 180) Then
+                    If (y + 70) > (screenResolution.Height - SCREENHEIGHTMARGIN) Then
                         grouplayer = grouplayer + 1
                         x = 0
                         y = 98
@@ -198,8 +198,8 @@ Partial Public Class Form1
                                 groupcount = groupcount + 1
 
                                 x = x + 105
-                                If (x + 105 >= screenResolution.Width - 24) Then
-                                    If (y + 70) > (screenResolution.Height - 180) Then
+                                If (x + 105 >= screenResolution.Width - SCREENWIDTHMARGIN) Then
+                                    If (y + 70) > (screenResolution.Height - SCREENHEIGHTMARGIN) Then
                                         layer = layer + 1
                                         x = 0
                                         y = 98
@@ -217,7 +217,7 @@ Partial Public Class Form1
         End If
 
         ' Do device groups now
-        If (y + 35) > (screenResolution.Height - 180) Then
+        If (y + 35) > (screenResolution.Height - SCREENHEIGHTMARGIN) Then
             layer = layer + 1
             x = 0
             y = 98
@@ -260,8 +260,8 @@ Partial Public Class Form1
                     groupcount = groupcount + 1
 
                     x = x + 105
-                    If (x + 105 >= screenResolution.Width - 24) Then
-                        If (y + 70) > (screenResolution.Height - 180) Then
+                    If (x + 105 >= screenResolution.Width - SCREENWIDTHMARGIN) Then
+                        If (y + 70) > (screenResolution.Height - SCREENHEIGHTMARGIN) Then
                             layer = layer + 1
                             x = 0
                             y = 98
@@ -302,8 +302,8 @@ Partial Public Class Form1
                         groupcount = groupcount + 1
 
                         x = x + 105
-                        If (x + 105 >= screenResolution.Width - 24) Then
-                            If (y + 70) > (screenResolution.Height - 180) Then
+                        If (x + 105 >= screenResolution.Width - SCREENWIDTHMARGIN) Then
+                            If (y + 70) > (screenResolution.Height - SCREENHEIGHTMARGIN) Then
                                 layer = layer + 1
                                 x = 0
                                 y = 98
@@ -316,7 +316,7 @@ Partial Public Class Form1
                     Next
 
                     ' After a block and its channels, the next block starts on a new row.
-                    If (y + 70) > (screenResolution.Height - 180) Then
+                    If (y + 70) > (screenResolution.Height - SCREENHEIGHTMARGIN) Then
                         layer = layer + 1
                         x = 0
                         y = 98

@@ -112,7 +112,7 @@ Partial Public Class Form1
         ' The column wraps when the next button and one more would pass the screen height less
         ' 180. For a height of 768 the limit is 588, so the wrap happens once g_ylocation exceeds
         ' 524.
-        If g_ylocation + 64 > CInt(Math.Floor(bounds.Height - 180)) Then
+        If g_ylocation + 64 > CInt(Math.Floor(bounds.Height - SCREENHEIGHTMARGIN)) Then
             g_ylocation = 90
             ' The new column starts at y 90, and x moves by 115: the 110 px width plus a 5 px gap.
             g_xlocation = g_xlocation + 115

@@ -375,7 +375,7 @@ Partial Public Class Form1
         Dim screen_res As Size
         screen_res = GetScreenResolution()
         ' Take current screen size into account when calculating how many layers of speakers will fit on screen.
-        screen_sizex = CInt(Math.Floor((screen_res.Width - 24) / sge2))
+        screen_sizex = CInt(Math.Floor((screen_res.Width - SCREENWIDTHMARGIN) / sge2))
         ' Row slots after a 243 pixel margin. Example: a height of 768 gives floor(525 / 14) = 37,
         ' and a height of 1024 gives 55.
         screen_sizey = CInt(Math.Floor((screen_res.Height - 243) / y_sep))
@@ -445,7 +445,7 @@ Partial Public Class Form1
             ' Level/mute cells are 137 × 173 pixels. Example: 1280 × 1024 gives floor(1256 / 137)
             ' = 9 by floor(781 / 173) = 4, so 36 per layer. 100 devices then need ceil(100 / 36) =
             ' 3 layers.
-            screen_sizex7 = CInt(Math.Floor((screen_res.Width - 24) / 137))
+            screen_sizex7 = CInt(Math.Floor((screen_res.Width - SCREENWIDTHMARGIN) / 137))
             screen_sizey7 = CInt(Math.Floor((screen_res.Height - 243) / 173))
             amp_count7 = screen_sizex7 * screen_sizey7
             ' Assumes the resolution fits at least one cell. A zero amp_count7 makes the quotient
@@ -462,7 +462,7 @@ Partial Public Class Form1
 
                 ' Basic supervision cells are 350 × 46 pixels. Example: 1280 × 1024 gives 3 × 16 =
                 ' 48 devices per layer.
-                screen_sizex6 = CInt(Math.Floor((screen_res.Width - 24) / 350))
+                screen_sizex6 = CInt(Math.Floor((screen_res.Width - SCREENWIDTHMARGIN) / 350))
                 screen_sizey6 = CInt(Math.Floor((screen_res.Height - 243) / 46))
                 amp_count6 = screen_sizex6 * screen_sizey6
                 screen_amount6 = CInt(Math.Ceiling(GlobalVariables.g_RCMDeviceCollection.Count / amp_count6))
@@ -473,7 +473,7 @@ Partial Public Class Form1
 
                 ' Other supervision cells are 280 × 80 pixels. Example: 1280 × 1024 gives 4 × 9 =
                 ' 36 devices per layer.
-                screen_sizex6 = CInt(Math.Floor((screen_res.Width - 24) / 280))
+                screen_sizex6 = CInt(Math.Floor((screen_res.Width - SCREENWIDTHMARGIN) / 280))
                 screen_sizey6 = CInt(Math.Floor((screen_res.Height - 243) / 80))
                 amp_count6 = screen_sizex6 * screen_sizey6
                 screen_amount6 = CInt(Math.Ceiling(GlobalVariables.g_RCMDeviceCollection.Count / amp_count6))

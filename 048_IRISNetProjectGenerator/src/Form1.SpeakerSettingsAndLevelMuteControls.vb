@@ -432,11 +432,11 @@ Partial Public Class Form1
             ' still fits, so the first panel is always placed at the caller's x and y. With a
             ' width of 1920 the row wraps when x + 137 > 1896, so panels sit at x = 0 to 1644, 13
             ' per row.
-            If (x + 137) > (screenResolution.Width - 24) Then
+            If (x + 137) > (screenResolution.Width - SCREENWIDTHMARGIN) Then
                 ' A new page starts when a second row below the current one would pass Height -
                 ' 180. With a height of 1080, rows starting at y = 63 go 63, 236, 409, 582, and
                 ' the next panel then moves to the next layer.
-                If (y + 346) > CInt(Math.Floor(screenResolution.Height - 180)) Then
+                If (y + 346) > CInt(Math.Floor(screenResolution.Height - SCREENHEIGHTMARGIN)) Then
                     'new page
                     layer = layer + 1
                     ' layer was already written for the current panel, so the new layer applies

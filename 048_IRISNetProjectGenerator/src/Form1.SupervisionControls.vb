@@ -115,12 +115,12 @@ Partial Public Class Form1
                 y = y + 46
 
                 'Start a new column, or a new layer, near the bottom of the working area.
-                If y + 46 > CInt(Math.Floor(screenResolution.Height - 180)) Then
+                If y + 46 > CInt(Math.Floor(screenResolution.Height - SCREENHEIGHTMARGIN)) Then
                     ' This checks whether the column after the next would still fit. With a width
                     ' of 1024 (limit 1000), x = 0 moves to 350, and x = 350 gives 1050 > 1000, so
                     ' a new layer starts: two columns per layer. With a width of 1280, you get
                     ' three columns.
-                    If x + 700 > (screenResolution.Width - 24) Then
+                    If x + 700 > (screenResolution.Width - SCREENWIDTHMARGIN) Then
                         ' A new layer always restarts at 0,63, whatever x and y the caller passed
                         ' in. After the last device, a wrap here changes only the local copy.
                         layer = layer + 1
@@ -281,11 +281,11 @@ Partial Public Class Form1
                 y = y + 80
 
                 'Start a new column, or a new layer, near the bottom of the working area.
-                If y + 80 > CInt(Math.Floor(screenResolution.Height - 180)) Then
+                If y + 80 > CInt(Math.Floor(screenResolution.Height - SCREENHEIGHTMARGIN)) Then
                     ' This uses the same test as the basic layout, with a 280 px column step. With
                     ' a width of 1024, x goes 0, 280, 560, and 560 + 560 = 1120 > 1000 starts a
                     ' new layer: three columns per layer.
-                    If x + 560 > (screenResolution.Width - 24) Then
+                    If x + 560 > (screenResolution.Width - SCREENWIDTHMARGIN) Then
                         layer = layer + 1
                         x = 0
                         y = 63

@@ -528,7 +528,7 @@ Partial Public Class Form1
                     ' 900. Rows go at 170, 402 and 634; the next would end at 1098, so the fourth
                     ' row starts a new layer. With a height of 768 the limit is 588, and every
                     ' layer holds one row.
-                    If y + 232 > screenResolution.Height - 180 Then
+                    If y + 232 > screenResolution.Height - SCREENHEIGHTMARGIN Then
                         ' Only height is tested. A row's width grows with the enabled panel kinds
                         ' and HighestGroupCount, and it is never compared with
                         ' screenResolution.Width.
