@@ -60,7 +60,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub RenumberSystemBlocks()
-        Dim x As Integer = 1
+        Dim blockNumber As Integer = 1
         ' Only groups of type "systemblock" take a number; user groups are skipped and do not use
         ' up a number.
         For Each grp As Group In g_usergroups
@@ -73,22 +73,22 @@ Partial Public Class Form1
                         ' match uses the item's old number. Example: blocks numbered 1, 3, 4
                         ' become 1, 2, 3, and devices pointing at 3 or 4 now point at 2 or 3.
                         If dev.outputasystemblock = gi.groupnumber Then
-                            dev.outputasystemblock = x
+                            dev.outputasystemblock = blockNumber
                         End If
                         If dev.outputbsystemblock = gi.groupnumber Then
-                            dev.outputbsystemblock = x
+                            dev.outputbsystemblock = blockNumber
                         End If
                     Next
 
-                    gi.groupnumber = x
+                    gi.groupnumber = blockNumber
                 Next
-                grp.groupnumber = x
-                x = x + 1
+                grp.groupnumber = blockNumber
+                blockNumber = blockNumber + 1
             End If
         Next
-        ' After the loop x is one past the last block, so with three system blocks the next new
+        ' After the loop blockNumber is one past the last block, so with three system blocks the next new
         ' block gets number 4.
-        g_systemblocknumber = x
+        g_systemblocknumber = blockNumber
     End Sub
 
     Private Sub RenameUserGroup()
@@ -242,8 +242,8 @@ Partial Public Class Form1
 
     Private Sub DataGridView2_CellValueChanged(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles DataGridView2.CellValueChanged
         If g_usergroups.Count = 0 OrElse m_LoadingGroupRows Then Exit Sub
-        Dim x As Object = DataGridView2.Rows(e.RowIndex).Cells(e.ColumnIndex).Value
-        If x.GetType IsNot GetType(Boolean) Then Exit Sub
+        Dim cellValue As Object = DataGridView2.Rows(e.RowIndex).Cells(e.ColumnIndex).Value
+        If cellValue.GetType IsNot GetType(Boolean) Then Exit Sub
         Select Case e.ColumnIndex
             Case 2
                 'Include Ch A Outputs checkbox
@@ -253,18 +253,18 @@ Partial Public Class Form1
                     If grp.groupname = DataGridView2.Rows(e.RowIndex).Cells(0).Value.ToString Then
                         For Each gi As GroupItem In grp.groupitems
                             If gi.devicenumber = CInt(DataGridView2.Rows(e.RowIndex).Cells(1).Value.ToString) Then
-                                gi.includeoutputa = CBool(x)
+                                gi.includeoutputa = CBool(cellValue)
                                 If grp.grouptype = "systemblock" Then
                                     'check if user change is allowed
                                     'if outputa of another sysblock is already selected
                                     'prevent change
-                                    Dim msgflag As Boolean = ValidateSystemBlockGroupitems(grp)
-                                    If msgflag = False Then gi.includeoutputa = Not CBool(x)
+                                    Dim isValid As Boolean = ValidateSystemBlockGroupitems(grp)
+                                    If isValid = False Then gi.includeoutputa = Not CBool(cellValue)
                                     For Each dev As RCMDevice In g_RCMDeviceCollection
                                         If dev.devicenumber = gi.devicenumber Then
                                             ' The device's Ch A block reference is cleared only
                                             ' when the box is unchecked and validation passed.
-                                            If CBool(x) = False And msgflag = True Then
+                                            If CBool(cellValue) = False And isValid = True Then
                                                 dev.outputasystemblock = 0
                                             End If
                                             Exit For
@@ -286,18 +286,18 @@ Partial Public Class Form1
                     If grp.groupname = DataGridView2.Rows(e.RowIndex).Cells(0).Value.ToString Then
                         For Each gi As GroupItem In grp.groupitems
                             If gi.devicenumber = CInt(DataGridView2.Rows(e.RowIndex).Cells(1).Value.ToString) Then
-                                gi.includeoutputb = CBool(x)
+                                gi.includeoutputb = CBool(cellValue)
                                 If grp.grouptype = "systemblock" Then
                                     'check if user change is allowed
                                     'if outputb of another sysblock is already selected
                                     'prevent change
-                                    Dim msgflag As Boolean = ValidateSystemBlockGroupitems(grp)
-                                    If msgflag = False Then gi.includeoutputb = Not CBool(x)
+                                    Dim isValid As Boolean = ValidateSystemBlockGroupitems(grp)
+                                    If isValid = False Then gi.includeoutputb = Not CBool(cellValue)
                                     For Each dev As RCMDevice In g_RCMDeviceCollection
                                         If dev.devicenumber = gi.devicenumber Then
                                             ' The device's Ch B block reference is cleared only
                                             ' when the box is unchecked and validation passed.
-                                            If CBool(x) = False And msgflag = True Then
+                                            If CBool(cellValue) = False And isValid = True Then
                                                 dev.outputbsystemblock = 0
                                             End If
                                             Exit For
@@ -388,10 +388,10 @@ Partial Public Class Form1
             ' Each assignment raises CellValueChanged, which updates the group data and saves a
             ' snapshot for every row.
             For Each r In DataGridView2.SelectedRows
-                Dim x As Object = r.Cells(index).Value
-                If (x.GetType Is GetType(Boolean)) Then
-                    x = Not CBool(x)
-                    r.Cells(index).Value = x
+                Dim cellValue As Object = r.Cells(index).Value
+                If (cellValue.GetType Is GetType(Boolean)) Then
+                    cellValue = Not CBool(cellValue)
+                    r.Cells(index).Value = cellValue
                 End If
             Next
         End If
@@ -402,9 +402,9 @@ Partial Public Class Form1
         If g_selectedtreenode Is Nothing Then Exit Sub
 
         Dim r As DataGridViewRow = DataGridView1.SelectedRows(0)
-        ' x marks a device already in the group. It is reset after each row, so duplicates are
+        ' alreadyInGroup marks a device already in the group. It is reset after each row, so duplicates are
         ' skipped one by one.
-        Dim x As Boolean = False
+        Dim alreadyInGroup As Boolean = False
 
         For Each grp As Group In g_usergroups
             If grp.groupname = g_selectedtreenode.Text Then
@@ -413,11 +413,11 @@ Partial Public Class Form1
                 For Each r In DataGridView1.SelectedRows
                     For Each gi As GroupItem In grp.groupitems
                         If gi.devicenumber = CInt(r.Cells(0).Value) Then
-                            x = True
+                            alreadyInGroup = True
                             Exit For
                         End If
                     Next
-                    If x = False Then
+                    If alreadyInGroup = False Then
                         For Each dev As RCMDevice In g_RCMDeviceCollection
                             If dev.devicenumber = CInt(r.Cells(0).Value) Then
 
@@ -437,18 +437,18 @@ Partial Public Class Form1
                             End If
                         Next
                     End If
-                    x = False
+                    alreadyInGroup = False
                 Next
 
                 'system blocks must pass validation before
                 'the groups treeview and the groups datagridview are updated
-                Dim msgflag As Boolean = False
+                Dim isValid As Boolean = False
                 If grp.grouptype = "systemblock" Then
-                    msgflag = ValidateSystemBlockGroupitems(grp)
+                    isValid = ValidateSystemBlockGroupitems(grp)
                 End If
                 ' The tree, the grid and the saved state are updated only for user groups, or for
                 ' system blocks that passed validation.
-                If grp.grouptype = "usergroup" Or msgflag Then
+                If grp.grouptype = "usergroup" Or isValid Then
                     UpdateGroupsTreeView()
                     UpdateGroupsDataGridView(g_selectedtreenode.Text)
                     g_dirtyflag = True
@@ -532,20 +532,20 @@ Partial Public Class Form1
 
     Private Sub RemoveGroupsWithoutGroupItems()
         If g_usergroups.Count > 0 Then
-            Dim msgflag As Boolean = False
+            Dim removedGroup As Boolean = False
             ' Each removal restarts the For Each from the start instead of continuing over a
             ' changed collection. The loop ends when a full pass finds no empty group.
             Do
                 For Each grp As Group In g_usergroups
                     If grp.groupitems.Count = 0 Then
                         g_usergroups.Remove(grp)
-                        msgflag = True
+                        removedGroup = True
                         Exit For
                     Else
-                        msgflag = False
+                        removedGroup = False
                     End If
                 Next
-            Loop Until msgflag = False Or g_usergroups.Count = 0
+            Loop Until removedGroup = False Or g_usergroups.Count = 0
         End If
 
         ' Removing empty system blocks leaves gaps in the numbering, so blocks are renumbered to
