@@ -166,12 +166,12 @@ Public Class DefaultNetworkInterfaceCollection
     ''' Holds only the interface types, in collection order.
     ''' </summary>
     Public Function ToList() As System.Collections.IList
-        Dim L As New List(Of String)
+        Dim interfaceTypes As New List(Of String)
         Dim Item As DefaultNetworkInterface
         For Each Item In Me
-            L.Add(Item.ToString)
+            interfaceTypes.Add(Item.ToString)
         Next
-        Return L
+        Return interfaceTypes
     End Function
 
 End Class

@@ -514,10 +514,10 @@ Public Class NetworkInterface : Implements IComparable
                     ' with x = 0 and y = 132 the token becomes "0,132,29x66".
                     Dim len As Integer = TempString.Length - 1
                     Dim start As Integer = TempString.LastIndexOf(",")
-                    Dim string2 As Integer = TempString.LastIndexOf("x")
+                    Dim sizeSeparator As Integer = TempString.LastIndexOf("x")
                     Dim code As String = TempString.Substring(start + 1, len - start)
-                    Dim old_x As Integer = TempString.Substring(start + 1, string2 - 1 - start)
-                    Dim old_y As Integer = TempString.Substring(string2 + 1, len - string2)
+                    Dim old_x As Integer = TempString.Substring(start + 1, sizeSeparator - 1 - start)
+                    Dim old_y As Integer = TempString.Substring(sizeSeparator + 1, len - sizeSeparator)
                     TempString = TempString.Substring(0, TempString.LastIndexOf(" ") + 1) & x.ToString & "," & y.ToString & "," & code
                     If TempString.Contains("PWS_") Then
                         x = x + 29
