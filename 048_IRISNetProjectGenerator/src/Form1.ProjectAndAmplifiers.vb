@@ -604,7 +604,7 @@ Partial Public Class Form1
     Private Sub InsertAmplifiers()
 
         Dim index As Integer
-        Dim eth As NetworkInterface
+        Dim net As NetworkInterface
 
         '   Only insert amps if one or more rows is selected
 
@@ -618,11 +618,11 @@ Partial Public Class Form1
                 ' Column 0 holds the 1-based device number, and subtracting 1 gives the zero-based
                 ' slot, so new amps go before the selected device.
                 index = CInt(DataGridView1.SelectedRows(index).Cells(0).Value) - 1
-                eth = dlgAddAmplifiers.NetworkInterface
+                net = dlgAddAmplifiers.NetworkInterface
 
                 '   Insert the device into the project file
 
-                AddAmplifiers(index, eth)
+                AddAmplifiers(index, net)
 
             End If
         End If
@@ -635,7 +635,7 @@ Partial Public Class Form1
 
     Private Sub AddAmplifiers()
 
-        Dim eth As NetworkInterface
+        Dim net As NetworkInterface
 
         '   Display dialog to select amplifier type, id and amount
 
@@ -643,9 +643,9 @@ Partial Public Class Form1
 
             '   Add the device(s) to the project file
 
-            eth = dlgAddAmplifiers.NetworkInterface
+            net = dlgAddAmplifiers.NetworkInterface
             ' Using Rows.Count as the index appends after the last amplifier.
-            AddAmplifiers(DataGridView1.Rows.Count, eth)
+            AddAmplifiers(DataGridView1.Rows.Count, net)
 
         End If
 

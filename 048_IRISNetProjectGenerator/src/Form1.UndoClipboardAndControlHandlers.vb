@@ -145,11 +145,11 @@ Partial Public Class Form1
     Private Sub ClipboardPasteData(ByVal index As Integer)
         'this paste method allows for adding at an index
         Try
-            Dim d As IDataObject = Clipboard.GetDataObject()
-            If (d.GetDataPresent("RCMCollection") = True) Then
+            Dim dataObject As IDataObject = Clipboard.GetDataObject()
+            If (dataObject.GetDataPresent("RCMCollection") = True) Then
                 Dim s As String
                 Dim collRead As New DataClasses.RCMDeviceCollection
-                s = DirectCast(d.GetData("RCMCollection"), String)
+                s = DirectCast(dataObject.GetData("RCMCollection"), String)
                 collRead.Serialize = s
 
                 'insert each preset individually
@@ -179,10 +179,10 @@ Partial Public Class Form1
 
     Private Sub ClipboardGetDataPresent()
         Try
-            Dim d As IDataObject = Clipboard.GetDataObject()
+            Dim dataObject As IDataObject = Clipboard.GetDataObject()
             ' All three paste controls follow the presence of the "RCMCollection" format; a read
             ' failure leaves them as they were.
-            If (d.GetDataPresent("RCMCollection") = True) Then
+            If (dataObject.GetDataPresent("RCMCollection") = True) Then
                 PasteToolStripButton.Enabled = True
                 PasteToolStripMenuItem.Enabled = True
                 PasteToolStripMenuItem1.Enabled = True
