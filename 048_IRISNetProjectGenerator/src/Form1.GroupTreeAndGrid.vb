@@ -203,9 +203,7 @@ Partial Public Class Form1
 
     Private Function GetSelectedTreenode() As Integer
         If Not TreeView2.SelectedNode Is Nothing Then
-            Dim root As TreeNode = TreeView2.SelectedNode
-            Dim index As Integer = root.Index
-            Return index
+            Return TreeView2.SelectedNode.Index
         End If
         ' 0 is returned when nothing is selected, which is the same as the index of a first child
         ' node.

@@ -147,10 +147,8 @@ Partial Public Class Form1
         Try
             Dim dataObject As IDataObject = Clipboard.GetDataObject()
             If (dataObject.GetDataPresent("RCMCollection") = True) Then
-                Dim s As String
                 Dim collRead As New DataClasses.RCMDeviceCollection
-                s = DirectCast(dataObject.GetData("RCMCollection"), String)
-                collRead.Serialize = s
+                collRead.Serialize = DirectCast(dataObject.GetData("RCMCollection"), String)
 
                 'insert each preset individually
                 SaveSelectedObjects()
