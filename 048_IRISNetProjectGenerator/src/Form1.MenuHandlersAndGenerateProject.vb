@@ -346,21 +346,21 @@ Partial Public Class Form1
 
         ' m_TempPath is folder for all temp files needed to build project
         ' project files are written to 'buildfiles' folder and then zipped and copied to user selected location
-        Dim r = m_TempPath + "\BuildFiles"
-        Dim c = r + "\Bitmaps"
-        Dim d = r + "\Controls"
-        Dim p = r + "\" + "Speaker Files"
+        Dim buildFilesPath = m_TempPath + "\BuildFiles"
+        Dim bitmapsPath = buildFilesPath + "\Bitmaps"
+        Dim controlsPath = buildFilesPath + "\Controls"
+        Dim speakerFilesPath = buildFilesPath + "\" + "Speaker Files"
 
         ' make sure directories exist
-        My.Computer.FileSystem.CreateDirectory(c)
-        My.Computer.FileSystem.CreateDirectory(d)
-        My.Computer.FileSystem.CreateDirectory(p)
+        My.Computer.FileSystem.CreateDirectory(bitmapsPath)
+        My.Computer.FileSystem.CreateDirectory(controlsPath)
+        My.Computer.FileSystem.CreateDirectory(speakerFilesPath)
 
         ' copy bitmaps and controls to temp dirs
-        WriteBitmaps(c)
+        WriteBitmaps(bitmapsPath)
         ' This is the folder-path overload. The later call with a StreamWriter is a different
         ' overload.
-        WriteControls(d)
+        WriteControls(controlsPath)
 
         ' Each device takes a whole number of y_sep rows: 28 = 2 × 14 for an RCM26 and 42 = 3 × 14
         ' for an RCM24. The screen count below adds 2 or 3 per device for this reason.
@@ -498,7 +498,7 @@ Partial Public Class Form1
         End If
 
         ' Build the main.ds file, basic screen layer, group layers and level/mute layer
-        Using outputfile As StreamWriter = File.CreateText(r + "\main.ds")
+        Using outputfile As StreamWriter = File.CreateText(buildFilesPath + "\main.ds")
             ' Advanced once per device in the loop and forced to Maximum once the loop ends.
             ToolStripProgressBar1.Maximum = (GlobalVariables.g_RCMDeviceCollection.Count) * 2
             ToolStripProgressBar1.Value = 0
@@ -533,7 +533,7 @@ Partial Public Class Form1
                 Dim write_screen As Integer = screen_sizex
 
                 If rcm_device.devicetype = "RCM24" Then
-                    bUsesSpeakerSettings = WriteRCM24Data(outputfile, screen_num, GlobalVariables.g_xlocation, GlobalVariables.g_ylocation, rcm_device, r)
+                    bUsesSpeakerSettings = WriteRCM24Data(outputfile, screen_num, GlobalVariables.g_xlocation, GlobalVariables.g_ylocation, rcm_device, buildFilesPath)
                     GlobalVariables.g_ylocation += rcm24_gap '42
                     ' A column is full once the next device would start at or below 80 +
                     ' screen_sizey × 14. Example: with 36 rows that threshold is 584.
@@ -563,7 +563,7 @@ Partial Public Class Form1
                     GlobalVariables.g_powerdelay += sge2 '150
 
                 ElseIf rcm_device.devicetype = "RCM26" Then
-                    Dim bRCM26UsesSettings As Boolean = WriteRCM26Data(outputfile, screen_num, GlobalVariables.g_xlocation, GlobalVariables.g_ylocation, rcm_device, r)
+                    Dim bRCM26UsesSettings As Boolean = WriteRCM26Data(outputfile, screen_num, GlobalVariables.g_xlocation, GlobalVariables.g_ylocation, rcm_device, buildFilesPath)
 
                     ' Check whether the project contains an RCM with any supported speaker settings
                     If bRCM26UsesSettings = True Then
@@ -649,7 +649,7 @@ Partial Public Class Form1
         End Using
 
         ' create IRIS-Net password file
-        Using outputfile As StreamWriter = File.CreateText(r + "\password.ds")
+        Using outputfile As StreamWriter = File.CreateText(buildFilesPath + "\password.ds")
             ' Written only so it can be packed into its own archive below.
             outputfile.WriteLine("password=Administrator,,1-32")
         End Using
@@ -660,8 +660,8 @@ Partial Public Class Form1
                 ' An interface is skipped when UseCfg is off or when its folder does not exist.
                 If NI.N8000cfg.UseCfg Then
                     If My.Computer.FileSystem.DirectoryExists(m_TempPath + "\" + NI.InterfaceName) Then
-                        My.Computer.FileSystem.CreateDirectory(r + "\" + NI.InterfaceName)
-                        My.Computer.FileSystem.CopyDirectory(m_TempPath + "\" + NI.InterfaceName, r + "\" + NI.InterfaceName, True)
+                        My.Computer.FileSystem.CreateDirectory(buildFilesPath + "\" + NI.InterfaceName)
+                        My.Computer.FileSystem.CopyDirectory(m_TempPath + "\" + NI.InterfaceName, buildFilesPath + "\" + NI.InterfaceName, True)
                     End If
                 End If
             Next
@@ -676,10 +676,10 @@ Partial Public Class Form1
             Dim zip_file As New DataClasses.ZipHandler
 
             ' Set passwords, add original folder name as a sub folder to keep all files together
-            zip_file.ZipFile(r + "\password.ds", r + "\mainp.ds", "ARCHIV")
-            My.Computer.FileSystem.DeleteFile(r + "\password.ds")
+            zip_file.ZipFile(buildFilesPath + "\password.ds", buildFilesPath + "\mainp.ds", "ARCHIV")
+            My.Computer.FileSystem.DeleteFile(buildFilesPath + "\password.ds")
             ' Passing the full chosen path writes the archive straight to the user's location.
-            zip_file.ZipFolder(r, save_dialog.FileName, "ARCHIV")
+            zip_file.ZipFolder(buildFilesPath, save_dialog.FileName, "ARCHIV")
         Catch ex As Exception
             MessageBox.Show("The file you selected could not be written to." + Chr(13) + _
                             "It may be in use by another application or the files properties may be set as read-only." + Chr(13) + _
@@ -692,7 +692,7 @@ Partial Public Class Form1
         Try
             ' A failed delete is only written to the console and does not stop the build from
             ' finishing.
-            My.Computer.FileSystem.DeleteDirectory(r, FileIO.DeleteDirectoryOption.DeleteAllContents)
+            My.Computer.FileSystem.DeleteDirectory(buildFilesPath, FileIO.DeleteDirectoryOption.DeleteAllContents)
         Catch ex As Exception
             Console.WriteLine(ex)
         End Try
