@@ -401,10 +401,10 @@ Public Class NetworkInterface : Implements IComparable
                     If TempString.Contains(Me.N8000cfg.DeviceName) Then
                         Dim p1 As Integer = TempString.IndexOf("""")
                         Dim p2 As Integer = TempString.LastIndexOf("""")
-                        Dim s As String = TempString.Substring(p1 + 1, (p2 - 1) - p1)
+                        Dim controlName As String = TempString.Substring(p1 + 1, (p2 - 1) - p1)
                         ' Contains is only a quick filter; the exact match on the quoted text
                         ' keeps "N8000_1" from taking the lines of "N8000_10".
-                        If s = Me.N8000cfg.DeviceName Then
+                        If controlName = Me.N8000cfg.DeviceName Then
                             DeviceData.WriteLine(TempString)
                         End If
                     End If
@@ -440,8 +440,8 @@ Public Class NetworkInterface : Implements IComparable
                                 ' ending in "PWS_3" followed by a quote gives "PWS_3".
                                 Dim p1 As Integer = TempString.LastIndexOf("_") - 4
                                 Dim p2 As Integer = TempString.LastIndexOf("""")
-                                Dim s As String = TempString.Substring(p1 + 1, (p2 - 1) - p1)
-                                If s = pwsLine Then
+                                Dim controlName As String = TempString.Substring(p1 + 1, (p2 - 1) - p1)
+                                If controlName = pwsLine Then
                                     DeviceData.WriteLine(TempString)
                                 End If
                             End If

@@ -82,7 +82,7 @@ Partial Public Class Form1
     Private Sub ClipboardCopyData()
         'saves the selected objects from the DataGridView1 onto the clipboard
         Dim collsave As DataClasses.RCMDeviceCollection
-        Dim s As String
+        Dim serializedDevices As String
         ' With no selected rows the clipboard is left untouched.
         If DataGridView1.SelectedRows.Count > 0 Then
 
@@ -101,11 +101,11 @@ Partial Public Class Form1
                 Next
             Next
             collsave.Sort()
-            s = collsave.Serialize
+            serializedDevices = collsave.Serialize
             Try
                 Dim data As New DataObject
                 ' Private format name; paste and the paste-button check look for this exact name.
-                data.SetData("RCMCollection", s)
+                data.SetData("RCMCollection", serializedDevices)
                 ' SetDataObject throws when another process holds the clipboard open. The failure
                 ' is only written to the console, and the clipboard keeps its old contents.
                 Clipboard.SetDataObject(data)
