@@ -113,24 +113,24 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.DeviceReset
 		}
 
         public virtual event EventHandler<UploadEventArgs> UploadStatus;
-        protected virtual void raise_UploadStatus(object value0, UploadEventArgs value1)
+        protected virtual void raise_UploadStatus(object sender, UploadEventArgs e)
         {
             // The handler is copied to a local first, so an unsubscribe between the null check and
             // the call cannot cause a null invocation.
             EventHandler<UploadEventArgs> eventhandler = this.UploadStatus;
             if (eventhandler != null)
             {
-                eventhandler.Invoke(value0, value1);
+                eventhandler.Invoke(sender, e);
             }
         }
 
         public virtual event EventHandler<ProgressEventArgs> UploadProgress;
-        protected virtual void raise_UploadProgress(object value0, ProgressEventArgs value1)
+        protected virtual void raise_UploadProgress(object sender, ProgressEventArgs e)
         {
             EventHandler<ProgressEventArgs> eventhandler = this.UploadProgress;
             if (eventhandler != null)
             {
-                eventhandler.Invoke(value0, value1);
+                eventhandler.Invoke(sender, e);
             }
         }
 
