@@ -1019,9 +1019,9 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                 if (OcpCommandHandlerController.Instance.IsSessionIDValid(m_ocpSessionID) &&
                     (tm - m_startWaitUpdatingTime).TotalMilliseconds <= WAIT_UPDATING_TIME_OUT)
                     {
-                        var getStateSatus = m_ocpDeviceManagerProxy.GetState(out OcpDeviceState tmpState);
+                        var getStateStatus = m_ocpDeviceManagerProxy.GetState(out OcpDeviceState tmpState);
 
-                        if (getStateSatus == OcpStatus.OK)
+                        if (getStateStatus == OcpStatus.OK)
                         {
                             m_ocpDeviceState = tmpState;
 
@@ -1035,7 +1035,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                         else
                         {
                             OcfHostInterface.LogWarning("Getting device state on {0} failed with {1}", HostOrIpAddress,
-                                                        getStateSatus);
+                                                        getStateStatus);
                         }
 
                         // No sleep is needed once Updating has been seen, so the next step goes

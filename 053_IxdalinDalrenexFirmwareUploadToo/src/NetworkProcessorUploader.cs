@@ -780,13 +780,13 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.NetworkProcessor
 					// port taken from the server's bound endpoint.
 					OcaUint16 tftpPort = (OcaUint16)TftpServerHelper.ServerEndPoint.Port;
 					OcaString ipAddress = new OcaString(TftpServerHelper.ServerEndPoint.Address.ToString());
-					Ocp1NetworkAddress tftpSrvAdress = new Ocp1NetworkAddress(ipAddress, tftpPort);
+					Ocp1NetworkAddress tftpServerAddress = new Ocp1NetworkAddress(ipAddress, tftpPort);
 					OcaString imageFile = new OcaString(m_imageFileName);
 
 					OcaStatus result = m_ocaFirmwareManagerProxy.Lock();
 					if (OcaStatus.Ok == result)
 					{
-						result = m_ocaFirmwareManagerProxy.BeginPassiveComponentUpdate((OcaComponent)this.ComponentType, tftpSrvAdress, imageFile);
+						result = m_ocaFirmwareManagerProxy.BeginPassiveComponentUpdate((OcaComponent)this.ComponentType, tftpServerAddress, imageFile);
 						if (OcaStatus.Ok != result)
 						{
 							m_ocaFirmwareManagerProxy.Unlock();

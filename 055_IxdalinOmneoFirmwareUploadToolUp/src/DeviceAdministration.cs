@@ -777,7 +777,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                                         {
                                             if (null != firmwareImageFile)
                                             {
-                                                var firmwareIamgeHeaders = new List<FirmwareImageHeader>();
+                                                var firmwareImageHeaders = new List<FirmwareImageHeader>();
                                                 List<ulong> modelIds = new List<ulong>();
                                                 // The leading model ID is always first in the list;
                                                 // later image model IDs are added once each, in
@@ -790,7 +790,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                                                     {
                                                         modelIds.Add(firmwareImageFile[nImageCounter].Header.ModelId);
                                                     }
-                                                    firmwareIamgeHeaders.Add(firmwareImageFile[nImageCounter].Header);
+                                                    firmwareImageHeaders.Add(firmwareImageFile[nImageCounter].Header);
                                                 }
 
                                                 // Deal with model object
@@ -805,7 +805,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                                                 var newFirmwareInfo = new FirmwareImageFileInfo(
                                                             firmwareImageFile.Header.FileName,
                                                             firmwareImageFile.Header.Version,
-                                                            firmwareIamgeHeaders,
+                                                            firmwareImageHeaders,
                                                             firmwareImageFile.Header.ModelName,
                                                             firmwareImageFile.Header.ModelVersion,
                                                             firmwareImageFile.Header.ModelDescription,

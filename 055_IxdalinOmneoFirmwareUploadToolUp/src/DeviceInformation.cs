@@ -377,10 +377,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                         // The MAC read may fail on legacy devices. Its bytes are converted before
                         // the status is checked, and the failure is then cleared so the remaining
                         // queries still run.
-                        var physicalAddres = System.Net.NetworkInformation.PhysicalAddress.None;
+                        var physicalAddress = System.Net.NetworkInformation.PhysicalAddress.None;
 
-                        status = deviceManager.GetMACAddress(out physicalAddres);
-                        macAddress = UploadHelpers.MACAddressByteArrayToUInt64(physicalAddres.GetAddressBytes());
+                        status = deviceManager.GetMACAddress(out physicalAddress);
+                        macAddress = UploadHelpers.MACAddressByteArrayToUInt64(physicalAddress.GetAddressBytes());
                         if (status != OcpStatus.OK)
                         {
                             OcfHostInterface.LogInfo("[{0}] DeviceInformation: Could not retrieve the MAC address of device {1}",

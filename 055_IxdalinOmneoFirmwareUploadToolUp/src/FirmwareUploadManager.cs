@@ -1204,7 +1204,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
             Ocp1ServiceBrowser serviceBrowser = null;
             while (m_bFailsafeDetectionRunning)
             {
-                switch (m_failafeBrowseState)
+                switch (m_failsafeBrowseState)
                 {
                     case FailsafeBrowserState.InitialBrowse:
                         {
@@ -1272,14 +1272,14 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
 
                                         if (reallyThere)
                                         {
-                                            m_failafeBrowseState = FailsafeBrowserState.StandBy;
+                                            m_failsafeBrowseState = FailsafeBrowserState.StandBy;
                                             stopWatch = DateTime.MinValue;
                                         }
                                     }
                                     else if (stopWatch.AddMilliseconds(someTime) < DateTime.Now)
                                     {
                                         LogInfo("Start offering fail-safe service");
-                                        m_failafeBrowseState = FailsafeBrowserState.Register;
+                                        m_failsafeBrowseState = FailsafeBrowserState.Register;
                                         stopWatch = DateTime.MinValue;
                                     }
                                 }
@@ -1397,7 +1397,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                             {
                                 // After registering, we compare with other controllers in
                                 // ProbeOther on every 100 ms pass.
-                                m_failafeBrowseState = FailsafeBrowserState.ProbeOther;
+                                m_failsafeBrowseState = FailsafeBrowserState.ProbeOther;
                             }
 
                             break;
@@ -1462,7 +1462,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                                         if (!clash)
                                         {
                                             LogInfo("Detected fail-safe clash, stop offering our service (my tie {0}, other tie {1}.", tieBreaker, theirTieBreaker);
-                                            m_failafeBrowseState = FailsafeBrowserState.InitialBrowse;
+                                            m_failsafeBrowseState = FailsafeBrowserState.InitialBrowse;
                                         }
                                         else
                                         {
@@ -1498,7 +1498,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                                 // back to seek other fail-safe
                                 if (!registerAgain)
                                 {
-                                    m_failafeBrowseState = FailsafeBrowserState.InitialBrowse;
+                                    m_failsafeBrowseState = FailsafeBrowserState.InitialBrowse;
                                     stopWatch = DateTime.Now;
                                 }
 
@@ -1570,7 +1570,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
             }
 
             // Resets the state so that a new detection thread starts by browsing.
-            m_failafeBrowseState = FailsafeBrowserState.InitialBrowse;
+            m_failsafeBrowseState = FailsafeBrowserState.InitialBrowse;
         }
 
         /// <summary>
@@ -1898,7 +1898,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
         private bool m_bFailsafeInitialized;
 
         /// <summary>fail_safe browser state</summary>
-        private FailsafeBrowserState m_failafeBrowseState;
+        private FailsafeBrowserState m_failsafeBrowseState;
 
         /// <summary>fail-safe locker</summary>
         private object m_failsafeLocker = new object();
