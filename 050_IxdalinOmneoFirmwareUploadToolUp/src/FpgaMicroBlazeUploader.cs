@@ -1012,12 +1012,12 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                     m_startWaitUpdatingTime = DateTime.Now;
                 }
 
-                var tm = DateTime.Now;
+                var now = DateTime.Now;
 
                 // The device has 30000 ms to report Updating after BeginCAPModuleUpdate. A lost
                 // session ends the wait at once as a failure.
                 if (OcpCommandHandlerController.Instance.IsSessionIDValid(m_ocpSessionID) &&
-                    (tm - m_startWaitUpdatingTime).TotalMilliseconds <= WAIT_UPDATING_TIME_OUT)
+                    (now - m_startWaitUpdatingTime).TotalMilliseconds <= WAIT_UPDATING_TIME_OUT)
                     {
                         var getStateStatus = m_ocpDeviceManagerProxy.GetState(out OcpDeviceState tmpState);
 
@@ -1070,10 +1070,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                         m_startWaitUpdatingTime = DateTime.Now;
                     }
 
-                    var tm = DateTime.Now;
+                    var now = DateTime.Now;
 
                     if ((bool)OcaCommandHandlerController.Instance.IsSessionIDValid(m_ocaSessionID) &&
-                        (tm - m_startWaitUpdatingTime).TotalMilliseconds <= WAIT_UPDATING_TIME_OUT)
+                        (now - m_startWaitUpdatingTime).TotalMilliseconds <= WAIT_UPDATING_TIME_OUT)
                         {
                             var getStateStatus = m_ocaDeviceManagerProxy.GetState(out OcaDeviceState tmpState);
 
@@ -1133,11 +1133,11 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                 m_startTransferTime = DateTime.Now;
             }
 
-            var tm = DateTime.Now;
+            var now = DateTime.Now;
 
             // Reuses the operational timeout of 300000 ms as the transfer budget, counted from the
             // first call in this state.
-            if ((tm - m_startTransferTime).TotalMilliseconds <= WAIT_OPERATIONAL_TIME_OUT)
+            if ((now - m_startTransferTime).TotalMilliseconds <= WAIT_OPERATIONAL_TIME_OUT)
             {
                 // The 10 s wait keeps each step bounded, so device failure and session loss can be
                 // checked between waits.
@@ -1210,12 +1210,12 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
              Justification = "Not necessary to dispose object")]
         private void WaitForStateOperational()
         {
-            var tm = DateTime.Now;
+            var now = DateTime.Now;
 
             // This is measured from the start of the updating wait, not the start of the transfer.
             // The 300000 ms budget therefore covers the TFTP transfer and the reboot back to
             // operational together.
-            var timeSinceStart = (tm - m_startWaitUpdatingTime).TotalMilliseconds;
+            var timeSinceStart = (now - m_startWaitUpdatingTime).TotalMilliseconds;
 
             // Progress covers the range 30 to 100. The 30 points already used by the TFTP transfer
             // are followed by up to 70 points that approach the top over the timeout. The
@@ -1253,7 +1253,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                 {
                     // Not yet tried to send the unlock command, wait for device state operational
 
-                    if ((tm - m_startWaitUpdatingTime).TotalMilliseconds <= WAIT_OPERATIONAL_TIME_OUT)
+                    if ((now - m_startWaitUpdatingTime).TotalMilliseconds <= WAIT_OPERATIONAL_TIME_OUT)
                     {
                         // Events are only trusted once an active GetState has succeeded on the
                         // current session. Until then, a stale cached state could falsely report
@@ -1380,7 +1380,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                 else
                 {
                     if (OcpCommandHandlerController.Instance.IsSessionIDValid(m_ocpSessionID))
-                        if ((tm - m_startCommandTime).TotalMilliseconds <= 90000)
+                        if ((now - m_startCommandTime).TotalMilliseconds <= 90000)
                         {
                             // Monitor.Enter and Exit are paired by hand on every branch. Any new
                             // exit path inside must also call Exit, or the response handler will
@@ -1463,7 +1463,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                     {
                         // Not yet tried to send the unlock command, wait for device state operational
 
-                        if ((tm - m_startWaitUpdatingTime).TotalMilliseconds <= WAIT_OPERATIONAL_TIME_OUT)
+                        if ((now - m_startWaitUpdatingTime).TotalMilliseconds <= WAIT_OPERATIONAL_TIME_OUT)
                         {
                             var gotEventAndDeviceOperational = false;
 
@@ -1682,7 +1682,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.FpgaMicroBlaze
                     else
                     {
                         if ((bool)OcaCommandHandlerController.Instance.IsSessionIDValid(m_ocaSessionID))
-                            if ((tm - m_startCommandTime).TotalMilliseconds <= 90000)
+                            if ((now - m_startCommandTime).TotalMilliseconds <= 90000)
                             {
                                 // Same hand-paired Monitor as in the OCP branch. Every return
                                 // inside must release it.

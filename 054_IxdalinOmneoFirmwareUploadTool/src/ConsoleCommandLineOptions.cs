@@ -270,9 +270,9 @@ namespace Ixdalin.Omneo.FirmwareUploadTool
                     KeyValuePair<string, List<string>> kvp = capFwToDevice.Value;
                     // The file is loaded only to check that it opens and is then disposed. The
                     // path itself is kept in the options.
-                    using (var ff = FirmwareImageFile.Load(kvp.Key, true))
+                    using (var firmwareFile = FirmwareImageFile.Load(kvp.Key, true))
                     {
-                        if (null == ff)
+                        if (null == firmwareFile)
                         {
                             Console.WriteLine("Firmware file {0} cannot be loaded, please specify a proper firmware file (index={1})", capFwToDevice.Value.Key, capFwToDevice.Key);
                             bRet = false;

@@ -343,8 +343,8 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
             }
 
             // done
-            Version asmv = Assembly.GetExecutingAssembly().GetName().Version;
-            LogInfo(String.Format(CultureInfo.InvariantCulture, "FirmwareUploadManager {0}.{1:D2}.{2:D4} initialized", asmv.Major, asmv.Minor, asmv.Build));
+            Version assemblyVersion = Assembly.GetExecutingAssembly().GetName().Version;
+            LogInfo(String.Format(CultureInfo.InvariantCulture, "FirmwareUploadManager {0}.{1:D2}.{2:D4} initialized", assemblyVersion.Major, assemblyVersion.Minor, assemblyVersion.Build));
         }
 
         /// <summary>
@@ -1189,11 +1189,11 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
         private void FailsafeDetection()
         {
             // get some time randomly selected between two edges to detect whether other devices are acting as FAILSAFE
-            Random some = new Random();
+            Random random = new Random();
             // Random.Next excludes its upper bound, so the wait is between 10000 and 29999 ms.
             // Each controller draws its own wait, which spreads out when they start offering the
             // fail-safe service.
-            double someTime = some.Next(FAIL_SAFE_MINUMUM_WAIT_TIME, FAIL_SAFE_MAXIMUM_WAIT_TIME);
+            double randomWaitTime = random.Next(FAIL_SAFE_MINUMUM_WAIT_TIME, FAIL_SAFE_MAXIMUM_WAIT_TIME);
             DateTime stopWatch = DateTime.MinValue;
 
             // set tie breaker
@@ -1276,7 +1276,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                                             stopWatch = DateTime.MinValue;
                                         }
                                     }
-                                    else if (stopWatch.AddMilliseconds(someTime) < DateTime.Now)
+                                    else if (stopWatch.AddMilliseconds(randomWaitTime) < DateTime.Now)
                                     {
                                         LogInfo("Start offering fail-safe service");
                                         m_failsafeBrowseState = FailsafeBrowserState.Register;
@@ -1316,12 +1316,12 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                                             // its subdirectories. A directory that cannot be read
                                             // or has too long a path adds nothing rather than
                                             // failing.
-                                            int cnt = 0;
+                                            int imageCount = 0;
                                             foreach (string path in m_failsafeDirs)
                                             {
                                                 try
                                                 {
-                                                    cnt += Directory.GetFiles(path, "*.img", SearchOption.AllDirectories).Length;
+                                                    imageCount += Directory.GetFiles(path, "*.img", SearchOption.AllDirectories).Length;
                                                 }
                                                 catch (DirectoryNotFoundException)
                                                 {
@@ -1340,16 +1340,16 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                                             // With no images found, the tie breaker stays 0 and
                                             // the MAC is not read. The registration still
                                             // advertises "tie=0".
-                                            if (cnt > 0)
+                                            if (imageCount > 0)
                                             {
                                                 try
                                                 {
-                                                    PhysicalAddress ad = NetworkInterface.GetAllNetworkInterfaces()[0].GetPhysicalAddress();
+                                                    PhysicalAddress macAddress = NetworkInterface.GetAllNetworkInterfaces()[0].GetPhysicalAddress();
                                                     // Padding the 12 hex digits of the MAC with four
                                                     // zeros gives a 16-digit hex string that fits a
                                                     // UInt64 exactly. If parsing fails, tieBreaker stays
                                                     // 0 and no image count is added.
-                                                    if (UInt64.TryParse(String.Format(CultureInfo.InvariantCulture, "0000{0}", ad.ToString()), NumberStyles.AllowHexSpecifier, CultureInfo.InvariantCulture, out tieBreaker))
+                                                    if (UInt64.TryParse(String.Format(CultureInfo.InvariantCulture, "0000{0}", macAddress.ToString()), NumberStyles.AllowHexSpecifier, CultureInfo.InvariantCulture, out tieBreaker))
                                                     {
                                                         // The tie breaker is the 48-bit MAC address in the
                                                         // low bits and the image count shifted into the top
@@ -1357,7 +1357,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                                                         // images parses as 0x0000001B2C3D4E5F and becomes
                                                         // 0x0003001B2C3D4E5F. A count above 65535 loses its
                                                         // high bits in the shift.
-                                                        tieBreaker = tieBreaker | (((UInt64)(cnt)) << 48);
+                                                        tieBreaker = tieBreaker | (((UInt64)(imageCount)) << 48);
                                                     }
                                                 }
                                                 catch (ArithmeticException)

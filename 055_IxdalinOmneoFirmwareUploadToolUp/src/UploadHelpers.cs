@@ -99,28 +99,28 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
         /// </returns>
         public static byte[] StringToByteArray(string byteString)
         {
-            byte[] arr = null;
+            byte[] bytes = null;
 
             if (!string.IsNullOrEmpty(byteString))
             {
                 // An odd-length string is padded with a leading zero, so "ABC" becomes "0ABC" and
                 // yields two bytes, 0x0A and 0xBC.
-                arr = new byte[(byteString.Length + 1) / 2];
-                string byteTemp = byteString;
+                bytes = new byte[(byteString.Length + 1) / 2];
+                string evenLengthByteString = byteString;
                 if (!IsEven(byteString.Length))
                 {
-                    byteTemp = "0" + byteString;
+                    evenLengthByteString = "0" + byteString;
                 }
 
                 bool expectedFormat = true;
                 // The loop runs over every pair even after a bad pair is found. Any invalid pair
                 // makes the whole result null.
-                for (int i = 0; i < byteTemp.Length / 2; i++)
+                for (int i = 0; i < evenLengthByteString.Length / 2; i++)
                 {
                     byte byteValue = 0;
-                    if (byte.TryParse(byteTemp.Substring(i * 2, 2), System.Globalization.NumberStyles.HexNumber, CultureInfo.InvariantCulture, out byteValue))
+                    if (byte.TryParse(evenLengthByteString.Substring(i * 2, 2), System.Globalization.NumberStyles.HexNumber, CultureInfo.InvariantCulture, out byteValue))
                     {
-                        arr[i] = byteValue;
+                        bytes[i] = byteValue;
                     }
                     else
                     {
@@ -130,11 +130,11 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
 
                 if (!expectedFormat)
                 {
-                    arr = null;
+                    bytes = null;
                 }
             }
 
-            return arr;
+            return bytes;
         }
 
         /// <summary>
