@@ -736,7 +736,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.OperatingSystemComponent
 
                     // Send next packet
                     m_packetNumber++;
-                    if (false == m_omneoFirmwareManagerProxy.BeginAddImageData((UInt32)m_packetNumber, new OcaBlob(packetData), out m_ocaCommandHandle, IntPtr.Zero))
+                    if (false == m_omneoFirmwareManagerProxy.BeginAddImageData(m_packetNumber, new OcaBlob(packetData), out m_ocaCommandHandle, IntPtr.Zero))
                     {
                         m_bFailed = true;
                         // Failures during the transfer go to Ending rather than Finished, so the

@@ -660,7 +660,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                         // caller the device is not a Ixdalin one.
                         if (modelGUID.MfrCodeAsUInt32 == OmneoModel.IxdalinManufacturerCode)
                         {
-                            deviceModelID = (uint) modelGUID.ModelCodeAsUInt32;
+                            deviceModelID = modelGUID.ModelCodeAsUInt32;
                         }
                         else
                         {

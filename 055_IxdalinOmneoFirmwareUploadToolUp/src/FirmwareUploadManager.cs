@@ -905,7 +905,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                             // code. Otherwise it stays 0.
                             if (guid.MfrCodeAsUInt32 == OmneoModel.IxdalinManufacturerCode)
                             {
-                                hwRevision = (uint)guid.ModelCodeAsUInt32;
+                                hwRevision = guid.ModelCodeAsUInt32;
                             }
 
                             m_deviceInformation.RequestDeviceInfo(e.DeviceSpecific, e.Name, e.HostName, e.HostIpAddress, e.Port, e.RegistrationType, e.DomainName, m_userSettings.UseSecureConnection, m_userSettings.SelectedIdentity, hwRevision, serialNumber);

@@ -190,20 +190,20 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                         // removes it from its source collection.
                         foreach (IFirmwareImageUploader uploader in m_unorderedUploaders)
                         {
-                            ((IDisposable)uploader).Dispose();
+                            uploader.Dispose();
                         }
 
                         foreach (KeyValuePair<OmneoComponent, List<IFirmwareImageUploader>> entry in m_orderedUploaders)
                         {
                             foreach (IFirmwareImageUploader uploader in entry.Value)
                             {
-                                ((IDisposable)uploader).Dispose();
+                                uploader.Dispose();
                             }
                         }
 
                         foreach (IFirmwareImageUploader uploader in m_finishedUploaders)
                         {
-                            ((IDisposable)uploader).Dispose();
+                            uploader.Dispose();
                         }
                     }
                 }
