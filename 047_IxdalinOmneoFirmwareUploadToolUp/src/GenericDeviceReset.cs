@@ -449,8 +449,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.DeviceReset
 
             OcaConnectParameters parameters = new Ocp1ConnectParameters(new OcaString(this.HostOrIpAddress), port, SocketNetworkProtocolType.IPv6dual, serviceBrowser, new OcaString(this.HostOrIpAddress), secure, new OcaString(pskIdentity));
 
-            OcaSessionID ocaSessionID = OcaCommandHandlerController.Instance.Connect(FirmwareUploadManagerHelpers.FWUT_OCA_NETWORK_ONO, parameters);
-            m_ocaSessionID = ocaSessionID;
+            m_ocaSessionID = OcaCommandHandlerController.Instance.Connect(FirmwareUploadManagerHelpers.FWUT_OCA_NETWORK_ONO, parameters);
 
             if (OcaSessionID.Invalid != m_ocaSessionID)
             {
@@ -527,8 +526,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.DeviceReset
 
                 OcaConnectParameters parameters = new Ocp1ConnectParameters(new OcaString(this.HostOrIpAddress), port, SocketNetworkProtocolType.IPv6dual, serviceBrowser, new OcaString(this.HostOrIpAddress), secure, new OcaString(pskIdentity));
 
-                OcaSessionID ocaSessionID = OcaCommandHandlerController.Instance.Connect(FirmwareUploadManagerHelpers.FWUT_OCA_NETWORK_ONO, parameters);
-                m_ocaSessionID = ocaSessionID;
+                m_ocaSessionID = OcaCommandHandlerController.Instance.Connect(FirmwareUploadManagerHelpers.FWUT_OCA_NETWORK_ONO, parameters);
 
                 if (OcaSessionID.Invalid != m_ocaSessionID)
                 {
