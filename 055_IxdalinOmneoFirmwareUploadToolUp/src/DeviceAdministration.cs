@@ -100,8 +100,8 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
             {
                 if ( m_physicalDeviceContainersBySerialNumber != null )
                 {
-                    foreach (var v in m_physicalDeviceContainersBySerialNumber.Values)
-                        v.Dispose();
+                    foreach (var container in m_physicalDeviceContainersBySerialNumber.Values)
+                        container.Dispose();
                     
                     m_physicalDeviceContainersBySerialNumber.Clear();
                 }
