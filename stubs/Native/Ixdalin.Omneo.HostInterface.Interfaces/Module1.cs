@@ -50,7 +50,7 @@ internal static unsafe class Module1
     private static ushort s_pskSize;
 
     /// <summary>Omneo_Host_Interface_GetInstance: the native host, created on first use.</summary>
-    internal static OmneoHostInterfaceNative* dow()
+    internal static OmneoHostInterfaceNative* Omneo_Host_Interface_GetInstance()
     {
         lock (s_lock)
         {
@@ -64,7 +64,7 @@ internal static unsafe class Module1
     }
 
     /// <summary>Omneo_Host_Interface_Destroy: releases the native host.</summary>
-    internal static void dpa()
+    internal static void Omneo_Host_Interface_Destroy()
     {
         lock (s_lock)
         {
@@ -78,7 +78,7 @@ internal static unsafe class Module1
 
     internal static void Omneo_Host_Interface_Initialize(OmneoHostInterfaceFactory* factory, int arg1, int arg2)
     {
-        OmneoHostInterfaceNative* host = dow();
+        OmneoHostInterfaceNative* host = Omneo_Host_Interface_GetInstance();
         host->m_factory = factory;
         host->m_arg1 = arg1;
         host->m_arg2 = arg2;
@@ -90,13 +90,13 @@ internal static unsafe class Module1
     }
 
     /// <summary>RunOne: one pass of the host's event loop.</summary>
-    internal static void dpf(OmneoHostInterfaceNative* host)
+    internal static void RunOne(OmneoHostInterfaceNative* host)
     {
         host->m_polls++;
     }
 
     /// <summary>Hands out a service browser of the host.</summary>
-    internal static IOcp1ServiceBrowser* dpe(OmneoHostInterfaceNative* host)
+    internal static IOcp1ServiceBrowser* RetrieveServiceBrowser(OmneoHostInterfaceNative* host)
     {
         IOcp1ServiceBrowser* browser = (IOcp1ServiceBrowser*)Marshal.AllocHGlobal(sizeof(IOcp1ServiceBrowser));
         browser->m_host = (IntPtr)host;
@@ -105,7 +105,7 @@ internal static unsafe class Module1
     }
 
     /// <summary>Takes a service browser back.</summary>
-    internal static void dpu(OmneoHostInterfaceNative* host, IOcp1ServiceBrowser* browser)
+    internal static void ReleaseServiceBrowser(OmneoHostInterfaceNative* host, IOcp1ServiceBrowser* browser)
     {
         if (browser != null)
         {
@@ -115,7 +115,7 @@ internal static unsafe class Module1
     }
 
     /// <summary>Omneo_Host_Interface_DefaultPskIdentity</summary>
-    internal static StdString* dpg()
+    internal static StdString* Omneo_Host_Interface_DefaultPskIdentity()
     {
         lock (s_lock)
         {
@@ -131,14 +131,14 @@ internal static unsafe class Module1
     }
 
     /// <summary>Omneo_Host_Interface_DefaultPskKeySize</summary>
-    internal static ushort dph()
+    internal static ushort Omneo_Host_Interface_DefaultPskKeySize()
     {
         LoadPsk();
         return s_pskSize;
     }
 
     /// <summary>Omneo_Host_Interface_DefaultPskKey</summary>
-    internal static byte* dpi()
+    internal static byte* Omneo_Host_Interface_DefaultPskKey()
     {
         LoadPsk();
         return s_psk;
@@ -159,25 +159,25 @@ internal static unsafe class Module1
     }
 
     /// <summary>Omneo_Host_Interface_DanteEnabledWhenSecure</summary>
-    internal static bool dpj()
+    internal static bool Omneo_Host_Interface_DanteEnabledWhenSecure()
     {
         return bool.Parse(NativeSettings.Get("Omneo.DanteEnabledWhenSecure"));
     }
 
     /// <summary>Omneo_Host_Interface_get_NumberOfConnectedControllers</summary>
-    internal static ushort cgd()
+    internal static ushort Omneo_Host_Interface_get_NumberOfConnectedControllers()
     {
-        return dow()->m_numberOfConnectedControllers;
+        return Omneo_Host_Interface_GetInstance()->m_numberOfConnectedControllers;
     }
 
     /// <summary>Omneo_Host_Interface_set_NumberOfConnectedControllers</summary>
-    internal static void cge(ushort value)
+    internal static void Omneo_Host_Interface_set_NumberOfConnectedControllers(ushort value)
     {
-        dow()->m_numberOfConnectedControllers = value;
+        Omneo_Host_Interface_GetInstance()->m_numberOfConnectedControllers = value;
     }
 
     /// <summary>Generates an AES key of keySize bytes into key.</summary>
-    internal static bool cgf(byte keySize, byte* key)
+    internal static bool GenerateAesKey(byte keySize, byte* key)
     {
         byte[] random = new byte[keySize];
         using (RandomNumberGenerator rng = RandomNumberGenerator.Create())
@@ -189,13 +189,13 @@ internal static unsafe class Module1
     }
 
     /// <summary>operator new[]</summary>
-    internal static void* dom(uint size)
+    internal static void* NewArray(uint size)
     {
         return (void*)Marshal.AllocHGlobal((int)Math.Max(1u, size));
     }
 
     /// <summary>operator delete[]</summary>
-    internal static void dol(void* p)
+    internal static void DeleteArray(void* p)
     {
         Marshal.FreeHGlobal((IntPtr)p);
     }

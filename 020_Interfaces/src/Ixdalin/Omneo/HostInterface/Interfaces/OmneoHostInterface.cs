@@ -40,14 +40,14 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
                 // Clearing the singleton means the next Instance call builds a new host.
                 m_singleton = null;
                 // Native release runs after the thread has ended.
-                Module1.dpa();
+                Module1.Omneo_Host_Interface_Destroy();
             }
             this.m_bDisposed = true;
         }
 
         private void ReleaseNative()
         {
-            Module1.dpa();
+            Module1.Omneo_Host_Interface_Destroy();
         }
 
         /// <summary>
@@ -122,7 +122,7 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
         {
             get
             {
-                return Module1.ConvertString(Module1.dpg());
+                return Module1.ConvertString(Module1.Omneo_Host_Interface_DefaultPskIdentity());
             }
         }
 
@@ -135,7 +135,7 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
             [return: MarshalAs(System.Runtime.InteropServices.UnmanagedType.U1)]
             get
             {
-                return Module1.dpj();
+                return Module1.Omneo_Host_Interface_DanteEnabledWhenSecure();
             }
         }
 
@@ -146,11 +146,11 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
         {
             get
             {
-                return Module1.cgd();
+                return Module1.Omneo_Host_Interface_get_NumberOfConnectedControllers();
             }
             set
             {
-                Module1.cge(value);
+                Module1.Omneo_Host_Interface_set_NumberOfConnectedControllers(value);
             }
         }
 
@@ -183,7 +183,7 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
         unsafe public void Terminate()
         {
             this.StopThread();
-            Module1.Omneo_Host_Interface_Terminate(Module1.dow());
+            Module1.Omneo_Host_Interface_Terminate(Module1.Omneo_Host_Interface_GetInstance());
         }
 
         /// <summary>
@@ -194,7 +194,7 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
         {
             OmneoServiceBrowser local0 = null;
             // A null result from the native side gives a null browser, not an exception.
-            IOcp1ServiceBrowser* local1 = Module1.dpe(Module1.dow());
+            IOcp1ServiceBrowser* local1 = Module1.RetrieveServiceBrowser(Module1.Omneo_Host_Interface_GetInstance());
             if (local1 != null)
             {
                 // The new browser owns the native pointer and gives it back when disposed.
@@ -212,10 +212,10 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
         unsafe public bool GenerateAesKey(byte keySize, out byte[] key)
         {
             // Native buffer of keySize bytes; it is freed at the end on success and on failure.
-            byte* local0 = (byte*)Module1.dom(keySize);
+            byte* local0 = (byte*)Module1.NewArray(keySize);
             // key stays null when generation fails.
             key = null;
-            bool local1 = Module1.cgf(keySize, local0);
+            bool local1 = Module1.GenerateAesKey(keySize, local0);
             if (local1)
             {
                 // A keySize of 0 gives an empty array when generation succeeds.
@@ -227,7 +227,7 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
                 }
             }
             // Free only after the bytes are copied into the managed array.
-            Module1.dol(local0);
+            Module1.DeleteArray(local0);
             return local1;
         }
 
@@ -239,10 +239,10 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
         {
             byte[] retVal;
             // The native length is read first and sizes the managed copy.
-            ushort local0 = Module1.dph();
+            ushort local0 = Module1.Omneo_Host_Interface_DefaultPskKeySize();
             retVal = new Byte[local0];
             // Copies exactly that many bytes, so a length of 0 gives an empty array.
-            Marshal.Copy((IntPtr)((void*)Module1.dpi()), retVal, 0, (int)local0);
+            Marshal.Copy((IntPtr)((void*)Module1.Omneo_Host_Interface_DefaultPskKey()), retVal, 0, (int)local0);
             return retVal;
         }
 
@@ -257,7 +257,7 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
             {
                 do
                 {
-                    Module1.dpf(Module1.dow());
+                    Module1.RunOne(Module1.Omneo_Host_Interface_GetInstance());
                     // The pause limits CPU use and sets how quickly a stop request is seen.
                     Thread.Sleep(100);
                 }

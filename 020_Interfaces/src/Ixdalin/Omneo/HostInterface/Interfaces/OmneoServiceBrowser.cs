@@ -49,7 +49,7 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
         {
             // Returns the native browser to the host, then nulls the pointer so it cannot be used
             // again.
-            Module1.dpu(Module1.dow(), this.m_native);
+            Module1.ReleaseServiceBrowser(Module1.Omneo_Host_Interface_GetInstance(), this.m_native);
             this.m_native = null;
         }
 
