@@ -44,7 +44,7 @@ internal static unsafe class Module1
     }
 
     /// <summary>Native constructor: neighbour discovery starts disabled.</summary>
-    internal static OmneoHostInterfaceWindowsFactory* yb(OmneoHostInterfaceWindowsFactory* self)
+    internal static OmneoHostInterfaceWindowsFactory* ConstructWindowsFactory(OmneoHostInterfaceWindowsFactory* self)
     {
         self->m_base = default(OmneoHostInterfaceFactory);
         self->m_neighborDiscoveryEnabled = false;

@@ -40,7 +40,7 @@ namespace Ixdalin.Omneo.HostInterface.Windows
         /// <summary>
         /// Releases the native factory once; the pointer is cleared so a second call does nothing.
         /// </summary>
-        private unsafe void yj()
+        private unsafe void ReleaseNative()
         {
             if (this.m_native != null)
             {

@@ -29,7 +29,7 @@ namespace Ixdalin.Omneo.HostInterface.Windows
             try
             {
                 // A null allocation yields a null native pointer instead of a construction call.
-                constructed = allocated != null ? Module1.yb(allocated) : null;
+                constructed = allocated != null ? Module1.ConstructWindowsFactory(allocated) : null;
             }
             catch
             {
@@ -43,7 +43,7 @@ namespace Ixdalin.Omneo.HostInterface.Windows
 
         private void Cleanup()
         {
-            yj();
+            ReleaseNative();
         }
 
         public override unsafe void HandleArniEvent(void* eventHandler, int eventID, byte* eventData)
@@ -96,16 +96,16 @@ namespace Ixdalin.Omneo.HostInterface.Windows
         }
 
         [HandleProcessCorruptedStateExceptions]
-        protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool A_0)
+        protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
         {
             // True when called from Dispose(); false otherwise. Both paths end in the same native
             // release.
-            if (A_0)
+            if (disposing)
             {
                 Cleanup();
                 return;
             }
-            yj();
+            ReleaseNative();
         }
 
         public sealed override void Dispose()
