@@ -16,9 +16,9 @@ namespace Oca.Ocp1.Events
     }
 
     [HandleProcessCorruptedStateExceptions]
-    protected override void Dispose([MarshalAs(UnmanagedType.U1)] bool A_0)
+    protected override void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
     {
-      if (A_0)
+      if (disposing)
       {
         // The finally block guarantees the base handler releases its resources even when this
         // handler's native destructor throws.
