@@ -25,8 +25,8 @@ namespace ocaapplicationinterface.internalinterface
 internal static class Module1
 {
     /// <summary>Releases the native firmware manager.</summary>
-    public static void zk() { omnideviceinterface.omnihostinterface.FirmwareManagerInterface.Destroy(); }
+    public static void DestroyFirmwareManagerInterface() { omnideviceinterface.omnihostinterface.FirmwareManagerInterface.Destroy(); }
 
     /// <summary>Releases the native device time manager.</summary>
-    public static void yt() { ocaapplicationinterface.internalinterface.DeviceTimeInterface.Destroy(); }
+    public static void DestroyDeviceTimeInterface() { ocaapplicationinterface.internalinterface.DeviceTimeInterface.Destroy(); }
 }

@@ -38,7 +38,7 @@ namespace Ixdalin.Dalrenex.Windows
         /// </summary>
         private void DisposeEx()
         {
-            // The guard makes repeated disposal release the singleton and call yt only once.
+            // The guard makes repeated disposal release the singleton and call DestroyDeviceTimeInterface only once.
             if (!m_bDisposed)
             {
                 // Once cleared, the next Instance call creates a new manager.
@@ -50,7 +50,7 @@ namespace Ixdalin.Dalrenex.Windows
 
         private void DestroyEx()
         {
-            Module1.yt();
+            Module1.DestroyDeviceTimeInterface();
         }
 
         /// <summary>

@@ -72,7 +72,7 @@ namespace Ixdalin.Dalrenex.Windows
         private void DestroyEx()
         {
             // Destroy work shared by explicit disposal and the non-disposing path.
-            Module1.zk();
+            Module1.DestroyFirmwareManagerInterface();
         }
 
         /// <summary>
