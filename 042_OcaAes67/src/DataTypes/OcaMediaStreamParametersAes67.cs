@@ -53,10 +53,10 @@ namespace Oca.Aes67.DataTypes {
                 // The order of arguments must match the native constructor exactly. The time
                 // intervals are narrowed to float, and the strings and addresses are passed as
                 // native pointers owned by their wrappers.
-                native = Module1.bso(tmpm_native,(ushort)SdpVersion,(global::OcaString*)UserName.op_Implicit(),(ulong)SessionID,(ulong)SessionVersion,(global::Ocp1NetworkAddress*)OriginAddress.op_Implicit(),(global::OcaString*)SessionName.op_Implicit(),(global::Ocp1NetworkAddress*)DestinationAddress.op_Implicit(),(byte)TimeToLive,(global::OcaString*)MediaLabel.op_Implicit(),(float)PacketTime,(uint)Offset,(float)LinkOffset,(byte)PayloadType);
+                native = Module1.ConstructMediaStreamParametersAes67(tmpm_native,(ushort)SdpVersion,(global::OcaString*)UserName.op_Implicit(),(ulong)SessionID,(ulong)SessionVersion,(global::Ocp1NetworkAddress*)OriginAddress.op_Implicit(),(global::OcaString*)SessionName.op_Implicit(),(global::Ocp1NetworkAddress*)DestinationAddress.op_Implicit(),(byte)TimeToLive,(global::OcaString*)MediaLabel.op_Implicit(),(float)PacketTime,(uint)Offset,(float)LinkOffset,(byte)PayloadType);
                 } else
                 native = null;
-                // This is set only after bso returns, so the finally block frees the raw block
+                // This is set only after ConstructMediaStreamParametersAes67 returns, so the finally block frees the raw block
                 // only when construction threw.
                 constructed = true;
             }
@@ -67,7 +67,7 @@ namespace Oca.Aes67.DataTypes {
             }
             m_native = native;
             // These keep the wrapper objects reachable until after the native call, so their
-            // finalizers cannot free the native strings and addresses while bso is still reading
+            // finalizers cannot free the native strings and addresses while ConstructMediaStreamParametersAes67 is still reading
             // them.
             GC.KeepAlive(UserName);
             GC.KeepAlive(OriginAddress);
@@ -96,7 +96,7 @@ namespace Oca.Aes67.DataTypes {
                 {
                 // The native copy is built from the source's native object. The two wrappers then
                 // own separate native instances.
-                native = Module1.bso(tmpm_native,source.m_native);
+                native = Module1.ConstructMediaStreamParametersAes67(tmpm_native,source.m_native);
                 } else
                 native = null;
                 constructed = true;
@@ -157,7 +157,7 @@ namespace Oca.Aes67.DataTypes {
             {
                 if(null != tmpm_native)
                 {
-                native = Module1.bso(tmpm_native,(ushort)sdpVersion,(global::OcaString*)userName.op_Implicit(),(ulong)sessionID,(ulong)sessionVersion,(global::Ocp1NetworkAddress*)originAddress.op_Implicit(),(global::OcaString*)sessionName.op_Implicit(),(global::Ocp1NetworkAddress*)destinationAddress.op_Implicit(),(byte)timeToLive,(global::OcaString*)mediaLabel.op_Implicit(),(float)packetTime,(uint)offset,(float)linkOffset,(byte)payloadType);
+                native = Module1.ConstructMediaStreamParametersAes67(tmpm_native,(ushort)sdpVersion,(global::OcaString*)userName.op_Implicit(),(ulong)sessionID,(ulong)sessionVersion,(global::Ocp1NetworkAddress*)originAddress.op_Implicit(),(global::OcaString*)sessionName.op_Implicit(),(global::Ocp1NetworkAddress*)destinationAddress.op_Implicit(),(byte)timeToLive,(global::OcaString*)mediaLabel.op_Implicit(),(float)packetTime,(uint)offset,(float)linkOffset,(byte)payloadType);
                 } else
                 native = null;
                 constructed = true;
@@ -180,7 +180,7 @@ namespace Oca.Aes67.DataTypes {
             { 
                 // Every accessor reads through m_native, and the KeepAlive that follows stops the
                 // finalizer from releasing the native object during the call.
-                OcaUint16 _ret = (OcaUint16)Module1.bsq(m_native);
+                OcaUint16 _ret = (OcaUint16)Module1.GetSdpVersion(m_native);
                 GC.KeepAlive(this);
                 return _ret;
             }
@@ -189,7 +189,7 @@ namespace Oca.Aes67.DataTypes {
         {
             get
             { 
-                OcaUint64 _ret = (OcaUint64)Module1.bss(m_native);
+                OcaUint64 _ret = (OcaUint64)Module1.GetSessionID(m_native);
                 GC.KeepAlive(this);
                 return _ret;
             }
@@ -198,7 +198,7 @@ namespace Oca.Aes67.DataTypes {
         {
             get
             { 
-                OcaUint64 _ret = (OcaUint64)Module1.bst(m_native);
+                OcaUint64 _ret = (OcaUint64)Module1.GetSessionVersion(m_native);
                 GC.KeepAlive(this);
                 return _ret;
             }
@@ -207,7 +207,7 @@ namespace Oca.Aes67.DataTypes {
         {
             get
             { 
-                OcaUint8 _ret = (OcaUint8)Module1.bsx(m_native);
+                OcaUint8 _ret = (OcaUint8)Module1.GetTimeToLive(m_native);
                 GC.KeepAlive(this);
                 return _ret;
             }
@@ -216,7 +216,7 @@ namespace Oca.Aes67.DataTypes {
         {
             get
             { 
-                OcaTimeInterval _ret = (OcaTimeInterval)Module1.bsz(m_native);
+                OcaTimeInterval _ret = (OcaTimeInterval)Module1.GetPacketTime(m_native);
                 GC.KeepAlive(this);
                 return _ret;
             }
@@ -225,7 +225,7 @@ namespace Oca.Aes67.DataTypes {
         {
             get
             { 
-                OcaUint32 _ret = (OcaUint32)Module1.bta(m_native);
+                OcaUint32 _ret = (OcaUint32)Module1.GetOffset(m_native);
                 GC.KeepAlive(this);
                 return _ret;
             }
@@ -234,7 +234,7 @@ namespace Oca.Aes67.DataTypes {
         {
             get
             { 
-                OcaTimeInterval _ret = (OcaTimeInterval)Module1.btb(m_native);
+                OcaTimeInterval _ret = (OcaTimeInterval)Module1.GetLinkOffset(m_native);
                 GC.KeepAlive(this);
                 return _ret;
             }
@@ -242,7 +242,7 @@ namespace Oca.Aes67.DataTypes {
             // changing it on an instance that is a dictionary key will break later lookups.
             set
             {
-                Module1.btc(m_native,(float)value);
+                Module1.SetLinkOffset(m_native,(float)value);
                 GC.KeepAlive(this);
             }
         }
@@ -250,14 +250,14 @@ namespace Oca.Aes67.DataTypes {
         {
             get
             { 
-                OcaUint8 _ret = (OcaUint8)Module1.btd(m_native);
+                OcaUint8 _ret = (OcaUint8)Module1.GetPayloadType(m_native);
                 GC.KeepAlive(this);
                 return _ret;
             }
             // As with LinkOffset, changing this value changes GetHashCode.
             set
             {
-                Module1.bte(m_native,(byte)value);
+                Module1.SetPayloadType(m_native,(byte)value);
                 GC.KeepAlive(this);
             }
         }
@@ -369,7 +369,7 @@ namespace Oca.Aes67.DataTypes {
                 {
                 // Both pointers are cast to the base native type because the comparison is made on
                 // the OcaMediaStreamParameters view.
-                _ret = Module1.bth((global::OcaMediaStreamParameters*)lhs.m_native,(global::OcaMediaStreamParameters*)rhs.m_native);
+                _ret = Module1.MediaStreamParametersEquals((global::OcaMediaStreamParameters*)lhs.m_native,(global::OcaMediaStreamParameters*)rhs.m_native);
                 }
                 }
             }

@@ -26,7 +26,7 @@ namespace Oca.Aes67.DataTypes {
             // This reads the key DeviceName, which is the key GetObjectData writes from
             // ServiceName. The two keys must stay identical.
             OcaString DeviceName = (OcaString)info.GetValue("DeviceName", typeof(OcaString));
-            // As with the other types, sixteen bytes are freed in the finally block only if bvr
+            // As with the other types, sixteen bytes are freed in the finally block only if ConstructServiceID
             // throws. A null allocation leaves m_native null.
             var tmpm_native = (global::OcaMediaTransportNetworkAes67ServiceID*)Module1.@new(16U);
             bool constructed = false;
@@ -35,7 +35,7 @@ namespace Oca.Aes67.DataTypes {
             {
                 if(null != tmpm_native)
                 {
-                native = Module1.bvr(tmpm_native,(global::OcaString*)DeviceName.op_Implicit());
+                native = Module1.ConstructServiceID(tmpm_native,(global::OcaString*)DeviceName.op_Implicit());
                 } else
                 native = null;
                 constructed = true;
@@ -68,7 +68,7 @@ namespace Oca.Aes67.DataTypes {
             {
                 if(null != tmpm_native)
                 {
-                native = Module1.bvr(tmpm_native,(global::OcaString*)serviceName.op_Implicit());
+                native = Module1.ConstructServiceID(tmpm_native,(global::OcaString*)serviceName.op_Implicit());
                 } else
                 native = null;
                 constructed = true;
@@ -138,7 +138,7 @@ namespace Oca.Aes67.DataTypes {
                 if(null != (object)rhs)
                 {
                 {
-                _ret = Module1.bvq((global::OcaApplicationNetworkServiceID*)lhs.m_native,(global::OcaApplicationNetworkServiceID*)rhs.m_native);
+                _ret = Module1.ServiceIDEquals((global::OcaApplicationNetworkServiceID*)lhs.m_native,(global::OcaApplicationNetworkServiceID*)rhs.m_native);
                 }
                 }
             }

@@ -9,7 +9,7 @@ namespace Oca.Aes67.DataTypes
         private OcaMediaTransportNetworkAes67ServiceID(global::OcaMediaTransportNetworkAes67ServiceID* value)
         {
             m_native = (global::OcaMediaTransportNetworkAes67ServiceID*)Module1.@new((uint)sizeof(global::OcaMediaTransportNetworkAes67ServiceID));
-            Module1.bvr(m_native, value);
+            Module1.ConstructServiceID(m_native, value);
         }
 
         ~OcaMediaTransportNetworkAes67ServiceID() { Dispose(false); }
@@ -32,7 +32,7 @@ namespace Oca.Aes67.DataTypes
         private OcaMediaStreamParametersAes67(global::OcaMediaStreamParametersAes67* value)
         {
             m_native = (global::OcaMediaStreamParametersAes67*)Module1.@new((uint)sizeof(global::OcaMediaStreamParametersAes67));
-            Module1.bso(m_native, value);
+            Module1.ConstructMediaStreamParametersAes67(m_native, value);
         }
 
         ~OcaMediaStreamParametersAes67() { Dispose(false); }

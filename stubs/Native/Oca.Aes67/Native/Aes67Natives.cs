@@ -78,13 +78,13 @@ public static unsafe class Module1
     private static Stubs.Native.Aes67.StreamState S(void* p) => Natives.State<Stubs.Native.Aes67.StreamState>(p);
 
     // Service id
-    public static OcaMediaTransportNetworkAes67ServiceID* bvr(OcaMediaTransportNetworkAes67ServiceID* p, OcaString* serviceName)
+    public static OcaMediaTransportNetworkAes67ServiceID* ConstructServiceID(OcaMediaTransportNetworkAes67ServiceID* p, OcaString* serviceName)
         => Natives.Attach(p, new Stubs.Native.Aes67.ServiceIdState { ServiceName = Str(serviceName) });
 
-    public static OcaMediaTransportNetworkAes67ServiceID* bvr(OcaMediaTransportNetworkAes67ServiceID* p, OcaMediaTransportNetworkAes67ServiceID* source)
+    public static OcaMediaTransportNetworkAes67ServiceID* ConstructServiceID(OcaMediaTransportNetworkAes67ServiceID* p, OcaMediaTransportNetworkAes67ServiceID* source)
         => Natives.Attach(p, new Stubs.Native.Aes67.ServiceIdState { ServiceName = Natives.State<Stubs.Native.Aes67.ServiceIdState>(source)?.ServiceName });
 
-    public static bool bvq(OcaApplicationNetworkServiceID* a, OcaApplicationNetworkServiceID* b)
+    public static bool ServiceIDEquals(OcaApplicationNetworkServiceID* a, OcaApplicationNetworkServiceID* b)
     {
         var x = Natives.State<Stubs.Native.Aes67.ServiceIdState>(a);
         var y = Natives.State<Stubs.Native.Aes67.ServiceIdState>(b);
@@ -92,7 +92,7 @@ public static unsafe class Module1
     }
 
     // Media stream parameters
-    public static OcaMediaStreamParametersAes67* bso(OcaMediaStreamParametersAes67* p, ushort sdpVersion, OcaString* userName, ulong sessionID,
+    public static OcaMediaStreamParametersAes67* ConstructMediaStreamParametersAes67(OcaMediaStreamParametersAes67* p, ushort sdpVersion, OcaString* userName, ulong sessionID,
         ulong sessionVersion, Ocp1NetworkAddress* originAddress, OcaString* sessionName, Ocp1NetworkAddress* destinationAddress, byte timeToLive,
         OcaString* mediaLabel, float packetTime, uint offset, float linkOffset, byte payloadType)
     {
@@ -105,23 +105,23 @@ public static unsafe class Module1
         });
     }
 
-    public static OcaMediaStreamParametersAes67* bso(OcaMediaStreamParametersAes67* p, OcaMediaStreamParametersAes67* source)
+    public static OcaMediaStreamParametersAes67* ConstructMediaStreamParametersAes67(OcaMediaStreamParametersAes67* p, OcaMediaStreamParametersAes67* source)
         => Natives.Attach(p, (S(source) ?? new Stubs.Native.Aes67.StreamState()).Copy());
 
     private static AddressState Copy(AddressState a) => a == null ? null : new AddressState { Host = a.Host, Port = a.Port };
 
-    public static ushort bsq(OcaMediaStreamParametersAes67* p) => S(p)?.SdpVersion ?? 0;
-    public static ulong bss(OcaMediaStreamParametersAes67* p) => S(p)?.SessionID ?? 0;
-    public static ulong bst(OcaMediaStreamParametersAes67* p) => S(p)?.SessionVersion ?? 0;
-    public static byte bsx(OcaMediaStreamParametersAes67* p) => S(p)?.TimeToLive ?? 0;
-    public static float bsz(OcaMediaStreamParametersAes67* p) => S(p)?.PacketTime ?? 0;
-    public static uint bta(OcaMediaStreamParametersAes67* p) => S(p)?.Offset ?? 0;
-    public static float btb(OcaMediaStreamParametersAes67* p) => S(p)?.LinkOffset ?? 0;
-    public static void btc(OcaMediaStreamParametersAes67* p, float value) { var s = S(p); if (s != null) s.LinkOffset = value; }
-    public static byte btd(OcaMediaStreamParametersAes67* p) => S(p)?.PayloadType ?? 0;
-    public static void bte(OcaMediaStreamParametersAes67* p, byte value) { var s = S(p); if (s != null) s.PayloadType = value; }
+    public static ushort GetSdpVersion(OcaMediaStreamParametersAes67* p) => S(p)?.SdpVersion ?? 0;
+    public static ulong GetSessionID(OcaMediaStreamParametersAes67* p) => S(p)?.SessionID ?? 0;
+    public static ulong GetSessionVersion(OcaMediaStreamParametersAes67* p) => S(p)?.SessionVersion ?? 0;
+    public static byte GetTimeToLive(OcaMediaStreamParametersAes67* p) => S(p)?.TimeToLive ?? 0;
+    public static float GetPacketTime(OcaMediaStreamParametersAes67* p) => S(p)?.PacketTime ?? 0;
+    public static uint GetOffset(OcaMediaStreamParametersAes67* p) => S(p)?.Offset ?? 0;
+    public static float GetLinkOffset(OcaMediaStreamParametersAes67* p) => S(p)?.LinkOffset ?? 0;
+    public static void SetLinkOffset(OcaMediaStreamParametersAes67* p, float value) { var s = S(p); if (s != null) s.LinkOffset = value; }
+    public static byte GetPayloadType(OcaMediaStreamParametersAes67* p) => S(p)?.PayloadType ?? 0;
+    public static void SetPayloadType(OcaMediaStreamParametersAes67* p, byte value) { var s = S(p); if (s != null) s.PayloadType = value; }
 
-    public static bool bth(OcaMediaStreamParameters* a, OcaMediaStreamParameters* b)
+    public static bool MediaStreamParametersEquals(OcaMediaStreamParameters* a, OcaMediaStreamParameters* b)
     {
         var x = S(a);
         return x != null && x.SameAs(S(b));
