@@ -192,15 +192,15 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
         /// <returns>OmneoServiceBrowser instance</returns>
         unsafe public OmneoServiceBrowser RetrieveServiceBrowser()
         {
-            OmneoServiceBrowser local0 = null;
+            OmneoServiceBrowser browser = null;
             // A null result from the native side gives a null browser, not an exception.
-            IOcp1ServiceBrowser* local1 = Module1.RetrieveServiceBrowser(Module1.Omneo_Host_Interface_GetInstance());
-            if (local1 != null)
+            IOcp1ServiceBrowser* nativeBrowser = Module1.RetrieveServiceBrowser(Module1.Omneo_Host_Interface_GetInstance());
+            if (nativeBrowser != null)
             {
                 // The new browser owns the native pointer and gives it back when disposed.
-                local0 = new OmneoServiceBrowser(local1);
+                browser = new OmneoServiceBrowser(nativeBrowser);
             }
-            return local0;
+            return browser;
         }
 
         /// <summary>
@@ -212,23 +212,23 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
         unsafe public bool GenerateAesKey(byte keySize, out byte[] key)
         {
             // Native buffer of keySize bytes; it is freed at the end on success and on failure.
-            byte* local0 = (byte*)Module1.NewArray(keySize);
+            byte* buffer = (byte*)Module1.NewArray(keySize);
             // key stays null when generation fails.
             key = null;
-            bool local1 = Module1.GenerateAesKey(keySize, local0);
-            if (local1)
+            bool generated = Module1.GenerateAesKey(keySize, buffer);
+            if (generated)
             {
                 // A keySize of 0 gives an empty array when generation succeeds.
                 key = new Byte[keySize];
                 // A byte index is enough because keySize is a byte, at most 255.
                 for (byte index = 0; index < keySize; index++)
                 {
-                    key[index] = local0[index];
+                    key[index] = buffer[index];
                 }
             }
             // Free only after the bytes are copied into the managed array.
-            Module1.DeleteArray(local0);
-            return local1;
+            Module1.DeleteArray(buffer);
+            return generated;
         }
 
         /// <summary>
@@ -239,10 +239,10 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
         {
             byte[] retVal;
             // The native length is read first and sizes the managed copy.
-            ushort local0 = Module1.Omneo_Host_Interface_DefaultPskKeySize();
-            retVal = new Byte[local0];
+            ushort pskSize = Module1.Omneo_Host_Interface_DefaultPskKeySize();
+            retVal = new Byte[pskSize];
             // Copies exactly that many bytes, so a length of 0 gives an empty array.
-            Marshal.Copy((IntPtr)((void*)Module1.Omneo_Host_Interface_DefaultPskKey()), retVal, 0, (int)local0);
+            Marshal.Copy((IntPtr)((void*)Module1.Omneo_Host_Interface_DefaultPskKey()), retVal, 0, (int)pskSize);
             return retVal;
         }
 
@@ -251,9 +251,9 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
         /// </summary>
         private unsafe static void RunOmneoHostInterface(object obj)
         {
-            OmneoHostInterface local0 = obj as OmneoHostInterface;
+            OmneoHostInterface hostInterface = obj as OmneoHostInterface;
             // If stopped before the thread runs, it exits without polling.
-            if (local0.m_bRunning)
+            if (hostInterface.m_bRunning)
             {
                 do
                 {
@@ -261,7 +261,7 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
                     // The pause limits CPU use and sets how quickly a stop request is seen.
                     Thread.Sleep(100);
                 }
-                while (local0.m_bRunning);
+                while (hostInterface.m_bRunning);
             }
         }
 
