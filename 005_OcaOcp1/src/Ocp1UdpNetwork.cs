@@ -51,8 +51,7 @@ namespace Oca.Ocp1
     {
       // The flag makes explicit disposal idempotent: the native destructor runs at most once, and
       // repeated calls only set the flag again.
-      bool flag = !this.@m_bDisposed;
-      if (flag)
+      if (!this.@m_bDisposed)
         Ocp1UdpNetwork_Destructor();
       this.@m_bDisposed = true;
     }
@@ -79,8 +78,7 @@ namespace Oca.Ocp1
 
     public OcaBoolean JoinUdpNotificationMulticastGroup(Ocp1NetworkAddress address)
     {
-      bool flag = null == (object)address;
-      if (flag)
+      if (null == (object)address)
         throw new ArgumentNullException(nameof(address));
       unsafe
       {
@@ -95,8 +93,7 @@ namespace Oca.Ocp1
 
     public OcaBoolean LeaveUdpNotificationMulticastGroup(Ocp1NetworkAddress address)
     {
-      bool flag = null == (object)address;
-      if (flag)
+      if (null == (object)address)
         throw new ArgumentNullException(nameof(address));
       unsafe
       {

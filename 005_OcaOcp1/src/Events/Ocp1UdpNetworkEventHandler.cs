@@ -9,8 +9,7 @@ namespace Oca.Ocp1.Events
 
     private void Destructor()
     {
-      bool flag = !this.@m_bDisposed;
-      if (flag)
+      if (!this.@m_bDisposed)
         Ocp1UdpNetworkEventHandler_Destructor();
       this.@m_bDisposed = true;
     }
