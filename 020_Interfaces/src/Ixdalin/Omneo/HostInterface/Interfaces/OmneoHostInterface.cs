@@ -269,9 +269,7 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
         {
             // The flag is set before Start so the loop sees it on its first check.
             this.m_bRunning = true;
-            ParameterizedThreadStart local1 = new ParameterizedThreadStart(OmneoHostInterface.RunOmneoHostInterface);
-            Thread local2 = new Thread(local1);
-            this.m_runThread = local2;
+            this.m_runThread = new Thread(new ParameterizedThreadStart(OmneoHostInterface.RunOmneoHostInterface));
             this.m_runThread.Name = "OmneoHostInterfaceRunThread";
             this.m_runThread.IsBackground = true;
             this.m_runThread.Start(this);
@@ -283,8 +281,7 @@ namespace Ixdalin.Omneo.HostInterface.Interfaces
             {
                 this.m_bRunning = false;
                 // Waits up to 5000 ms before falling back to Abort.
-                bool local0 = this.m_runThread.Join(5000);
-                if (!local0)
+                if (!this.m_runThread.Join(5000))
                 {
                     this.m_runThread.Abort();
                 }
