@@ -114,13 +114,11 @@ namespace Oca.Ocp1
             unsafe
             {
                 OcaBoolean __native_result__;
-                OcaUint16 cfa_port;
                     // The value is narrowed to ushort for the native call; OcaUint16 already holds
                     // that range, so nothing is lost.
-                    cfa_port = port;
                     __native_result__ = (OcaBoolean)OcaOcp1Network_OpenUdpNotificationSocketAccess.Call(
                         (global::Ocp1Network*)Native,
-                        (ushort)cfa_port
+                        (ushort)port
                         );
                 System.GC.KeepAlive(this);
 
