@@ -28,8 +28,7 @@ namespace Oca.HostInterface.Windows
         /// </summary>
         public override unsafe void HandleDanteNodeEvent(void* eventHandler, int eventID, byte* eventData)
         {
-            DanteNodeHelper.IDanteNodeChangedEventHandler* handler = (DanteNodeHelper.IDanteNodeChangedEventHandler*)(IntPtr)eventHandler;
-            Module1.HandleDanteNodeEvent(handler, eventID, eventData);
+            Module1.HandleDanteNodeEvent((DanteNodeHelper.IDanteNodeChangedEventHandler*)eventHandler, eventID, eventData);
         }
 
         /// <summary>

@@ -53,8 +53,7 @@ namespace Oca.HostInterface.Windows
         /// </summary>
         public override unsafe void HandleConfigurationEvent(void* eventHandler, int eventID, byte* eventData)
         {
-            OcfConfigurationHelper.IConfigurationChangedEventHandler* handler = (OcfConfigurationHelper.IConfigurationChangedEventHandler*)(IntPtr)eventHandler;
-            Module1.HandleOcfConfigurationEvent(handler, eventID, eventData);
+            Module1.HandleOcfConfigurationEvent((OcfConfigurationHelper.IConfigurationChangedEventHandler*)eventHandler, eventID, eventData);
         }
 
         /// <summary>

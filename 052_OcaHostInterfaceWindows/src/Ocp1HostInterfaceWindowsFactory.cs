@@ -79,8 +79,7 @@ namespace Oca.HostInterface.Windows
         /// </summary>
         public override unsafe void HandleNetworkEvent(void* eventHandler, int eventID, byte* eventData)
         {
-            Ocp1NetworkHelper.INetworkChangedEventHandler* handler = (Ocp1NetworkHelper.INetworkChangedEventHandler*)(IntPtr)eventHandler;
-            Module1.HandleOcp1NetworkEvent(handler, eventID, eventData);
+            Module1.HandleOcp1NetworkEvent((Ocp1NetworkHelper.INetworkChangedEventHandler*)eventHandler, eventID, eventData);
         }
 
         /// <summary>
