@@ -48,9 +48,8 @@ namespace Ixdalin.CAP
 			{
 				// Works on a copy passed by value, so the caller's ONo is left unchanged; zero
 				// wraps to UInt32.MaxValue.
-				UInt32 val = --oNo.m_value;
 				OcpONo temp;
-				temp.m_value = val;
+				temp.m_value = --oNo.m_value;
 				return temp;
 			}
 
