@@ -182,7 +182,7 @@ namespace Oca.Ocp1
             {
                 // GC.KeepAlive follows the native read so the finalizer cannot free m_native while
                 // the getter is still using it.
-                OcaUint16 result = (OcaUint16)ZGetPortNoConst((global::Ocp1NetworkAddress*)m_native);
+                OcaUint16 result = (OcaUint16)ZGetPortNoConst(m_native);
                 GC.KeepAlive(this);
                 return result;
             }
@@ -211,7 +211,7 @@ namespace Oca.Ocp1
 
         public sealed override int GetHashCode()
         {
-            OcaUint16 port = (OcaUint16)Port;
+            OcaUint16 port = Port;
 
             // Combines the same two fields that are serialized, so equal addresses give equal
             // hashes as long as the native equality compares host and port.
@@ -244,7 +244,7 @@ namespace Oca.Ocp1
                 // The keys "DestHostOrIP" and "Port" must match those read by the serialization
                 // constructor.
                 info.AddValue("DestHostOrIP", DestinationHostOrIPAddress);
-                OcaUint16 port = (OcaUint16)Port;
+                OcaUint16 port = Port;
                 info.AddValue("Port", (object)port);
             }
         }

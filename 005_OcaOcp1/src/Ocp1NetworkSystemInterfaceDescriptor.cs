@@ -96,7 +96,7 @@ namespace Oca.Ocp1
         {
             get
             {
-                OcaUint32 result = (OcaUint32)ZGetInterfaceIndexNoConst((global::Ocp1NetworkSystemInterfaceDescriptor*)m_native);
+                OcaUint32 result = (OcaUint32)ZGetInterfaceIndexNoConst(m_native);
                 GC.KeepAlive(this);
                 return result;
             }
@@ -106,7 +106,7 @@ namespace Oca.Ocp1
         {
             get
             {
-                OcaUint8 result = (OcaUint8)ZGetSubnetMaskLengthNoConst((global::Ocp1NetworkSystemInterfaceDescriptor*)m_native);
+                OcaUint8 result = (OcaUint8)ZGetSubnetMaskLengthNoConst(m_native);
                 GC.KeepAlive(this);
                 return result;
             }
@@ -116,7 +116,7 @@ namespace Oca.Ocp1
         {
             get
             {
-                OcaBoolean result = (OcaBoolean)ZGetLinkUpNoConst((global::Ocp1NetworkSystemInterfaceDescriptor*)m_native);
+                OcaBoolean result = (OcaBoolean)ZGetLinkUpNoConst(m_native);
                 GC.KeepAlive(this);
                 return result;
             }
@@ -126,7 +126,7 @@ namespace Oca.Ocp1
         {
             get
             {
-                OcaUint64 result = (OcaUint64)ZGetAdapterSpeedNoConst((global::Ocp1NetworkSystemInterfaceDescriptor*)m_native);
+                OcaUint64 result = (OcaUint64)ZGetAdapterSpeedNoConst(m_native);
                 GC.KeepAlive(this);
                 return result;
             }
@@ -137,7 +137,7 @@ namespace Oca.Ocp1
             get
             {
                 Ocp1IPParametersType result = (Ocp1IPParametersType)ZGetParametersTypeNoConst(
-                    (global::Ocp1NetworkSystemInterfaceDescriptor*)m_native);
+                    m_native);
                 GC.KeepAlive(this);
                 return result;
             }
@@ -147,7 +147,7 @@ namespace Oca.Ocp1
         {
             get
             {
-                OcaNetworkLinkType result = (OcaNetworkLinkType)ZGetLinkTypeNoConst((global::Ocp1NetworkSystemInterfaceDescriptor*)m_native);
+                OcaNetworkLinkType result = (OcaNetworkLinkType)ZGetLinkTypeNoConst(m_native);
                 GC.KeepAlive(this);
                 return result;
             }

@@ -80,7 +80,7 @@ namespace Oca.Ocp1
             {
                 // GC.KeepAlive after the native read stops the finalizer from freeing m_native
                 // mid-call.
-                OcaUint32 result = (OcaUint32)ZGetInterfaceIndexNoConst((global::Ocp1NetworkSystemInterfaceID*)m_native);
+                OcaUint32 result = (OcaUint32)ZGetInterfaceIndexNoConst(m_native);
                 GC.KeepAlive(this);
                 return result;
             }
@@ -94,7 +94,7 @@ namespace Oca.Ocp1
         {
             get
             {
-                OcaUint8 result = (OcaUint8)ZGetSubnetMaskLengthNoConst((global::Ocp1NetworkSystemInterfaceID*)m_native);
+                OcaUint8 result = (OcaUint8)ZGetSubnetMaskLengthNoConst(m_native);
                 GC.KeepAlive(this);
                 return result;
             }
@@ -104,7 +104,7 @@ namespace Oca.Ocp1
         {
             get
             {
-                OcaBoolean result = (OcaBoolean)ZGetLinkUpNoConst((global::Ocp1NetworkSystemInterfaceID*)m_native);
+                OcaBoolean result = (OcaBoolean)ZGetLinkUpNoConst(m_native);
                 GC.KeepAlive(this);
                 return result;
             }
@@ -114,7 +114,7 @@ namespace Oca.Ocp1
         {
             get
             {
-                OcaUint64 result = (OcaUint64)ZGetAdapterSpeedNoConst((global::Ocp1NetworkSystemInterfaceID*)m_native);
+                OcaUint64 result = (OcaUint64)ZGetAdapterSpeedNoConst(m_native);
                 GC.KeepAlive(this);
                 return result;
             }
@@ -124,7 +124,7 @@ namespace Oca.Ocp1
         {
             get
             {
-                Ocp1IPParametersType result = (Ocp1IPParametersType)ZGetIpParametersTypeNoConst((global::Ocp1NetworkSystemInterfaceID*)m_native);
+                Ocp1IPParametersType result = (Ocp1IPParametersType)ZGetIpParametersTypeNoConst(m_native);
                 GC.KeepAlive(this);
                 return result;
             }
