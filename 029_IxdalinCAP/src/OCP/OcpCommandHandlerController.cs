@@ -47,8 +47,7 @@ namespace Ixdalin.CAP.OCP
 		/// </summary>
 		internal ConnectionLostEventArgs(UInt16 sessionID)
 		{
-			SessionID id = (SessionID)sessionID;
-			m_sessionID = id;
+			m_sessionID = (SessionID)sessionID;
 		}
 
 		private SessionID m_sessionID;
@@ -209,16 +208,14 @@ namespace Ixdalin.CAP.OCP
 		{
 			global::OcpCommandHandlerController* native = GetCommandHandlerController();
 		  // The native calls take the session as a raw 16-bit number.
-		  UInt16 id = sessionID.op_Implicit();
-			return native->Disconnect(id);
+			return native->Disconnect(sessionID.op_Implicit());
 		}
 
 		[return: MarshalAs(UnmanagedType.U1)]
 		public unsafe bool IsSessionIDValid(SessionID sessionID)
 		{
 			global::OcpCommandHandlerController* native = GetCommandHandlerController();
-		  UInt16 id = sessionID.op_Implicit();
-			return native->IsSessionIDValid(id);
+			return native->IsSessionIDValid(sessionID.op_Implicit());
 		}
 
 		[return: MarshalAs(UnmanagedType.U1)]

@@ -28,11 +28,9 @@ namespace Ixdalin.CAP.OCP.Proxies
 
 			internal EventArgs(UInt16 sessionID, UInt32 emitterONo)
 			{
-				SessionID id = (SessionID)sessionID;
-				m_sessionID = id;
+				m_sessionID = (SessionID)sessionID;
 
-				OcpONo ONo = (OcpONo)emitterONo;
-				m_emitterONo = ONo;
+				m_emitterONo = (OcpONo)emitterONo;
 			}
 
 			private SessionID m_sessionID;
