@@ -392,8 +392,7 @@ namespace Oca.Aes67.DataTypes {
         public static bool operator!=(OcaMediaStreamParametersAes67 lhs, OcaMediaStreamParametersAes67 rhs)
         {
             // This is defined as the exact negation of ==, so both operators always agree.
-            bool tmp0 = lhs == rhs;
-            return !tmp0;
+            return !(lhs == rhs);
         }
         [HandleProcessCorruptedStateExceptions]
         protected sealed override void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)

@@ -159,8 +159,7 @@ namespace Oca.Aes67.DataTypes {
         [return: MarshalAs(UnmanagedType.U1)]
         public static bool operator!=(OcaMediaTransportNetworkAes67ServiceID lhs, OcaMediaTransportNetworkAes67ServiceID rhs)
         {
-            bool tmp0 = lhs == rhs;
-            return !tmp0;
+            return !(lhs == rhs);
         }
         [HandleProcessCorruptedStateExceptions]
         protected sealed override void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
