@@ -72,14 +72,14 @@ namespace Ixdalin.CAP.OCP
 			}
 		}
 
-		protected void raise_ResponseReceived(object value0, ResponseReceivedEventArgs value1)
+		protected void raise_ResponseReceived(object sender, ResponseReceivedEventArgs e)
 		{
 			// Copying the delegate first means a handler removed on another thread cannot null it
 			// between the check and the call.
 			EventHandler<ResponseReceivedEventArgs> events = m_responseReceived;
 			if (events != null)
 			{
-				events(value0, value1);
+				events(sender, e);
 			}
 		}
 		#endregion
@@ -100,12 +100,12 @@ namespace Ixdalin.CAP.OCP
 			}
 		}
 
-		protected void raise_ConnectionLost(object value0, ConnectionLostEventArgs value1)
+		protected void raise_ConnectionLost(object sender, ConnectionLostEventArgs e)
 		{
 			EventHandler<ConnectionLostEventArgs> events = m_connectionLost;
 			if (events != null)
 			{
-				events(value0, value1);
+				events(sender, e);
 			}
 		}
 		#endregion

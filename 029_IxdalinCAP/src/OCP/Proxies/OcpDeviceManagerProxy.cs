@@ -46,12 +46,12 @@ namespace Ixdalin.CAP.OCP.Proxies
 			}
 		}
 
-		protected void raise_StateChanged(object value0, StateChangedEventArgs value1)
+		protected void raise_StateChanged(object sender, StateChangedEventArgs e)
 		{
 			EventHandler<StateChangedEventArgs> events = m_stateChanged;
 			if (events != null)
 			{
-				events(value0, value1);
+				events(sender, e);
 			}
 		}
 		#endregion

@@ -41,16 +41,16 @@ namespace Oca.Aes67.Proxies.Events {
         }
         /// <remarks>raise_SendPacketTimesChanged invokes the EventHandlers registered for SendPacketTimesChanged.</remarks>
         [SpecialName]
-        protected void raise_SendPacketTimesChanged(object value0, OcaMediaTransportNetworkAes67PacketTimesChangedEventArgs value1)
+        protected void raise_SendPacketTimesChanged(object sender, OcaMediaTransportNetworkAes67PacketTimesChangedEventArgs e)
         {
             // The delegate is copied to a local first, so a handler removed on another thread
             // between the null check and the call cannot cause a NullReferenceException.
-            EventHandler<OcaMediaTransportNetworkAes67PacketTimesChangedEventArgs> tmp0 = sendPacketTimesChangedHandlers;
-            if(null != tmp0)
+            EventHandler<OcaMediaTransportNetworkAes67PacketTimesChangedEventArgs> handlers = sendPacketTimesChangedHandlers;
+            if(null != handlers)
             {
                 // The handlers run in order on the calling thread. An exception from one handler
                 // stops the later handlers and propagates to the caller.
-                tmp0(value0,value1);
+                handlers(sender,e);
             }
         }
         public event EventHandler<OcaMediaTransportNetworkAes67PacketTimesChangedEventArgs> ReceivePacketTimesChanged 
@@ -68,12 +68,12 @@ namespace Oca.Aes67.Proxies.Events {
         }
         /// <remarks>raise_ReceivePacketTimesChanged invokes the EventHandlers registered for ReceivePacketTimesChanged.</remarks>
         [SpecialName]
-        protected void raise_ReceivePacketTimesChanged(object value0, OcaMediaTransportNetworkAes67PacketTimesChangedEventArgs value1)
+        protected void raise_ReceivePacketTimesChanged(object sender, OcaMediaTransportNetworkAes67PacketTimesChangedEventArgs e)
         {
-            EventHandler<OcaMediaTransportNetworkAes67PacketTimesChangedEventArgs> tmp0 = receivePacketTimesChangedHandlers;
-            if(null != tmp0)
+            EventHandler<OcaMediaTransportNetworkAes67PacketTimesChangedEventArgs> handlers = receivePacketTimesChangedHandlers;
+            if(null != handlers)
             {
-                tmp0(value0,value1);
+                handlers(sender,e);
             }
         }
         public event EventHandler<OcaMediaTransportNetworkAes67TimeIntervalChangedEventArgs> MinReceiveBufferCapacityChanged 
@@ -91,12 +91,12 @@ namespace Oca.Aes67.Proxies.Events {
         }
         /// <remarks>raise_MinReceiveBufferCapacityChanged invokes the EventHandlers registered for MinReceiveBufferCapacityChanged.</remarks>
         [SpecialName]
-        protected void raise_MinReceiveBufferCapacityChanged(object value0, OcaMediaTransportNetworkAes67TimeIntervalChangedEventArgs value1)
+        protected void raise_MinReceiveBufferCapacityChanged(object sender, OcaMediaTransportNetworkAes67TimeIntervalChangedEventArgs e)
         {
-            EventHandler<OcaMediaTransportNetworkAes67TimeIntervalChangedEventArgs> tmp0 = minReceiveBufferCapacityChangedHandlers;
-            if(null != tmp0)
+            EventHandler<OcaMediaTransportNetworkAes67TimeIntervalChangedEventArgs> handlers = minReceiveBufferCapacityChangedHandlers;
+            if(null != handlers)
             {
-                tmp0(value0,value1);
+                handlers(sender,e);
             }
         }
         public event EventHandler<OcaMediaTransportNetworkAes67TimeIntervalChangedEventArgs> MaxReceiveBufferCapacityChanged 
@@ -114,12 +114,12 @@ namespace Oca.Aes67.Proxies.Events {
         }
         /// <remarks>raise_MaxReceiveBufferCapacityChanged invokes the EventHandlers registered for MaxReceiveBufferCapacityChanged.</remarks>
         [SpecialName]
-        protected void raise_MaxReceiveBufferCapacityChanged(object value0, OcaMediaTransportNetworkAes67TimeIntervalChangedEventArgs value1)
+        protected void raise_MaxReceiveBufferCapacityChanged(object sender, OcaMediaTransportNetworkAes67TimeIntervalChangedEventArgs e)
         {
-            EventHandler<OcaMediaTransportNetworkAes67TimeIntervalChangedEventArgs> tmp0 = maxReceiveBufferCapacityChangedHandlers;
-            if(null != tmp0)
+            EventHandler<OcaMediaTransportNetworkAes67TimeIntervalChangedEventArgs> handlers = maxReceiveBufferCapacityChangedHandlers;
+            if(null != handlers)
             {
-                tmp0(value0,value1);
+                handlers(sender,e);
             }
         }
         public event EventHandler<OcaMediaTransportNetworkAes67TimeIntervalChangedEventArgs> TransmissionTimeVariationChanged 
@@ -137,12 +137,12 @@ namespace Oca.Aes67.Proxies.Events {
         }
         /// <remarks>raise_TransmissionTimeVariationChanged invokes the EventHandlers registered for TransmissionTimeVariationChanged.</remarks>
         [SpecialName]
-        protected void raise_TransmissionTimeVariationChanged(object value0, OcaMediaTransportNetworkAes67TimeIntervalChangedEventArgs value1)
+        protected void raise_TransmissionTimeVariationChanged(object sender, OcaMediaTransportNetworkAes67TimeIntervalChangedEventArgs e)
         {
-            EventHandler<OcaMediaTransportNetworkAes67TimeIntervalChangedEventArgs> tmp0 = transmissionTimeVariationChangedHandlers;
-            if(null != tmp0)
+            EventHandler<OcaMediaTransportNetworkAes67TimeIntervalChangedEventArgs> handlers = transmissionTimeVariationChangedHandlers;
+            if(null != handlers)
             {
-                tmp0(value0,value1);
+                handlers(sender,e);
             }
         }
         /// <summary>
