@@ -341,7 +341,7 @@ namespace DSPControllerUI
                 delaycontrols[c].SetBypass(globaldevicedata.masterdelay[c].bypass);
                 string uri;
 
-                if ((bool)globaldevicedata.masterdelay[c].bypass == true)
+                if (globaldevicedata.masterdelay[c].bypass == true)
                     uri = bypassimageuri;
                 else
                     uri = this.uri[c];

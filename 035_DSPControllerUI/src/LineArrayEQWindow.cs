@@ -117,41 +117,41 @@ namespace DSPControllerUI
                         switch (channel)
                         {
                             case 0:
-                                eqfilterbank.eqcontrols[(int)ni.filterpoint].eqlabel.Style =
+                                eqfilterbank.eqcontrols[ni.filterpoint].eqlabel.Style =
                                     (Style)this.FindResource("GreenLabelStyle");
                                 break;
                             case 1:
-                                eqfilterbank.eqcontrols[(int)ni.filterpoint].eqlabel.Style =
+                                eqfilterbank.eqcontrols[ni.filterpoint].eqlabel.Style =
                                     (Style)this.FindResource("OrangeLabelStyle");
                                 break;
                             case 2:
-                                eqfilterbank.eqcontrols[(int)ni.filterpoint].eqlabel.Style =
+                                eqfilterbank.eqcontrols[ni.filterpoint].eqlabel.Style =
                                     (Style)this.FindResource("RedLabelStyle");
                                 break;
                             case 3:
-                                eqfilterbank.eqcontrols[(int)ni.filterpoint].eqlabel.Style =
+                                eqfilterbank.eqcontrols[ni.filterpoint].eqlabel.Style =
                                     (Style)this.FindResource("YellowLabelStyle");
                                 break;
                             case 4:
-                                eqfilterbank.eqcontrols[(int)ni.filterpoint].eqlabel.Style =
+                                eqfilterbank.eqcontrols[ni.filterpoint].eqlabel.Style =
                                     (Style)this.FindResource("LightBlueLabelStyle");
                                 break;
                             case 5:
-                                eqfilterbank.eqcontrols[(int)ni.filterpoint].eqlabel.Style =
+                                eqfilterbank.eqcontrols[ni.filterpoint].eqlabel.Style =
                                     (Style)this.FindResource("MagentaLabelStyle");
                                 break;
                         }
                         return 0;
                     }
                     // When a band point loses its highlight, its label goes back to black.
-                    eqfilterbank.eqcontrols[(int)ni.filterpoint].eqlabel.Style =
+                    eqfilterbank.eqcontrols[ni.filterpoint].eqlabel.Style =
                         (Style)this.FindResource("BlackLabelStyle");
                     break;
                 case Bodeplot.NOFIFYINFO.FREQGAIN:
                     // The frequency is rounded to the nearest whole hertz for display by adding
                     // 0.5 before truncating, so 999.6 shows as 1000 and 999.4 as 999.
-                    eqfilterbank.eqcontrols[(int)ni.filterpoint].SetFreq((int)(globaldevicedata.linearrayeqarray[this.Channel, ni.filterpoint].eq.freq + 0.5));
-                    eqfilterbank.eqcontrols[(int)ni.filterpoint].SetGain(globaldevicedata.linearrayeqarray[this.Channel, ni.filterpoint].eq.gain);
+                    eqfilterbank.eqcontrols[ni.filterpoint].SetFreq((int)(globaldevicedata.linearrayeqarray[this.Channel, ni.filterpoint].eq.freq + 0.5));
+                    eqfilterbank.eqcontrols[ni.filterpoint].SetGain(globaldevicedata.linearrayeqarray[this.Channel, ni.filterpoint].eq.gain);
                     // Dragging a point on the plot has already changed the stored band, so it is
                     // written to the device here. The return value does not change what happens
                     // next.
@@ -159,19 +159,19 @@ namespace DSPControllerUI
                                 REQUESTTYPE.WRITE,
                                 DATATYPE.LINEARRAYEQ,
                                 this.Channel,
-                                (int)ni.filterpoint,
+                                ni.filterpoint,
                                 ref globaldevicedata.linearrayeqarray[this.Channel, ni.filterpoint].eq
                                 ) == 1)
                     {
                     }
                     break;
                 case Bodeplot.NOFIFYINFO.QUALITY:
-                    eqfilterbank.eqcontrols[(int)ni.filterpoint].SetQ(globaldevicedata.linearrayeqarray[this.Channel, ni.filterpoint].eq.quality);
+                    eqfilterbank.eqcontrols[ni.filterpoint].SetQ(globaldevicedata.linearrayeqarray[this.Channel, ni.filterpoint].eq.quality);
                     DeviceInterface.DeviceMessage(globaldevicedata.hdev,
                                 REQUESTTYPE.WRITE,
                                 DATATYPE.LINEARRAYEQ,
                                 this.Channel, 
-                                (int)ni.filterpoint,
+                                ni.filterpoint,
                                 ref globaldevicedata.linearrayeqarray[this.Channel, ni.filterpoint].eq
                                 );
                     break;

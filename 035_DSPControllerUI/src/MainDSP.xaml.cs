@@ -255,14 +255,14 @@ for (int index = 0; index < entries; index++)
     {
         // Format index 0 is the IP address, which the format string does not use. Only indices 1
         // to 6, the first six address bytes, are printed.
-        return (string)(String.Format("{1:X2}:{2:X2}:{3:X2}:{4:X2}:{5:X2}:{6:X2}",
+        return String.Format("{1:X2}:{2:X2}:{3:X2}:{4:X2}:{5:X2}:{6:X2}",
             ip.ToString(),
             table[index].bPhysAddr[0],
             table[index].bPhysAddr[1],
             table[index].bPhysAddr[2],
             table[index].bPhysAddr[3],
             table[index].bPhysAddr[4],
-            table[index].bPhysAddr[5]));
+            table[index].bPhysAddr[5]);
     }
 }
             }

@@ -430,7 +430,7 @@ namespace DSPControllerUI
         {
             float q;
             string qval = quality.Text;
-            if (Single.TryParse((string)qval, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out q))
+            if (Single.TryParse(qval, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out q))
             {
                 q += 0.1f;
                 this.q(q);
