@@ -825,7 +825,7 @@ namespace DSPControllerUI
 
         private bool GetDelayFromString(ref string s, out float fval, ref DSP.DELAYUNIT unit)
         {
-            int flag = 0;
+            int pointSeen = 0;
             string ss = "";
             string u = "";
 
@@ -837,13 +837,13 @@ namespace DSPControllerUI
                     ss += c;
                     continue;
                 } else if(c == '.' || c == ',') {
-                    if(flag == 0) {
+                    if(pointSeen == 0) {
                         if(c == ',') {
                             ss += '.';
                         } else {
                             ss += c;
                         }
-                        flag = 1;
+                        pointSeen = 1;
                         continue;
                     }
                 }
@@ -865,7 +865,7 @@ namespace DSPControllerUI
 
         private bool GetFreqFromString(ref string s, out int ival)
         {
-            int flag = 0;
+            int kilo = 0;
             float fval;
             string ss = "";
             ival = 0;
@@ -879,7 +879,7 @@ namespace DSPControllerUI
                         ss += c;
                     }
                 } else if(c == 'k' || c == 'K') {
-                    flag = 1;
+                    kilo = 1;
                     break;
                 } else if(c != ' ') {
                     break;
@@ -888,7 +888,7 @@ namespace DSPControllerUI
             fval = 0;
             if(float.TryParse(ss, NumberStyles.AllowLeadingWhite | NumberStyles.AllowTrailingWhite | NumberStyles.AllowLeadingSign | NumberStyles.AllowDecimalPoint | NumberStyles.AllowThousands | NumberStyles.AllowExponent, CultureInfo.InvariantCulture,
                           out fval) == true) {
-                if(flag == 1) {
+                if(kilo == 1) {
                     fval *= 1000;
                 }
                 // Adds 0.5 before truncating to round to the nearest Hz; negative input then

@@ -99,46 +99,46 @@ namespace DSPControllerUI
         {
             System.Windows.Controls.Image image = sender as System.Windows.Controls.Image;
             int index = int.Parse(image.Tag.ToString());
-            bool flag = (Environment.OSVersion.Platform == PlatformID.Win32NT) && (Environment.OSVersion.Version.Major >= 6);
+            bool vistaOrLater = (Environment.OSVersion.Platform == PlatformID.Win32NT) && (Environment.OSVersion.Version.Major >= 6);
             if ((bool)e.NewValue)
             {
-                Color gray;
+                Color channelColor;
                 SolidColorBrush brush;
                 switch (index)
                 {
                     case 0:
-                        gray = System.Windows.Media.Color.FromRgb(3, 0xfe, 3);
+                        channelColor = System.Windows.Media.Color.FromRgb(3, 0xfe, 3);
                         break;
 
                     case 1:
-                        gray = System.Windows.Media.Color.FromRgb(0xfe, 0xfe, 3);
+                        channelColor = System.Windows.Media.Color.FromRgb(0xfe, 0xfe, 3);
                         break;
 
                     case 2:
-                        gray = System.Windows.Media.Color.FromRgb(0xfe, 3, 3);
+                        channelColor = System.Windows.Media.Color.FromRgb(0xfe, 3, 3);
                         break;
 
                     case 3:
-                        gray = System.Windows.Media.Color.FromRgb(3, 3, 0xfe);
+                        channelColor = System.Windows.Media.Color.FromRgb(3, 3, 0xfe);
                         break;
 
                     case 4:
-                        gray = System.Windows.Media.Color.FromRgb(3, 0xfe, 0xfe);
+                        channelColor = System.Windows.Media.Color.FromRgb(3, 0xfe, 0xfe);
                         break;
 
                     case 5:
-                        gray = System.Windows.Media.Color.FromRgb(0xfe, 3, 0xfe);
+                        channelColor = System.Windows.Media.Color.FromRgb(0xfe, 3, 0xfe);
                         break;
 
                     default:
-                        gray = System.Windows.Media.Color.FromRgb(0xff, 0xff, 0xff);
+                        channelColor = System.Windows.Media.Color.FromRgb(0xff, 0xff, 0xff);
                         break;
                 }
-                brush = new SolidColorBrush(gray);
+                brush = new SolidColorBrush(channelColor);
                 this.delaycontrols[index].channellabel.Foreground = new SolidColorBrush(System.Windows.Media.Colors.Black);
                 this.speaker[index].Cursor = System.Windows.Input.Cursors.Hand;
                 this.drag.chan = index;
-                if (flag)
+                if (vistaOrLater)
                 {
                     this.AddEffect();
                 }
@@ -146,7 +146,7 @@ namespace DSPControllerUI
             else if (!this.diagram.IsMouseCaptured)
             {
                 this.delaycontrols[index].channellabel.Foreground = new SolidColorBrush(System.Windows.Media.Colors.White);
-                if (flag)
+                if (vistaOrLater)
                 {
                     if (this.speaker[this.drag.chan].BitmapEffect != null)
                     {
@@ -220,8 +220,8 @@ namespace DSPControllerUI
             {
                 this.diagram.ReleaseMouseCapture();
                 this.diagram.Cursor = System.Windows.Input.Cursors.Arrow;
-                bool flag = (Environment.OSVersion.Platform == PlatformID.Win32NT) && (Environment.OSVersion.Version.Major >= 6);
-                if (flag)
+                bool vistaOrLater = (Environment.OSVersion.Platform == PlatformID.Win32NT) && (Environment.OSVersion.Version.Major >= 6);
+                if (vistaOrLater)
                 {
                     if (this.speaker[this.drag.chan].BitmapEffect != null)
                     {
