@@ -5,7 +5,7 @@ using DSP = DSPControllerUI::DSP;
 
 namespace DspPlugins.Tests
 {
-    /// <summary>The DSP panel's own DSP copy (035 FenteNex.cs, DSP.cs): EQ band and crossover curves as its windows draw them.</summary>
+    /// <summary>The DSP panel's own DSP copy (035 DSPUtil.cs, DSP.cs): EQ band and crossover curves as its windows draw them.</summary>
     public class DSPControllerUIDspTests
     {
         // 601 points from 20 Hz to 20 kHz: point 200 is 200 Hz, 300 is about 632 Hz, 400 is 2 kHz.
