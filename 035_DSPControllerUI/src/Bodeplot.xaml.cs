@@ -100,7 +100,7 @@ bool mouseoverfilterpoint;
         /// grab the polylines into this array, in useful channel order
         /// </summary>
 Polyline[] polyline = new Polyline[1];
-Ellipse[] filterpoints = new Ellipse[31];
+Ellipse[] filterpoints = new Ellipse[NROFFILTERPOINTS];
 InfoTip info = new InfoTip();
 int prevchan = -1;
 public Bodeplot()
@@ -147,7 +147,7 @@ psum.RenderTransform = gridtranslate;
 coeff.InitializeCoeff((int)(bodeplot.Width + 0.5));
 InitializePolyLines(bodeplot.Width, bodeplot.Height);
 int i, j;
-for (i = 0; i < 31; i++)
+for (i = 0; i < NROFFILTERPOINTS; i++)
 {
 filterpoints[i].RenderTransform = gridtranslate;
 filterpoints[i].ToolTip = info;
@@ -1242,7 +1242,7 @@ bool audible = true;
 int i;
 if (!showmagnitude)
 {
-for (i = 0; i < 31; i++)
+for (i = 0; i < NROFFILTERPOINTS; i++)
 {
 filterpoints[i].Visibility = Visibility.Hidden;
 }
@@ -1268,7 +1268,7 @@ switch (format)
 {
 case DATATYPE.MASTEREQ:
 if (activechan >= 2) return;
-for (i = 0; i < 31; i++)
+for (i = 0; i < NROFFILTERPOINTS; i++)
 {
 if (i < 10)
 {
@@ -1288,7 +1288,7 @@ MoveFilterPoint(i, globaldevicedata.graphicseqarray[activechan, i].eq.bypass, gl
 }
 break;
 case DATATYPE.LINEARRAYEQ:
-for (i = 0; i < 31; i++)
+for (i = 0; i < NROFFILTERPOINTS; i++)
 {
 if (i < 5)
 {
@@ -1302,7 +1302,7 @@ filterpoints[i].Visibility = Visibility.Hidden;
 }
 break;
 case DATATYPE.CHANNELEQ:
-for (i = 0; i < 31; i++)
+for (i = 0; i < NROFFILTERPOINTS; i++)
 {
 if (i < 6)
 {
@@ -1316,7 +1316,7 @@ filterpoints[i].Visibility = Visibility.Hidden;
 }
 break;
 case DATATYPE.MXOVER:
-for (i = 2; i < 31; i++)
+for (i = 2; i < NROFFILTERPOINTS; i++)
 {
 filterpoints[i].Visibility = Visibility.Hidden;
 }
@@ -1325,7 +1325,7 @@ MoveFilterPoint(0, !audible, globaldevicedata.xoverarray[activechan].xoverex.xov
 MoveFilterPoint(1, !audible, globaldevicedata.xoverarray[activechan].xoverex.xover.lopass.freq);
 break;
 case DATATYPE.FIRHEADER:
-for (i = 2; i < 31; i++)
+for (i = 2; i < NROFFILTERPOINTS; i++)
 {
 filterpoints[i].Visibility = Visibility.Hidden;
 }
@@ -1336,7 +1336,7 @@ MoveFilterPoint(1, !audible, globaldevicedata.firparameter[activechan].firheader
 break;
 case DATATYPE.SPEAKER:
 psum.Visibility = Visibility.Hidden;
-for (i = 0; i < 31; i++)
+for (i = 0; i < NROFFILTERPOINTS; i++)
 {
 filterpoints[i].Visibility = Visibility.Hidden;
 }
@@ -1942,7 +1942,7 @@ prevchan = activechan;
 activechan = c;
 Panel.SetZIndex(polyline[activechan], 2);
 polyline[activechan].StrokeThickness = 2;
-for (int i = 0; i < 31; i++)
+for (int i = 0; i < NROFFILTERPOINTS; i++)
 {
 filterpoints[i].Stroke = b;
 }
