@@ -313,7 +313,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                     {
                         if (!string.IsNullOrEmpty(leadingDevice.DeviceName))
                         {
-                            m_hostListViewItem.SubItems[0].Text = leadingDevice.DeviceName;
+                            m_hostListViewItem.SubItems[Constants.LVNameIndex].Text = leadingDevice.DeviceName;
                         }
 
                         string domain = UploadHelpers.GetDomainFromHostName(leadingDevice.Hostname);
@@ -353,20 +353,20 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                         m_hostListViewItem.SubItems[4].Text = leadingDevice.Role;
                         if (!string.IsNullOrEmpty(leadingDevice.IPAddress))
                         {
-                            m_hostListViewItem.SubItems[5].Text = leadingDevice.IPAddress;
+                            m_hostListViewItem.SubItems[Constants.LVIPAddressIndex].Text = leadingDevice.IPAddress;
                         }
 
                         if (leadingDevice.Port != 0)
                         {
-                            m_hostListViewItem.SubItems[6].Text = string.Format(CultureInfo.InvariantCulture, "{0}",leadingDevice.Port);
+                            m_hostListViewItem.SubItems[Constants.LVPortIndex].Text = string.Format(CultureInfo.InvariantCulture, "{0}",leadingDevice.Port);
                         }
 
                         if (0 != leadingDevice.MACaddress)
                         {
-                            m_hostListViewItem.SubItems[7].Text = UploadHelpers.MACAddressUInt64ToString(leadingDevice.MACaddress);
+                            m_hostListViewItem.SubItems[Constants.LVMACAddressIndex].Text = UploadHelpers.MACAddressUInt64ToString(leadingDevice.MACaddress);
                         }
 
-                        m_hostListViewItem.SubItems[8].Text = string.Empty;
+                        m_hostListViewItem.SubItems[Constants.LVComponentIndex].Text = string.Empty;
 
                         string deviceRevision = Resources.Unknown;
                         if (!string.IsNullOrEmpty(leadingDevice.DeviceRevisionId)
@@ -410,10 +410,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                             }
                         }
 
-                        m_hostListViewItem.SubItems[9].Text = deviceRevision;
+                        m_hostListViewItem.SubItems[Constants.LVVersionIndex].Text = deviceRevision;
                         // The current status text is passed in so that an existing failure or
                         // partial state can be cleared once the device is fully discovered again.
-                        m_hostListViewItem.SubItems[10].Text = CreateDeviceStatusString(m_hostListViewItem.SubItems[10].Text,
+                        m_hostListViewItem.SubItems[Constants.LVStatusIndex].Text = CreateDeviceStatusString(m_hostListViewItem.SubItems[Constants.LVStatusIndex].Text,
                             FirmwareUploadStatus.Idle, connectionStatus);
                     }
 
@@ -526,7 +526,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                                             }
                                         }
 
-                                        m_hostListViewItem.SubItems[9].Text = deviceRevision;
+                                        m_hostListViewItem.SubItems[Constants.LVVersionIndex].Text = deviceRevision;
                                     }
                                 }
                             }
@@ -708,9 +708,9 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
             switch (m_totalStatus)
             {
                 case FirmwareUploadStatus.Waiting:
-                    m_hostListViewItem.SubItems[10].Text = Resources.StatusWaiting;
-                    m_hostListViewItem.SubItems[10].BackColor = Constants.StatusOKBackColor;
-                    m_hostListViewItem.SubItems[10].ForeColor = Constants.SupportedColor;
+                    m_hostListViewItem.SubItems[Constants.LVStatusIndex].Text = Resources.StatusWaiting;
+                    m_hostListViewItem.SubItems[Constants.LVStatusIndex].BackColor = Constants.StatusOKBackColor;
+                    m_hostListViewItem.SubItems[Constants.LVStatusIndex].ForeColor = Constants.SupportedColor;
                     // Waiting also resets the stored progress to 0, so the next Progress value
                     // always updates the bar.
                     m_progressBar.Visible = false;
@@ -719,23 +719,23 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                     break;
 
                 case FirmwareUploadStatus.Uploading:
-                    m_hostListViewItem.SubItems[10].Text = Resources.StatusActive;
-                    m_hostListViewItem.SubItems[10].BackColor = Constants.StatusOKBackColor;
-                    m_hostListViewItem.SubItems[10].ForeColor = Constants.SupportedColor;
+                    m_hostListViewItem.SubItems[Constants.LVStatusIndex].Text = Resources.StatusActive;
+                    m_hostListViewItem.SubItems[Constants.LVStatusIndex].BackColor = Constants.StatusOKBackColor;
+                    m_hostListViewItem.SubItems[Constants.LVStatusIndex].ForeColor = Constants.SupportedColor;
                     m_progressBar.Visible = true;
                     break;
 
                 case FirmwareUploadStatus.Failed:
-                    m_hostListViewItem.SubItems[10].Text = Resources.StatusFailed;
-                    m_hostListViewItem.SubItems[10].BackColor = Constants.StatusFailedBackColor;
-                    m_hostListViewItem.SubItems[10].ForeColor = Constants.StatusFailedForeColor;
+                    m_hostListViewItem.SubItems[Constants.LVStatusIndex].Text = Resources.StatusFailed;
+                    m_hostListViewItem.SubItems[Constants.LVStatusIndex].BackColor = Constants.StatusFailedBackColor;
+                    m_hostListViewItem.SubItems[Constants.LVStatusIndex].ForeColor = Constants.StatusFailedForeColor;
                     m_progressBar.Visible = false;
                     break;
 
                 case FirmwareUploadStatus.Finished:
-                    m_hostListViewItem.SubItems[10].Text = Resources.StatusFinished;
-                    m_hostListViewItem.SubItems[10].BackColor = Constants.StatusOKBackColor;
-                    m_hostListViewItem.SubItems[10].ForeColor = Constants.SupportedColor;
+                    m_hostListViewItem.SubItems[Constants.LVStatusIndex].Text = Resources.StatusFinished;
+                    m_hostListViewItem.SubItems[Constants.LVStatusIndex].BackColor = Constants.StatusOKBackColor;
+                    m_hostListViewItem.SubItems[Constants.LVStatusIndex].ForeColor = Constants.SupportedColor;
                     m_progressBar.Visible = false;
                     break;
 
@@ -745,41 +745,41 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                     switch (m_physicalDeviceStatus)
                     {
                         case FirmwareUploadConnectionStatus.Lost:
-                            m_hostListViewItem.SubItems[10].Text = Resources.StatusLost;
-                            m_hostListViewItem.SubItems[10].BackColor = Constants.StatusOKBackColor;
-                            m_hostListViewItem.SubItems[10].ForeColor = Constants.SupportedColor;
+                            m_hostListViewItem.SubItems[Constants.LVStatusIndex].Text = Resources.StatusLost;
+                            m_hostListViewItem.SubItems[Constants.LVStatusIndex].BackColor = Constants.StatusOKBackColor;
+                            m_hostListViewItem.SubItems[Constants.LVStatusIndex].ForeColor = Constants.SupportedColor;
                             m_progressBar.Visible = false;
                             m_progressBar.Value = 0;
                             break;
 
                         case FirmwareUploadConnectionStatus.FailedToConnect:
-                            m_hostListViewItem.SubItems[10].Text = Resources.StatusFailedToConnect;
-                            m_hostListViewItem.SubItems[10].BackColor = Constants.StatusFailedBackColor;
-                            m_hostListViewItem.SubItems[10].ForeColor = Constants.StatusFailedForeColor;
+                            m_hostListViewItem.SubItems[Constants.LVStatusIndex].Text = Resources.StatusFailedToConnect;
+                            m_hostListViewItem.SubItems[Constants.LVStatusIndex].BackColor = Constants.StatusFailedBackColor;
+                            m_hostListViewItem.SubItems[Constants.LVStatusIndex].ForeColor = Constants.StatusFailedForeColor;
                             m_progressBar.Visible = false;
                             m_progressBar.Value = 0;
                             break;
 
                         case FirmwareUploadConnectionStatus.FailedToRetrieveInformation:
-                            m_hostListViewItem.SubItems[10].Text = Resources.StatusFailedToRetrieveInformation;
-                            m_hostListViewItem.SubItems[10].BackColor = Constants.StatusFailedBackColor;
-                            m_hostListViewItem.SubItems[10].ForeColor = Constants.StatusFailedForeColor;
+                            m_hostListViewItem.SubItems[Constants.LVStatusIndex].Text = Resources.StatusFailedToRetrieveInformation;
+                            m_hostListViewItem.SubItems[Constants.LVStatusIndex].BackColor = Constants.StatusFailedBackColor;
+                            m_hostListViewItem.SubItems[Constants.LVStatusIndex].ForeColor = Constants.StatusFailedForeColor;
                             m_progressBar.Visible = false;
                             m_progressBar.Value = 0;
                             break;
 
                         case FirmwareUploadConnectionStatus.PartiallyDiscovered:
-                            m_hostListViewItem.SubItems[10].Text = Resources.StatusPartiallyDiscovered;
-                            m_hostListViewItem.SubItems[10].BackColor = Constants.StatusOKBackColor;
-                            m_hostListViewItem.SubItems[10].ForeColor = Constants.SupportedColor;
+                            m_hostListViewItem.SubItems[Constants.LVStatusIndex].Text = Resources.StatusPartiallyDiscovered;
+                            m_hostListViewItem.SubItems[Constants.LVStatusIndex].BackColor = Constants.StatusOKBackColor;
+                            m_hostListViewItem.SubItems[Constants.LVStatusIndex].ForeColor = Constants.SupportedColor;
                             m_progressBar.Visible = false;
                             m_progressBar.Value = 0;
                             break;
 
                         default:
-                            m_hostListViewItem.SubItems[10].Text = Resources.StatusIdle;
-                            m_hostListViewItem.SubItems[10].BackColor = Constants.StatusOKBackColor;
-                            m_hostListViewItem.SubItems[10].ForeColor = Constants.SupportedColor;
+                            m_hostListViewItem.SubItems[Constants.LVStatusIndex].Text = Resources.StatusIdle;
+                            m_hostListViewItem.SubItems[Constants.LVStatusIndex].BackColor = Constants.StatusOKBackColor;
+                            m_hostListViewItem.SubItems[Constants.LVStatusIndex].ForeColor = Constants.SupportedColor;
                             m_progressBar.Visible = false;
                             m_progressBar.Value = 0;
                             break;
@@ -827,7 +827,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                     // so it is restored here.
                     if (m_totalStatus == FirmwareUploadStatus.Failed)
                     {
-                        m_hostListViewItem.SubItems[10].ForeColor = Constants.StatusFailedForeColor;
+                        m_hostListViewItem.SubItems[Constants.LVStatusIndex].ForeColor = Constants.StatusFailedForeColor;
                     }
                 }
             }
@@ -947,7 +947,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                 { 
                     if (m_bAdvancedMode)
                     {
-                        m_listViewItem.SubItems[9].Text = value;
+                        m_listViewItem.SubItems[Constants.LVVersionIndex].Text = value;
                     }
                 } 
             }
@@ -958,7 +958,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                 { 
                     if (m_bAdvancedMode)
                     {
-                        m_listViewItem.SubItems[6].Text = value;
+                        m_listViewItem.SubItems[Constants.LVPortIndex].Text = value;
                     }
                 } 
             }
@@ -982,39 +982,39 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                         switch (m_uploadStatus)
                         {
                             case FirmwareUploadStatus.Waiting:
-                                m_listViewItem.SubItems[10].Text = Resources.StatusWaiting;
-                                m_listViewItem.SubItems[10].BackColor = Constants.StatusOKBackColor;
-                                m_listViewItem.SubItems[10].ForeColor = Constants.SupportedColor;
+                                m_listViewItem.SubItems[Constants.LVStatusIndex].Text = Resources.StatusWaiting;
+                                m_listViewItem.SubItems[Constants.LVStatusIndex].BackColor = Constants.StatusOKBackColor;
+                                m_listViewItem.SubItems[Constants.LVStatusIndex].ForeColor = Constants.SupportedColor;
                                 m_progressBar.Visible = false;
                                 m_progressBar.Value = 0;
                                 m_progress = 0;
                                 break;
 
                             case FirmwareUploadStatus.Uploading:
-                                m_listViewItem.SubItems[10].Text = Resources.StatusActive;
-                                m_listViewItem.SubItems[10].BackColor = Constants.StatusOKBackColor;
-                                m_listViewItem.SubItems[10].ForeColor = Constants.SupportedColor;
+                                m_listViewItem.SubItems[Constants.LVStatusIndex].Text = Resources.StatusActive;
+                                m_listViewItem.SubItems[Constants.LVStatusIndex].BackColor = Constants.StatusOKBackColor;
+                                m_listViewItem.SubItems[Constants.LVStatusIndex].ForeColor = Constants.SupportedColor;
                                 m_progressBar.Visible = true;
                                 break;
 
                             case FirmwareUploadStatus.Failed:
-                                m_listViewItem.SubItems[10].Text = Resources.StatusFailed;
-                                m_listViewItem.SubItems[10].BackColor = Constants.StatusFailedBackColor;
-                                m_listViewItem.SubItems[10].ForeColor = Constants.StatusFailedForeColor;
+                                m_listViewItem.SubItems[Constants.LVStatusIndex].Text = Resources.StatusFailed;
+                                m_listViewItem.SubItems[Constants.LVStatusIndex].BackColor = Constants.StatusFailedBackColor;
+                                m_listViewItem.SubItems[Constants.LVStatusIndex].ForeColor = Constants.StatusFailedForeColor;
                                 m_progressBar.Visible = false;
                                 break;
 
                             case FirmwareUploadStatus.Finished:
-                                m_listViewItem.SubItems[10].Text = Resources.StatusFinished;
-                                m_listViewItem.SubItems[10].BackColor = Constants.StatusOKBackColor;
-                                m_listViewItem.SubItems[10].ForeColor = Constants.SupportedColor;
+                                m_listViewItem.SubItems[Constants.LVStatusIndex].Text = Resources.StatusFinished;
+                                m_listViewItem.SubItems[Constants.LVStatusIndex].BackColor = Constants.StatusOKBackColor;
+                                m_listViewItem.SubItems[Constants.LVStatusIndex].ForeColor = Constants.SupportedColor;
                                 m_progressBar.Visible = false;
                                 break;
 
                             case FirmwareUploadStatus.Idle:
-                                m_listViewItem.SubItems[10].Text = Resources.StatusIdle;
-                                m_listViewItem.SubItems[10].BackColor = Constants.StatusOKBackColor;
-                                m_listViewItem.SubItems[10].ForeColor = Constants.SupportedColor;
+                                m_listViewItem.SubItems[Constants.LVStatusIndex].Text = Resources.StatusIdle;
+                                m_listViewItem.SubItems[Constants.LVStatusIndex].BackColor = Constants.StatusOKBackColor;
+                                m_listViewItem.SubItems[Constants.LVStatusIndex].ForeColor = Constants.SupportedColor;
                                 m_progressBar.Visible = false;
                                 m_progressBar.Value = 0;
                                 break;

@@ -328,11 +328,11 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
 
             // Columns 0, 9, 10 and 11 are forced visible on every start, whatever was stored.
             // Column 8 shows only in advanced mode.
-            this.m_columnsVisible[0] = true;
-            this.m_columnsVisible[8] = this.m_useAdvancedMode;
-            this.m_columnsVisible[9] = true;
-            this.m_columnsVisible[10] = true;
-            this.m_columnsVisible[11] = true;
+            this.m_columnsVisible[Constants.LVNameIndex] = true;
+            this.m_columnsVisible[Constants.LVComponentIndex] = this.m_useAdvancedMode;
+            this.m_columnsVisible[Constants.LVVersionIndex] = true;
+            this.m_columnsVisible[Constants.LVStatusIndex] = true;
+            this.m_columnsVisible[Constants.LVProgressIndex] = true;
 
             if (!this.m_userSettings.Identities.Contains(this.m_defaultIdentityExternal))
             {

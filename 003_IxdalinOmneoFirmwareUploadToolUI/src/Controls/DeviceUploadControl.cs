@@ -312,7 +312,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
                     // Index 8 is the component column. In the collapsed view it is always forced
                     // to zero width, so the collapsed list never shows it even when the flag for
                     // index 8 says visible.
-                    if (8 != i)
+                    if (Constants.LVComponentIndex != i)
                     {
                         this.m_lvCollapsed.Columns[i].Width = colWidths[i];
                     }
@@ -541,7 +541,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
             this.m_lvAllComponents.ColumnWidthChanged -= OnColumnWidthChanged;
             this.m_lvCollapsed.ColumnWidthChanged -= OnColumnWidthChanged;
             this.m_lvAllComponents.Columns[index].Width = width;
-            if (8 != index)
+            if (Constants.LVComponentIndex != index)
             {
                 this.m_lvCollapsed.Columns[index].Width = width;
             }
@@ -581,7 +581,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
                         if (columnWidths[i] == 0) //column doesn't have a set width, set it to 100
                         {
                             this.m_lvAllComponents.Columns[i].Width = 100;
-                            if (i != 8)
+                            if (i != Constants.LVComponentIndex)
                             {
                                 this.m_lvCollapsed.Columns[i].Width = 100;
                             }
@@ -589,7 +589,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
                         else
                         {
                             this.m_lvAllComponents.Columns[i].Width = columnWidths[i];
-                            if (i != 8)
+                            if (i != Constants.LVComponentIndex)
                             {
                                 this.m_lvCollapsed.Columns[i].Width = columnWidths[i];
                             }
