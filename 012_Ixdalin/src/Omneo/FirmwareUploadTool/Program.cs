@@ -100,9 +100,9 @@ namespace Ixdalin.Omneo.FirmwareUploadTool
         private static CommandLineOptions ParseCommandLineSettings(string[] args)
         {
             CommandLineOptions commandLineSettings = null;
-            // Despite its name, true means the arguments are still valid; setting it to false
-            // stops both parsing loops.
-            bool bad = true;
+            // True means the arguments are still valid; setting it to false stops both parsing
+            // loops.
+            bool argumentsValid = true;
             bool advanced = false;
             string[] devices = null;
             UInt64[] modelIds = null;
@@ -115,7 +115,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool
                 // keeps args[i + 1] inside the array.
                 if (args.Length % 2 == 0)
                 {
-                    for (int i = 0; bad && i < args.Length; i = i + 2)
+                    for (int i = 0; argumentsValid && i < args.Length; i = i + 2)
                     {
                         if (args[i].Equals("/d", StringComparison.OrdinalIgnoreCase) || args[i].Equals("/devices", StringComparison.OrdinalIgnoreCase))
                         {
@@ -125,22 +125,22 @@ namespace Ixdalin.Omneo.FirmwareUploadTool
                         }
                         else if (args[i].Equals("/m", StringComparison.OrdinalIgnoreCase) || args[i].Equals("/modelids", StringComparison.OrdinalIgnoreCase))
                         {
-                            string[] aDevicesArray = args[i + 1].Replace(" ", "").Split(',');
-                            if (aDevicesArray != null && aDevicesArray.Length > 0)
+                            string[] modelIdTexts = args[i + 1].Replace(" ", "").Split(',');
+                            if (modelIdTexts != null && modelIdTexts.Length > 0)
                             {
-                                modelIds = new UInt64[aDevicesArray.Length];
-                                for (int j = 0; bad && j < aDevicesArray.Length; j++)
+                                modelIds = new UInt64[modelIdTexts.Length];
+                                for (int j = 0; argumentsValid && j < modelIdTexts.Length; j++)
                                 {
-                                    UInt64 tempInt;
+                                    UInt64 modelId;
                                     // One non-numeric id rejects the whole command line, for
                                     // example "12,x".
-                                    if (UInt64.TryParse(aDevicesArray[j], out tempInt))
+                                    if (UInt64.TryParse(modelIdTexts[j], out modelId))
                                     {
-                                        modelIds[j] = tempInt;
+                                        modelIds[j] = modelId;
                                     }
                                     else
                                     {
-                                        bad = false;
+                                        argumentsValid = false;
                                     }
                                 }
                             }
@@ -165,22 +165,22 @@ namespace Ixdalin.Omneo.FirmwareUploadTool
                             }
                             else
                             {
-                                bad = false;
+                                argumentsValid = false;
                             }
                         }
                         else
                         {
                             // Unknown option names are rejected rather than ignored.
-                            bad = false;
+                            argumentsValid = false;
                         }
                     }
                 }
                 else
                 {
-                    bad = false;
+                    argumentsValid = false;
                 }
             }
-            if (bad)
+            if (argumentsValid)
             {
                 if (!string.IsNullOrEmpty(optionsFileName))
                 {
