@@ -111,13 +111,13 @@ namespace Ixdalin.Windows.Native
                 }
 
                 // Preferred DHCP failsafe range (RFC 3927)
-                bool c0FreeWindows = true;
+                bool failsafeRangeFree = true;
                 // Preferred class A address range (RFC 1918)
-                bool c0FreeLinux = true;
+                bool classARangeFree = true;
                 // Backup class B address range (RFC 1918)
-                bool b0Free = true;
+                bool classBRangeFree = true;
                 // Last class C address range (RFC 1918)
-                bool a0Free = true;
+                bool classCRangeFree = true;
 
                 // With no local IPv4 addresses every flag stays true and the 169.254.255.x choice
                 // is returned.
@@ -130,43 +130,43 @@ namespace Ixdalin.Windows.Native
                     if (IsOwnFailsafeRange(address))
                     {
                         // This is a case where a previous call to GetFreeIPv4PrivateSubnet is followed by another call.
-                        c0FreeWindows = false;
+                        failsafeRangeFree = false;
                     }
                     else if (testAddressBytes[0] == 10)
                     {
                         // used range is 10.0.0.0 - 10.255.255.255
-                        c0FreeLinux = false;
+                        classARangeFree = false;
                     }
                     else if ((testAddressBytes[0] == 172) && (testAddressBytes[1] >= 16) && (testAddressBytes[1] <= 31))
                     {
                         // used range is 172.16.0.0 - 172.31.255.255
-                        b0Free = false;
+                        classBRangeFree = false;
                     }
                     else if ((testAddressBytes[0] == 192) && (testAddressBytes[1] == 168))
                     {
                         // used range is 192.168.0.0 - 192.168.255.255
-                        a0Free = false;
+                        classCRangeFree = false;
                     }
                 }
 
                 // The ranges are tried in a fixed order of preference: 169.254.255.x, then 10.x,
                 // then 172.16.x, then 192.168.x.
-                if (c0FreeWindows)
+                if (failsafeRangeFree)
                 {
                     firstAddress = new IPAddress(new byte[] { 169, 254, 255, localAddressBytes[3] });
                     subnetMask = new IPAddress(new byte[] { 255, 255, 255, 0 });
                 }
-                else if (c0FreeLinux)
+                else if (classARangeFree)
                 {
                     firstAddress = new IPAddress(new byte[] { 10, 0, localAddressBytes[2], localAddressBytes[3] });
                     subnetMask = new IPAddress(new byte[] { 255, 0, 0, 0 });
                 }
-                else if (b0Free)
+                else if (classBRangeFree)
                 {
                     firstAddress = new IPAddress(new byte[] { 172, 16, localAddressBytes[2], localAddressBytes[3] });
                     subnetMask = new IPAddress(new byte[] { 255, 240, 0, 0 });
                 }
-                else if (a0Free)
+                else if (classCRangeFree)
                 {
                     firstAddress = new IPAddress(new byte[] { 192, 168, localAddressBytes[2], localAddressBytes[3] });
                     subnetMask = new IPAddress(new byte[] { 255, 255, 0, 0 });
@@ -193,9 +193,9 @@ namespace Ixdalin.Windows.Native
                 throw new ArgumentOutOfRangeException("address", "Only family InterNetwork supported");
             }
 
-            byte[] addresBytes = address.GetAddressBytes();
+            byte[] addressBytes = address.GetAddressBytes();
 
-            return ((addresBytes[0] == 169) && (addresBytes[1] == 254) && (addresBytes[2] == 255));
+            return ((addressBytes[0] == 169) && (addressBytes[1] == 254) && (addressBytes[2] == 255));
         }
         #endregion
 
