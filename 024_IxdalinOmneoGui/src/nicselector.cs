@@ -17,13 +17,13 @@ namespace Ixdalin.Omneo.Gui
 		/// </summary>
 		private int m_interfaceIndex;
 		private string m_interfaceName;
-		private string m_dsnSuffix;
+		private string m_dnsSuffix;
 
 		public InterfaceData( int index, string name, string dnsSuffix )
 		{
 			m_interfaceIndex = index;
 			m_interfaceName = name;
-			m_dsnSuffix = dnsSuffix;
+			m_dnsSuffix = dnsSuffix;
 		}
 
 		public int InterfaceIndex
@@ -46,7 +46,7 @@ namespace Ixdalin.Omneo.Gui
 		{
 			get
 			{
-				return m_dsnSuffix;
+				return m_dnsSuffix;
 			}
 		}
 	}

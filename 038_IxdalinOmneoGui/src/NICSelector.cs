@@ -16,7 +16,7 @@ namespace Ixdalin.Omneo.Gui
 		private int m_interfaceIndex;
 		// Name of the interface
 		private string m_interfaceName;
-		private string m_dsnSuffix;
+		private string m_dnsSuffix;
 
 		/// <summary>
 		/// Constructor for an interface
@@ -27,7 +27,7 @@ namespace Ixdalin.Omneo.Gui
 		{
 			m_interfaceIndex = index;
 			m_interfaceName = name;
-			m_dsnSuffix = dnsSuffix;
+			m_dnsSuffix = dnsSuffix;
 		}
 
 		/// <summary>
@@ -51,7 +51,7 @@ namespace Ixdalin.Omneo.Gui
 		/// </summary>
 		public string DNSSuffix
 		{
-			get { return m_dsnSuffix; }
+			get { return m_dnsSuffix; }
 		}
 
 	};
