@@ -231,11 +231,11 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
 						EmbeddedControl existingControl = m_controls[i];
 						try
 						{
-							var x = existingControl.MySubItem.Bounds;
+							var subItemBounds = existingControl.MySubItem.Bounds;
 							// A row counts as visible from the top item's top edge down to the
 							// client height. For a top of 20 and a height of 300, y = 25 is shown
 							// and y = 310 is hidden.
-							if (x.Y >= TopItem.Bounds.Top && x.Y < ClientRectangle.Height)
+							if (subItemBounds.Y >= TopItem.Bounds.Top && subItemBounds.Y < ClientRectangle.Height)
 							{
 								if(!existingControl.IsAttached)
 								{
@@ -246,7 +246,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
 								existingControl.MyControl.Visible = true;
 								// The control is inset by 4 pixels on each side. A cell of 100 by
 								// 24 at (10, 50) gives bounds of (14, 54) and size 92 by 16.
-								existingControl.MyControl.Bounds = new Rectangle(x.X + CONTROL_PADDING, x.Y + CONTROL_PADDING, x.Width - (2 * CONTROL_PADDING), x.Height - (2 * CONTROL_PADDING));
+								existingControl.MyControl.Bounds = new Rectangle(subItemBounds.X + CONTROL_PADDING, subItemBounds.Y + CONTROL_PADDING, subItemBounds.Width - (2 * CONTROL_PADDING), subItemBounds.Height - (2 * CONTROL_PADDING));
 							}
 							else
 							{

@@ -87,13 +87,13 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
 					int mousePosition = e.X;
 					// Walks the column edges from left to right. For widths 100 and 150, a click
 					// at x = 120 falls in (100, 250), giving index 1.
-					int topColOne = m_editedItem.Bounds.Left;
-					int topColTwo = topColOne + Columns[0].Width;
+					int columnLeft = m_editedItem.Bounds.Left;
+					int columnRight = columnLeft + Columns[0].Width;
 					for(var index = 0; index < Columns.Count; ++index)
 					{
 						// The bounds are strict, so a click exactly on a column border selects no
 						// column and opens no edit.
-						if(mousePosition > topColOne && mousePosition < topColTwo)
+						if(mousePosition > columnLeft && mousePosition < columnRight)
 						{
 							//we found the column that was clicked.
 							m_selectedSubitemIndex = index;
@@ -101,10 +101,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
 						}
 						else
 						{
-							topColOne = topColTwo;
+							columnLeft = columnRight;
 							if(index < Columns.Count - 1)
 							{
-								topColTwo += Columns[index + 1].Width;
+								columnRight += Columns[index + 1].Width;
 							}
 						}
 					}
@@ -115,8 +115,8 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
 						m_subItemText = m_editedItem.SubItems[m_selectedSubitemIndex].Text;
 						// The box spans the column's width and the row's height, so it covers the
 						// clicked cell exactly.
-						m_editBox.Size = new Size(topColTwo - topColOne, m_editedItem.Bounds.Bottom - m_editedItem.Bounds.Top);
-						m_editBox.Location = new Point(topColOne, m_editedItem.Bounds.Y);
+						m_editBox.Size = new Size(columnRight - columnLeft, m_editedItem.Bounds.Bottom - m_editedItem.Bounds.Top);
+						m_editBox.Location = new Point(columnLeft, m_editedItem.Bounds.Y);
 						m_editBox.Show();
 						// Text is set after Show and before SelectAll, so the whole current name
 						// is selected when focus arrives.
