@@ -262,20 +262,20 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Dialogs
                     idList.Add(item.Key);
                 }
 
-                byte[] changed;
-                byte[] changedNew;
+                byte[] oldPsk;
+                byte[] changedPsk;
                 foreach (var item in manager.ChangedKeys)
                 {
                     // For the default identity, the key is stored under the internal name, while
                     // the list shows the external name.
                     if (item.Key.Equals(m_defaultIdentityExternal))
                     {
-                        changed =
+                        oldPsk =
                             OcfHostInterface.Instance.GetPsk(m_defaultIdentityInternal);
-                        if (changed != null)
+                        if (oldPsk != null)
                         {
                             if (!OcfHostInterface.Instance.RemovePsk(m_defaultIdentityInternal,
-                                changed))
+                                oldPsk))
                             {
                                 OcfHostInterface.LogWarning("Failed to remove PSK for identity {0}",
                                 m_defaultIdentityInternal);
@@ -288,10 +288,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Dialogs
                                 m_defaultIdentityExternal, m_defaultIdentityInternal);
                         }
 
-                        changedNew =
+                        changedPsk =
                             CryptoUtilities.DerivePskFromPassword(item.Value, OcfHostInterface.MaximumPskLength);
 
-                        if (!OcfHostInterface.Instance.AddPsk(m_defaultIdentityInternal, changedNew))
+                        if (!OcfHostInterface.Instance.AddPsk(m_defaultIdentityInternal, changedPsk))
                         {
                             OcfHostInterface.LogWarning("Failed to add PSK for identity {0} ({1})",
                                 m_defaultIdentityExternal, m_defaultIdentityInternal);
@@ -300,12 +300,12 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Dialogs
                     }
                     else
                     {
-                        changed =
+                        oldPsk =
                             OcfHostInterface.Instance.GetPsk(item.Key);
-                        if (changed != null)
+                        if (oldPsk != null)
                         {
                             if (!OcfHostInterface.Instance.RemovePsk(item.Key,
-                                changed))
+                                oldPsk))
                             {
                                 OcfHostInterface.LogWarning("Failed to remove PSK for identity {0}",
                                 item.Key);
@@ -316,10 +316,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Dialogs
                             OcfHostInterface.LogWarning("Failed to get PSK for identity {0}", item.Key);
                         }
 
-                        changedNew =
+                        changedPsk =
                             CryptoUtilities.DerivePskFromPassword(item.Value, OcfHostInterface.MaximumPskLength);
                             
-                        if (!OcfHostInterface.Instance.AddPsk(item.Key, changedNew))
+                        if (!OcfHostInterface.Instance.AddPsk(item.Key, changedPsk))
                         {
                             OcfHostInterface.LogWarning("Failed to add PSK for identity {0}", item.Key);
                         }
@@ -350,12 +350,12 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Dialogs
             {
                 // For "Z:\images" the first part is "Z:", which matches the Name property of
                 // Win32_LogicalDisk. DriveType 4 marks a network drive there.
-                string[] strings = folder.Split('\\');
-                if (strings.Length > 0)
+                string[] folderParts = folder.Split('\\');
+                if (folderParts.Length > 0)
                 {
                     // Escapes single quotes so the name stays inside the WQL string literal, e.g.
                     // "a'b" becomes "a\'b".
-                    String drive = strings[0].Replace("'", "\\'");
+                    String drive = folderParts[0].Replace("'", "\\'");
 
                     String drivetypequery = String.Format(CultureInfo.InvariantCulture, 
                                                           "select drivetype from win32_logicaldisk " +
