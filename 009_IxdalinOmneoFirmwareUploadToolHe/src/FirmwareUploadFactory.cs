@@ -54,7 +54,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Helpers
 
             //This will select a NIC if the user's settings has none selected or if
             //the selected index is inactive
-            bool userDisplayed = false;
+            bool isIPv6Nic = false;
             // The selector may show a dialog owned by the splash form and may replace
             // selectedAdapter; whatever index it leaves is returned, so -1 reaches the caller
             // unchanged.
@@ -62,12 +62,12 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Helpers
                 SplashScreen.SplashForm,
                 Resources.ToolName,
                 Resources.SelectNIC,
-                /*bool showLogo =*/ true,
-                /*bool ignoreDefaultIndex =*/ false,
+                /*bool listIPv4 =*/ true,
+                /*bool listIPv6 =*/ false,
                 ref selectedAdapter,
                 ref selectedIndexName,
                 ref dnsSuffix,
-                ref userDisplayed,
+                ref isIPv6Nic,
                 ref unicastAddresses);
 
             return selectedAdapter;
