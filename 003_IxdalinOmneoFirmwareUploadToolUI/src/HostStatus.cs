@@ -207,7 +207,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                     if (m_hostListViewItem == null)
                     {
                         m_hostListViewItem = new ListViewItem(leadingDevice.DeviceName);
-                        m_hostListViewItem.Tag = (object)e.DiscoveredDevice.LogicalDeviceId;
+                        m_hostListViewItem.Tag = e.DiscoveredDevice.LogicalDeviceId;
                         m_hostListViewItem.SubItems.Add(new EXListViewSubItem(UploadHelpers.GetDomainFromHostName(leadingDevice.Hostname)));
                         if (m_useAdvancedMode)
                         {

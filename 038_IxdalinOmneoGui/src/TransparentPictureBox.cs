@@ -104,8 +104,8 @@ namespace Ixdalin.Omneo.Gui
 			{
 				// Center the image in our "transparent" control
 				e.Graphics.DrawImage( m_image,
-					( int )( Width / 2 - m_image.Width / 2 ),
-					( int )( Height / 2 - m_image.Height / 2 ) );
+					Width / 2 - m_image.Width / 2,
+					Height / 2 - m_image.Height / 2 );
 			}
 		}
 

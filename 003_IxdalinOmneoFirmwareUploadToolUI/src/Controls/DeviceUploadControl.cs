@@ -514,7 +514,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
         /// </summary>
         public void SelectAll()
         {
-            ((EXListView)(this.m_lvAllComponents.Visible ? this.m_lvAllComponents : this.m_lvCollapsed)).SelectAll();
+            (this.m_lvAllComponents.Visible ? this.m_lvAllComponents : this.m_lvCollapsed).SelectAll();
         }
 
         /// <summary>
@@ -918,7 +918,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
         {
             // The visible view's current sort column and order are applied to both views, and the
             // same values are reported to ColumnHeaderClicked.
-            EXListView lv = (EXListView)(this.m_showAllComponents ? this.m_lvAllComponents : this.m_lvCollapsed);
+            EXListView lv = this.m_showAllComponents ? this.m_lvAllComponents : this.m_lvCollapsed;
             this.ChangeColumnSorting(lv.SortColumn, lv.Order);
 
             if (this.ColumnHeaderClicked != null)
