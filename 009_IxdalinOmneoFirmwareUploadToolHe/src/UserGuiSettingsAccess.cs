@@ -317,8 +317,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Helpers
                 {
                     // A fresh instance supplies the current default image folder instead of the
                     // Program Files path.
-                    UserSettings temp = new UserSettings();
-                    m_userSettings.ImageFolder = temp.ImageFolder;
+                    m_userSettings.ImageFolder = new UserSettings().ImageFolder;
                 }
             }
             catch (FileNotFoundException)

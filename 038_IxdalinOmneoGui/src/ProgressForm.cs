@@ -94,10 +94,9 @@ namespace Ixdalin.Omneo.Gui
 		{
 			if (InvokeRequired)
 			{
-				MethodInvoker mi = new MethodInvoker( delegate { Ready(); } );
 				// Invoke is synchronous, so the form is closed before the worker's Ready call
 				// returns.
-				Invoke( mi );
+				Invoke( new MethodInvoker( delegate { Ready(); } ) );
 				return;
 			}
 			m_bReady = true;
@@ -116,8 +115,7 @@ namespace Ixdalin.Omneo.Gui
 
 			if (InvokeRequired)
 			{
-				MethodInvoker mi = new MethodInvoker( delegate { Ready(); } );
-				Invoke( mi );
+				Invoke( new MethodInvoker( delegate { Ready(); } ) );
 				return;
 			}
 			Ready();			
@@ -127,9 +125,8 @@ namespace Ixdalin.Omneo.Gui
 		{
 			if (InvokeRequired)
 			{
-				MethodInvoker mi = new MethodInvoker( delegate { SetAction( action ); } );
 				// BeginInvoke, so progress text never makes the worker wait for the UI thread.
-				BeginInvoke( mi );
+				BeginInvoke( new MethodInvoker( delegate { SetAction( action ); } ) );
 				return;
 			}
 			m_lbText.Text = action;

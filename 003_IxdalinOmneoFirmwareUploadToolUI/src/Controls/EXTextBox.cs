@@ -77,8 +77,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
 			// The caret is stored as its distance from the end, so it stays beside the same text
 			// after characters before it are removed.
 			int pos = this.Text.Length - this.SelectionStart;
-			string invalidChars = m_ignoredCharacters;
-			foreach(char ch in invalidChars)
+			foreach(char ch in m_ignoredCharacters)
 			{
 				// Setting Text raises TextChanged again and re-enters this method; the second pass
 				// finds nothing to remove and then stops.
