@@ -26,7 +26,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
 
         #endregion constants
 
-        #region number of members
+        #region members
 
         private readonly Dictionary<ulong, Dictionary<OmneoComponent, ComponentStatus>> m_components =
             new Dictionary<ulong, Dictionary<OmneoComponent, ComponentStatus>>();
@@ -42,7 +42,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
         private bool m_supportedUpdateNeeded;
         private bool m_useAdvancedMode;
 
-        #endregion number of members
+        #endregion members
 
         #region properties
 
@@ -900,7 +900,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
         /// </summary>
         private class ComponentStatus : Helpers.BaseClass
         {
-            #region number of members
+            #region members
 
             private double m_progress;
             private ProgressBar m_progressBar;
@@ -910,7 +910,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
             private FirmwareUploadStatus m_uploadStatus;
             private bool m_bAdvancedMode;
 
-            #endregion number of members
+            #endregion members
 
             #region properties
 

@@ -16,7 +16,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Helpers
     [Serializable]
     public class GuiSettings
     {
-        #region Defect fields
+        #region Fields
 
         /// <summary>
         /// These initial values are the defaults kept when no settings file exists or it fails to
@@ -58,9 +58,9 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Helpers
         private int m_selectFirmwareColumnSort = -1;
         private SortOrder m_selectFirmwareSortOrder = SortOrder.None;
 
-        #endregion Defect fields
+        #endregion Fields
 
-        #region Defect properties
+        #region Properties
 
         public Size WindowSize
         {
@@ -167,6 +167,6 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Helpers
             set { m_selectFirmwareSortOrder = value; }
         }
 
-        #endregion Defect properties
+        #endregion Properties
     }
 }
