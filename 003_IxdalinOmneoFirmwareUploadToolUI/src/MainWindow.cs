@@ -678,76 +678,76 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                     try
                     {
                         // Handle the different events. (defer processing of event to caller safety context)
-                        bool processed = true;
+                        bool unhandled = true;
                         // Physical device information is passed to the failsafe updater and is not
                         // handled any further.
                         PhysicalDeviceDiscoveryEventArgs physicalDeviceEvent = eventArgs as PhysicalDeviceDiscoveryEventArgs;
                         if (physicalDeviceEvent != null)
                         {
                             this.m_failsafeUpdater.OnDeviceInformationReceived(this, physicalDeviceEvent);
-                            processed = false;
+                            unhandled = false;
                         }
 
                         LogicalDeviceDiscoveryEventArgs logicalDeviceEvent = eventArgs as LogicalDeviceDiscoveryEventArgs;
                         if (logicalDeviceEvent != null)
                         {
                             this.OnLogicalDeviceDiscovered(this, logicalDeviceEvent);
-                            processed = false;
+                            unhandled = false;
                         }
 
-                        // The processed flag is true while no handler has taken the event. Each
+                        // The unhandled flag is true while no handler has taken the event. Each
                         // later type test runs only when the event is still unhandled.
-                        if (processed)
+                        if (unhandled)
                         {
                             GUIComponentProgressEventArgs componentUploadProgress = eventArgs as GUIComponentProgressEventArgs;
                             if (componentUploadProgress != null)
                             {
                                 this.OnComponentUploadProgress(this, componentUploadProgress);
-                                processed = false;
+                                unhandled = false;
                             }
                         }
 
-                        if (processed)
+                        if (unhandled)
                         {
                             GUIComponentStatusEventArgs componentUploadStatus = eventArgs as GUIComponentStatusEventArgs;
                             if (componentUploadStatus != null)
                             {
                                 this.OnComponentUploadStatus(this, componentUploadStatus);
-                                processed = false;
+                                unhandled = false;
                             }
                         }
 
-                        if (processed)
+                        if (unhandled)
                         {
                             GUILogicalDeviceProgressEventArgs logicalDeviceUploadProgress = eventArgs as GUILogicalDeviceProgressEventArgs;
                             if (logicalDeviceUploadProgress != null)
                             {
                                 this.OnLogicalDeviceUploadProgress(this, logicalDeviceUploadProgress);
-                                processed = false;
+                                unhandled = false;
                             }
                         }
 
-                        if (processed)
+                        if (unhandled)
                         {
                             GUILogicalDeviceStatusEventArgs logicalDeviceUploadStatus = eventArgs as GUILogicalDeviceStatusEventArgs;
                             if (logicalDeviceUploadStatus != null)
                             {
                                 this.OnLogicalDeviceUploadStatus(this, logicalDeviceUploadStatus);
-                                processed = false;
+                                unhandled = false;
                             }
                         }
 
-                        if (processed)
+                        if (unhandled)
                         {
                             GUILogicalDeviceConnectionStatusEventArgs logicalDeviceConnectionStatus = eventArgs as GUILogicalDeviceConnectionStatusEventArgs;
                             if (logicalDeviceConnectionStatus != null)
                             {
                                 this.OnLogicalDeviceConnectionStatus(this, logicalDeviceConnectionStatus);
-                                processed = false;
+                                unhandled = false;
                             }
                         }
 
-                        if (processed)
+                        if (unhandled)
                         {
                             DiscoveredDeviceEventArgs discoveredDeviceEvent = eventArgs as DiscoveredDeviceEventArgs;
                             if (discoveredDeviceEvent != null)
@@ -757,7 +757,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI
                                 if (discoveredDeviceEvent.RegistrationType == "_dante-safe._udp.")
                                 {
                                     this.OnFailsafeDeviceDiscovered(this, discoveredDeviceEvent);
-                                    processed = false;
+                                    unhandled = false;
                                 }
                             }
                         }
