@@ -286,12 +286,12 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Dialogs
         /// <param name="e">Event object.</param>
         private void OnLvColumnHeaderClick(object sender, ColumnClickEventArgs e)
         {
-            var sortByColumn     = sender as ListView;
+            var listView         = sender as ListView;
 
-            if (sortByColumn != null)
+            if (listView != null)
             {
                 var clickedColumn    = e.Column;
-                var currentAppliedSorter = sortByColumn.ListViewItemSorter as Sorter;
+                var currentAppliedSorter = listView.ListViewItemSorter as Sorter;
 
                 // based on the value of the sortOrder and column index currently applied to the list fire the proper sorter implementation
                 if (currentAppliedSorter != null && clickedColumn == currentAppliedSorter.ColumnIndex)
@@ -313,8 +313,8 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Dialogs
                 }
 
                 // sort
-                sortByColumn.ListViewItemSorter = new Sorter(m_currentSortOrder, clickedColumn);
-                sortByColumn.Sort();
+                listView.ListViewItemSorter = new Sorter(m_currentSortOrder, clickedColumn);
+                listView.Sort();
                 Invalidate();
                 UpdateImageKey();
 
