@@ -175,13 +175,13 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Controls
         {
             get
             {
-                bool refreshSettings = this.m_lvCollapsed.RefreshRequired;
+                bool refreshRequired = this.m_lvCollapsed.RefreshRequired;
                 // The all-components view is only consulted in advanced mode.
-                if (!refreshSettings && this.m_useAdvancedMode)
+                if (!refreshRequired && this.m_useAdvancedMode)
                 {
-                    refreshSettings = this.m_lvAllComponents.RefreshRequired;
+                    refreshRequired = this.m_lvAllComponents.RefreshRequired;
                 }
-                return refreshSettings;
+                return refreshRequired;
             }
         }
 
