@@ -90,18 +90,18 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Dialogs
             m_startBtn.Enabled = false;
 
             m_firmwareImages = firmwareImages;
-            foreach (FirmwareImageFileInfo i in m_firmwareImages)
+            foreach (FirmwareImageFileInfo firmwareImage in m_firmwareImages)
             {
-                string modelName = i.ModelName;
-                string modelVersion = i.ModelVersion;
-                string modelDescription = i.ModelDescription;
+                string modelName = firmwareImage.ModelName;
+                string modelVersion = firmwareImage.ModelVersion;
+                string modelDescription = firmwareImage.ModelDescription;
                 int size = 0;
                 // The size is the total over all headers. For example, headers of 1000 and 2048
                 // bytes give 3048, which is passed to GetSizeString. The version and description
                 // come from the first APP_AMP or APP_DEVICE header, and only when the file-level
                 // version is empty. After that the version is non-empty, so later headers leave it
                 // unchanged.
-                foreach (FirmwareImageHeader header in i.Headers)
+                foreach (FirmwareImageHeader header in firmwareImage.Headers)
                 {
                     size += header.Size;
                     if (string.IsNullOrEmpty(modelVersion))
@@ -120,10 +120,10 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.UI.Dialogs
                     modelVersion,
                     modelDescription,
                     UploadHelpers.GetSizeString(size),
-                    i.FileName
+                    firmwareImage.FileName
                 });
                 // The Tag holds the file name that SelectedFirmware returns.
-                item.Tag = i.FileName;
+                item.Tag = firmwareImage.FileName;
                 m_lvFirmware.Items.Add(item);
             }
 
