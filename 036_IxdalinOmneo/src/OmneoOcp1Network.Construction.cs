@@ -26,7 +26,7 @@ namespace Ixdalin.Omneo {
 		/// <summary>
 		/// Releases the native network object; the handle is cleared so it is released once.
 		/// </summary>
-		unsafe private void ptb() {
+		unsafe private void NativeDispose() {
 			Natives.Methods.deleteOmneoOcp1Network((global::Natives.OmneoOcp1Network*) this.Native);
 			this.Native = IntPtr.Zero;
 		}

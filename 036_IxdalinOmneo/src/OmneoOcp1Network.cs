@@ -38,7 +38,7 @@ namespace Ixdalin.Omneo {
 		/// </summary>
 		private void pta() {
 			if (!this.m_bDisposed) {
-				this.ptb();
+				this.NativeDispose();
 			}
 			this.m_bDisposed = true;
 		}
@@ -54,7 +54,7 @@ namespace Ixdalin.Omneo {
 				}
 			} else {
 				try {
-					this.ptb();
+					this.NativeDispose();
 				} finally {
 					base.Dispose(false);
 				}

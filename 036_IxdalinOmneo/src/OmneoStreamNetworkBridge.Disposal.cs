@@ -7,7 +7,7 @@ namespace Ixdalin.Omneo {
 		/// <summary>
 		/// Releases the native part of the bridge; this bridge holds none.
 		/// </summary>
-		private void pvv() {
+		private void NativeDispose() {
 		}
 	}
 }

@@ -36,7 +36,7 @@ namespace Ixdalin.Omneo {
 		public OcaStatus StartSendingSecureMulti(Ocp1NetworkAddress receiverAddress, IList<OcaONo> channels, IList<OcaUint8> pins, OcaBlobFixedLen securityKey) { return OcaStatus.BadFormat; }
 		private void pvu() {
 			if (!this.m_bDisposed) {
-				this.pvv();
+				this.NativeDispose();
 			}
 			this.m_bDisposed = true;
 		}
@@ -47,7 +47,7 @@ namespace Ixdalin.Omneo {
 				// the native cleanup directly.
 				this.pvu();
 			} else {
-				this.pvv();
+				this.NativeDispose();
 			}
 		}
 		/// <summary>

@@ -46,7 +46,7 @@ namespace Ixdalin.Omneo.Events
         /// <summary>
         /// Releases the native part of the handler; this handler holds none.
         /// </summary>
-        private void explicit_dispose()
+        private void NativeDispose()
         {
         }
     }

@@ -62,7 +62,7 @@ namespace Ixdalin.Omneo.Events
             {
                 try
                 {
-                    explicit_dispose();
+                    NativeDispose();
                 }
                 finally
                 {
@@ -74,7 +74,7 @@ namespace Ixdalin.Omneo.Events
         {
             if(!m_bDisposed)
             {
-                explicit_dispose();
+                NativeDispose();
             }
             m_bDisposed = true;
         }

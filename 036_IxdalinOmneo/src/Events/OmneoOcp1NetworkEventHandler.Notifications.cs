@@ -17,7 +17,7 @@ namespace Ixdalin.Omneo.Events {
 		/// <summary>
 		/// Releases the native part of the handler; this handler holds none.
 		/// </summary>
-		private void pvq() {
+		private void NativeDispose() {
 		}
 	}
 }

@@ -47,7 +47,7 @@ namespace Ixdalin.Omneo.Events {
 		/// </summary>
 		private void pvp() {
 			if (!this.m_bDisposed) {
-				this.pvq();
+				this.NativeDispose();
 			}
 			this.m_bDisposed = true;
 		}
@@ -62,7 +62,7 @@ namespace Ixdalin.Omneo.Events {
 				}
 			} else {
 				try {
-					this.pvq();
+					this.NativeDispose();
 				} finally {
 					base.Dispose(false);
 				}

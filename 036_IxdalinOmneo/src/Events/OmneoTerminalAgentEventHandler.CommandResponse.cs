@@ -31,7 +31,7 @@ namespace Ixdalin.Omneo.Events {
 		/// <summary>
 		/// Releases the native part of the handler; this handler holds none.
 		/// </summary>
-		private void pxd() {
+		private void NativeDispose() {
 		}
 	}
 }

@@ -44,7 +44,7 @@ namespace Ixdalin.Omneo.Events {
 		/// </summary>
 		private void pxc() {
 			if (!this.m_bDisposed) {
-				this.pxd();
+				this.NativeDispose();
 			}
 			this.m_bDisposed = true;
 		}
@@ -60,7 +60,7 @@ namespace Ixdalin.Omneo.Events {
 				}
 			} else {
 				try {
-					this.pxd();
+					this.NativeDispose();
 				} finally {
 					base.Dispose(false);
 				}

@@ -18,7 +18,7 @@ namespace Ixdalin.Omneo.DataTypes
             Dispose(false);
         }
 
-        private unsafe void has()
+        private unsafe void ReleaseNative()
         {
             if (m_native != null)
             {

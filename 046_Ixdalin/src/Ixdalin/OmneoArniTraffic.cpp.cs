@@ -165,7 +165,7 @@ namespace Ixdalin
 				{
 					if (!disposing)
 					{
-						has();
+						ReleaseNative();
 					}
 				}
 			}

@@ -40,7 +40,7 @@ namespace Ixdalin.Omneo.DataTypes
             }
         }
 
-        private unsafe void hat()
+        private unsafe void ReleaseNative()
         {
             if (m_native != null)
             {

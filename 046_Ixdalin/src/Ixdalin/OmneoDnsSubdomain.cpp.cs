@@ -148,7 +148,7 @@ namespace Ixdalin
 				{
 					if (!disposing)
 					{
-						hat();
+						ReleaseNative();
 					}
 				}
 			}

@@ -32,7 +32,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
         /// <summary>
         /// Releases the native record once.
         /// </summary>
-        private unsafe void hbz()
+        private unsafe void ReleaseNative()
         {
             if (m_native != null)
             {

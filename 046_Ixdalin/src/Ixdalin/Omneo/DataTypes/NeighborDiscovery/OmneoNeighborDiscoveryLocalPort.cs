@@ -178,7 +178,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             // Native cleanup runs only on the finalizer path, where disposing is false.
             if (!disposing)
             {
-                hbz();
+                ReleaseNative();
             }
         }
 

@@ -22,7 +22,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
         /// <summary>
         /// Releases the native record once.
         /// </summary>
-        private unsafe void hcb()
+        private unsafe void ReleaseNative()
         {
             if (m_native != null)
             {

@@ -219,7 +219,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             // Native cleanup is done only on the finalizer path.
             if (!disposing)
             {
-                hcb();
+                ReleaseNative();
             }
         }
 

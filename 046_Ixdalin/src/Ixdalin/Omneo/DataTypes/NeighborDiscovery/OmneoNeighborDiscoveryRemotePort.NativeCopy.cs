@@ -60,7 +60,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
         /// <summary>
         /// Releases the native record once.
         /// </summary>
-        private unsafe void hca()
+        private unsafe void ReleaseNative()
         {
             if (m_native != null)
             {

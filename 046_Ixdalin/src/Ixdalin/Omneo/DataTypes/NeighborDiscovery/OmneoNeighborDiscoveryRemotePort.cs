@@ -238,7 +238,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             // Cleanup runs only when called from the finalizer path.
             if (!disposing)
             {
-                hca();
+                ReleaseNative();
             }
         }
 
