@@ -36,19 +36,19 @@ namespace Ixdalin.Omneo {
 		/// Runs the native cleanup at most once, then marks the object disposed even if it was
 		/// already disposed.
 		/// </summary>
-		private void pta() {
+		private void DisposeInternal() {
 			if (!this.m_bDisposed) {
 				this.NativeDispose();
 			}
 			this.m_bDisposed = true;
 		}
 		[global::System.Runtime.ExceptionServices.HandleProcessCorruptedStateExceptions]
-		protected override void Dispose([MarshalAs(UnmanagedType.U1)] bool A_0) {
+		protected override void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing) {
 			// The base class is always disposed, even if native cleanup throws, because its call
 			// sits in the finally block.
-			if (A_0) {
+			if (disposing) {
 				try {
-					this.pta();
+					this.DisposeInternal();
 				} finally {
 					base.Dispose(true);
 				}

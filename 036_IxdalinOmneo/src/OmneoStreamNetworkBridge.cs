@@ -34,18 +34,18 @@ namespace Ixdalin.Omneo {
 		public OcaStatus StartReceivingMulti(Ocp1NetworkAddress senderAddress, IList<OcaONo> channels, OcaBlobFixedLen securityKey, out ReadOnlyCollection<OcaUint8> pins, out OcaUint16 port) { pins = null; port = default(OcaUint16); return OcaStatus.BadFormat; }
 		public OcaStatus StartReceivingMulti(Ocp1NetworkAddress senderAddress, IList<OcaONo> channels, out ReadOnlyCollection<OcaUint8> pins, out OcaUint16 port) { pins = null; port = default(OcaUint16); return OcaStatus.BadFormat; }
 		public OcaStatus StartSendingSecureMulti(Ocp1NetworkAddress receiverAddress, IList<OcaONo> channels, IList<OcaUint8> pins, OcaBlobFixedLen securityKey) { return OcaStatus.BadFormat; }
-		private void pvu() {
+		private void DisposeInternal() {
 			if (!this.m_bDisposed) {
 				this.NativeDispose();
 			}
 			this.m_bDisposed = true;
 		}
 		[global::System.Runtime.ExceptionServices.HandleProcessCorruptedStateExceptions]
-		protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool A_0) {
-			if (A_0) {
+		protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing) {
+			if (disposing) {
 				// The disposing path skips cleanup that already ran, and the finalizer path calls
 				// the native cleanup directly.
-				this.pvu();
+				this.DisposeInternal();
 			} else {
 				this.NativeDispose();
 			}

@@ -51,7 +51,7 @@ namespace Ixdalin.Omneo.Events
             {
                 try
                 {
-                    disposeUnmanagedResources();
+                    DisposeInternal();
                 }
                 finally
                 {
@@ -70,7 +70,7 @@ namespace Ixdalin.Omneo.Events
                 }
             }
         }
-        private void disposeUnmanagedResources()
+        private void DisposeInternal()
         {
             if(!m_bDisposed)
             {

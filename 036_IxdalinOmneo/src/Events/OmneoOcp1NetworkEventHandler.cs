@@ -45,18 +45,18 @@ namespace Ixdalin.Omneo.Events {
 		/// Native cleanup runs only while the object is not yet disposed, so a repeated Dispose
 		/// does not release native state twice.
 		/// </summary>
-		private void pvp() {
+		private void DisposeInternal() {
 			if (!this.m_bDisposed) {
 				this.NativeDispose();
 			}
 			this.m_bDisposed = true;
 		}
 		[global::System.Runtime.ExceptionServices.HandleProcessCorruptedStateExceptions]
-		protected override void Dispose([MarshalAs(UnmanagedType.U1)] bool A_0) {
+		protected override void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing) {
 			// In both paths base.Dispose still runs if the cleanup step throws.
-			if (A_0) {
+			if (disposing) {
 				try {
-					this.pvp();
+					this.DisposeInternal();
 				} finally {
 					base.Dispose(true);
 				}

@@ -42,19 +42,19 @@ namespace Ixdalin.Omneo.Events {
 		/// <summary>
 		/// The disposed flag is set even if cleanup was skipped, so later calls stay no-ops.
 		/// </summary>
-		private void pxc() {
+		private void DisposeInternal() {
 			if (!this.m_bDisposed) {
 				this.NativeDispose();
 			}
 			this.m_bDisposed = true;
 		}
 		[global::System.Runtime.ExceptionServices.HandleProcessCorruptedStateExceptions]
-		protected override void Dispose([MarshalAs(UnmanagedType.U1)] bool A_0) {
+		protected override void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing) {
 			// The base event handler is disposed in both paths, even if this class's cleanup
 			// throws.
-			if (A_0) {
+			if (disposing) {
 				try {
-					this.pxc();
+					this.DisposeInternal();
 				} finally {
 					base.Dispose(true);
 				}
