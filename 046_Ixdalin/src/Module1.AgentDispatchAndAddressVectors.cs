@@ -133,7 +133,7 @@ internal partial class Module1
     }
 
     /// <summary>
-    /// Same pattern as the unicast-device construct, using ghu for DNS subdomains. The storage is
+    /// Same pattern as the unicast-device construct, using ConstructDnsSubdomain for DNS subdomains. The storage is
     /// deleted only when the copy throws.
     /// </summary>
     internal static unsafe void ConstructDnsSubdomain(DnsSubdomainAllocator* _Al, OmneoDnsSubdomain* _Ptr, OmneoDnsSubdomain* _V0)
@@ -143,7 +143,7 @@ internal partial class Module1
         {
             if (_Ptr != null)
             {
-                ghu(_Ptr, _V0);
+                ConstructDnsSubdomain(_Ptr, _V0);
             }
             constructed = true;
         }
@@ -168,7 +168,7 @@ internal partial class Module1
         {
             if (_Ptr != null)
             {
-                ghu(_Ptr, _V0);
+                ConstructDnsSubdomain(_Ptr, _V0);
             }
             constructed = true;
         }
@@ -242,7 +242,7 @@ internal partial class Module1
         {
             if (_Ptr != null)
             {
-                ghu(_Ptr, _Val);
+                ConstructDnsSubdomain(_Ptr, _Val);
             }
             constructed = true;
         }
@@ -282,7 +282,7 @@ internal partial class Module1
         {
             if (_Ptr != null)
             {
-                ghu(_Ptr, _V0);
+                ConstructDnsSubdomain(_Ptr, _V0);
             }
             constructed = true;
         }
@@ -337,7 +337,7 @@ internal partial class Module1
         {
             if (_Ptr != null)
             {
-                ghu(_Ptr, _V0);
+                ConstructDnsSubdomain(_Ptr, _V0);
             }
             constructed = true;
         }
@@ -392,7 +392,7 @@ internal partial class Module1
         {
             if (_Ptr != null)
             {
-                ghu(_Ptr, _V0);
+                ConstructDnsSubdomain(_Ptr, _V0);
             }
             constructed = true;
         }
@@ -432,7 +432,7 @@ internal partial class Module1
         {
             if (_Ptr != null)
             {
-                ghu(_Ptr, _V0);
+                ConstructDnsSubdomain(_Ptr, _V0);
             }
             constructed = true;
         }

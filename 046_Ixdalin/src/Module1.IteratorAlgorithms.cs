@@ -882,7 +882,7 @@ internal partial class Module1
 				}
 				else
 				{
-					cio(ptr3, ptr2);
+					ConstructRemotePort(ptr3, ptr2);
 					num2 = 1;
 				}
 			}
@@ -912,7 +912,7 @@ internal partial class Module1
 				}
 				else
 				{
-					cio(ptr5, _Val);
+					ConstructRemotePort(ptr5, _Val);
 					num2 = 1;
 				}
 			}
@@ -956,7 +956,7 @@ internal partial class Module1
 			}
 			else
 			{
-				cio(ptr);
+				ConstructRemotePort(ptr);
 				num = 1;
 			}
 		}
@@ -1139,7 +1139,7 @@ internal partial class Module1
 				}
 				else
 				{
-					cio(ptr3, ptr2);
+					ConstructRemotePort(ptr3, ptr2);
 					num2 = 1;
 				}
 			}
@@ -1169,7 +1169,7 @@ internal partial class Module1
 				}
 				else
 				{
-					cio(ptr5, _Val);
+					ConstructRemotePort(ptr5, _Val);
 					num2 = 1;
 				}
 			}

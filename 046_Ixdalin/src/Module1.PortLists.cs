@@ -239,7 +239,7 @@ using System.Runtime.CompilerServices;
     {
     if (_Ptr != null)
     {
-    cio(_Ptr);
+    ConstructRemotePort(_Ptr);
 }
     constructed = true;
 }
@@ -340,7 +340,7 @@ using System.Runtime.CompilerServices;
     {
     if (aliasedSlot != null)
     {
-    chy(aliasedSlot, source);
+    ConstructLocalPort(aliasedSlot, source);
 }
     aliasedConstructed = true;
 }
@@ -367,7 +367,7 @@ using System.Runtime.CompilerServices;
     {
     if (slot != null)
     {
-    chy(slot, _Val);
+    ConstructLocalPort(slot, _Val);
 }
     constructed = true;
 }
@@ -732,7 +732,7 @@ using System.Runtime.CompilerServices;
     {
     if (_Ptr != null)
     {
-    cio(_Ptr, _V0);
+    ConstructRemotePort(_Ptr, _V0);
 }
     constructed = true;
 }
@@ -781,7 +781,7 @@ using System.Runtime.CompilerServices;
     {
     if (_Ptr != null)
     {
-    cio(_Ptr, _V0);
+    ConstructRemotePort(_Ptr, _V0);
 }
     constructed = true;
 }
@@ -800,7 +800,7 @@ using System.Runtime.CompilerServices;
     {
     if (_Ptr != null)
     {
-    cio(_Ptr, _V0);
+    ConstructRemotePort(_Ptr, _V0);
 }
     constructed = true;
 }
@@ -908,7 +908,7 @@ using System.Runtime.CompilerServices;
     {
     if (_Ptr != null)
     {
-    cio(_Ptr);
+    ConstructRemotePort(_Ptr);
 }
     constructed = true;
 }
@@ -931,7 +931,7 @@ using System.Runtime.CompilerServices;
     {
     if (_Ptr != null)
     {
-    chy(_Ptr, _V0);
+    ConstructLocalPort(_Ptr, _V0);
 }
     constructed = true;
 }
@@ -950,7 +950,7 @@ using System.Runtime.CompilerServices;
     {
     if (_Ptr != null)
     {
-    chy(_Ptr, _V0);
+    ConstructLocalPort(_Ptr, _V0);
 }
     constructed = true;
 }
@@ -1007,7 +1007,7 @@ using System.Runtime.CompilerServices;
     {
     if (_Ptr != null)
     {
-    cio(_Ptr);
+    ConstructRemotePort(_Ptr);
 }
     constructed = true;
 }
@@ -1031,7 +1031,7 @@ using System.Runtime.CompilerServices;
     {
     if (_Ptr != null)
     {
-    cio(_Ptr, _V0);
+    ConstructRemotePort(_Ptr, _V0);
 }
     constructed = true;
 }
@@ -1059,7 +1059,7 @@ using System.Runtime.CompilerServices;
     {
     if (slot != null)
     {
-    cio(slot, _V0);
+    ConstructRemotePort(slot, _V0);
 }
     constructed = true;
 }
@@ -1132,7 +1132,7 @@ using System.Runtime.CompilerServices;
     {
     if (_Ptr != null)
     {
-    cio(_Ptr, _V0);
+    ConstructRemotePort(_Ptr, _V0);
 }
     constructed = true;
 }

@@ -10,7 +10,7 @@ namespace Ixdalin.Omneo.DataTypes
         /// </summary>
         private unsafe OmneoArniTraffic(global::Natives.OmneoArniTraffic* value)
         {
-            m_native = global::Module1.giu((global::Natives.OmneoArniTraffic*)global::Module1.@new(20u), value->m_rxTraffic, value->m_rxErrors, value->m_txTraffic, value->m_txErrors);
+            m_native = global::Module1.ConstructArniTraffic((global::Natives.OmneoArniTraffic*)global::Module1.@new(20u), value->m_rxTraffic, value->m_rxErrors, value->m_txTraffic, value->m_txErrors);
         }
 
         ~OmneoArniTraffic()

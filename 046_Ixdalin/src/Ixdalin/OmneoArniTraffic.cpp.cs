@@ -26,7 +26,7 @@ namespace Ixdalin
 					Oca.Occ.DataTypes.OcaUint32 rxErrors = (Oca.Occ.DataTypes.OcaUint32)info.GetValue("RxErrors", typeof(Oca.Occ.DataTypes.OcaUint32));
 					Oca.Occ.DataTypes.OcaUint32 txTraffic = (Oca.Occ.DataTypes.OcaUint32)info.GetValue("TxTraffic", typeof(Oca.Occ.DataTypes.OcaUint32));
 					Oca.Occ.DataTypes.OcaUint32 txErrors = (Oca.Occ.DataTypes.OcaUint32)info.GetValue("TxErrors", typeof(Oca.Occ.DataTypes.OcaUint32));
-					// If giu throws, the finally below deletes this allocation so it cannot leak.
+					// If ConstructArniTraffic throws, the finally below deletes this allocation so it cannot leak.
 					// A null allocation leaves m_native null.
 					native = (global::Natives.OmneoArniTraffic*)Module1.@new(20u);
 					bool constructed = false;
@@ -34,7 +34,7 @@ namespace Ixdalin
 					{
 						if (native != null)
 						{
-							result = Module1.giu(native, (uint)rxTraffic, (uint)rxErrors, (uint)txTraffic, (uint)txErrors);
+							result = Module1.ConstructArniTraffic(native, (uint)rxTraffic, (uint)rxErrors, (uint)txTraffic, (uint)txErrors);
 						}
 						else
 						{
@@ -136,21 +136,21 @@ namespace Ixdalin
 				}
 				public static unsafe bool operator==(OmneoArniTraffic lhs, OmneoArniTraffic rhs)
 				{
-					// Two nulls compare equal and exactly one null compares unequal. Otherwise gln
+					// Two nulls compare equal and exactly one null compares unequal. Otherwise ArniTrafficEqual
 					// compares the two native records.
 					bool result = false;
 					if (!object.ReferenceEquals(lhs, null))
 					{
 						if (!object.ReferenceEquals(rhs, null))
 						{
-							result = Module1.gln(lhs.m_native, rhs.m_native);
+							result = Module1.ArniTrafficEqual(lhs.m_native, rhs.m_native);
 						}
 					}
 					else
 					{
 						result = object.ReferenceEquals(rhs, null);
 					}
-					// Both operands stay reachable until gln has finished with their native
+					// Both operands stay reachable until ArniTrafficEqual has finished with their native
 					// pointers.
 					GC.KeepAlive(lhs);
 					GC.KeepAlive(rhs);

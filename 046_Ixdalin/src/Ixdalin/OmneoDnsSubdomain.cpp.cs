@@ -20,15 +20,15 @@ namespace Ixdalin
 					global::Natives.OmneoDnsSubdomain* result = null;
 					Oca.Occ.DataTypes.OcaString ipAddress = (Oca.Occ.DataTypes.OcaString)info.GetValue("IpAddress", typeof(Oca.Occ.DataTypes.OcaString));
 					Oca.Occ.DataTypes.OcaString subdomain = (Oca.Occ.DataTypes.OcaString)info.GetValue("Subdomain", typeof(Oca.Occ.DataTypes.OcaString));
-					// The 68-byte native record is built by ghu from both strings' native
-					// pointers. If ghu throws, the finally frees the allocation.
+					// The 68-byte native record is built by ConstructDnsSubdomain from both strings' native
+					// pointers. If ConstructDnsSubdomain throws, the finally frees the allocation.
 					native = (global::Natives.OmneoDnsSubdomain*)Module1.@new(68u);
 					bool constructed = false;
 					try
 					{
 						if (native != null)
 						{
-							result = Module1.ghu(native, (global::OcaString*)ipAddress.op_Implicit(), (global::OcaString*)subdomain.op_Implicit());
+							result = Module1.ConstructDnsSubdomain(native, (global::OcaString*)ipAddress.op_Implicit(), (global::OcaString*)subdomain.op_Implicit());
 						}
 						else
 						{
@@ -68,7 +68,7 @@ namespace Ixdalin
 					{
 						if (native != null)
 						{
-							result = Module1.ghu(native, (global::OcaString*)ipAddress.op_Implicit(), (global::OcaString*)subdomain.op_Implicit());
+							result = Module1.ConstructDnsSubdomain(native, (global::OcaString*)ipAddress.op_Implicit(), (global::OcaString*)subdomain.op_Implicit());
 						}
 						else
 						{
@@ -84,7 +84,7 @@ namespace Ixdalin
 						}
 					}
 					m_native = result;
-					// Keeps the argument wrappers reachable until ghu has used their native
+					// Keeps the argument wrappers reachable until ConstructDnsSubdomain has used their native
 					// pointers.
 					GC.KeepAlive(ipAddress);
 					GC.KeepAlive(subdomain);
@@ -121,14 +121,14 @@ namespace Ixdalin
 				}
 				public static unsafe bool operator==(OmneoDnsSubdomain lhs, OmneoDnsSubdomain rhs)
 				{
-					// Both null is equal and one null is unequal. Otherwise gox compares the
+					// Both null is equal and one null is unequal. Otherwise DnsSubdomainsEqual compares the
 					// native records.
 					bool result = false;
 					if (!object.ReferenceEquals(lhs, null))
 					{
 						if (!object.ReferenceEquals(rhs, null))
 						{
-							result = Module1.gox(lhs.m_native, rhs.m_native);
+							result = Module1.DnsSubdomainsEqual(lhs.m_native, rhs.m_native);
 						}
 					}
 					else

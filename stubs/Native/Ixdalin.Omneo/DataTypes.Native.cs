@@ -191,12 +191,12 @@ internal static unsafe partial class Module1
     }
 
     /// <summary>Constructs a local port from a port id, an index and a description.</summary>
-    internal static Natives.OmneoNeighborDiscoveryLocalPort* chy(Natives.OmneoNeighborDiscoveryLocalPort* self, Natives.OmneoNeighborDiscoveryPortId* portId, byte portIndex, global::OcaString* portDescription)
+    internal static Natives.OmneoNeighborDiscoveryLocalPort* ConstructLocalPort(Natives.OmneoNeighborDiscoveryLocalPort* self, Natives.OmneoNeighborDiscoveryPortId* portId, byte portIndex, global::OcaString* portDescription)
     {
-        return chy(self, portId, portIndex, NativeModule.CopyString(portDescription));
+        return ConstructLocalPort(self, portId, portIndex, NativeModule.CopyString(portDescription));
     }
 
-    internal static Natives.OmneoNeighborDiscoveryLocalPort* chy(Natives.OmneoNeighborDiscoveryLocalPort* self, Natives.OmneoNeighborDiscoveryPortId* portId, byte portIndex, IntPtr portDescription)
+    internal static Natives.OmneoNeighborDiscoveryLocalPort* ConstructLocalPort(Natives.OmneoNeighborDiscoveryLocalPort* self, Natives.OmneoNeighborDiscoveryPortId* portId, byte portIndex, IntPtr portDescription)
     {
         self->m_localPort = CopyPortId(portId);
         self->m_portIndex = portIndex;
@@ -204,7 +204,7 @@ internal static unsafe partial class Module1
         return self;
     }
 
-    internal static bool grc(Natives.OmneoNeighborDiscoveryLocalPort* lhs, Natives.OmneoNeighborDiscoveryLocalPort* rhs)
+    internal static bool LocalPortsEqual(Natives.OmneoNeighborDiscoveryLocalPort* lhs, Natives.OmneoNeighborDiscoveryLocalPort* rhs)
     {
         return PortIdEquals(&lhs->m_localPort, &rhs->m_localPort) && lhs->m_portIndex == rhs->m_portIndex
             && StringEquals(lhs->m_portDescription, rhs->m_portDescription);
@@ -217,19 +217,19 @@ internal static unsafe partial class Module1
     }
 
     /// <summary>Constructs a remote port.</summary>
-    internal static Natives.OmneoNeighborDiscoveryRemotePort* cio(Natives.OmneoNeighborDiscoveryRemotePort* self, ulong secondsKnown, Natives.OmneoNeighborDiscoveryProtocolType protocolType,
+    internal static Natives.OmneoNeighborDiscoveryRemotePort* ConstructRemotePort(Natives.OmneoNeighborDiscoveryRemotePort* self, ulong secondsKnown, Natives.OmneoNeighborDiscoveryProtocolType protocolType,
         Natives.OmneoNeighborDiscoveryPortId* localPortId, Natives.OmneoNeighborDiscoveryChassisId* remoteChassisId, Natives.OmneoNeighborDiscoveryPortId* remotePortId,
         global::OcaString* remoteSystemName, global::OcaString* remoteSystemDescription, global::OcaString* remoteSystemManagementIP)
     {
         IntPtr name = NativeModule.CopyString(remoteSystemName), description = NativeModule.CopyString(remoteSystemDescription), ip = NativeModule.CopyString(remoteSystemManagementIP);
-        cio(self, secondsKnown, protocolType, localPortId, remoteChassisId, remotePortId, name, description, ip);
+        ConstructRemotePort(self, secondsKnown, protocolType, localPortId, remoteChassisId, remotePortId, name, description, ip);
         Marshal.FreeHGlobal(name);
         Marshal.FreeHGlobal(description);
         Marshal.FreeHGlobal(ip);
         return self;
     }
 
-    internal static Natives.OmneoNeighborDiscoveryRemotePort* cio(Natives.OmneoNeighborDiscoveryRemotePort* self, ulong secondsKnown, Natives.OmneoNeighborDiscoveryProtocolType protocolType,
+    internal static Natives.OmneoNeighborDiscoveryRemotePort* ConstructRemotePort(Natives.OmneoNeighborDiscoveryRemotePort* self, ulong secondsKnown, Natives.OmneoNeighborDiscoveryProtocolType protocolType,
         Natives.OmneoNeighborDiscoveryPortId* localPortId, Natives.OmneoNeighborDiscoveryChassisId* remoteChassisId, Natives.OmneoNeighborDiscoveryPortId* remotePortId,
         IntPtr remoteSystemName, IntPtr remoteSystemDescription, IntPtr remoteSystemManagementIP)
     {
@@ -245,7 +245,7 @@ internal static unsafe partial class Module1
         return self;
     }
 
-    internal static bool gpm(Natives.OmneoNeighborDiscoveryRemotePort* lhs, Natives.OmneoNeighborDiscoveryRemotePort* rhs)
+    internal static bool RemotePortsEqual(Natives.OmneoNeighborDiscoveryRemotePort* lhs, Natives.OmneoNeighborDiscoveryRemotePort* rhs)
     {
         return lhs->m_secondsKnown == rhs->m_secondsKnown && lhs->m_protocolType == rhs->m_protocolType
             && PortIdEquals(&lhs->m_localPortID, &rhs->m_localPortID)
@@ -267,7 +267,7 @@ internal static unsafe partial class Module1
     }
 
     /// <summary>Constructs protocol statistics.</summary>
-    internal static Natives.OmneoNeighborDiscoveryProtocolStatistics* gpi(Natives.OmneoNeighborDiscoveryProtocolStatistics* self, uint transmitted, uint received, uint discarded, uint unrecognized, uint agedout, uint inserted, uint deleted)
+    internal static Natives.OmneoNeighborDiscoveryProtocolStatistics* ConstructProtocolStatistics(Natives.OmneoNeighborDiscoveryProtocolStatistics* self, uint transmitted, uint received, uint discarded, uint unrecognized, uint agedout, uint inserted, uint deleted)
     {
         self->m_transmitted = transmitted;
         self->m_received = received;
@@ -279,7 +279,7 @@ internal static unsafe partial class Module1
         return self;
     }
 
-    internal static bool gre(Natives.OmneoNeighborDiscoveryProtocolStatistics* lhs, Natives.OmneoNeighborDiscoveryProtocolStatistics* rhs)
+    internal static bool ProtocolStatisticsEqual(Natives.OmneoNeighborDiscoveryProtocolStatistics* lhs, Natives.OmneoNeighborDiscoveryProtocolStatistics* rhs)
     {
         return lhs->m_transmitted == rhs->m_transmitted && lhs->m_received == rhs->m_received && lhs->m_discarded == rhs->m_discarded
             && lhs->m_unrecognized == rhs->m_unrecognized && lhs->m_agedout == rhs->m_agedout && lhs->m_inserted == rhs->m_inserted
@@ -357,7 +357,7 @@ namespace Natives
 internal static unsafe partial class Module1
 {
     /// <summary>Constructs ARNI traffic counters.</summary>
-    internal static Natives.OmneoArniTraffic* giu(Natives.OmneoArniTraffic* self, uint rxTraffic, uint rxErrors, uint txTraffic, uint txErrors)
+    internal static Natives.OmneoArniTraffic* ConstructArniTraffic(Natives.OmneoArniTraffic* self, uint rxTraffic, uint rxErrors, uint txTraffic, uint txErrors)
     {
         *self = default(Natives.OmneoArniTraffic);
         self->m_rxTraffic = rxTraffic;
@@ -367,21 +367,21 @@ internal static unsafe partial class Module1
         return self;
     }
 
-    internal static bool gln(Natives.OmneoArniTraffic* lhs, Natives.OmneoArniTraffic* rhs)
+    internal static bool ArniTrafficEqual(Natives.OmneoArniTraffic* lhs, Natives.OmneoArniTraffic* rhs)
     {
         return lhs->m_rxTraffic == rhs->m_rxTraffic && lhs->m_rxErrors == rhs->m_rxErrors
             && lhs->m_txTraffic == rhs->m_txTraffic && lhs->m_txErrors == rhs->m_txErrors;
     }
 
     /// <summary>Constructs a DNS subdomain record.</summary>
-    internal static Natives.OmneoDnsSubdomain* ghu(Natives.OmneoDnsSubdomain* self, global::OcaString* ipAddress, global::OcaString* subdomain)
+    internal static Natives.OmneoDnsSubdomain* ConstructDnsSubdomain(Natives.OmneoDnsSubdomain* self, global::OcaString* ipAddress, global::OcaString* subdomain)
     {
         self->m_ipAddress = NativeModule.CopyString(ipAddress);
         self->m_subdomain = NativeModule.CopyString(subdomain);
         return self;
     }
 
-    internal static bool gox(Natives.OmneoDnsSubdomain* lhs, Natives.OmneoDnsSubdomain* rhs)
+    internal static bool DnsSubdomainsEqual(Natives.OmneoDnsSubdomain* lhs, Natives.OmneoDnsSubdomain* rhs)
     {
         return Marshal.PtrToStringUni(lhs->m_ipAddress) == Marshal.PtrToStringUni(rhs->m_ipAddress)
             && Marshal.PtrToStringUni(lhs->m_subdomain) == Marshal.PtrToStringUni(rhs->m_subdomain);

@@ -11,7 +11,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
         private unsafe OmneoNeighborDiscoveryLocalPort(global::Natives.OmneoNeighborDiscoveryLocalPort* value)
         {
             m_native = (global::Natives.OmneoNeighborDiscoveryLocalPort*)global::Module1.@new(80u);
-            m_native = global::Module1.chy(m_native, &value->m_localPort, value->m_portIndex, value->m_portDescription);
+            m_native = global::Module1.ConstructLocalPort(m_native, &value->m_localPort, value->m_portIndex, value->m_portDescription);
         }
 
         ~OmneoNeighborDiscoveryLocalPort()

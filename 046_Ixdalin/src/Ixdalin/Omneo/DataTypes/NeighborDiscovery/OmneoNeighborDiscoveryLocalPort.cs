@@ -26,7 +26,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
                 // The construction call runs only when allocation returned non-null, and its
                 // return value replaces m_native.
                 if (m_native != null)
-                    m_native = (global::Natives.OmneoNeighborDiscoveryLocalPort*)global::Module1.chy(m_native, portId.op_Implicit(), (byte)portIndex, (global::OcaString*)portDescription.op_Implicit());
+                    m_native = (global::Natives.OmneoNeighborDiscoveryLocalPort*)global::Module1.ConstructLocalPort(m_native, portId.op_Implicit(), (byte)portIndex, (global::OcaString*)portDescription.op_Implicit());
             }
             catch
             {
@@ -54,7 +54,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             try
             {
                 if (m_native != null)
-                    m_native = (global::Natives.OmneoNeighborDiscoveryLocalPort*)global::Module1.chy(m_native, portId.op_Implicit(), (byte)portIndex, (global::OcaString*)portDescription.op_Implicit());
+                    m_native = (global::Natives.OmneoNeighborDiscoveryLocalPort*)global::Module1.ConstructLocalPort(m_native, portId.op_Implicit(), (byte)portIndex, (global::OcaString*)portDescription.op_Implicit());
             }
             catch
             {
@@ -146,7 +146,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             if (null != (object)lhs)
             {
                 if (null != (object)rhs)
-                      result = global::Module1.grc(lhs.Native, rhs.Native);
+                      result = global::Module1.LocalPortsEqual(lhs.Native, rhs.Native);
             }
             else
             {

@@ -11,7 +11,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
         private unsafe OmneoNeighborDiscoveryProtocolStatistics(global::Natives.OmneoNeighborDiscoveryProtocolStatistics* value)
         {
             m_native = (global::Natives.OmneoNeighborDiscoveryProtocolStatistics*)global::Module1.@new(32u);
-            m_native = global::Module1.gpi(m_native, value->m_transmitted, value->m_received, value->m_discarded, value->m_unrecognized, value->m_agedout, value->m_inserted, value->m_deleted);
+            m_native = global::Module1.ConstructProtocolStatistics(m_native, value->m_transmitted, value->m_received, value->m_discarded, value->m_unrecognized, value->m_agedout, value->m_inserted, value->m_deleted);
         }
 
         ~OmneoNeighborDiscoveryProtocolStatistics()

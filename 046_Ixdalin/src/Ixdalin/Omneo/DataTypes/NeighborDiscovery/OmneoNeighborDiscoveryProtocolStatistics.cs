@@ -29,7 +29,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
                 // Counters go to the native call in the same order they are read: transmitted,
                 // received, discarded, unrecognized, agedout, inserted, deleted.
                 if (m_native != null)
-                    m_native = (global::Natives.OmneoNeighborDiscoveryProtocolStatistics*)global::Module1.gpi(m_native, (uint)transmitted, (uint)received, (uint)discarded, (uint)unrecognized, (uint)agedout, (uint)inserted, (uint)deleted);
+                    m_native = (global::Natives.OmneoNeighborDiscoveryProtocolStatistics*)global::Module1.ConstructProtocolStatistics(m_native, (uint)transmitted, (uint)received, (uint)discarded, (uint)unrecognized, (uint)agedout, (uint)inserted, (uint)deleted);
             }
             catch
             {
@@ -187,7 +187,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             if (null != (object)lhs)
             {
                 if (null != (object)rhs)
-                      result = global::Module1.gre(lhs.Native, rhs.Native);
+                      result = global::Module1.ProtocolStatisticsEqual(lhs.Native, rhs.Native);
             }
             else
             {

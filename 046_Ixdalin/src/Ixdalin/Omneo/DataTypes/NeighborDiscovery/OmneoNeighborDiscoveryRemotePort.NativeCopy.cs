@@ -18,7 +18,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
         private unsafe OmneoNeighborDiscoveryRemotePort(global::Natives.OmneoNeighborDiscoveryRemotePort* value)
         {
             m_native = (global::Natives.OmneoNeighborDiscoveryRemotePort*)global::Module1.@new(240u);
-            m_native = global::Module1.cio(m_native, value->m_secondsKnown, value->m_protocolType, &value->m_localPortID, &value->m_remoteChassisID, &value->m_remotePortID,
+            m_native = global::Module1.ConstructRemotePort(m_native, value->m_secondsKnown, value->m_protocolType, &value->m_localPortID, &value->m_remoteChassisID, &value->m_remotePortID,
                 value->m_remoteSystemName, value->m_remoteSystemDescription, value->m_remoteSystemManagementIP);
         }
 

@@ -29,7 +29,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             try
             {
                 if (m_native != null)
-                    m_native = (global::Natives.OmneoNeighborDiscoveryRemotePort*)global::Module1.cio(m_native, (ulong)secondsKnown, (global::Natives.OmneoNeighborDiscoveryProtocolType)protocolType, localPortId.op_Implicit(), remoteChassisId.op_Implicit(), remotePortId.op_Implicit(), (global::OcaString*)remoteSystemName.op_Implicit(), (global::OcaString*)remoteSystemDescription.op_Implicit(), (global::OcaString*)remoteSystemManagementIP.op_Implicit());
+                    m_native = (global::Natives.OmneoNeighborDiscoveryRemotePort*)global::Module1.ConstructRemotePort(m_native, (ulong)secondsKnown, (global::Natives.OmneoNeighborDiscoveryProtocolType)protocolType, localPortId.op_Implicit(), remoteChassisId.op_Implicit(), remotePortId.op_Implicit(), (global::OcaString*)remoteSystemName.op_Implicit(), (global::OcaString*)remoteSystemDescription.op_Implicit(), (global::OcaString*)remoteSystemManagementIP.op_Implicit());
             }
             catch
             {
@@ -69,7 +69,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             try
             {
                 if (m_native != null)
-                    m_native = (global::Natives.OmneoNeighborDiscoveryRemotePort*)global::Module1.cio(m_native, (ulong)secondsKnown, (global::Natives.OmneoNeighborDiscoveryProtocolType)protocolType, localPortId.op_Implicit(), remoteChassisId.op_Implicit(), remotePortId.op_Implicit(), (global::OcaString*)remoteSystemName.op_Implicit(), (global::OcaString*)remoteSystemDescription.op_Implicit(), (global::OcaString*)remoteSystemManagementIP.op_Implicit());
+                    m_native = (global::Natives.OmneoNeighborDiscoveryRemotePort*)global::Module1.ConstructRemotePort(m_native, (ulong)secondsKnown, (global::Natives.OmneoNeighborDiscoveryProtocolType)protocolType, localPortId.op_Implicit(), remoteChassisId.op_Implicit(), remotePortId.op_Implicit(), (global::OcaString*)remoteSystemName.op_Implicit(), (global::OcaString*)remoteSystemDescription.op_Implicit(), (global::OcaString*)remoteSystemManagementIP.op_Implicit());
             }
             catch
             {
@@ -207,7 +207,7 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
             if (null != (object)lhs)
             {
                 if (null != (object)rhs)
-                      result = global::Module1.gpm(lhs.Native, rhs.Native);
+                      result = global::Module1.RemotePortsEqual(lhs.Native, rhs.Native);
             }
             else
             {
