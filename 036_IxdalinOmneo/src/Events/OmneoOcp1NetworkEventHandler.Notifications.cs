@@ -11,8 +11,7 @@ namespace Ixdalin.Omneo.Events {
 		/// handler as sender.
 		/// </summary>
 		unsafe internal void OnCurrentDeviceTypeChanged(ushort sessionID, global::OcaBlob* context, uint emitterONo, OmneoDeviceType deviceType, Oca.Occ.DataTypes.EventSubscription.OcaPropertyChangeType changeType) {
-			OmneoCurrentDeviceTypeChangedEventArgs args = new OmneoCurrentDeviceTypeChangedEventArgs(sessionID, NativeModule.ToManagedBlob(context), emitterONo, deviceType, changeType);
-			raise_CurrentDeviceTypeChanged(this, args);
+			raise_CurrentDeviceTypeChanged(this, new OmneoCurrentDeviceTypeChangedEventArgs(sessionID, NativeModule.ToManagedBlob(context), emitterONo, deviceType, changeType));
 		}
 		/// <summary>
 		/// Releases the native part of the handler; this handler holds none.

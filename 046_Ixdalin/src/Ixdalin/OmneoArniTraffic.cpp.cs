@@ -115,16 +115,12 @@ namespace Ixdalin
 				}
 				public void GetObjectData(SerializationInfo info, StreamingContext context)
 				{
-					Oca.Occ.DataTypes.OcaUint32 rxTraffic = RxTraffic;
 					// Key names must match those read by the deserialization constructor, or
 					// GetValue throws on the round trip.
-					info.AddValue("RxTraffic", (object)(rxTraffic));
-					Oca.Occ.DataTypes.OcaUint32 rxErrors = RxErrors;
-					info.AddValue("RxErrors", (object)(rxErrors));
-					Oca.Occ.DataTypes.OcaUint32 txTraffic = TxTraffic;
-					info.AddValue("TxTraffic", (object)(txTraffic));
-					Oca.Occ.DataTypes.OcaUint32 txErrors = TxErrors;
-					info.AddValue("TxErrors", (object)(txErrors));
+					info.AddValue("RxTraffic", (object)RxTraffic);
+					info.AddValue("RxErrors", (object)RxErrors);
+					info.AddValue("TxTraffic", (object)TxTraffic);
+					info.AddValue("TxErrors", (object)TxErrors);
 				}
 				public unsafe global::Natives.OmneoArniTraffic* op_Implicit()
 				{

@@ -163,9 +163,7 @@ namespace Ixdalin.Omneo.DataTypes
         {
             unsafe
             {
-                OcaUint32 managedCrc;
-                managedCrc = this.Crc;
-                info.AddValue("Crc", (object)managedCrc);
+                info.AddValue("Crc", (object)this.Crc);
             }
         }
         

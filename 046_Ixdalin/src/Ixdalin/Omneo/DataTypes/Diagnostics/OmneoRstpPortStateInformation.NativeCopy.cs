@@ -24,8 +24,7 @@ namespace Ixdalin.Omneo.DataTypes.Diagnostics
         /// </summary>
         private unsafe OmneoRstpPortStateInformation(global::Natives.OmneoRstpPortStateInformation* value)
         {
-            global::Natives.OmneoRstpPortStateInformation* temp = (global::Natives.OmneoRstpPortStateInformation*)NativeModule.@new(28u);
-            m_native = NativeModule.ConstructOmneoRstpPortStateInformation(temp, value->m_linkUp, value->m_priority, value->m_state, value->m_portPathCost, value->m_portRole, value->m_secsSinceLastChange);
+            m_native = NativeModule.ConstructOmneoRstpPortStateInformation((global::Natives.OmneoRstpPortStateInformation*)NativeModule.@new(28u), value->m_linkUp, value->m_priority, value->m_state, value->m_portPathCost, value->m_portRole, value->m_secsSinceLastChange);
         }
 
         ~OmneoRstpPortStateInformation()

@@ -116,12 +116,9 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
 
         public void GetObjectData(SerializationInfo info, StreamingContext context)
         {
-            OmneoNeighborDiscoveryPortId portId = (OmneoNeighborDiscoveryPortId)PortId;
-            info.AddValue("PortId", (object)portId);
-            Oca.Occ.DataTypes.OcaUint8 portIndex = (Oca.Occ.DataTypes.OcaUint8)PortIndex;
-            info.AddValue("PortIndex", (object)portIndex);
-            Oca.Occ.DataTypes.OcaString portDescription = (Oca.Occ.DataTypes.OcaString)PortDescription;
-            info.AddValue("PortDescription", (object)portDescription);
+            info.AddValue("PortId", (object)PortId);
+            info.AddValue("PortIndex", (object)PortIndex);
+            info.AddValue("PortDescription", (object)PortDescription);
         }
 
         [SpecialName]

@@ -150,20 +150,13 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
 
         public void GetObjectData(SerializationInfo info, StreamingContext context)
         {
-            Oca.Occ.DataTypes.OcaUint32 transmitted = (Oca.Occ.DataTypes.OcaUint32)Transmitted;
-            info.AddValue("Transmitted", (object)transmitted);
-            Oca.Occ.DataTypes.OcaUint32 received = (Oca.Occ.DataTypes.OcaUint32)Received;
-            info.AddValue("Received", (object)received);
-            Oca.Occ.DataTypes.OcaUint32 discarded = (Oca.Occ.DataTypes.OcaUint32)Discarded;
-            info.AddValue("Discarded", (object)discarded);
-            Oca.Occ.DataTypes.OcaUint32 unrecognized = (Oca.Occ.DataTypes.OcaUint32)Unrecognized;
-            info.AddValue("Unrecognized", (object)unrecognized);
-            Oca.Occ.DataTypes.OcaUint32 agedout = (Oca.Occ.DataTypes.OcaUint32)Agedout;
-            info.AddValue("Agedout", (object)agedout);
-            Oca.Occ.DataTypes.OcaUint32 inserted = (Oca.Occ.DataTypes.OcaUint32)Inserted;
-            info.AddValue("Inserted", (object)inserted);
-            Oca.Occ.DataTypes.OcaUint32 deleted = (Oca.Occ.DataTypes.OcaUint32)Deleted;
-            info.AddValue("Deleted", (object)deleted);
+            info.AddValue("Transmitted", (object)Transmitted);
+            info.AddValue("Received", (object)Received);
+            info.AddValue("Discarded", (object)Discarded);
+            info.AddValue("Unrecognized", (object)Unrecognized);
+            info.AddValue("Agedout", (object)Agedout);
+            info.AddValue("Inserted", (object)Inserted);
+            info.AddValue("Deleted", (object)Deleted);
         }
 
         [SpecialName]

@@ -167,23 +167,15 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
 
         public unsafe void GetObjectData(SerializationInfo info, StreamingContext context)
         {
-            Oca.Occ.DataTypes.OcaUint64 secondsKnown = (Oca.Occ.DataTypes.OcaUint64)SecondsKnown;
-            info.AddValue("SecondsKnown", (object)secondsKnown);
+            info.AddValue("SecondsKnown", (object)SecondsKnown);
             // Reads the protocol type directly from the native record, as GetHashCode does.
-            OmneoNeighborDiscoveryProtocolType protocolType = (OmneoNeighborDiscoveryProtocolType)(m_native->m_protocolType);
-            info.AddValue("ProtocolType", (object)protocolType);
-            OmneoNeighborDiscoveryPortId localPortId = (OmneoNeighborDiscoveryPortId)LocalPortId;
-            info.AddValue("LocalPortID", (object)localPortId);
-            OmneoNeighborDiscoveryChassisId remoteChassisId = (OmneoNeighborDiscoveryChassisId)RemoteChassisId;
-            info.AddValue("RemoteChassisID", (object)remoteChassisId);
-            OmneoNeighborDiscoveryPortId remotePortId = (OmneoNeighborDiscoveryPortId)RemotePortId;
-            info.AddValue("RemotePortID", (object)remotePortId);
-            Oca.Occ.DataTypes.OcaString remoteSystemName = (Oca.Occ.DataTypes.OcaString)RemoteSystemName;
-            info.AddValue("RemoteSystemName", (object)remoteSystemName);
-            Oca.Occ.DataTypes.OcaString remoteSystemDescription = (Oca.Occ.DataTypes.OcaString)RemoteSystemDescription;
-            info.AddValue("RemoteSystemDescription", (object)remoteSystemDescription);
-            Oca.Occ.DataTypes.OcaString remoteSystemManagementIP = (Oca.Occ.DataTypes.OcaString)RemoteSystemManagementIP;
-            info.AddValue("RemoteSystemManagementIP", (object)remoteSystemManagementIP);
+            info.AddValue("ProtocolType", (object)(OmneoNeighborDiscoveryProtocolType)(m_native->m_protocolType));
+            info.AddValue("LocalPortID", (object)LocalPortId);
+            info.AddValue("RemoteChassisID", (object)RemoteChassisId);
+            info.AddValue("RemotePortID", (object)RemotePortId);
+            info.AddValue("RemoteSystemName", (object)RemoteSystemName);
+            info.AddValue("RemoteSystemDescription", (object)RemoteSystemDescription);
+            info.AddValue("RemoteSystemManagementIP", (object)RemoteSystemManagementIP);
         }
 
         [SpecialName]
