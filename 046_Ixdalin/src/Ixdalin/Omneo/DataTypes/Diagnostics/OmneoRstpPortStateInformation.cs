@@ -109,10 +109,8 @@ namespace Ixdalin.Omneo.DataTypes.Diagnostics
                 unsafe
                 {
                     OmneoRstpPortState retVal;
-                    global::Natives.OmneoRstpPortState p0;
                     
-                    p0 = m_native->m_state;
-                    retVal = (OmneoRstpPortState)p0;
+                    retVal = (OmneoRstpPortState)m_native->m_state;
                     GC.KeepAlive(this);
                     return retVal;
                 }
@@ -139,10 +137,8 @@ namespace Ixdalin.Omneo.DataTypes.Diagnostics
                 unsafe
                 {
                     OmneoRstpPortRole retVal;
-                    global::Natives.OmneoRstpPortRole p0;
                     
-                    p0 = m_native->m_portRole;
-                    retVal = (OmneoRstpPortRole)p0;
+                    retVal = (OmneoRstpPortRole)m_native->m_portRole;
                     GC.KeepAlive(this);
                     return retVal;
                 }

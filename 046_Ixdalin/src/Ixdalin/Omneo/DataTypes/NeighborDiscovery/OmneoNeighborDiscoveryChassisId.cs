@@ -110,12 +110,10 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
                 unsafe
                 {
                     OmneoNeighborDiscoveryChassisIdSubType retVal;
-                    global::Natives.OmneoNeighborDiscoveryChassisIdSubType p0;
                     
                     // The native subtype is cast straight to the managed enum, so both enums must
                     // keep the same numeric values.
-                    p0 = m_native->m_chassis_id_subtype;
-                    retVal = (OmneoNeighborDiscoveryChassisIdSubType)p0;
+                    retVal = (OmneoNeighborDiscoveryChassisIdSubType)m_native->m_chassis_id_subtype;
                     GC.KeepAlive(this);
                     return retVal;
                 }

@@ -110,12 +110,10 @@ namespace Ixdalin.Omneo.DataTypes.NeighborDiscovery
                 unsafe
                 {
                     OmneoNeighborDiscoveryPortIdSubType retVal;
-                    global::Natives.OmneoNeighborDiscoveryPortIdSubType p0;
                     
                     // The native subtype is cast straight to the managed enum, so both enums must
                     // keep the same numeric values.
-                    p0 = m_native->m_port_id_subtype;
-                    retVal = (OmneoNeighborDiscoveryPortIdSubType)p0;
+                    retVal = (OmneoNeighborDiscoveryPortIdSubType)m_native->m_port_id_subtype;
                     GC.KeepAlive(this);
                     return retVal;
                 }
