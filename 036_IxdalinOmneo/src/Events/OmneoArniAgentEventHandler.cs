@@ -98,15 +98,15 @@ protected override void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
  /// <summary>
 /// Raises event MemoryUtilization
 /// </summary>
-/// <param name="value0">event sender object</param>
-/// <param name="value1">event arguments</param>
+/// <param name="sender">event sender object</param>
+/// <param name="e">event arguments</param>
 [System.Runtime.CompilerServices.SpecialName]
-protected void raise_MemoryUtilization(object value0, OmneoMemoryUtilizationEventArgs value1)
+protected void raise_MemoryUtilization(object sender, OmneoMemoryUtilizationEventArgs e)
 {
   // The field is copied to a local first, so an unsubscribe on another thread between the check
   // and the call cannot cause a null invocation.
   EventHandler<OmneoMemoryUtilizationEventArgs> evt = m_memoryUtilizationHandler;
-  if (null != evt) evt(value0, value1);
+  if (null != evt) evt(sender, e);
 }
 
         /// <summary>
@@ -132,14 +132,14 @@ protected void raise_MemoryUtilization(object value0, OmneoMemoryUtilizationEven
  /// <summary>
 /// Raises event DnsUtilization
 /// </summary>
-/// <param name="value0">event sender object</param>
-/// <param name="value1">event arguments</param>
+/// <param name="sender">event sender object</param>
+/// <param name="e">event arguments</param>
 [System.Runtime.CompilerServices.SpecialName]
-protected void raise_DnsUtilization(object value0, OmneoDnsUtilizationEventArgs value1)
+protected void raise_DnsUtilization(object sender, OmneoDnsUtilizationEventArgs e)
 {
   // A local snapshot is taken, so the null check and the call see the same delegate.
   EventHandler<OmneoDnsUtilizationEventArgs> evt = m_dnsUtilizationHandler;
-  if (null != evt) evt(value0, value1);
+  if (null != evt) evt(sender, e);
 }
 
         /// <summary>
@@ -165,14 +165,14 @@ protected void raise_DnsUtilization(object value0, OmneoDnsUtilizationEventArgs 
  /// <summary>
 /// Raises event NodeNameInformationChanged
 /// </summary>
-/// <param name="value0">event sender object</param>
-/// <param name="value1">event arguments</param>
+/// <param name="sender">event sender object</param>
+/// <param name="e">event arguments</param>
 [System.Runtime.CompilerServices.SpecialName]
-protected void raise_NodeNameInformationChanged(object value0, OmneoNodeNameInformationChangedEventArgs value1)
+protected void raise_NodeNameInformationChanged(object sender, OmneoNodeNameInformationChangedEventArgs e)
 {
   // Handlers run on the calling thread; an exception from one handler stops the rest of the list.
   EventHandler<OmneoNodeNameInformationChangedEventArgs> evt = m_nodeNameInformationChangedHandler;
-  if (null != evt) evt(value0, value1);
+  if (null != evt) evt(sender, e);
 }
 
         /// <summary>
@@ -198,14 +198,14 @@ protected void raise_NodeNameInformationChanged(object value0, OmneoNodeNameInfo
  /// <summary>
 /// Raises event DomainNameInformationChanged
 /// </summary>
-/// <param name="value0">event sender object</param>
-/// <param name="value1">event arguments</param>
+/// <param name="sender">event sender object</param>
+/// <param name="e">event arguments</param>
 [System.Runtime.CompilerServices.SpecialName]
-protected void raise_DomainNameInformationChanged(object value0, OmneoDomainNameInformationChangedEventArgs value1)
+protected void raise_DomainNameInformationChanged(object sender, OmneoDomainNameInformationChangedEventArgs e)
 {
   // The snapshot guards against the handler being removed during the raise.
   EventHandler<OmneoDomainNameInformationChangedEventArgs> evt = m_domainNameInformationChangedHandler;
-  if (null != evt) evt(value0, value1);
+  if (null != evt) evt(sender, e);
 }
 
         /// <summary>
@@ -231,14 +231,14 @@ protected void raise_DomainNameInformationChanged(object value0, OmneoDomainName
  /// <summary>
 /// Raises event PtpInformationChanged
 /// </summary>
-/// <param name="value0">event sender object</param>
-/// <param name="value1">event arguments</param>
+/// <param name="sender">event sender object</param>
+/// <param name="e">event arguments</param>
 [System.Runtime.CompilerServices.SpecialName]
-protected void raise_PtpInformationChanged(object value0, OmneoPtpInformationChangedEventArgs value1)
+protected void raise_PtpInformationChanged(object sender, OmneoPtpInformationChangedEventArgs e)
 {
   // Raising with no subscribers does nothing.
   EventHandler<OmneoPtpInformationChangedEventArgs> evt = m_ptpInformationChangedHandler;
-  if (null != evt) evt(value0, value1);
+  if (null != evt) evt(sender, e);
 }
 
 
@@ -265,14 +265,14 @@ protected void raise_PtpInformationChanged(object value0, OmneoPtpInformationCha
  /// <summary>
 /// Raises event DnsInformationChanged
 /// </summary>
-/// <param name="value0">event sender object</param>
-/// <param name="value1">event arguments</param>
+/// <param name="sender">event sender object</param>
+/// <param name="e">event arguments</param>
 [System.Runtime.CompilerServices.SpecialName]
-protected void raise_DnsInformationChanged(object value0, OmneoDnsInformationChangedEventArgs value1)
+protected void raise_DnsInformationChanged(object sender, OmneoDnsInformationChangedEventArgs e)
 {
   // The snapshot keeps the null check and the invocation consistent across threads.
   EventHandler<OmneoDnsInformationChangedEventArgs> evt = m_dnsInformationChangedHandler;
-  if (null != evt) evt(value0, value1);
+  if (null != evt) evt(sender, e);
 }
 
         /// <summary>

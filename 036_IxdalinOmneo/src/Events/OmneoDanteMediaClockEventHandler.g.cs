@@ -36,12 +36,12 @@ namespace Ixdalin.Omneo.Events
         }
         [SpecialName]
         protected void raise_SubdomainNameChanged(
-                        object value0,
-                        OmneoSubdomainNameChangedEventArgs value1)
+                        object sender,
+                        OmneoSubdomainNameChangedEventArgs e)
         {
             EventHandler<OmneoSubdomainNameChangedEventArgs> handler = this.m_SubdomainNameChanged;
             if (null != handler)
-                handler(value0, value1);
+                handler(sender, e);
         }
         [HandleProcessCorruptedStateExceptions]
         protected override unsafe void Dispose(

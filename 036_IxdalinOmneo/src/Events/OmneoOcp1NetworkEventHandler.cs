@@ -26,12 +26,12 @@ namespace Ixdalin.Omneo.Events {
 			}
 		}
 		[SpecialName]
-		protected void raise_CurrentDeviceTypeChanged(object value0, OmneoCurrentDeviceTypeChangedEventArgs value1) {
+		protected void raise_CurrentDeviceTypeChanged(object sender, OmneoCurrentDeviceTypeChangedEventArgs e) {
 			// Copying the field to a local first means an unsubscribe on another thread after the
 			// null check cannot leave a null delegate to be invoked.
 			EventHandler<OmneoCurrentDeviceTypeChangedEventArgs> ev_CurrentDeviceTypeChanged = currentDeviceTypeChangedHandler;
 			if (ev_CurrentDeviceTypeChanged != null) {
-				ev_CurrentDeviceTypeChanged(value0, value1);
+				ev_CurrentDeviceTypeChanged(sender, e);
 			}
 		}
 		/// <summary>

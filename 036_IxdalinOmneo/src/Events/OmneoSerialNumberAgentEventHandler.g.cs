@@ -36,12 +36,12 @@ namespace Ixdalin.Omneo.Events
         }
         [SpecialName]
         protected void raise_SerialNumberChanged(
-                        object value0,
-                        OmneoSerialNumberEventArgs value1)
+                        object sender,
+                        OmneoSerialNumberEventArgs e)
         {
             EventHandler<OmneoSerialNumberEventArgs> handler = this.m_SerialNumberChanged;
             if (null != handler)
-                handler(value0, value1);
+                handler(sender, e);
         }
         [HandleProcessCorruptedStateExceptions]
         protected override unsafe void Dispose(

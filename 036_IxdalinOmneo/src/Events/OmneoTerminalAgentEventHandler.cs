@@ -24,12 +24,12 @@ namespace Ixdalin.Omneo.Events {
 			}
 		}
 		[SpecialName]
-		protected void raise_CommandResponse(object value0, OmneoTerminalEventArgs value1) {
+		protected void raise_CommandResponse(object sender, OmneoTerminalEventArgs e) {
 			// A snapshot of the delegate is taken so the null check and the invocation see the
 			// same list of subscribers.
 			EventHandler<OmneoTerminalEventArgs> ev_CommandResponse = commandResponseHandler;
 			if (ev_CommandResponse != null) {
-				ev_CommandResponse(value0, value1);
+				ev_CommandResponse(sender, e);
 			}
 		}
 		/// <summary>

@@ -96,15 +96,15 @@ protected override void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
  /// <summary>
 /// Raises event NeighborsChanged
 /// </summary>
-/// <param name="value0">event sender object</param>
-/// <param name="value1">event arguments</param>
+/// <param name="sender">event sender object</param>
+/// <param name="e">event arguments</param>
 [System.Runtime.CompilerServices.SpecialName]
-protected void raise_NeighborsChanged(object value0, OmneoNeighborsChangedEventArgs value1)
+protected void raise_NeighborsChanged(object sender, OmneoNeighborsChangedEventArgs e)
 {
   // The local copy prevents a null call if the last handler is removed between the check and the
   // call.
   EventHandler<OmneoNeighborsChangedEventArgs> evt = m_neighborsChangedHandler;
-  if (null != evt) evt(value0, value1);
+  if (null != evt) evt(sender, e);
 }
 
         /// <summary>
@@ -130,14 +130,14 @@ protected void raise_NeighborsChanged(object value0, OmneoNeighborsChangedEventA
  /// <summary>
 /// Raises event IsOverflowChanged
 /// </summary>
-/// <param name="value0">event sender object</param>
-/// <param name="value1">event arguments</param>
+/// <param name="sender">event sender object</param>
+/// <param name="e">event arguments</param>
 [System.Runtime.CompilerServices.SpecialName]
-protected void raise_IsOverflowChanged(object value0, OmneoIsOverflowChangedEventArgs value1)
+protected void raise_IsOverflowChanged(object sender, OmneoIsOverflowChangedEventArgs e)
 {
   // The snapshot keeps the null check and the invocation consistent across threads.
   EventHandler<OmneoIsOverflowChangedEventArgs> evt = m_isOverflowChangedHandler;
-  if (null != evt) evt(value0, value1);
+  if (null != evt) evt(sender, e);
 }
 
         /// <summary>
@@ -163,14 +163,14 @@ protected void raise_IsOverflowChanged(object value0, OmneoIsOverflowChangedEven
  /// <summary>
 /// Raises event LocalPortsChanged
 /// </summary>
-/// <param name="value0">event sender object</param>
-/// <param name="value1">event arguments</param>
+/// <param name="sender">event sender object</param>
+/// <param name="e">event arguments</param>
 [System.Runtime.CompilerServices.SpecialName]
-protected void raise_LocalPortsChanged(object value0, OmneoLocalPortsChangedEventArgs value1)
+protected void raise_LocalPortsChanged(object sender, OmneoLocalPortsChangedEventArgs e)
 {
   // Raising with no subscribers does nothing.
   EventHandler<OmneoLocalPortsChangedEventArgs> evt = m_localPortsChangedHandler;
-  if (null != evt) evt(value0, value1);
+  if (null != evt) evt(sender, e);
 }
 
 
