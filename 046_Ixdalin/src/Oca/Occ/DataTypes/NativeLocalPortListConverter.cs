@@ -15,8 +15,7 @@ namespace Oca.Occ.DataTypes
             // 240-byte span gives 3 ports.
             for (ushort i = 0; i < (ushort)(((byte*)native->m_end - (byte*)native->m_begin) / 80); i++)
             {
-                var value = (global::Natives.OmneoNeighborDiscoveryLocalPort*)((byte*)native->m_begin + i * 80);
-                list.Add((Ixdalin.Omneo.DataTypes.NeighborDiscovery.OmneoNeighborDiscoveryLocalPort)value);
+                list.Add((Ixdalin.Omneo.DataTypes.NeighborDiscovery.OmneoNeighborDiscoveryLocalPort)(global::Natives.OmneoNeighborDiscoveryLocalPort*)((byte*)native->m_begin + i * 80));
             }
             return new ReadOnlyCollection<Ixdalin.Omneo.DataTypes.NeighborDiscovery.OmneoNeighborDiscoveryLocalPort>(list);
         }

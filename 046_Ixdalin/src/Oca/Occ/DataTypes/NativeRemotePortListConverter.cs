@@ -10,8 +10,7 @@ namespace Oca.Occ.DataTypes
             // Count is the byte span divided by 240; for example, 480 bytes gives 2 ports.
             for (ushort i = 0; i < (ushort)(((byte*)native->m_end - (byte*)native->m_begin) / 240); i++)
             {
-                var value = (global::Natives.OmneoNeighborDiscoveryRemotePort*)((byte*)native->m_begin + i * 240);
-                list.Add((Ixdalin.Omneo.DataTypes.NeighborDiscovery.OmneoNeighborDiscoveryRemotePort)value);
+                list.Add((Ixdalin.Omneo.DataTypes.NeighborDiscovery.OmneoNeighborDiscoveryRemotePort)(global::Natives.OmneoNeighborDiscoveryRemotePort*)((byte*)native->m_begin + i * 240));
             }
             return new ReadOnlyCollection<Ixdalin.Omneo.DataTypes.NeighborDiscovery.OmneoNeighborDiscoveryRemotePort>(list);
         }

@@ -26,7 +26,7 @@ namespace Oca.Occ.DataTypes
                 {
                     // Each wrapper is built from a pointer into the native array, so its lifetime
                     // is tied to that list's storage.
-                    list.Add((OmneoRstpPortStateInformation)(global::Natives.OmneoRstpPortStateInformation*)(itemArray + index));
+                    list.Add((OmneoRstpPortStateInformation)(itemArray + index));
                 }
             }
             return new ReadOnlyCollection<OmneoRstpPortStateInformation>(list);
