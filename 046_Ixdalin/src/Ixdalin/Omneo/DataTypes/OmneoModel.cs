@@ -17,8 +17,7 @@ namespace Ixdalin.Omneo.DataTypes
         	// The 32-bit model id is OR'd into the low bits of a fixed 64-bit base. For example,
         	// model id 7 yields the base value plus 7, because the base has no bits set in its low
         	// 32 bits.
-        	OcaModelGUID guid = new Oca.Occ.DataTypes.Management.OcaModelGUID((OcaUint64)((uint)modelId | 31078383353856ul));
-        	return guid;
+        	return new Oca.Occ.DataTypes.Management.OcaModelGUID((OcaUint64)((uint)modelId | 31078383353856ul));
         }
 
         /// <summary>
