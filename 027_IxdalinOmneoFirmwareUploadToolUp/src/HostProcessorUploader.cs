@@ -1665,9 +1665,9 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.HostProcessor
                         // A secure connection always uses the port one above the advertised 9470,
                         // so a discovered 9470 is mapped to 9471 only when Secure is set;
                         // otherwise the advertised port is taken as is.
-                        if (9470 == devicePort && m_secure)
+                        if (OcpConstants.INSECURE_CONNECTION_PORT == devicePort && m_secure)
                         {
-                            devicePort = 9471;
+                            devicePort = OcpConstants.SECURE_CONNECTION_PORT;
                         }
                         if (devicePort != Port)
                         {

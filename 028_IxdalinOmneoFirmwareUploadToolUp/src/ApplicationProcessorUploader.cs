@@ -1340,9 +1340,9 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.ApplicationProcessor
                 ushort port = e.Port;
                 // A secure session moves the discovered port 9470 to 9471. Every other port is
                 // used as reported.
-                if ((9470 == port) && (m_secure))
+                if ((OcpConstants.INSECURE_CONNECTION_PORT == port) && (m_secure))
                 {
-                    port = 9471;
+                    port = OcpConstants.SECURE_CONNECTION_PORT;
                 }
 
                 if (port != Port)

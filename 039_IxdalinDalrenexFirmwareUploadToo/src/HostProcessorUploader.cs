@@ -1563,9 +1563,9 @@ namespace Ixdalin.Dalrenex.FirmwareUploadTool.Upload.HostProcessor
                     // With Secure set, an announced 9470 is replaced by 9471 before the
                     // comparison. Without this, every discovery would move a secure upload onto
                     // the announced port.
-                    if ((9470 == newPort) && m_secure)
+                    if ((OcpConstants.INSECURE_CONNECTION_PORT == newPort) && m_secure)
                     {
-                        newPort = 9471;
+                        newPort = OcpConstants.SECURE_CONNECTION_PORT;
                     }
                     if (newPort != Port)
                     {

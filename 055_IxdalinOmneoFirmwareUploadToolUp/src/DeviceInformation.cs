@@ -187,7 +187,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                         // For a secure connection the reported port is moved up by one whenever it
                         // is not already 9471, so 9470 becomes 9471 and any other port p becomes p
                         // + 1; the adjusted port is what gets stored on the resulting device.
-                        if (9470 == port || 9471 != port)
+                        if (OcpConstants.INSECURE_CONNECTION_PORT == port || OcpConstants.SECURE_CONNECTION_PORT != port)
                         {
                             port++;     // Since IMX we have the SecurePort connection point as the first discovered _ocp or _ocp-updt -> Port 9470..71 reserved
                         }
@@ -261,9 +261,9 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload
                     // The reserved pair 9470/9471 maps straight to plain or secure; any other port
                     // is treated as the plain port, with the secure port one above it (for example
                     // 5000 plain, 5001 secure).
-                    if (9470 == port || 9471 == port)
+                    if (OcpConstants.INSECURE_CONNECTION_PORT == port || OcpConstants.SECURE_CONNECTION_PORT == port)
                     {
-                        connectPort = (ushort) (bSecure ? 9471 : 9470);
+                        connectPort = bSecure ? OcpConstants.SECURE_CONNECTION_PORT : OcpConstants.INSECURE_CONNECTION_PORT;
                     }
                     else
                     {
