@@ -240,8 +240,6 @@ namespace Ixdalin.Omneo.Helpers
                 !end.IsMultiCastAddress() &&
                 !end.IsReservedAddress())
             {
-                // [OMNEO-2962] Merged the checking routines.
-
                 // real logic for valid is negation of invalid..
                 valid = true;
                 // check if valid class and class in between the range
