@@ -57,7 +57,7 @@ namespace Ixdalin.Omneo.Helpers
 
 		public T Dequeue()
 		{
-			return Dequeue(-1);
+			return Dequeue(Timeout.Infinite);
 		}
 
 		public object Dequeue(TimeSpan timeout)

@@ -212,7 +212,7 @@ namespace Ixdalin.Omneo.Helpers.Tftp
                         IPEndPoint endpoint = request.EndPoint;
 
                         // The file must fit into the range of block numbers
-                        if (request.Data.Length < 65535 * blockSize)
+                        if (request.Data.Length < ushort.MaxValue * blockSize)
                         {
                             if (request.Options.Count > 0)
                             {

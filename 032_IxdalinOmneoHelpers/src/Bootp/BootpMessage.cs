@@ -247,7 +247,7 @@ namespace Ixdalin.Omneo.Helpers.Bootp
 			w.Write((ushort)SecondsBooting);
 
 			// Mask undefined bits from flags
-			w.Write((ushort)((int)Flags & 0x8000));
+			w.Write((ushort)((int)Flags & (int)MessageFlags.ALL_VALID_FLAGS));
 
 			// Addresses must be IPv4, because each field is 4 bytes. A null address is written as
 			// 0.0.0.0.

@@ -12,7 +12,7 @@ namespace Ixdalin.Omneo.Helpers.Bootp
 		/// <summary>
 		/// 64 zero bytes that fill the whole vendor area when there is nothing to send.
 		/// </summary>
-		internal static readonly byte[] EMPTY_OPTIONS = new byte[64];
+		internal static readonly byte[] EMPTY_OPTIONS = new byte[VENDOR_BYTES_LENGTH];
 
 		#region Fields
 		private const int VENDOR_BYTES_LENGTH = 64;
