@@ -89,7 +89,7 @@ namespace Ixdalin.Omneo.FirmwareImageHandling
                 // For version 5 and up the encrypted bytes are kept even when only headers are
                 // loaded, because signature verification re-serializes every image. The caller
                 // clears them afterwards.
-                if (firmwareFileVersion >= 5)
+                if (firmwareFileVersion >= FirmwareImageFile.FIRST_SIGNED_ENCRYPTED_VERSION)
                 {
                     // Reads Size + 16 bytes: the ciphertext followed by the IV. ReadBytes returns
                     // fewer bytes rather than throwing if the stream ends early.
@@ -103,7 +103,7 @@ namespace Ixdalin.Omneo.FirmwareImageHandling
             }
             else
             {
-                if (firmwareFileVersion >= 5)
+                if (firmwareFileVersion >= FirmwareImageFile.FIRST_SIGNED_ENCRYPTED_VERSION)
                 {
                     m_secureData = reader.ReadBytes(m_header.Size + IV_LENGTH);
                 }
