@@ -143,9 +143,7 @@ namespace Ixdalin.Omneo.FirmwareImageHandling
 
                 // The model id is cast to 32 bits, so only its low 32 bits select the decryption
                 // key.
-                bool rval = BC.CryptoFirmwareUtilitiesPublic.DecryptDataForModelID(inputData, (UInt32)m_header.ModelId, out m_data, inputIv);
-
-                if (!rval)
+                if (!BC.CryptoFirmwareUtilitiesPublic.DecryptDataForModelID(inputData, (UInt32)m_header.ModelId, out m_data, inputIv))
                 {
                     throw new ArgumentException("Failed to decrypt data");
                 }

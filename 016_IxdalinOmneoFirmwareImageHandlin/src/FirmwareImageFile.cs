@@ -86,9 +86,7 @@ namespace Ixdalin.Omneo.FirmwareImageHandling
         public static FirmwareImageFile Load(String fileName)
         {
             // Full load: image data is read and CRCs are checked.
-            FirmwareImageFile image = Load(fileName, false);
-
-            return image;
+            return Load(fileName, false);
         }
 
         /// <summary>
