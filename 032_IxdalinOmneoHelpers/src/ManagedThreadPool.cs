@@ -52,10 +52,10 @@ namespace Ixdalin.Omneo.Helpers
 				}
 			}
 
-            public MethodMessage(MethodToInvoke m, object[] a)
+            public MethodMessage(MethodToInvoke method, object[] args)
             {
-                m_method = m;
-                m_args = a;
+                m_method = method;
+                m_args = args;
             }
         }
 
@@ -277,27 +277,27 @@ namespace Ixdalin.Omneo.Helpers
         		m_methodsSemaphore.WaitOne();
 
         		// This is needed because the close may be called at the same time as the dequeue.
-				MethodMessage e = null;
+				MethodMessage message = null;
 
                 try
                 {
-                    e = m_waitingQ.Dequeue();
+                    message = m_waitingQ.Dequeue();
                 }
                 catch (InvalidOperationException)
                 {
                     // Ignore.  It is acceptable but unlikely that if this
                     // is hit during close if this thread is closed at the same
                     // time as the destruction of all of its thread objects.
-                    e = null;
+                    message = null;
                 }
 
 				// If the message is dropped here the slot taken above is released again.
-				if ((null != e) && !m_bClosed && !m_bPreparingForClose)
+				if ((null != message) && !m_bClosed && !m_bPreparingForClose)
 				{
 					// We dequeue a method and now we want to execute it on its own thread.
-					Thread n = new Thread(new ParameterizedThreadStart(ExecuteThread));
-					n.Name = "ManagedThreadPoolThread";
-					e.RunningThread = n;
+					Thread workerThread = new Thread(new ParameterizedThreadStart(ExecuteThread));
+					workerThread.Name = "ManagedThreadPoolThread";
+					message.RunningThread = workerThread;
 					
 					bool lockTaken = false;
 					try
@@ -305,7 +305,7 @@ namespace Ixdalin.Omneo.Helpers
                         Monitor.Enter(m_locker, ref lockTaken);
 						// Registered before Start so the worker's own Remove can never run before
 						// the Add.
-						m_workerThreads.Add(n);
+						m_workerThreads.Add(workerThread);
 					}
 					finally
 					{
@@ -316,7 +316,7 @@ namespace Ixdalin.Omneo.Helpers
 						}
 					}
 
-					n.Start(e);
+					workerThread.Start(message);
 					
 				}
 				else
