@@ -28,12 +28,12 @@ namespace Ixdalin.Omneo.Helpers.Bootp
 		public string ReadString(int maxLength)
 		{
 			StringBuilder builder = new StringBuilder(maxLength);
-			bool done = true;
+			bool reading = true;
 			int count = 0;
 			// The increment still runs on the pass that reads the NUL, so count equals bytes
 			// consumed. For example, "abc" then a NUL in a 64-byte field reads 4 bytes and then
 			// skips 60.
-			for ( ;  done && count < maxLength;  count++ )
+			for ( ;  reading && count < maxLength;  count++ )
 			{
 				byte character = ReadByte();
                 if (character != 0)
@@ -42,7 +42,7 @@ namespace Ixdalin.Omneo.Helpers.Bootp
                 }
                 else
                 {
-                    done = false;
+                    reading = false;
                 }
 			}
 

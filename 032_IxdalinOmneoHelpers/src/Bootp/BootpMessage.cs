@@ -172,44 +172,44 @@ namespace Ixdalin.Omneo.Helpers.Bootp
 			// Unlike Marshal, undefined flag bits are kept as received.
 			m_flags = (MessageFlags) r.ReadUInt16();
 
-			byte[] clientAddressBytes = r.ReadBytes(IP_ADDRESS_LENGTH);
-			if ( IsUnknownAddress (clientAddressBytes) || IPAddress.Broadcast.Equals(new IPAddress(clientAddressBytes)) )
+			byte[] addressBytes = r.ReadBytes(IP_ADDRESS_LENGTH);
+			if ( IsUnknownAddress (addressBytes) || IPAddress.Broadcast.Equals(new IPAddress(addressBytes)) )
 			{
 				SetClientAddress(null);
 			}
 			else
 			{
-				SetClientAddress(new IPAddress(clientAddressBytes));
+				SetClientAddress(new IPAddress(addressBytes));
 			}
 
-			clientAddressBytes = r.ReadBytes(IP_ADDRESS_LENGTH);
-			if ( IsUnknownAddress (clientAddressBytes) || IPAddress.Broadcast.Equals(new IPAddress(clientAddressBytes)) )
+			addressBytes = r.ReadBytes(IP_ADDRESS_LENGTH);
+			if ( IsUnknownAddress (addressBytes) || IPAddress.Broadcast.Equals(new IPAddress(addressBytes)) )
 			{
 				SetAssignedClientAddress(null);
 			}
 			else
 			{
-				SetAssignedClientAddress(new IPAddress(clientAddressBytes));
+				SetAssignedClientAddress(new IPAddress(addressBytes));
 			}
 
-			clientAddressBytes = r.ReadBytes(IP_ADDRESS_LENGTH);
-			if ( IsUnknownAddress (clientAddressBytes) || IPAddress.Broadcast.Equals(new IPAddress(clientAddressBytes)) )
+			addressBytes = r.ReadBytes(IP_ADDRESS_LENGTH);
+			if ( IsUnknownAddress (addressBytes) || IPAddress.Broadcast.Equals(new IPAddress(addressBytes)) )
 			{
 				SetServerAddress(null);
 			}
 			else
 			{
-				SetServerAddress(new IPAddress(clientAddressBytes));
+				SetServerAddress(new IPAddress(addressBytes));
 			}
 
-			clientAddressBytes = r.ReadBytes(IP_ADDRESS_LENGTH);
-			if ( IsUnknownAddress (clientAddressBytes) || IPAddress.Broadcast.Equals(new IPAddress(clientAddressBytes)) )
+			addressBytes = r.ReadBytes(IP_ADDRESS_LENGTH);
+			if ( IsUnknownAddress (addressBytes) || IPAddress.Broadcast.Equals(new IPAddress(addressBytes)) )
 			{
 				SetGatewayAddress(null);
 			}
 			else
 			{
-				SetGatewayAddress(new IPAddress(clientAddressBytes));
+				SetGatewayAddress(new IPAddress(addressBytes));
 			}
 
 			byte[] hardwareAddress = r.ReadBytes(addressLength);

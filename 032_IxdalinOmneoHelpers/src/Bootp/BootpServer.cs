@@ -423,14 +423,14 @@ namespace Ixdalin.Omneo.Helpers.Bootp
         /// </summary>
         bool IsAddressFreeAndInRange(IPAddress address)
         {
-            bool found = true;
+            bool freeAndInRange = true;
 
             if (address != null)
             {
                 // Make sure it isn't our own address
                 if (this.m_ipAddress.Equals(address))
                 {
-                    found = false;
+                    freeAndInRange = false;
                 }
                 else
                 {
@@ -471,23 +471,23 @@ namespace Ixdalin.Omneo.Helpers.Bootp
                         {
                             if (data.IPAddress.Equals(address))
                             {
-                                found = false;
+                                freeAndInRange = false;
                                 break;
                             }
                         }
                     }
                     else
                     {
-                        found = false;                      
+                        freeAndInRange = false;                      
                     }
                 }
             }
             else
             {
-                found = false;
+                freeAndInRange = false;
             }
 
-            return found;
+            return freeAndInRange;
         }
 
         /// <summary>
@@ -577,11 +577,11 @@ namespace Ixdalin.Omneo.Helpers.Bootp
 
                 if (clientAddress[3] != 0 && clientAddress[3] != 255)
                 {
-                    IPAddress tmp = new IPAddress(clientAddress);
+                    IPAddress candidateAddress = new IPAddress(clientAddress);
 
-                    if (IsAddressFreeAndInRange(tmp))
+                    if (IsAddressFreeAndInRange(candidateAddress))
                     {
-                        address = tmp;
+                        address = candidateAddress;
                     }
                 }
 
