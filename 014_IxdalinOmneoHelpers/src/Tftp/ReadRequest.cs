@@ -75,11 +75,11 @@ namespace Ixdalin.Omneo.Helpers.Tftp
         {
             bool retVal = false;
 
-            var sessionInfo = obj as ReadRequest;
-            if (sessionInfo != null)
+            var other = obj as ReadRequest;
+            if (other != null)
             {
-                retVal = sessionInfo.EndPoint.Equals(m_ipEndPoint) && 
-                         sessionInfo.FileName.Equals(m_fileName);
+                retVal = other.EndPoint.Equals(m_ipEndPoint) && 
+                         other.FileName.Equals(m_fileName);
             }
 
             return retVal;

@@ -100,13 +100,13 @@ namespace Ixdalin.Omneo.Helpers.Tftp
         /// <summary>
         /// Second constructor overload of the TftpErrorMessage constructor
         /// </summary>
-        /// <param name="err">The error code to associate with the error</param>
-        /// <param name="mess">Error message</param>
-        public TftpErrorMessage(ErrorCode err, string mess)
+        /// <param name="errorCode">The error code to associate with the error</param>
+        /// <param name="errorMessage">Error message</param>
+        public TftpErrorMessage(ErrorCode errorCode, string errorMessage)
             : base( MessageType.TFTP_ERROR)
         {
-            m_errorCode = err;
-            m_errorMessage = mess;
+            m_errorCode = errorCode;
+            m_errorMessage = errorMessage;
         }
 
         #endregion constructor/destructor
