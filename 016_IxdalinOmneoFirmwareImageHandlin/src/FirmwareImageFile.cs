@@ -146,10 +146,10 @@ namespace Ixdalin.Omneo.FirmwareImageHandling
                 OcfHostInterface.LogError("Invalid path format in '{0}': {1}", CreateCompleteFileName(fileName), (nsEx.InnerException != null) ? nsEx.InnerException.Message.ToString() : nsEx.Message.ToString());
                 image = null;
             }
-            catch (EndOfStreamException hseEx)
+            catch (EndOfStreamException eosEx)
             {
                 // parse error
-                OcfHostInterface.LogError("Unexpected end of file reached in '{0}': {1}", CreateCompleteFileName(fileName), (hseEx.InnerException != null) ? hseEx.InnerException.Message.ToString() : hseEx.Message.ToString());
+                OcfHostInterface.LogError("Unexpected end of file reached in '{0}': {1}", CreateCompleteFileName(fileName), (eosEx.InnerException != null) ? eosEx.InnerException.Message.ToString() : eosEx.Message.ToString());
                 image = null;
             }
             catch (IOException ioEx)
