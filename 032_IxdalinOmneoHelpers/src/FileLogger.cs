@@ -153,8 +153,7 @@ namespace Ixdalin.Omneo.Helpers
                     {
                         // Files whose remaining name is not an unsigned number are skipped and
                         // never pruned.
-                        ulong timestamp = Convert.ToUInt64(justFilename, CultureInfo.InvariantCulture);
-                        timestamps.Add(timestamp);
+                        timestamps.Add(Convert.ToUInt64(justFilename, CultureInfo.InvariantCulture));
                     }
                     catch (FormatException)
                     {

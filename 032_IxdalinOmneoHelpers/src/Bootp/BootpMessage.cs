@@ -212,8 +212,7 @@ namespace Ixdalin.Omneo.Helpers.Bootp
 				SetGatewayAddress(new IPAddress(addressBytes));
 			}
 
-			byte[] hardwareAddress = r.ReadBytes(addressLength);
-			m_hardwareAddress = new PhysicalAddress (hardwareAddress);
+			m_hardwareAddress = new PhysicalAddress (r.ReadBytes(addressLength));
 
 			// Skip unused bytes of the client hardware address
 			r.ReadBytes(CLIENT_HARDWARE_ADDRESS_LENGTH - addressLength);

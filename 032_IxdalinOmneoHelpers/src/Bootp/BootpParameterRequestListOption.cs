@@ -50,8 +50,7 @@ namespace Ixdalin.Omneo.Helpers.Bootp
             base.Unmarshal(r);
             // Each requested option id takes one byte, so Length bytes hold exactly Length ids; a
             // short stream yields fewer.
-            byte[] names = r.ReadBytes((int)this.Length);
-            foreach (byte param in names)
+            foreach (byte param in r.ReadBytes((int)this.Length))
             {
                 m_parameters.Add((BootpOption.OptionId)param);
             }

@@ -47,8 +47,7 @@ namespace Ixdalin.Omneo.Helpers.Bootp
             base.Unmarshal(r);
             // Four bytes in network order build the IPv4 address; a short stream makes fewer bytes
             // and the IPAddress constructor rejects them.
-            byte[] addrbytes = r.ReadBytes(4);
-            m_address = new IPAddress(addrbytes);
+            m_address = new IPAddress(r.ReadBytes(4));
         }
 
         internal override void Marshal(BinaryWriter w)

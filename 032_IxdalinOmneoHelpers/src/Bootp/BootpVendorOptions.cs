@@ -313,9 +313,7 @@ namespace Ixdalin.Omneo.Helpers.Bootp
 			base.Unmarshal ( r );
 
 			// Reads exactly Length bytes, so the stream is left on the next option code.
-			byte[] bytes = r.ReadBytes(Length);
-
-			m_hostName = System.Text.Encoding.ASCII.GetString(bytes);
+			m_hostName = System.Text.Encoding.ASCII.GetString(r.ReadBytes(Length));
 		}
 
 		internal override void Marshal( System.IO.BinaryWriter w )
@@ -324,9 +322,7 @@ namespace Ixdalin.Omneo.Helpers.Bootp
 
 			// ASCII gives one byte per character, so the payload size matches the character count
 			// used for Length.
-			byte[] bytes = System.Text.Encoding.ASCII.GetBytes(m_hostName);
-
-			w.Write(bytes);
+			w.Write(System.Text.Encoding.ASCII.GetBytes(m_hostName));
 		}
 	}
 
