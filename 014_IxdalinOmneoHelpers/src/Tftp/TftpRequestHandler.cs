@@ -189,10 +189,9 @@ namespace Ixdalin.Omneo.Helpers.Tftp
                         // from it ends the loop.
                         ReadRequest request = m_readRequestQueue.Dequeue();
 
-                        var retryTime = new TimeSpan(0, 0, request.TimeOut);
                         // Example: a request with a 2 s timeout that waited 3 s in the queue is
                         // dropped, since the client has probably retried or given up.
-                        if (request.RequestTime + retryTime < DateTime.Now)
+                        if (request.RequestTime + new TimeSpan(0, 0, request.TimeOut) < DateTime.Now)
                         {
                             //Done't even handle file requests if they are already obsolete.
                             OcfHostInterface.LogInfo("TftpRequestHandler ignore obsolete RRQ from {0} for file {1}", request.EndPoint.ToString(), request.FileName);
@@ -231,8 +230,7 @@ namespace Ixdalin.Omneo.Helpers.Tftp
 
                                 if (request.Options.Count > 0 && onBlockNr == 0)
                                 {
-                                    TftpOAckMessage oackMessage = new TftpOAckMessage(request.Options);
-                                    byte[] oackData = oackMessage.GetMarshalledData();
+                                    byte[] oackData = new TftpOAckMessage(request.Options).GetMarshalledData();
 
                                     // A short send means the option acknowledgement did not go
                                     // out, so the transfer falls back to 512-byte blocks without

@@ -90,9 +90,7 @@ namespace Ixdalin.Omneo.Helpers.Tftp
                 try
                 {
                     TftpBinaryReader r = new TftpBinaryReader(data);
-                    MessageType mType = (MessageType)r.ReadUInt16();
-
-                    switch (mType)
+                    switch ((MessageType)r.ReadUInt16())
                     {
                         case MessageType.TFTP_RRQ:
                             msg = new TftpRRQMessage();
