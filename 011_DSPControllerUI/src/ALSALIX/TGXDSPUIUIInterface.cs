@@ -171,7 +171,7 @@ namespace ALSALIX
 
         public int UpdatePlot(int ch)
         {
-            m_window.bodeplot.UpdatePolyLine0((int)ch);
+            m_window.bodeplot.UpdatePolyLine0(ch);
             return 0;
         }
 
@@ -204,7 +204,7 @@ namespace ALSALIX
 
                         if (m_window.signalflowwindow.minimisc[c] != null)
                         {
-                            m_window.signalflowwindow.minimisc[c].SetMute((int)val);
+                            m_window.signalflowwindow.minimisc[c].SetMute(val);
                         }
                     }
                     break;

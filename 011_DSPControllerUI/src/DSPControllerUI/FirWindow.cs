@@ -206,7 +206,7 @@ namespace DSPControllerUI
 
 
             int ch;
-            RadioButton button = (RadioButton)sender as RadioButton;
+            RadioButton button = (RadioButton)sender;
             ch = Int32.Parse(button.Tag.ToString());
             Channel = ch; 
         }

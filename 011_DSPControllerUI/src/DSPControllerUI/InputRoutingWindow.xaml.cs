@@ -902,16 +902,16 @@ namespace DSPControllerUI
         {
             QuasaRel.UpDownControl b = sender as QuasaRel.UpDownControl;
             float flvalue;
-            string s = (b as QuasaRel.UpDownControl).Text;
+            string s = b.Text;
             if (timefromstring(ref s, out flvalue, 0.0f, 60.0f))
             {
                 // The value is stepped by 1 s after parsing, and valuetostring then clamps it to
                 // 0-60. Stepping down from 0 therefore stays at 0.
                 flvalue = flvalue - 1.0f;
-                (b as QuasaRel.UpDownControl).Text = valuetostring(ref flvalue, "s", 0.0f, 60.0f);
+                b.Text = valuetostring(ref flvalue, "s", 0.0f, 60.0f);
                 if (handleevents)
                 {
-                    int tagnumber = int.Parse((b as QuasaRel.UpDownControl).Tag.ToString());
+                    int tagnumber = int.Parse(b.Tag.ToString());
                     globaldevicedata.inputsource_data.failovertime[tagnumber] = flvalue;
                     fnPtrCommand(globaldevicedata.hdev, CMD.INPUTSOURCE_DATA_FAILOVERTIME, tagnumber, 0, ref globaldevicedata.inputsource_data);
                 }
@@ -926,14 +926,14 @@ namespace DSPControllerUI
         {
             QuasaRel.UpDownControl b = sender as QuasaRel.UpDownControl;
             float flvalue;
-            string s = (b as QuasaRel.UpDownControl).Text;
+            string s = b.Text;
             if (timefromstring(ref s, out flvalue, 0.0f, 60.0f))
             {
                 flvalue = flvalue + 1.0f;
-                (b as QuasaRel.UpDownControl).Text = valuetostring(ref flvalue, "s", 0.0f, 60.0f);
+                b.Text = valuetostring(ref flvalue, "s", 0.0f, 60.0f);
                 if (handleevents)
                 {
-                    int tagnumber = int.Parse((b as QuasaRel.UpDownControl).Tag.ToString());
+                    int tagnumber = int.Parse(b.Tag.ToString());
                     globaldevicedata.inputsource_data.failovertime[tagnumber] = flvalue;
                     fnPtrCommand(globaldevicedata.hdev, CMD.INPUTSOURCE_DATA_FAILOVERTIME, tagnumber, 0, ref globaldevicedata.inputsource_data);
                 }
@@ -948,13 +948,13 @@ namespace DSPControllerUI
         {
             QuasaRel.UpDownControl b = sender as QuasaRel.UpDownControl;
             float flvalue;
-            string s = (b as QuasaRel.UpDownControl).Text;
+            string s = b.Text;
             if (timefromstring(ref s, out flvalue, 0.0f, 60.0f))
             {
-                (b as QuasaRel.UpDownControl).Text = valuetostring(ref flvalue, "s", 0.0f, 60.0f);
+                b.Text = valuetostring(ref flvalue, "s", 0.0f, 60.0f);
                 if (handleevents)
                 {
-                    int tagnumber = int.Parse((b as QuasaRel.UpDownControl).Tag.ToString());
+                    int tagnumber = int.Parse(b.Tag.ToString());
                     globaldevicedata.inputsource_data.failovertime[tagnumber] = flvalue;
                     fnPtrCommand(globaldevicedata.hdev, CMD.INPUTSOURCE_DATA_FAILOVERTIME, tagnumber, 0, ref globaldevicedata.inputsource_data);
                 }
@@ -970,8 +970,8 @@ namespace DSPControllerUI
         private void failovertime_ValueCancelled(object sender, RoutedEventArgs e)
         {
             QuasaRel.UpDownControl b = sender as QuasaRel.UpDownControl;
-            int tagnumber = int.Parse((b as QuasaRel.UpDownControl).Tag.ToString());
-            (b as QuasaRel.UpDownControl).Text = valuetostring(ref globaldevicedata.inputsource_data.failovertime[tagnumber], "s", 0.0f, 60.0f);
+            int tagnumber = int.Parse(b.Tag.ToString());
+            b.Text = valuetostring(ref globaldevicedata.inputsource_data.failovertime[tagnumber], "s", 0.0f, 60.0f);
         }
 
 
@@ -980,14 +980,14 @@ namespace DSPControllerUI
         {
             QuasaRel.UpDownControl b = sender as QuasaRel.UpDownControl;
             float flvalue;
-            string s = (b as QuasaRel.UpDownControl).Text;
+            string s = b.Text;
             if (timefromstring(ref s, out flvalue, 0.0f, 60.0f))
             {
                 flvalue = flvalue - 1.0f;
-                (b as QuasaRel.UpDownControl).Text = valuetostring(ref flvalue, "s", 0.0f, 60.0f);
+                b.Text = valuetostring(ref flvalue, "s", 0.0f, 60.0f);
                 if (handleevents)
                 {
-                    int tagnumber = int.Parse((b as QuasaRel.UpDownControl).Tag.ToString());
+                    int tagnumber = int.Parse(b.Tag.ToString());
                     globaldevicedata.inputsource_data.fallbacktime[tagnumber] = flvalue;
                     fnPtrCommand(globaldevicedata.hdev, CMD.INPUTSOURCE_DATA_FALLBACKTIME, tagnumber, 0, ref globaldevicedata.inputsource_data);
                 }
@@ -1002,14 +1002,14 @@ namespace DSPControllerUI
         {
             QuasaRel.UpDownControl b = sender as QuasaRel.UpDownControl;
             float flvalue;
-            string s = (b as QuasaRel.UpDownControl).Text;
+            string s = b.Text;
             if (timefromstring(ref s, out flvalue, 0.0f, 60.0f))
             {
                 flvalue = flvalue + 1.0f;
-                (b as QuasaRel.UpDownControl).Text = valuetostring(ref flvalue, "s", 0.0f, 60.0f);
+                b.Text = valuetostring(ref flvalue, "s", 0.0f, 60.0f);
                 if (handleevents)
                 {
-                    int tagnumber = int.Parse((b as QuasaRel.UpDownControl).Tag.ToString());
+                    int tagnumber = int.Parse(b.Tag.ToString());
                     globaldevicedata.inputsource_data.fallbacktime[tagnumber] = flvalue;
                     fnPtrCommand(globaldevicedata.hdev, CMD.INPUTSOURCE_DATA_FALLBACKTIME, tagnumber, 0, ref globaldevicedata.inputsource_data);
                 }
@@ -1024,13 +1024,13 @@ namespace DSPControllerUI
         {
             QuasaRel.UpDownControl b = sender as QuasaRel.UpDownControl;
             float flvalue;
-            string s = (b as QuasaRel.UpDownControl).Text;
+            string s = b.Text;
             if (timefromstring(ref s, out flvalue, 0.0f, 60.0f))
             {
-                (b as QuasaRel.UpDownControl).Text = valuetostring(ref flvalue, "s", 0.0f, 60.0f);
+                b.Text = valuetostring(ref flvalue, "s", 0.0f, 60.0f);
                 if (handleevents)
                 {
-                    int tagnumber = int.Parse((b as QuasaRel.UpDownControl).Tag.ToString());
+                    int tagnumber = int.Parse(b.Tag.ToString());
                     globaldevicedata.inputsource_data.fallbacktime[tagnumber] = flvalue;
                     fnPtrCommand(globaldevicedata.hdev, CMD.INPUTSOURCE_DATA_FALLBACKTIME, tagnumber, 0, ref globaldevicedata.inputsource_data);
                 }
@@ -1044,8 +1044,8 @@ namespace DSPControllerUI
         private void fallbacktime_ValueCancelled(object sender, RoutedEventArgs e)
         {
             QuasaRel.UpDownControl b = sender as QuasaRel.UpDownControl;
-            int tagnumber = int.Parse((b as QuasaRel.UpDownControl).Tag.ToString());
-            (b as QuasaRel.UpDownControl).Text = valuetostring(ref globaldevicedata.inputsource_data.fallbacktime[tagnumber], "s", 0.0f, 60.0f);
+            int tagnumber = int.Parse(b.Tag.ToString());
+            b.Text = valuetostring(ref globaldevicedata.inputsource_data.fallbacktime[tagnumber], "s", 0.0f, 60.0f);
         }
 
 
@@ -1065,16 +1065,16 @@ namespace DSPControllerUI
         {
             QuasaRel.UpDownControl b = sender as QuasaRel.UpDownControl;
             float flvalue;
-            string s = (b as QuasaRel.UpDownControl).Text;
+            string s = b.Text;
             if (gainfromstring(ref s, out flvalue, -30.0f, 12.0f))
             {
                 // The value is stepped by 1 dB and clamped to -30 to +12 dB, and the rounded value
                 // is what gets stored and sent.
                 flvalue = flvalue - 1.0f;
-                (b as QuasaRel.UpDownControl).Text = valuetostring(ref flvalue, "dB", -30.0f, 12.0f);
+                b.Text = valuetostring(ref flvalue, "dB", -30.0f, 12.0f);
                 if (handleevents)
                 {
-                    int tagnumber = int.Parse((b as QuasaRel.UpDownControl).Tag.ToString());
+                    int tagnumber = int.Parse(b.Tag.ToString());
                     int srcindex = inputsourceindex(tagnumber);
                     globaldevicedata.inputsource_data.source_trim[srcindex] = flvalue;
                     fnPtrCommand(globaldevicedata.hdev, CMD.INPUTSOURCE_DATA_SOURCETRIM, srcindex, 0, ref globaldevicedata.inputsource_data);
@@ -1090,14 +1090,14 @@ namespace DSPControllerUI
         {
             QuasaRel.UpDownControl b = sender as QuasaRel.UpDownControl;
             float flvalue;
-            string s = (b as QuasaRel.UpDownControl).Text;
+            string s = b.Text;
             if (gainfromstring(ref s, out flvalue, -30.0f, 12.0f))
             {
                 flvalue = flvalue + 1.0f;
-                (b as QuasaRel.UpDownControl).Text = valuetostring(ref flvalue, "dB", -30.0f, 12.0f);
+                b.Text = valuetostring(ref flvalue, "dB", -30.0f, 12.0f);
                 if (handleevents)
                 {
-                    int tagnumber = int.Parse((b as QuasaRel.UpDownControl).Tag.ToString());
+                    int tagnumber = int.Parse(b.Tag.ToString());
                     int srcindex = inputsourceindex(tagnumber);
                     globaldevicedata.inputsource_data.source_trim[srcindex] = flvalue;
                     fnPtrCommand(globaldevicedata.hdev, CMD.INPUTSOURCE_DATA_SOURCETRIM, srcindex, 0, ref globaldevicedata.inputsource_data);
@@ -1113,13 +1113,13 @@ namespace DSPControllerUI
         {
             QuasaRel.UpDownControl b = sender as QuasaRel.UpDownControl;
             float flvalue;
-            string s = (b as QuasaRel.UpDownControl).Text;
+            string s = b.Text;
             if (gainfromstring(ref s, out flvalue, -30.0f, 12.0f))
             {
-                (b as QuasaRel.UpDownControl).Text = valuetostring(ref flvalue, "dB", -30.0f, 12.0f);
+                b.Text = valuetostring(ref flvalue, "dB", -30.0f, 12.0f);
                 if (handleevents)
                 {
-                    int tagnumber = int.Parse((b as QuasaRel.UpDownControl).Tag.ToString());
+                    int tagnumber = int.Parse(b.Tag.ToString());
                     int srcindex = inputsourceindex(tagnumber);
                     globaldevicedata.inputsource_data.source_trim[srcindex] = flvalue;
                     fnPtrCommand(globaldevicedata.hdev, CMD.INPUTSOURCE_DATA_SOURCETRIM, srcindex, 0, ref globaldevicedata.inputsource_data);
@@ -1134,9 +1134,9 @@ namespace DSPControllerUI
         private void sourcetrim_ValueCancelled(object sender, RoutedEventArgs e)
         {
             QuasaRel.UpDownControl b = sender as QuasaRel.UpDownControl;
-            int tagnumber = int.Parse((b as QuasaRel.UpDownControl).Tag.ToString());
+            int tagnumber = int.Parse(b.Tag.ToString());
             int srcindex = inputsourceindex(tagnumber);
-            (b as QuasaRel.UpDownControl).Text = valuetostring(ref globaldevicedata.inputsource_data.source_trim[srcindex], "dB", -30.0f, 12.0f);
+            b.Text = valuetostring(ref globaldevicedata.inputsource_data.source_trim[srcindex], "dB", -30.0f, 12.0f);
         }
 
 
@@ -1151,16 +1151,16 @@ namespace DSPControllerUI
         {
             QuasaRel.UpDownControl b = sender as QuasaRel.UpDownControl;
             int intvalue;
-            string s = (b as QuasaRel.UpDownControl).Text;
+            string s = b.Text;
             if (freqfromstring(ref s, out intvalue))
             {
                 // The text is parsed with the freqfromstring default limits (20-20000), then
                 // stepped by 1 Hz and clamped to 15000-23000 for display and storage.
                 float fvalue = intvalue - 1;
-                (b as QuasaRel.UpDownControl).Text = valuetostring(ref fvalue, "Hz", 15000, 23000);
+                b.Text = valuetostring(ref fvalue, "Hz", 15000, 23000);
                 if (handleevents)
                 {
-                    int tagnumber = int.Parse((b as QuasaRel.UpDownControl).Tag.ToString());
+                    int tagnumber = int.Parse(b.Tag.ToString());
                     int srcindex = inputsourceindex(tagnumber);
                     globaldevicedata.inputsource_data.pilotfreq[srcindex] = fvalue;
                     fnPtrCommand(globaldevicedata.hdev, CMD.INPUTSOURCE_DATA_PILOTFREQ, srcindex, 0, ref globaldevicedata.inputsource_data);
@@ -1176,14 +1176,14 @@ namespace DSPControllerUI
         {
             QuasaRel.UpDownControl b = sender as QuasaRel.UpDownControl;
             int intvalue;
-            string s = (b as QuasaRel.UpDownControl).Text;
+            string s = b.Text;
             if (freqfromstring(ref s, out intvalue))
             {
                 float fvalue = intvalue + 1;
-                (b as QuasaRel.UpDownControl).Text = valuetostring(ref fvalue, "Hz", 15000, 23000);
+                b.Text = valuetostring(ref fvalue, "Hz", 15000, 23000);
                 if (handleevents)
                 {
-                    int tagnumber = int.Parse((b as QuasaRel.UpDownControl).Tag.ToString());
+                    int tagnumber = int.Parse(b.Tag.ToString());
                     int srcindex = inputsourceindex(tagnumber);
                     globaldevicedata.inputsource_data.pilotfreq[srcindex] = fvalue;
                     fnPtrCommand(globaldevicedata.hdev, CMD.INPUTSOURCE_DATA_PILOTFREQ, srcindex, 0, ref globaldevicedata.inputsource_data);
@@ -1199,14 +1199,14 @@ namespace DSPControllerUI
         {
             QuasaRel.UpDownControl b = sender as QuasaRel.UpDownControl;
             int intvalue;
-            string s = (b as QuasaRel.UpDownControl).Text;
+            string s = b.Text;
             if (freqfromstring(ref s, out intvalue))
             {
                 float fvalue = intvalue;
-                (b as QuasaRel.UpDownControl).Text = valuetostring(ref fvalue, "Hz", 15000, 23000);
+                b.Text = valuetostring(ref fvalue, "Hz", 15000, 23000);
                 if (handleevents)
                 {
-                    int tagnumber = int.Parse((b as QuasaRel.UpDownControl).Tag.ToString());
+                    int tagnumber = int.Parse(b.Tag.ToString());
                     int srcindex = inputsourceindex(tagnumber);
                     globaldevicedata.inputsource_data.pilotfreq[srcindex] = fvalue;
                     fnPtrCommand(globaldevicedata.hdev, CMD.INPUTSOURCE_DATA_PILOTFREQ, srcindex, 0, ref globaldevicedata.inputsource_data);
@@ -1221,9 +1221,9 @@ namespace DSPControllerUI
         private void pilotfreq_ValueCancelled(object sender, RoutedEventArgs e)
         {
             QuasaRel.UpDownControl b = sender as QuasaRel.UpDownControl;
-            int tagnumber = int.Parse((b as QuasaRel.UpDownControl).Tag.ToString());
+            int tagnumber = int.Parse(b.Tag.ToString());
             int srcindex = inputsourceindex(tagnumber);
-            (b as QuasaRel.UpDownControl).Text = valuetostring(ref globaldevicedata.inputsource_data.pilotfreq[srcindex], "Hz", 15000, 23000);
+            b.Text = valuetostring(ref globaldevicedata.inputsource_data.pilotfreq[srcindex], "Hz", 15000, 23000);
         }
 
 
@@ -1238,15 +1238,15 @@ namespace DSPControllerUI
         {
             QuasaRel.UpDownControl b = sender as QuasaRel.UpDownControl;
             float intvalue;
-            string s = (b as QuasaRel.UpDownControl).Text;
+            string s = b.Text;
             if (gainfromstring(ref s, out intvalue, -100.0f, -40.0f))
             {
                 // The value is stepped by 1 dB within -100 to -40 dB.
                 intvalue = intvalue - 1.0f;
-                (b as QuasaRel.UpDownControl).Text = valuetostring(ref intvalue, "dB", -100.0f, -40.0f);
+                b.Text = valuetostring(ref intvalue, "dB", -100.0f, -40.0f);
                 if (handleevents)
                 {
-                    int tagnumber = int.Parse((b as QuasaRel.UpDownControl).Tag.ToString());
+                    int tagnumber = int.Parse(b.Tag.ToString());
                     int srcindex = inputsourceindex(tagnumber);
                     globaldevicedata.inputsource_data.pilotthresh[srcindex] = intvalue;
                     fnPtrCommand(globaldevicedata.hdev, CMD.INPUTSOURCE_DATA_PILOTTHRESH, srcindex, 0, ref globaldevicedata.inputsource_data);
@@ -1262,14 +1262,14 @@ namespace DSPControllerUI
         {
             QuasaRel.UpDownControl b = sender as QuasaRel.UpDownControl;
             float intvalue;
-            string s = (b as QuasaRel.UpDownControl).Text;
+            string s = b.Text;
             if (gainfromstring(ref s, out intvalue, -100.0f, -40.0f))
             {
                 intvalue = intvalue + 1.0f;
-                (b as QuasaRel.UpDownControl).Text = valuetostring(ref intvalue, "dB", -100.0f, -40.0f);
+                b.Text = valuetostring(ref intvalue, "dB", -100.0f, -40.0f);
                 if (handleevents)
                 {
-                    int tagnumber = int.Parse((b as QuasaRel.UpDownControl).Tag.ToString());
+                    int tagnumber = int.Parse(b.Tag.ToString());
                     int srcindex = inputsourceindex(tagnumber);
                     globaldevicedata.inputsource_data.pilotthresh[srcindex] = intvalue;
                     fnPtrCommand(globaldevicedata.hdev, CMD.INPUTSOURCE_DATA_PILOTTHRESH, srcindex, 0, ref globaldevicedata.inputsource_data);
@@ -1285,13 +1285,13 @@ namespace DSPControllerUI
         {
             QuasaRel.UpDownControl b = sender as QuasaRel.UpDownControl;
             float intvalue;
-            string s = (b as QuasaRel.UpDownControl).Text;
+            string s = b.Text;
             if (gainfromstring(ref s, out intvalue, -100.0f, -40.0f))
             {
-                (b as QuasaRel.UpDownControl).Text = valuetostring(ref intvalue, "dB", -100.0f, -40.0f);
+                b.Text = valuetostring(ref intvalue, "dB", -100.0f, -40.0f);
                 if (handleevents)
                 {
-                    int tagnumber = int.Parse((b as QuasaRel.UpDownControl).Tag.ToString());
+                    int tagnumber = int.Parse(b.Tag.ToString());
                     int srcindex = inputsourceindex(tagnumber);
                     globaldevicedata.inputsource_data.pilotthresh[srcindex] = intvalue;
                     fnPtrCommand(globaldevicedata.hdev, CMD.INPUTSOURCE_DATA_PILOTTHRESH, srcindex, 0, ref globaldevicedata.inputsource_data);
@@ -1306,9 +1306,9 @@ namespace DSPControllerUI
         private void pilotthresh_ValueCancelled(object sender, RoutedEventArgs e)
         {
             QuasaRel.UpDownControl b = sender as QuasaRel.UpDownControl;
-            int tagnumber = int.Parse((b as QuasaRel.UpDownControl).Tag.ToString());
+            int tagnumber = int.Parse(b.Tag.ToString());
             int srcindex = inputsourceindex(tagnumber);
-            (b as QuasaRel.UpDownControl).Text = valuetostring(ref globaldevicedata.inputsource_data.pilotthresh[srcindex], "dB", -100.0f, -40.0f);
+            b.Text = valuetostring(ref globaldevicedata.inputsource_data.pilotthresh[srcindex], "dB", -100.0f, -40.0f);
         }
 
         private void b00_Click(object sender, RoutedEventArgs e)

@@ -141,11 +141,11 @@ namespace DSPControllerUI
                     eqfilterbank.eqcontrols[ni.filterpoint].SetGain(globaldevicedata.linearrayeqarray[Channel, ni.filterpoint].eq.gain);
                     // Changes dragged on the plot are sent to the hardware straight away, using
                     // the values already stored in the device data.
-                    fnPtrCommand(globaldevicedata.hdev, CMD.LINEARRAYEQ, (int)Channel, (int)ni.filterpoint, ref globaldevicedata.linearrayeqarray[Channel, ni.filterpoint].eq);
+                    fnPtrCommand(globaldevicedata.hdev, CMD.LINEARRAYEQ, Channel, ni.filterpoint, ref globaldevicedata.linearrayeqarray[Channel, ni.filterpoint].eq);
                     break;
                 case Bodeplot.NOFIFYINFO.QUALITY:
                     eqfilterbank.eqcontrols[ni.filterpoint].SetQ(globaldevicedata.linearrayeqarray[Channel, ni.filterpoint].eq.quality);
-                    fnPtrCommand(globaldevicedata.hdev, CMD.LINEARRAYEQ, (int)Channel, (int)ni.filterpoint, ref globaldevicedata.linearrayeqarray[Channel, ni.filterpoint].eq);
+                    fnPtrCommand(globaldevicedata.hdev, CMD.LINEARRAYEQ, Channel, ni.filterpoint, ref globaldevicedata.linearrayeqarray[Channel, ni.filterpoint].eq);
                     break;
             }
             return 0;
@@ -161,7 +161,7 @@ namespace DSPControllerUI
 
             // The new parameters go to the hardware first, then are recomputed into the device
             // data at the plot's sample rate and shown again in the control.
-            fnPtrCommand(globaldevicedata.hdev, CMD.LINEARRAYEQ, (int)Channel, (int)eq, ref ea.eq);
+            fnPtrCommand(globaldevicedata.hdev, CMD.LINEARRAYEQ, Channel, eq, ref ea.eq);
 
             globaldevicedata.linearrayeqarray[Channel,eq].Parameter(bodeplot.GetSampleRate(), ref ea.eq);
             eqfilterbank.eqcontrols[eq].SetParameter(ref globaldevicedata.linearrayeqarray[Channel, eq].eq);
@@ -243,7 +243,7 @@ namespace DSPControllerUI
                 eqfilterbank.eqcontrols[j].SetParameter(ref globaldevicedata.linearrayeqarray[Channel, j].eq);
 
                 bodeplot.CalculateFilter(DATATYPE.LINEARRAYEQ, Channel, j);
-                fnPtrCommand(globaldevicedata.hdev, CMD.LINEARRAYEQ, Channel, (int)j, ref globaldevicedata.linearrayeqarray[Channel, j].eq);
+                fnPtrCommand(globaldevicedata.hdev, CMD.LINEARRAYEQ, Channel, j, ref globaldevicedata.linearrayeqarray[Channel, j].eq);
             }
 
             // The combined curves are rebuilt once after all five filters change, not per filter.
@@ -311,7 +311,7 @@ namespace DSPControllerUI
                     eqfilterbank.eqcontrols[i].SetParameter(ref globaldevicedata.linearrayeqarray[eqbank, i].eq);
 
                 bodeplot.CalculateFilter(DATATYPE.LINEARRAYEQ, eqbank, i);
-                fnPtrCommand(globaldevicedata.hdev, CMD.LINEARRAYEQ, eqbank, (int)i, ref globaldevicedata.linearrayeqarray[eqbank, i].eq);
+                fnPtrCommand(globaldevicedata.hdev, CMD.LINEARRAYEQ, eqbank, i, ref globaldevicedata.linearrayeqarray[eqbank, i].eq);
             }
 
             bodeplot.CalculateFilter0(DATATYPE.LINEARRAYEQ, eqbank);

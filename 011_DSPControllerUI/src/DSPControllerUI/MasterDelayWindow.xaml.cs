@@ -72,12 +72,12 @@ namespace DSPControllerUI
                 }
 
                 grid.NY = globaldevicedata.nrofchannels;
-                for (int i = 0; i < (int)globaldevicedata.nrofchannels; i++)
+                for (int i = 0; i < globaldevicedata.nrofchannels; i++)
                 {
                     // Speaker images share the grid height minus a 40 px margin, with one extra
                     // slot so the images do not fill the whole height.
                     speaker[i].Height = (grid.Height - 40) / (globaldevicedata.nrofchannels + 1);
-                    speaker[i].SetValue(Canvas.TopProperty, 5.0 + i * (230.0 / (int)globaldevicedata.nrofchannels));
+                    speaker[i].SetValue(Canvas.TopProperty, 5.0 + i * (230.0 / globaldevicedata.nrofchannels));
                 }
 
             }
@@ -162,7 +162,7 @@ namespace DSPControllerUI
             // handlers do not convert or resend delays during initialisation.
             enable_events = false;
             tempunit.SelectedIndex = tu;
-            selectEntry((DSP.DELAYUNIT)globaldevicedata.masterdelay[0].unit);
+            selectEntry(globaldevicedata.masterdelay[0].unit);
             enable_events = true;
         }
 
@@ -286,7 +286,7 @@ namespace DSPControllerUI
                         // Upper limit of the drag, expressed in the channel's current unit so it
                         // can be compared with delayvalue directly; the distance units depend on
                         // delaytemp.
-                        float max = DSP.Delay.DelayInUnit(2.0f, (DSP.DELAYUNIT)globaldevicedata.masterdelay[drag.chan].unit, globaldevicedata.delaytemp);
+                        float max = DSP.Delay.DelayInUnit(2.0f, globaldevicedata.masterdelay[drag.chan].unit, globaldevicedata.delaytemp);
 
                         double width = diagram.Width;
                         double width_of_speaker = speaker[0].Source.Width;
@@ -334,7 +334,7 @@ namespace DSPControllerUI
         }
         private void UpdateSpeakerPosition(int c)
         {
-            float _delay60 = DSP.Delay.DelayInMS(globaldevicedata.masterdelay[c].delayvalue, (DSP.DELAYUNIT)globaldevicedata.masterdelay[c].unit, globaldevicedata.delaytemp);
+            float _delay60 = DSP.Delay.DelayInMS(globaldevicedata.masterdelay[c].delayvalue, globaldevicedata.masterdelay[c].unit, globaldevicedata.delaytemp);
             double width = diagram.Width;
             double width_of_speaker = speaker[0].Source.Width;
             // Converts the delay to ms so the speaker position is unit-independent. fDelayMax is
@@ -449,7 +449,7 @@ namespace DSPControllerUI
 
         private void SetAllDelayControls()
         {
-            selectEntry((DSP.DELAYUNIT)globaldevicedata.masterdelay[0].unit);
+            selectEntry(globaldevicedata.masterdelay[0].unit);
 
             delaycontrols[0].SetParameter(ref globaldevicedata.masterdelay[channel]);
         }
@@ -464,7 +464,7 @@ namespace DSPControllerUI
                 // Normalise through ms using the temperature the old value was entered at, so
                 // distance units keep the same time delay. DelayInUnit is given seconds, which is
                 // why ms is divided by 1000.
-                float _ms = DSP.Delay.DelayInMS(globaldevicedata.masterdelay[i].delayvalue, (DSP.DELAYUNIT)globaldevicedata.masterdelay[i].unit, oldtemp);
+                float _ms = DSP.Delay.DelayInMS(globaldevicedata.masterdelay[i].delayvalue, globaldevicedata.masterdelay[i].unit, oldtemp);
                 globaldevicedata.masterdelay[i].unit = new_unit;
                 globaldevicedata.masterdelay[i].delayvalue = DSP.Delay.DelayInUnit(_ms / 1000f, new_unit, globaldevicedata.delaytemp);
             }

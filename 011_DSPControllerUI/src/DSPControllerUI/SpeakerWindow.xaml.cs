@@ -251,7 +251,7 @@ namespace DSPControllerUI
             {
                 // Stored first so that BringSpeakerToForeground and SetSpeaker read the new
                 // channel.
-                channel = (int)value;
+                channel = value;
                 BringSpeakerToForeground(value);
             }
         }

@@ -203,7 +203,7 @@ namespace DSPControllerUI
 			}
 			set
 			{
-				SetValue(ChannelProperty, (int)value);
+				SetValue(ChannelProperty, value);
 			}
 		}
 
@@ -215,7 +215,7 @@ namespace DSPControllerUI
 			}
 			set
 			{
-				SetValue(FilterColorProperty, (System.Windows.Media.Color)value);
+				SetValue(FilterColorProperty, value);
 			}
 		}
 

@@ -57,7 +57,7 @@ private void dynamicsdiagram_SizeChanged(object sender, SizeChangedEventArgs e)
         return;
     for (int i = 0; i<8; i++)
     {
-        this.dynamicsdiagram.SetLimiterPoint(i,(float) this.globaldevicedata.dynamicsarray[i].limiter.threshold);
+        this.dynamicsdiagram.SetLimiterPoint(i,this.globaldevicedata.dynamicsarray[i].limiter.threshold);
         if(i == this.Channel)
             this.dynamicscontrols[0].SetLimiterActivated((globaldevicedata.dynamicsarray[i].thermolimiter.bypass==0));
         }
@@ -71,7 +71,7 @@ private void dynamicsdiagram_IsVisibleChanged(object sender, DependencyPropertyC
         {
             for (int i = 0; i < 8; i++)
             {
-                this.dynamicsdiagram.SetLimiterPoint(i, (float)this.globaldevicedata.dynamicsarray[i].limiter.threshold);
+                this.dynamicsdiagram.SetLimiterPoint(i, this.globaldevicedata.dynamicsarray[i].limiter.threshold);
                     if (i == this.Channel)
                     {
                         this.dynamicscontrols[0].SetLimiterActivated((globaldevicedata.dynamicsarray[i].thermolimiter.bypass == 0));
@@ -126,7 +126,7 @@ private void UserControl_IsVisibleChanged(object sender, DependencyPropertyChang
         {
                 if (i == this.Channel)
                     this.dynamicscontrols[0].SetParameter(ref this.globaldevicedata.dynamicsarray[i]);
-            this.dynamicsdiagram.SetLimiterPoint(i, (float)this.globaldevicedata.dynamicsarray[i].limiter.threshold);
+            this.dynamicsdiagram.SetLimiterPoint(i, this.globaldevicedata.dynamicsarray[i].limiter.threshold);
         }
     }
     }
@@ -210,7 +210,7 @@ public void SetDynamics(int c)
 {
     if(c == this.Channel)
         this.dynamicscontrols[0].SetParameter(ref globaldevicedata.dynamicsarray[c]);
-    this.dynamicsdiagram.SetLimiterPoint(c,(float) this.globaldevicedata.dynamicsarray[c].limiter.threshold);
+    this.dynamicsdiagram.SetLimiterPoint(c,this.globaldevicedata.dynamicsarray[c].limiter.threshold);
 }
 
 public void SetThermoLimiter(int c)
@@ -221,7 +221,7 @@ public void SetThermoLimiter(int c)
             this.dynamicscontrols[0].SetLimiterActivated(globaldevicedata.dynamicsarray[c].thermolimiter.bypass==0);
 
         }
-        this.dynamicsdiagram.SetLimiterPoint(c, (float)this.globaldevicedata.dynamicsarray[c].limiter.threshold);
+        this.dynamicsdiagram.SetLimiterPoint(c, this.globaldevicedata.dynamicsarray[c].limiter.threshold);
 }
 
     public void SetRealTimeData()
@@ -232,7 +232,7 @@ public void SetThermoLimiter(int c)
 
 public void SetAmpGain()
 {
-    dynamicsdiagram.SetLimiterPoint(this.channel, (float)this.globaldevicedata.dynamicsarray[this.channel].limiter.threshold);
+    dynamicsdiagram.SetLimiterPoint(this.channel, this.globaldevicedata.dynamicsarray[this.channel].limiter.threshold);
     this.dynamicscontrols[0].setAmplifierGain(globaldevicedata.devicesetting.amp_gain[this.channel]);
 
 }
@@ -271,7 +271,7 @@ public int DiagramNotify(DynamicDiagramControl.NotifyInfo ni)
            if (np == DynamicDiagramControl.NOFIFYINFO.FREQGAIN)
            {
                
-            globaldevicedata.dynamicsarray[this.Channel].limiter.threshold = (float)(ni.threshold);
+            globaldevicedata.dynamicsarray[this.Channel].limiter.threshold = ni.threshold;
             this.dynamicscontrols[0].SetTresh(globaldevicedata.dynamicsarray[this.Channel].limiter.threshold);
             fnPtrCommand(globaldevicedata.hdev, CMD.LIMITER, Channel, 0, ref globaldevicedata.dynamicsarray[this.Channel].limiter);
            }
@@ -303,7 +303,7 @@ private void limiter_Parameter(object sender, RoutedEventArgs e)
     fnPtrCommand(globaldevicedata.hdev, CMD.LIMITER, c, 0, ref this.globaldevicedata.dynamicsarray[c].limiter);
          fnPtrCommand(globaldevicedata.hdev, CMD.SIDECHAIN_LIMITER, c, 0, ref this.globaldevicedata.dynamicsarray[c].limitereq);
 
-    this.dynamicsdiagram.SetLimiterPoint(c, (float)this.globaldevicedata.dynamicsarray[c].limiter.threshold);
+    this.dynamicsdiagram.SetLimiterPoint(c, this.globaldevicedata.dynamicsarray[c].limiter.threshold);
 }
 
 private void dynamic_Amplifier(object sender, RoutedEventArgs e)
@@ -331,7 +331,7 @@ private void pastedynamics_Click(object sender, RoutedEventArgs e)
 
     if (c == this.channel)
         this.dynamicscontrols[0].SetParameter(ref globaldevicedata.dynamicsarray[c]);
-            dynamicsdiagram.SetLimiterPoint(c, (float)this.globaldevicedata.dynamicsarray[c].limiter.threshold);
+            dynamicsdiagram.SetLimiterPoint(c, this.globaldevicedata.dynamicsarray[c].limiter.threshold);
 }
 
 private void copydynamics_Click(object sender, RoutedEventArgs e)

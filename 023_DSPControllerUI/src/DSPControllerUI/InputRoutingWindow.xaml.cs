@@ -1797,7 +1797,7 @@ namespace DSPControllerUI
             value = dummy;
             string s;
             s = dummy.ToString(CultureInfo.InvariantCulture);
-            s = (string)(s + " " + unit);
+            s = s + " " + unit;
             return s;
         }
         private string gainvaluetostring(ref float value, string fmt = "", float min = 20f, float max = 20000f)
@@ -1825,7 +1825,7 @@ namespace DSPControllerUI
             // This uses one decimal, with '.' as the separator on every culture, so the text
             // parses back through gainfromstring.
             s = value.ToString("F01", CultureInfo.InvariantCulture);
-            s = (string)(s + " " + unit);
+            s = s + " " + unit;
             return s;
         }
         #endregion

@@ -810,7 +810,7 @@ namespace DSPControllerUI
             if (enable_events)//this is used to stop the event when open the view
             {
                 ComboBox combobox = sender as ComboBox;
-                range = YAxis.Range = (int)ranges[combobox.SelectedIndex];
+                range = YAxis.Range = ranges[combobox.SelectedIndex];
                 globaldevicedata.ui.range = (uint)combobox.SelectedIndex;
                 SetSweepResult(Channel);
             }

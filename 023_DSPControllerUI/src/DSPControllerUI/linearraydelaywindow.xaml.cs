@@ -522,10 +522,10 @@ namespace DSPControllerUI
             delaycontrols[0].SetBypass(globaldevicedata.linearraydelay[c].bypass);
 
             globaldevicedata.arraypolarity[c] = ev.ploarity;
-            fnIntCommand(globaldevicedata.hdev, CMD.ARRAYPOLARITY, c, 0, (int)globaldevicedata.arraypolarity[c]);
+            fnIntCommand(globaldevicedata.hdev, CMD.ARRAYPOLARITY, c, 0, globaldevicedata.arraypolarity[c]);
 
             globaldevicedata.arraytrim[c] = ev.trim;
-            fnFloatCommand(globaldevicedata.hdev, CMD.ARRAYTRIM, c, 0, (float)globaldevicedata.arraytrim[c]);
+            fnFloatCommand(globaldevicedata.hdev, CMD.ARRAYTRIM, c, 0, globaldevicedata.arraytrim[c]);
 
             UpdateSpeakerPosition(c);
             bodeplot.CalculateFilter00(DATATYPE.LINEARRAYDELAY, c);

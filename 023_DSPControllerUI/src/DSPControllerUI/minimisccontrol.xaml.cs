@@ -475,8 +475,8 @@ namespace DSPControllerUI
                     if (val < (float)-80.0f)
                         val = (float)-80.0f;
                     else
-                        if (val > (float)6.0f)
-                            val = (float)6.0f;
+                        if (val > 6.0f)
+                            val = 6.0f;
 
                     level_ = val;
                 }
@@ -510,10 +510,10 @@ namespace DSPControllerUI
                         {
                             // Up and Down step by 0.1 dB from the text currently shown, then
                             // clamp.
-                            val += (float)0.1f;
+                            val += 0.1f;
 
-                            if (val > (float)6.0f)
-                                val = (float)6.0f;
+                            if (val > 6.0f)
+                                val = 6.0f;
                             else
                                 if (val < -80.0f)
                                     val = (float)-80.0f;
@@ -536,13 +536,13 @@ namespace DSPControllerUI
 
                             if (GetGainFromString(ref s, out val))
                             {
-                                val -= (float)0.1f;
+                                val -= 0.1f;
 
                                 if (val < (float)-80.0f)
                                     val = (float)-80.0f;
                                 else
-                                    if (val > (float)6.0f)
-                                        val = (float)6.0f;
+                                    if (val > 6.0f)
+                                        val = 6.0f;
 
                                 level_ = val;
                             }

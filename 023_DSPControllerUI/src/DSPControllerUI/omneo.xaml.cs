@@ -45,10 +45,10 @@ namespace DSPControllerUI
 		private System.Timers.Timer timer = new System.Timers.Timer();
 		bool intimer = false;
 
-		StringBuilder strDeviceList = new StringBuilder("", (int)2048);
-		StringBuilder strTempDevices = new StringBuilder("", (int)2048);
-		StringBuilder strTempChannels = new StringBuilder("", (int)2048);
-		StringBuilder sb = new StringBuilder("-", (int)64);
+		StringBuilder strDeviceList = new StringBuilder("", 2048);
+		StringBuilder strTempDevices = new StringBuilder("", 2048);
+		StringBuilder strTempChannels = new StringBuilder("", 2048);
+		StringBuilder sb = new StringBuilder("-", 64);
 		string currentmaster = "";
 		ComboBox[] device = new ComboBox[8];
         ComboBox[] channel = new ComboBox[8];
@@ -103,7 +103,7 @@ namespace DSPControllerUI
 			{
 				// The buffer starts with the last known master; it is copied into currentmaster
 				// and the label only when DCWhoIsMaster returns true.
-				sb = new StringBuilder(currentmaster, (int)64);
+				sb = new StringBuilder(currentmaster, 64);
 				if (DCWhoIsMaster(sb))
 				{
 					Dispatcher.Invoke(() =>

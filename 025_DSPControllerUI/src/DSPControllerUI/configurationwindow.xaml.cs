@@ -924,7 +924,7 @@ namespace DSPControllerUI
         /// </summary>
         public void SetBreakIn()
         {
-            this.breakin.SelectedIndex = (int)globaldevicedata.breakin;
+            this.breakin.SelectedIndex = globaldevicedata.breakin;
         }
         /// <summary>
         /// Fills the name boxes and selectors from devicesetting with sending suppressed, so the
@@ -1088,7 +1088,7 @@ namespace DSPControllerUI
             if ((e.Key == Key.Return) || (e.Key == Key.Tab))
             {
                 e.Handled = true;
-                globaldevicedata.devicesetting.name = ((TextBox)devicename).Text;
+                globaldevicedata.devicesetting.name = devicename.Text;
                 if (globaldevicedata.hdev != 0)
                     fnPtrCommand(globaldevicedata.hdev, CMD.DEVICESETTING, 0, 0, ref globaldevicedata.devicesetting);
                 return;
@@ -1096,7 +1096,7 @@ namespace DSPControllerUI
             else if (e.Key == Key.Escape)
             {
                 e.Handled = true;
-                ((TextBox)devicename).Text = globaldevicedata.devicesetting.name;
+                devicename.Text = globaldevicedata.devicesetting.name;
             }
         }
         private void devicename_LostFocus(object sender, RoutedEventArgs e)

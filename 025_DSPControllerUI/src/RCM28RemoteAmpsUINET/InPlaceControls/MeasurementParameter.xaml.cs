@@ -504,7 +504,7 @@ namespace RCM28RemoteAmpsUINET.InPlaceControls
             prm.channelmask[0] = b;
             // The mask 0xff00ffff clears bits 16 to 23 and writes 150 into them; all other bits,
             // including the flags set next, are kept.
-            prm.meas.id16_steps8_linear_solo_pre = (prm.meas.id16_steps8_linear_solo_pre & unchecked((int)0xff00ffff)) | ((int)150 << 16);
+            prm.meas.id16_steps8_linear_solo_pre = (prm.meas.id16_steps8_linear_solo_pre & unchecked((int)0xff00ffff)) | (150 << 16);
             // Both flags are set or cleared explicitly so that unchecking a button also removes a
             // flag loaded from the incoming request.
             if (soloctrl.IsChecked == true) 
