@@ -186,8 +186,7 @@ namespace DSPControllerUI
             try
             {
                 Marshal.Copy(Source, idx, mem, size);
-                T obj = (T)Marshal.PtrToStructure(mem, typeof(T));
-                return obj;
+                return (T)Marshal.PtrToStructure(mem, typeof(T));
             }
             finally
             {

@@ -619,8 +619,7 @@ namespace DSPControllerUI
                 }
 
             }
-            bool res = float.TryParse(r, NumberStyles.Float, CultureInfo.InvariantCulture, out fval);
-            return res;
+            return float.TryParse(r, NumberStyles.Float, CultureInfo.InvariantCulture, out fval);
         }
 
 

@@ -312,8 +312,7 @@ namespace DSPControllerUI
             try
             {
                 Marshal.Copy(Source, idx, p, size);
-                T d = (T)(Marshal.PtrToStructure(p, typeof(T)));
-                return d;
+                return (T)(Marshal.PtrToStructure(p, typeof(T)));
             }
             finally
             {

@@ -117,8 +117,7 @@ namespace DSPControllerUI
          // One device unit is 16.384 ms, and the "F00" format prints it with no decimals. Example:
          // 6 units gives 98.304, shown as "98 ms". The invariant culture keeps the output the same
          // on every locale.
-         string s = (v * 16.384).ToString("F00", System.Globalization.CultureInfo.InvariantCulture) + " ms";
-         return s;
+         return (v * 16.384).ToString("F00", System.Globalization.CultureInfo.InvariantCulture) + " ms";
       }
       public static bool DebounceTime(string s, ref int ival)
       {

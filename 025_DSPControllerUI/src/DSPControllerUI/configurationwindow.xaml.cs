@@ -358,8 +358,7 @@ namespace DSPControllerUI
                         // decimal.
                         if (w.globaldevicedata.rxjobs[idx].prm[3] == 5)
                         {
-                            string s = Encoding.UTF8.GetString(w.globaldevicedata.rxjobs[idx].prm, 4, 1);
-                            return s;
+                            return Encoding.UTF8.GetString(w.globaldevicedata.rxjobs[idx].prm, 4, 1);
                         }
                         else
                         {
