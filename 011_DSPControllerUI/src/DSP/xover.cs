@@ -137,7 +137,7 @@ namespace DSP
 				case XOVERTYPE.BUTTERWORTH_TWELVE_DB:
 					// A value of 1.414213562 is the square root of 2, which gives the second-order
 					// Butterworth response.
-					FA.Hipass12dB(samplerate, ref filter1, 1.414213562, 1.0, xover.freq);
+					FA.Hipass12dB(samplerate, ref filter1, FA.ROOT2, 1.0, xover.freq);
 					FA.Through(ref filter2);
 					FA.Through(ref filter3);
 					FA.Through(ref filter4);
@@ -180,8 +180,8 @@ namespace DSP
 					break;
 				case XOVERTYPE.LINKWITZ_TWENTYFOUR_DB:
 					// The Linkwitz 24 dB response is the second-order Butterworth applied twice.
-					FA.Hipass12dB(samplerate, ref filter1, 1.414213562, 1.0, xover.freq);
-					FA.Hipass12dB(samplerate, ref filter2, 1.414213562, 1.0, xover.freq);
+					FA.Hipass12dB(samplerate, ref filter1, FA.ROOT2, 1.0, xover.freq);
+					FA.Hipass12dB(samplerate, ref filter2, FA.ROOT2, 1.0, xover.freq);
 					FA.Through(ref filter3);
 					FA.Through(ref filter4);
 					break;
@@ -353,7 +353,7 @@ namespace DSP
 				FA.Through(ref filter4);
 				break;
 			case XOVERTYPE.BUTTERWORTH_TWELVE_DB:
-				FA.Lopass12dB(samplerate, ref filter1, 1.414213562, 1.0, xover.freq);
+				FA.Lopass12dB(samplerate, ref filter1, FA.ROOT2, 1.0, xover.freq);
 				FA.Through(ref filter2);
 				FA.Through(ref filter3);
 				FA.Through(ref filter4);
@@ -389,8 +389,8 @@ namespace DSP
 				FA.Through(ref filter4);
 				break;
 			case XOVERTYPE.LINKWITZ_TWENTYFOUR_DB:
-				FA.Lopass12dB(samplerate, ref filter1, 1.414213562, 1.0, xover.freq);
-				FA.Lopass12dB(samplerate, ref filter2, 1.414213562, 1.0, xover.freq);
+				FA.Lopass12dB(samplerate, ref filter1, FA.ROOT2, 1.0, xover.freq);
+				FA.Lopass12dB(samplerate, ref filter2, FA.ROOT2, 1.0, xover.freq);
 				FA.Through(ref filter3);
 				FA.Through(ref filter4);
 				break;
