@@ -238,20 +238,20 @@ namespace DSPControllerUI
             // Three bytes give 24 bit flags, enough for the 20 input sources read through BIT.
             devicesetting.input.source_check = new byte[3];
             // Twenty entries match NROFINPSRCS and the twenty names in inputlabel.
-            devicesetting.input.source_trim = new float[20];
-            devicesetting.input.source_label = new MSOURCELABEL[20];
-            for (int i = 0; i < 20; i++)
+            devicesetting.input.source_trim = new float[NROFINPSRCS];
+            devicesetting.input.source_label = new MSOURCELABEL[NROFINPSRCS];
+            for (int i = 0; i < NROFINPSRCS; i++)
             {
                 devicesetting.input.source_label[i].str = "";
             }
 
-            inputsource_data.source_trim = new float[20];
-            inputsource_data.source_label = new MSOURCELABEL[20];
-            for (int i = 0; i < 20; i++)
+            inputsource_data.source_trim = new float[NROFINPSRCS];
+            inputsource_data.source_label = new MSOURCELABEL[NROFINPSRCS];
+            for (int i = 0; i < NROFINPSRCS; i++)
             {
                 inputsource_data.source_label[i].str = "";
             }
-            inputsource_data.vu = new float[20];
+            inputsource_data.vu = new float[NROFINPSRCS];
             inputsource_data.failoverstate=new byte[1];
             inputsource_data.selection = new MSELECTION[1];
             inputsource_data.failovertime = new float[1];

@@ -388,17 +388,17 @@ namespace DSPControllerUI
             inputsource_data.ds = 0;
             devicesetting.amp_gain = new float[8];
             devicesetting.input.source_check = new byte[3];
-            devicesetting.input.source_trim = new float[20];
+            devicesetting.input.source_trim = new float[NROFINPSRCS];
             // One label per input source, 20 in all, the same as NROFINPSRCS.
-            devicesetting.input.source_label = new MSOURCELABEL[20];
+            devicesetting.input.source_label = new MSOURCELABEL[NROFINPSRCS];
 
-            for (int i = 0; i < 20; i++)
+            for (int i = 0; i < NROFINPSRCS; i++)
                 devicesetting.input.source_label[i].str = "";
 
-            inputsource_data.source_trim = new float[20];
-            inputsource_data.source_label = new MSOURCELABEL[20];
+            inputsource_data.source_trim = new float[NROFINPSRCS];
+            inputsource_data.source_label = new MSOURCELABEL[NROFINPSRCS];
 
-            for (int i = 0; i < 20; i++)
+            for (int i = 0; i < NROFINPSRCS; i++)
                 inputsource_data.source_label[i].str = "";
 
             inputsource_data.failoverstate = new byte[1];
@@ -408,7 +408,7 @@ namespace DSPControllerUI
             inputsource_data.fallbacktime = new float[8];
             inputsource_data.failovermode = new byte[8];
 
-            inputsource_data_vu.vu = new float[20];
+            inputsource_data_vu.vu = new float[NROFINPSRCS];
 
             inputsource_data.pilotfreq = new float[20];
             inputsource_data.pilotthresh = new float[20];
