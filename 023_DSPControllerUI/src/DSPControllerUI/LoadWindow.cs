@@ -262,12 +262,12 @@ namespace DSPControllerUI
             // This local range hides the axis field. The axis value is read below as this.range.
             float range = 0.0f;//local maximum value
 
-            int i1 = 10;
-            float[] maxrange = new float[2 * i1 * 4];
+            int nsteps = 10;
+            float[] maxrange = new float[2 * nsteps * 4];
             int idx = 0;
-            for (int i2 = -i1; i2 < i1; i2++)
+            for (int step = -nsteps; step < nsteps; step++)
             {
-                maxrange[idx] = (float)Math.Sin(Math.Acos((double)(c) / i1));
+                maxrange[idx] = (float)Math.Sin(Math.Acos((double)(c) / nsteps));
                 idx++;
             }
 
@@ -304,21 +304,21 @@ namespace DSPControllerUI
                 float maxrange_z, maxrange_y, maxrangei;
                 maxrangei = 0.0f;
                 float maxrangeihi = hitolloadvalue[c][i - startidx];
-                // The neighbourhood runs from i − range to i + range in steps of range / i1, and
+                // The neighbourhood runs from i − range to i + range in steps of range / nsteps, and
                 // the position is clamped to the array bounds. Linear interpolation is done only
                 // where a next sample exists.
-                for (float i2 = i - range; i2 < i + range; i2 = i2 + range / (i1))
+                for (float pos = i - range; pos < i + range; pos = pos + range / (nsteps))
                 {
-                    if ((i2 >= 0.0f) && (i2 < (float)arraylength))
+                    if ((pos >= 0.0f) && (pos < (float)arraylength))
                     {
-                        int i2_loor = (int)(i2);
-                        float value_a = hitolloadvalue[c][i2_loor];
-                        int i2_loor_add1 = i2_loor + 1;
-                        if (i2_loor_add1 < arraylength)
+                        int pos0 = (int)(pos);
+                        float value_a = hitolloadvalue[c][pos0];
+                        int pos1 = pos0 + 1;
+                        if (pos1 < arraylength)
                         {
-                            float value_b = hitolloadvalue[c][i2_loor_add1];
+                            float value_b = hitolloadvalue[c][pos1];
                             //interpolation: I(x) = (I1 - I0) / (x1 - x0) * (x - x0) + I0
-                            float value_last_x = (value_b - value_a) / (i2_loor_add1 - i2_loor) * (i2 - i2_loor) + refloadvalue[c][i2_loor];
+                            float value_last_x = (value_b - value_a) / (pos1 - pos0) * (pos - pos0) + refloadvalue[c][pos0];
                             maxrange_y = maxrangeihi + h * -maxrange[idx];
                             maxrange_z = value_last_x - maxrange_y;
                             if (maxrange_z > 0.0f && maxrange_z > maxrangei)
@@ -340,18 +340,18 @@ namespace DSPControllerUI
                 float maxrange_z, maxrange_y, maxrangei;
                 maxrangei = 0.0f;
                 float maxrangeilo = lotolloadvalue[c][i - startidx];
-                for (float i2 = i - range; i2 < i + range; i2 = i2 + range / (i1))
+                for (float pos = i - range; pos < i + range; pos = pos + range / (nsteps))
                 {
-                    if ((i2 >= 0.0f) && (i2 < (float)(arraylength)))
+                    if ((pos >= 0.0f) && (pos < (float)(arraylength)))
                     {
-                        int i2_loor = (int)(i2);
-                        float value_a = lotolloadvalue[c][i2_loor];
-                        int i2_loor_add1 = i2_loor + 1;
-                        if (i2_loor_add1 < arraylength)
+                        int pos0 = (int)(pos);
+                        float value_a = lotolloadvalue[c][pos0];
+                        int pos1 = pos0 + 1;
+                        if (pos1 < arraylength)
                         {
-                            float value_b = lotolloadvalue[c][i2_loor_add1];
+                            float value_b = lotolloadvalue[c][pos1];
                             //interpolation: I(x) = (I1 - I0) / (x1 - x0) * (x - x0) + I0
-                            float value_last_x = (value_b - value_a) / (i2_loor_add1 - i2_loor) * (i2 - i2_loor) + refloadvalue[c][i2_loor];
+                            float value_last_x = (value_b - value_a) / (pos1 - pos0) * (pos - pos0) + refloadvalue[c][pos0];
                             maxrange_y = maxrangeilo + h * maxrange[idx];
                             maxrange_z = maxrange_y - value_last_x;
                             if (maxrange_z > 0.0 && maxrange_z > maxrangei)
