@@ -221,7 +221,7 @@ namespace DSPControllerUI
             float lg_tol = (float)(globaldevicedata.sweepresult.tol / 50.0F * Math.Log10(2));
             // fex sets the half-width, in grid points, of the window that the band-widening passes
             // below scan around each point.
-            float filtercoif = (float)globaldevicedata.sweepresult.fex;
+            float filtercoif = globaldevicedata.sweepresult.fex;
             int ntableresolution = 10;
             float[] sintable = new float[2 * ntableresolution * 4];
             int k = 0;

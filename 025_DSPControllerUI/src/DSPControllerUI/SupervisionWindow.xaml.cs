@@ -828,7 +828,7 @@ namespace DSPControllerUI
               UpDownControl c = sender as UpDownControl;
               int idx = int.Parse(c.Tag.ToString());
               gain(ref c, ref globaldevicedata.devicesetting.oc[idx].testgen_level, globaldevicedata.devicesetting.oc[idx].testgen_level);
-              gaininV(ref testgenlevelinV[idx], (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level), (float)a_DBu2V((float)globaldevicedata.devicesetting.oc[idx].testgen_level));
+              gaininV(ref testgenlevelinV[idx], (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level), (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level));
            }
         }
         private void testgenlevel_ValueChanged(object sender, RoutedEventArgs e)
@@ -858,7 +858,7 @@ namespace DSPControllerUI
               {
                  // An unparsable entry restores both boxes from the stored level; nothing is sent.
                  gain(ref c, ref globaldevicedata.devicesetting.oc[idx].testgen_level, globaldevicedata.devicesetting.oc[idx].testgen_level);
-                 gaininV(ref testgenlevelinV[idx], (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level), (float)a_DBu2V((float)globaldevicedata.devicesetting.oc[idx].testgen_level));
+                 gaininV(ref testgenlevelinV[idx], (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level), (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level));
               }
            }
         }
@@ -887,7 +887,7 @@ namespace DSPControllerUI
               else
               {
                  gain(ref c, ref globaldevicedata.devicesetting.oc[idx].testgen_level, globaldevicedata.devicesetting.oc[idx].testgen_level);
-                 gaininV(ref testgenlevelinV[idx], (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level), (float)a_DBu2V((float)globaldevicedata.devicesetting.oc[idx].testgen_level));
+                 gaininV(ref testgenlevelinV[idx], (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level), (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level));
               }
            }
         }
@@ -915,7 +915,7 @@ namespace DSPControllerUI
               else
               {
                  gain(ref c, ref globaldevicedata.devicesetting.oc[idx].testgen_level, globaldevicedata.devicesetting.oc[idx].testgen_level);
-                 gaininV(ref testgenlevelinV[idx], (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level), (float)a_DBu2V((float)globaldevicedata.devicesetting.oc[idx].testgen_level));
+                 gaininV(ref testgenlevelinV[idx], (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level), (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level));
               }
            }
         }
@@ -929,7 +929,7 @@ namespace DSPControllerUI
               UpDownControl c = sender as UpDownControl;
               int idx = int.Parse(c.Tag.ToString());
               gain(ref testgenlevel[idx], ref globaldevicedata.devicesetting.oc[idx].testgen_level, globaldevicedata.devicesetting.oc[idx].testgen_level);
-              gaininV(ref c, (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level), (float)a_DBu2V((float)globaldevicedata.devicesetting.oc[idx].testgen_level));
+              gaininV(ref c, (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level), (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level));
            }
         }
         private void testgenlevelinV_ValueChanged(object sender, RoutedEventArgs e)
@@ -960,7 +960,7 @@ namespace DSPControllerUI
               else
               {
                  gain(ref testgenlevel[idx], ref globaldevicedata.devicesetting.oc[idx].testgen_level, globaldevicedata.devicesetting.oc[idx].testgen_level);
-                 gaininV(ref c, (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level), (float)a_DBu2V((float)globaldevicedata.devicesetting.oc[idx].testgen_level));
+                 gaininV(ref c, (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level), (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level));
               }
            }
         }
@@ -993,7 +993,7 @@ namespace DSPControllerUI
               else
               {
                  gain(ref testgenlevel[idx], ref globaldevicedata.devicesetting.oc[idx].testgen_level, globaldevicedata.devicesetting.oc[idx].testgen_level);
-                 gaininV(ref c, (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level), (float)a_DBu2V((float)globaldevicedata.devicesetting.oc[idx].testgen_level));
+                 gaininV(ref c, (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level), (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level));
               }
            }
         }
@@ -1026,7 +1026,7 @@ namespace DSPControllerUI
               else
               {
                  gain(ref testgenlevel[idx], ref globaldevicedata.devicesetting.oc[idx].testgen_level, globaldevicedata.devicesetting.oc[idx].testgen_level);
-                 gaininV(ref c, (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level), (float)a_DBu2V((float)globaldevicedata.devicesetting.oc[idx].testgen_level));
+                 gaininV(ref c, (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level), (float)a_DBu2V(globaldevicedata.devicesetting.oc[idx].testgen_level));
               }
            }
         }

@@ -886,7 +886,7 @@ namespace DSPControllerUI
             {
                 // The sample rate in Hz is shown in whole kHz. For example, 48000 becomes "48
                 // kHz".
-                sampleratelabel.Content = ((float)configuration.aessamplerate / 1000f).ToString("F00", CultureInfo.InvariantCulture) + " kHz";
+                sampleratelabel.Content = (configuration.aessamplerate / 1000f).ToString("F00", CultureInfo.InvariantCulture) + " kHz";
             }
             if (globaldevicedata.configuration.aeslocked != configuration.aeslocked)
                 lockedled.IsChecked = configuration.aeslocked != 0;
