@@ -322,20 +322,20 @@ namespace DSPControllerUI
                         // Inverse of SetLimiterPoint. The top edge gives 500 (about 53.18), the
                         // bottom gives 5 (about 13.18), and the middle of 169 px gives 50 (about
                         // 33.18).
-                        double a0 = diagram.ActualHeight - y;
-                        a0 = a0 / diagram.ActualHeight;
+                        double level = diagram.ActualHeight - y;
+                        level = level / diagram.ActualHeight;
 
-                        double a1 = System.Math.Log10(MAXVALUE) - System.Math.Log10(MINVALUE);
-                        a0 = a0 * a1 + System.Math.Log10(MINVALUE);
-                        double a2 = System.Math.Pow(10.0, a0);
-                        double a3 = 20.0 * System.Math.Log10(a2 / (System.Math.Sqrt(2.0) * 0.775));
+                        double logspan = System.Math.Log10(MAXVALUE) - System.Math.Log10(MINVALUE);
+                        level = level * logspan + System.Math.Log10(MINVALUE);
+                        double voltage = System.Math.Pow(10.0, level);
+                        double threshold = 20.0 * System.Math.Log10(voltage / (System.Math.Sqrt(2.0) * 0.775));
 
-                        SetLimiterPoint(activechan, (float)a3);
+                        SetLimiterPoint(activechan, (float)threshold);
                         MoveFilterPoint();
 
                         // The threshold is reported under the FREQGAIN kind.
                         ni.ni = NOFIFYINFO.FREQGAIN;
-                        ni.threshold = (float)a3;
+                        ni.threshold = (float)threshold;
                         SendNotify();
                     }
                 }
