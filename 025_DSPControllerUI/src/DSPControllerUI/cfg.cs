@@ -153,12 +153,12 @@ namespace DSPControllerUI
                   result = "                              ";
                   break;
               case FUNCTION.Power:
-                  GPIPRM_POWER p1 = DEVICE.CopyFromByteArray<GPIPRM_POWER>(prm, 0);
-                  if (p1.swtch == 0)
+                  GPIPRM_POWER powerprm = DEVICE.CopyFromByteArray<GPIPRM_POWER>(prm, 0);
+                  if (powerprm.swtch == 0)
                   {
                       result = "off";
                   }
-                  else if (p1.swtch == 1)
+                  else if (powerprm.swtch == 1)
                   {
                       result = "on";
                   }
@@ -173,20 +173,20 @@ namespace DSPControllerUI
                   result = MakeStringFromGPIOPRM_PRM(ref p);
                   break;
               case  FUNCTION.Preset:
-                  GPIPRM_PRESET p2 = DEVICE.CopyFromByteArray<GPIPRM_PRESET>(prm, 0);
+                  GPIPRM_PRESET presetprm = DEVICE.CopyFromByteArray<GPIPRM_PRESET>(prm, 0);
                   // Preset indices 0..29 are user presets and 30 and above are factory presets,
                   // each numbered from 01 with two digits. Example: index 0 gives "U01", 29 gives
                   // "U30", 30 gives "F01", 35 gives "F06".
-                  if (p2.index < 30)
-                       return  "U" + ((p2.index + 1).ToString("D2"));
+                  if (presetprm.index < 30)
+                       return  "U" + ((presetprm.index + 1).ToString("D2"));
                   else
-                       return  "F" + ((p2.index + 1 - 30).ToString("D2"));
+                       return  "F" + ((presetprm.index + 1 - 30).ToString("D2"));
               case FUNCTION.Memoflag:
-                   GPIPRM_MEMO p3 = DEVICE.CopyFromByteArray<GPIPRM_MEMO>(prm, 0);
-                   byte[] s = new byte[p3.clear.Length];
-                   byte[] c = new byte[p3.clear.Length];
-                   byte[] t = new byte[p3.clear.Length];
-                   // s, c and t all take the length of p3.clear, so p3.toggle is read for the same
+                   GPIPRM_MEMO memoprm = DEVICE.CopyFromByteArray<GPIPRM_MEMO>(prm, 0);
+                   byte[] s = new byte[memoprm.clear.Length];
+                   byte[] c = new byte[memoprm.clear.Length];
+                   byte[] t = new byte[memoprm.clear.Length];
+                   // s, c and t all take the length of memoprm.clear, so memoprm.toggle is read for the same
                    // number of bits.
                    for (int i = 0; i < s.Length * 8; i++)
                    {
@@ -194,11 +194,11 @@ namespace DSPControllerUI
                        // set means "set", clear alone means "clr", toggle alone means "tgl", and
                        // neither leaves the bit in no group. The else-if order decides this, so
                        // the combined test must come first.
-                       if ((BIT.getonebit(ref p3.clear, i)) && (BIT.getonebit(ref p3.toggle, i)))
+                       if ((BIT.getonebit(ref memoprm.clear, i)) && (BIT.getonebit(ref memoprm.toggle, i)))
                            BIT.setonebit(ref s, i, true);
-                       else if ((BIT.getonebit(ref p3.clear, i)) == true)
+                       else if ((BIT.getonebit(ref memoprm.clear, i)) == true)
                            BIT.setonebit(ref c, i, true);
-                       else if ((BIT.getonebit(ref p3.toggle, i)) == true)
+                       else if ((BIT.getonebit(ref memoprm.toggle, i)) == true)
                            BIT.setonebit(ref t, i, true);
                    }
                    result = "set: ";
@@ -223,11 +223,11 @@ namespace DSPControllerUI
 
               case FUNCTION.Measurement:
                   {
-                      GPIPRM_MEAS p4 = DEVICE.CopyFromByteArray<GPIPRM_MEAS>(prm, 0);
+                      GPIPRM_MEAS measprm = DEVICE.CopyFromByteArray<GPIPRM_MEAS>(prm, 0);
 
-                      if ((p4.channelmask[0] & 0x80) != 0)
+                      if ((measprm.channelmask[0] & 0x80) != 0)
                           result = "ChA";
-                      if ((p4.channelmask[0] & 0x40) != 0)
+                      if ((measprm.channelmask[0] & 0x40) != 0)
                       {
                           if (result.Length != 0)
                               result += "-B";
@@ -242,16 +242,16 @@ namespace DSPControllerUI
                       // The solo flag is bit 25 (0x02000000) and pre is bit 26 (0x04000000) of the
                       // packed field. level is appended with its default string conversion and is
                       // not culture-fixed, unlike the other numbers.
-                      result = result + p4.meas.level + " dB," + p4.meas.f_start.ToString("F0", System.Globalization.CultureInfo.InvariantCulture) + " Hz," + p4.meas.f_stop.ToString("F0", System.Globalization.CultureInfo.InvariantCulture) + " Hz," + p4.meas.q.ToString("F0", System.Globalization.CultureInfo.InvariantCulture) + "," + p4.meas.settletime.ToString("F0", System.Globalization.CultureInfo.InvariantCulture) + " s," + ((p4.meas.id16_steps8_linear_solo_pre & 0x02000000) != 0 ? "solo" : "mix") + "," + ((p4.meas.id16_steps8_linear_solo_pre & 0x04000000) != 0 ? "pre" : "post");
+                      result = result + measprm.meas.level + " dB," + measprm.meas.f_start.ToString("F0", System.Globalization.CultureInfo.InvariantCulture) + " Hz," + measprm.meas.f_stop.ToString("F0", System.Globalization.CultureInfo.InvariantCulture) + " Hz," + measprm.meas.q.ToString("F0", System.Globalization.CultureInfo.InvariantCulture) + "," + measprm.meas.settletime.ToString("F0", System.Globalization.CultureInfo.InvariantCulture) + " s," + ((measprm.meas.id16_steps8_linear_solo_pre & 0x02000000) != 0 ? "solo" : "mix") + "," + ((measprm.meas.id16_steps8_linear_solo_pre & 0x04000000) != 0 ? "pre" : "post");
                   }
                   break;
               case FUNCTION.Testgenerator:
                   {
-                      GPIPRM_TESTGEN p5 = DEVICE.CopyFromByteArray<GPIPRM_TESTGEN>(prm, 0);
+                      GPIPRM_TESTGEN testgenprm = DEVICE.CopyFromByteArray<GPIPRM_TESTGEN>(prm, 0);
 
-                      if ((p5.channelmask[0] & 0x80) != 0)
+                      if ((testgenprm.channelmask[0] & 0x80) != 0)
                           result = "ChA";
-                      if ((p5.channelmask[0] & 0x40) != 0)
+                      if ((testgenprm.channelmask[0] & 0x40) != 0)
                       {
                           if (result.Length != 0)
                               result += "-B";
@@ -263,7 +263,7 @@ namespace DSPControllerUI
                       else
                           result += " ";
 
-                      result = result + p5.frequency.ToString("F0", System.Globalization.CultureInfo.InvariantCulture) + " Hz," + GetTestGenMode(p5.mode) + "," + ((p5.solo != 0) ? "solo" : "mix") + "," + ((p5.pre != 0) ? "pre" : "post") + "," + ((p5.on != 0) ? "on" : "off") + "," + p5.level.ToString("F0", System.Globalization.CultureInfo.InvariantCulture) + " dB";
+                      result = result + testgenprm.frequency.ToString("F0", System.Globalization.CultureInfo.InvariantCulture) + " Hz," + GetTestGenMode(testgenprm.mode) + "," + ((testgenprm.solo != 0) ? "solo" : "mix") + "," + ((testgenprm.pre != 0) ? "pre" : "post") + "," + ((testgenprm.on != 0) ? "on" : "off") + "," + testgenprm.level.ToString("F0", System.Globalization.CultureInfo.InvariantCulture) + " dB";
                   }
                   break;
           }
@@ -283,18 +283,18 @@ namespace DSPControllerUI
                   // blank run returned by the default case.
                   break;
               case CONDITION.Absolute:
-                  GPIOPRM_PRM p1 = DEVICE.CopyFromByteArray<GPIOPRM_PRM>(prm, 0);
-                  result = MakeStringFromGPIOPRM_PRM(ref p1);
+                  GPIOPRM_PRM absoluteprm = DEVICE.CopyFromByteArray<GPIOPRM_PRM>(prm, 0);
+                  result = MakeStringFromGPIOPRM_PRM(ref absoluteprm);
                   break;
               case CONDITION.Temp:
-                  GPOPRM_TEMP p2 = DEVICE.CopyFromByteArray<GPOPRM_TEMP>(prm, 0);
-                  result = p2.celsius.ToString("F0", System.Globalization.CultureInfo.InvariantCulture) + " °C";
+                  GPOPRM_TEMP tempprm = DEVICE.CopyFromByteArray<GPOPRM_TEMP>(prm, 0);
+                  result = tempprm.celsius.ToString("F0", System.Globalization.CultureInfo.InvariantCulture) + " °C";
                   break;
               case CONDITION.VU:
-                  GPOPRM_VU p3 = DEVICE.CopyFromByteArray<GPOPRM_VU>(prm, 0);
-                  if ((p3.channelmask[0] & 0x80) != 0)
+                  GPOPRM_VU vuprm = DEVICE.CopyFromByteArray<GPOPRM_VU>(prm, 0);
+                  if ((vuprm.channelmask[0] & 0x80) != 0)
                       result = "ChA";
-                  if ((p3.channelmask[0] & 0x40) != 0)
+                  if ((vuprm.channelmask[0] & 0x40) != 0)
                   {
                       if (result.Length != 0)
                           result += "-B";
@@ -310,12 +310,12 @@ namespace DSPControllerUI
                   // The bits are tested from 0x80 down to 0x10 and printed in that order (INP,
                   // OUT, PEAKLIM, TEMPLIM), joined by commas. If no bit is set, nothing follows
                   // the channel prefix and its ".".
-                  if ((p3.selection & 0x80) != 0)
+                  if ((vuprm.selection & 0x80) != 0)
                   {
                       comma = true;
                       result += "INP";
                   }
-                  if ((p3.selection & 0x40) != 0)
+                  if ((vuprm.selection & 0x40) != 0)
                   {
                       if (comma)
                           result += ",";
@@ -324,7 +324,7 @@ namespace DSPControllerUI
                       result += "OUT";
 
                   }
-                  if ((p3.selection & 0x20) != 0)
+                  if ((vuprm.selection & 0x20) != 0)
                   {
                       if (comma)
                           result += ",";
@@ -332,7 +332,7 @@ namespace DSPControllerUI
                           comma = true;
                       result += "PEAKLIM";
                   }
-                  if ((p3.selection & 0x10) != 0)
+                  if ((vuprm.selection & 0x10) != 0)
                   {
                       if (comma)
                           result += ",";
@@ -342,23 +342,23 @@ namespace DSPControllerUI
                   }
                   break;
               case CONDITION.GPI:
-                  GPOPRM_GPI p4 = DEVICE.CopyFromByteArray<GPOPRM_GPI>(prm, 0);
+                  GPOPRM_GPI gpiprm = DEVICE.CopyFromByteArray<GPOPRM_GPI>(prm, 0);
 
                   // Only indices 0 and 1 name an input. Every other index is shown as "-".
-                  if (p4.index == 0)
+                  if (gpiprm.index == 0)
                       result = "IN1";
                   else
-                      if (p4.index == 1)
+                      if (gpiprm.index == 1)
                           result = "IN2";
                       else
                           result = "-";
                   break;
               case CONDITION.StateFlag:
-                  GPOPRM_STATEFLAGS p5 = DEVICE.CopyFromByteArray<GPOPRM_STATEFLAGS>(prm, 0);
+                  GPOPRM_STATEFLAGS stateflagsprm = DEVICE.CopyFromByteArray<GPOPRM_STATEFLAGS>(prm, 0);
                   result = "";
                   for (int i = 0; i < szflags.Length; i++)
                   {
-                      if (BIT.getonebit(ref p5.device, i) == true)
+                      if (BIT.getonebit(ref stateflagsprm.device, i) == true)
                       {
                           if (result.Length != 0)
                               result += ",";
@@ -369,7 +369,7 @@ namespace DSPControllerUI
                   {
                       for (int i = 0; i < szinputflags.Length; i++)
                       {
-                          if (BIT.getonebit(ref p5.channel[c].ic, i) == true)
+                          if (BIT.getonebit(ref stateflagsprm.channel[c].ic, i) == true)
                           {
                               if (result.Length != 0)
                                   result += ",";
@@ -385,7 +385,7 @@ namespace DSPControllerUI
                       }
                       for (int i = 0; i < szoutputflags.Length; i++)
                       {
-                          if (BIT.getonebit(ref p5.channel[c].oc, i) == true)
+                          if (BIT.getonebit(ref stateflagsprm.channel[c].oc, i) == true)
                           {
                               if (result.Length != 0)
                                   result += ",";
@@ -401,17 +401,17 @@ namespace DSPControllerUI
                       result = "-";
                   break;
               case CONDITION.Memoflag:
-                  GPOPRM_MEMO p6 = DEVICE.CopyFromByteArray<GPOPRM_MEMO>(prm, 0);
+                  GPOPRM_MEMO memoprm = DEVICE.CopyFromByteArray<GPOPRM_MEMO>(prm, 0);
                   result = "set: ";
                   // The "NONE" text from BIT.ToString is shown as "-", so an empty bit set reads
                   // as a dash in both fields.
-                  string set = BIT.ToString(ref p6.value, p6.value.Length * 8);
+                  string set = BIT.ToString(ref memoprm.value, memoprm.value.Length * 8);
                   if (set == "NONE")
                       result += "-";
                   else
                       result += set;
                   result += " mask: ";
-                  set = BIT.ToString(ref p6.mask, p6.mask.Length * 8);
+                  set = BIT.ToString(ref memoprm.mask, memoprm.mask.Length * 8);
                   if (set == "NONE")
                       result += "-";
                   else
@@ -419,18 +419,18 @@ namespace DSPControllerUI
                   break;
 
               case CONDITION.Preset:
-                  GPOPRM_PRESET p7 = DEVICE.CopyFromByteArray<GPOPRM_PRESET>(prm, 0);
+                  GPOPRM_PRESET presetprm = DEVICE.CopyFromByteArray<GPOPRM_PRESET>(prm, 0);
                   string s;
-                  s = BIT.ToString(ref p7.factory, p7.factory.Length * 8);
+                  s = BIT.ToString(ref presetprm.factory, presetprm.factory.Length * 8);
                   // This prepends "F0" in front of whatever text BIT.ToString returns for the
                   // factory bits.
                   if (s != "NONE")
                       result = "F0" + s;
 
-                  int i2 = BIT.findonebitset(ref p7.user, p7.user.Length * 8);
+                  int i2 = BIT.findonebitset(ref presetprm.user, presetprm.user.Length * 8);
                   if (i2 > -1)
                   {
-                      s = BIT.ToString(ref p7.user, p7.user.Length * 8);
+                      s = BIT.ToString(ref presetprm.user, presetprm.user.Length * 8);
                       // A comma separates the user part only when a factory part was already
                       // written.
                       if ((s != "NONE") && (result.Length != 0)) result += ",";
