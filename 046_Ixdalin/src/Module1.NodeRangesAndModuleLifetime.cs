@@ -587,7 +587,7 @@ internal partial class Module1
 						IntPtr newptr = Marshal.ReAllocHGlobal(new IntPtr((void*)exit_list), new IntPtr((int)(*__pexit_list_size * 4 + 8)));
 						exit_limit = (delegate*<void>*)((byte*)newptr.ToPointer() + usedBytes);
 						exit_list = (delegate*<void>*)newptr.ToPointer();
-						*__pexit_list_size = *__pexit_list_size + 4;
+						*__pexit_list_size = *__pexit_list_size + 2;
 					}
 				}
 				*(int*)exit_limit = (int)(void*)func;
