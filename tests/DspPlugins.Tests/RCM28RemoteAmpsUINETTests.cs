@@ -16,6 +16,10 @@ namespace DspPlugins.Tests
 
             prm.channelmask[0] = 0x40; prm.type = 1; prm.idx = 2;
             Assert.Equal("ChB.pilotthreshold", UI.CFG.MakeStringFromGPIOPRM_PRM(ref prm));
+            prm.idx = 41;
+            Assert.Equal("ChB.Master.Eq7.Type", UI.CFG.MakeStringFromGPIOPRM_PRM(ref prm));
+            prm.idx = 57;
+            Assert.Equal("ChB.Master.Eq9.Quality", UI.CFG.MakeStringFromGPIOPRM_PRM(ref prm));
 
             prm.channelmask[0] = 0; prm.type = 0; prm.idx = 5;
             Assert.Equal("AudioInput", UI.CFG.MakeStringFromGPIOPRM_PRM(ref prm));
