@@ -893,7 +893,7 @@ namespace DSPControllerUI
             if (globaldevicedata.configuration.aeserror != configuration.aeserror)
                 errorled.IsChecked = configuration.aeserror != 0;
             if (globaldevicedata.configuration.powerdelay != configuration.powerdelay)
-                powerdelay.Text = (configuration.powerdelay * 1000.0f).ToString(CultureInfo.InvariantCulture) + " ms";
+                powerdelay.Text = configuration.powerdelay.ToString(CultureInfo.InvariantCulture) + " ms";
             // The breaker label is rebuilt when either the config or the setting changes.
             if ((globaldevicedata.configuration.cbpconfig != configuration.cbpconfig) | (globaldevicedata.configuration.cbpsetting != configuration.cbpsetting))
                 breakerlabel.Content = configuration.cbpconfig.ToString() + " (" + configuration.cbpsetting.ToString() + ")";
