@@ -329,8 +329,8 @@ namespace DSPControllerUI
 			}
 
 			// The device remembered when a drop-down was opened is removed from both lists if the
-			// new network list no longer reports it.
-			if (devices.Contains(previousselecteddevice) == false)
+			// new network list no longer reports it. The <none> entry is never removed.
+			if ((previousselecteddevice != "<none>") && (devices.Contains(previousselecteddevice) == false))
 			{
 				for (int i = 0; i < 2; i++)
 				{
