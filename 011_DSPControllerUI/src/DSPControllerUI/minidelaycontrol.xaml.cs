@@ -206,7 +206,7 @@ namespace DSPControllerUI
 		/// <summary>
 		/// Stores the pasted delay first, so the array element passed by ref to the device is the
 		/// same one the display reads afterwards. "CHANNELDELAY" sends the same command as
-		/// "MASTERDELAY". Any other Format, including "OUTPUTDELAY", falls back to the MASTERDELAY
+		/// "MASTERDELAY". Any other Format falls back to the MASTERDELAY
 		/// command set before the switch.
 		/// </summary>
 		public void PasteDelay(ref DSP.MDELAY mdly)
@@ -225,6 +225,9 @@ namespace DSPControllerUI
 				case "LINEARRAYDELAY":
 					type = CMD.LINEARRAYDELAY;
 					break;			
+				case "OUTPUTDELAY":
+					type = CMD.OUTPUTDELAY;
+					break;
 			}
 
 			fnPtrCommand(globaldevicedata.hdev, type, Channel, 0, ref delay[Channel]);
