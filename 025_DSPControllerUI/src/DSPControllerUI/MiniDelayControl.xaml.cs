@@ -252,6 +252,9 @@ namespace DSPControllerUI
                 case "LINEARRAYDELAY":
                     cmd = CMD.LINEARRAYDELAY;
                     break;
+                case "OUTPUTDELAY":
+                    cmd = CMD.OUTPUTDELAY;
+                    break;
             }
             fnPtrCommand(globaldevicedata.hdev, cmd, Channel, 0, ref delay[Channel]);
             UpdateSpeakerPosition(Channel);
