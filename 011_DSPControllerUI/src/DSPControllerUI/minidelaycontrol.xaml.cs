@@ -125,11 +125,13 @@ namespace DSPControllerUI
 			Canvas.SetLeft(loudspeaker, m / Max * w);
 		}
 		/// <summary>
-		/// Unlike UpdateSpeakerPosition, this does not check delay for null, so the array must
-		/// already be bound.
+		/// Like UpdateSpeakerPosition, this does nothing until InitializeControl has bound the
+		/// array.
 		/// </summary>
 		public void UpdateLeds()
 		{
+			if (delay == null)
+				return;
 			if (delay[Channel].bypass)
 			{
 				delaylabel.Background = (System.Windows.Media.Brush)FindResource("minicontrolgray");
