@@ -333,12 +333,12 @@ namespace DSPControllerUI
             {
                 eqarray[Channel, i].Parameter(coeff.samplerate, ref eqb.eqbank.eqs[i]);
                 pixels[i].CalculateFilter(ref coeff, ref eqarray[Channel, i].filter);
-                // For the master format this loop only updates local state; only the asymmetric
-                // sections below are sent.
                 CMD eqcmd = CMD.MASTEREQ;
                 switch (Format)
                 {
                     case "MASTEREQFILTERBANK":
+                        // Send data to device
+                        fnPtrCommand(globaldevicedata.hdev, eqcmd, Channel, i, ref (globaldevicedata.mastereqarray[Channel, i].eq));
                         break;
                     case "CHANNELEQFILTERBANK":
                         eqcmd = CMD.CHANNELEQ;
