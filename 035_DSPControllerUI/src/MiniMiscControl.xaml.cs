@@ -106,7 +106,7 @@ namespace DSPControllerUI {
 
         private void exp_Click(object sender, RoutedEventArgs e) {
             int chan = int.Parse(this.Tag.ToString());
-            SaveSpeakersettings(globaldevicedata.hdev, -1);
+            SaveSpeakersettings(globaldevicedata.hdev, chan);
         }
 
 
