@@ -1040,6 +1040,7 @@ namespace DSPControllerUI
             if (enable_events)
             {
                 enable_events = false;
+                type((DSP.LIMITERTYPE)(sender as ComboBox).SelectedIndex);
                 enable_events = true;
                 RaiseEvent();
             }
