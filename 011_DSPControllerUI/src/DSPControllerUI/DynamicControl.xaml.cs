@@ -1012,6 +1012,7 @@ namespace DSPControllerUI
             new_dynamics = (DSP.MDYNAMICS)Marshal.PtrToStructure(buf, typeof(DSP.MDYNAMICS));
             Marshal.FreeHGlobal(buf);
 
+            new_dynamics.limitereq = dynamics.limitereq;
             parameter(ref new_dynamics);
             RaiseEvent();
         }
