@@ -123,6 +123,7 @@ Public Class ConfigureInterfacesDialog
         'If the interface is an existing network interface then change the baud rate of an element in the network interfaces collection
         If rdoExisting.Checked Then
             NetworkInterfaces.NetworkInterfaceList.GetNetworkInterface(cboInterface.SelectedItem.ToString).BaudRate = cboBaudRate.SelectedItem.ToString
+            m_DirtyFlag = True
         End If
     End Sub
 
@@ -207,8 +208,8 @@ Public Class ConfigureInterfacesDialog
         ' Any close other than OK, including the title bar close button, restores the original
         ' membership and baud rates and empties the deleted list.
         If Me.DialogResult = DialogResult.OK Then
-            ' Listeners hear of a change only on OK, and only when AddInterface or RemoveInterface
-            ' set the flag; baud-rate edits alone do not set it.
+            ' Listeners hear of a change only on OK, and only when an interface was added or
+            ' removed or the baud rate of an existing one was changed.
             If m_DirtyFlag Then
                 NetworkInterfaces.OnNetworkInterfaceListChanged()
             End If

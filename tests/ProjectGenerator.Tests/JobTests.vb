@@ -318,4 +318,21 @@ Public Class JobTests
                End Sub)
     End Sub
 
+    <Fact>
+    Public Sub BaudRateChangeOfAnExistingInterfaceIsAChange()
+        Ui.Run(Sub()
+                   NetworkInterfaces.NetworkInterfaceList = New NetworkInterfaceCollection
+                   NetworkInterfaces.Add("USB CAN Interface", "125 kBit/s")
+                   Dim dlg As New ConfigureInterfacesDialog
+                   Ui.Answer(Sub(d)
+                                 dlg.cboBaudRate.SelectedItem = "500 kBit/s"
+                                 GetType(ComboBox).GetMethod("OnSelectionChangeCommitted", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(dlg.cboBaudRate, {EventArgs.Empty})
+                                 dlg.OK_Button.PerformClick()
+                             End Sub)
+                   dlg.ShowDialog()
+                   Assert.Equal("500 kBit/s", NetworkInterfaces.GetNetworkInterface("UCC1").BaudRate)
+                   Assert.True(dlg.DataChanged)
+               End Sub)
+    End Sub
+
 End Class
