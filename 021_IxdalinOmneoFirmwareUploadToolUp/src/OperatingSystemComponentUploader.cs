@@ -1531,18 +1531,18 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.OperatingSystemComponent
                             {
                                 // Remove all leading zeroes so that higher value can be found
                                 while (printfElInstalled.Length > 1
-                                       && printfElInstalled.Substring(0, 2).Equals(@"00", StringComparison.Ordinal))
+                                       && printfElInstalled[0] == '0' && char.IsDigit(printfElInstalled[1]))
                                 {
                                     printfElInstalled = printfElInstalled.Remove(0, 1);
                                 }
 
                                 while (printfElNew.Length > 1
-                                       && printfElNew.Substring(0, 2).Equals(@"00", StringComparison.Ordinal))
+                                       && printfElNew[0] == '0' && char.IsDigit(printfElNew[1]))
                                 {
                                     printfElNew = printfElNew.Remove(0, 1);
                                 }
 
-                                // "05" has to be considered higher than "5" by Rpm package comparison rules thus compare length first
+                                // More digits make a higher value by Rpm package comparison rules thus compare length first
                                 // Prerequisite is that leading zero are removed - otherwise string length is ambiguous
                                 if (printfElInstalled.Length > printfElNew.Length)
                                 {

@@ -1273,7 +1273,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.OperatingSystemComponent
                                     //Leading zeros are ignored
                                     while (installedSection.Length > 1 && installedSection[0] == '0')
                                     {
-                                        if (installedSection[1] == '0')
+                                        if (char.IsDigit(installedSection[1]))
                                         {
                                             installedSection = installedSection.Remove(0, 1);
                                             continue;
@@ -1284,7 +1284,7 @@ namespace Ixdalin.Omneo.FirmwareUploadTool.Upload.OperatingSystemComponent
                                         }
                                     }
 
-                                    while (newSection.Length > 1 && newSection[0] == '0' && newSection[1] == '0')
+                                    while (newSection.Length > 1 && newSection[0] == '0' && char.IsDigit(newSection[1]))
                                     {
                                         newSection = newSection.Remove(0, 1);
                                     }

@@ -241,5 +241,18 @@ namespace Upload.Tests
             Assert.True(m_manager.IsDeviceInBootloader(boot.Hostname));
             Assert.False(m_manager.IsDeviceInBootloader(Latest(m_info, d => d.DeviceName == "ocp-dev-1").Hostname));
         }
+
+        [Fact]
+        public void KeepsAnInstalledOsPackageNewerThanOneWrittenWithALeadingZero()
+        {
+            m_manager.Initialize(m_settings, false);
+            var device = DeviceNetwork.Devices.First(d => d.Name == "oca-dev-1");
+            device.SetPackageVersion("ownos", "2.9.0-1");
+
+            m_manager.ScheduleUpload(new ReadOnlyCollection<ulong>(new[] { Discovered("oca-dev-1").LogicalDeviceId }), Capfw(m_settings.ImageFolder, 101, OsPackage("ownos-2.05.0-1")));
+            Latest(m_componentStatus, s => s.Item1 == (OmneoComponent)OcpComponent.OperatingSystemComponent && s.Item2 == FirmwareUploadStatus.Finished);
+
+            Assert.Equal("2.9.0-1", device.GetPackageVersion("ownos"));
+        }
     }
 }
