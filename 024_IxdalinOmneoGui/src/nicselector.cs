@@ -203,7 +203,7 @@ namespace Ixdalin.Omneo.Gui
 				var dlg = new NICSelectionDialog( title, userHint, ipv4Interfaces, ipv6Interfaces );
 				// UseIPv6 rebuilds the list and selects its first entry, so it must come before
 				// SelectedIndex. An index not in that list falls back to the first entry.
-				dlg.UseIPv6 = isIPv6NIC;
+				dlg.UseIPv6 = isIPv6NIC ? ( listIPv6 && 0 < ipv6Interfaces.Count ) : !( listIPv4 && 0 < ipv4Interfaces.Count );
 				dlg.SelectedIndex = selectedIndex;
 
 				// If the call is cross-thread, the dialog cannot be made modal, so we'll use a AutoResetEvent

@@ -233,7 +233,7 @@ namespace Ixdalin.Omneo.Gui
 				// With exactly one, that adapter is taken without asking.
 				NICSelectionDialog dialog = new NICSelectionDialog( title, userHint, ipv4Adapters, ipv6Adapters );
 				// Initialize the dialog with current settings
-				dialog.UseIPv6 = isIPv6NIC;
+				dialog.UseIPv6 = isIPv6NIC ? ( listIPv6 && 0 < ipv6Adapters.Count ) : !( listIPv4 && 0 < ipv4Adapters.Count );
 				dialog.SelectedIndex = selectedIndex;
 				DialogResult dialogResult = DialogResult.None;
 				// Makes this method wait until the dialog closes, on whichever thread it was
